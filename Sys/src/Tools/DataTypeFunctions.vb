@@ -1,0 +1,177 @@
+Imports Microsoft.VisualBasic
+Imports System.Globalization
+
+Namespace Global.dorrador.Sys.Tools
+
+    ''' <summary>
+    ''' Lenient conversions and date/number helpers. NULL, Nothing and "" become 0 / "" / False; a data
+    ''' field object passed instead of its value is read through its Value. Members named like VB runtime
+    ''' functions behave like VB's (DateDiff/DateAdd also take the SQL interval names mm, dd, yy, wk).
+    ''' </summary>
+    Public Module DataTypeFunctions
+
+        Public Enum wfEnumRoundMode
+            wfRndCommercial = 0
+            wfRndUp = 1
+            wfRndDown = 2
+        End Enum
+
+        ''' <summary>The value itself, or a field object's Value (fields are passed where values are meant).</summary>
+        Private Function mvntUnwrap(ByVal vntValue As Object) As Object
+            If vntValue Is Nothing OrElse TypeOf vntValue Is String OrElse vntValue.GetType().IsPrimitive Then Return vntValue
+            If vntValue.GetType().FullName = "dorrador.Sys.Data.Field" Then
+                Return vntValue.GetType().GetProperty("Value").GetValue(vntValue, Nothing)
+            End If
+            Return vntValue
+        End Function
+
+        Private Function mbEmpty(ByVal vntValue As Object) As Boolean
+            Return vntValue Is Nothing OrElse TypeOf vntValue Is DBNull OrElse (TypeOf vntValue Is String AndAlso Strings.Trim(CStr(vntValue)) = "")
+        End Function
+
+        Public Function gsCStr(ByVal vntValue As Object) As String
+            vntValue = mvntUnwrap(vntValue)
+            If vntValue Is Nothing OrElse TypeOf vntValue Is DBNull Then Return ""
+            Return CStr(vntValue)
+        End Function
+
+        Public Function gdCDbl(ByVal vntValue As Object) As Double
+            vntValue = mvntUnwrap(vntValue)
+            If mbEmpty(vntValue) Then Return 0
+            If TypeOf vntValue Is String Then
+                If Not Information.IsNumeric(vntValue) Then Return Conversion.Val(vntValue)
+            End If
+            Return CDbl(vntValue)
+        End Function
+
+        Public Function glCInt(ByVal vntValue As Object) As Integer
+            vntValue = mvntUnwrap(vntValue)
+            If mbEmpty(vntValue) Then Return 0
+            If TypeOf vntValue Is String Then Return CInt(gdCDbl(vntValue))
+            Return CInt(vntValue)
+        End Function
+
+        Public Function gcCCur(ByVal vntValue As Object) As Decimal
+            vntValue = mvntUnwrap(vntValue)
+            If mbEmpty(vntValue) Then Return 0
+            If TypeOf vntValue Is String AndAlso Not Information.IsNumeric(vntValue) Then Return CDec(Conversion.Val(vntValue))
+            Return CDec(vntValue)
+        End Function
+
+        ''' <summary>"-1", "1", "True", non-zero numbers are True; "", "0", NULL are False.</summary>
+        Public Function gbCBool(ByVal vntValue As Object) As Boolean
+            vntValue = mvntUnwrap(vntValue)
+            If mbEmpty(vntValue) Then Return False
+            If TypeOf vntValue Is String Then
+                Dim sValue As String = Strings.Trim(CStr(vntValue))
+                If String.Compare(sValue, "true", True) = 0 Then Return True
+                If String.Compare(sValue, "false", True) = 0 Then Return False
+                Return gdCDbl(sValue) <> 0
+            End If
+            Return CBool(vntValue)
+        End Function
+
+        ''' <summary>Date from a date or a text (German dd.MM.yyyy, ISO or the current culture); Date.MinValue if none.</summary>
+        Public Function gdtCDate(ByVal vntValue As Object) As Date
+            Dim dtResult As Date
+            vntValue = mvntUnwrap(vntValue)
+            If mbEmpty(vntValue) Then Return Date.MinValue
+            If TypeOf vntValue Is Date Then Return CDate(vntValue)
+            Dim sValue As String = Strings.Trim(CStr(vntValue))
+            If Date.TryParseExact(sValue, New String() {"d.M.yyyy", "d.M.yyyy H:m:s", "d.M.yyyy H:m", "yyyy-M-d", "yyyy-M-d H:m:s", "yyyy-M-dTH:m:s", "yyyyMMdd", "d.M.yy"}, CultureInfo.InvariantCulture, DateTimeStyles.AllowWhiteSpaces, dtResult) Then Return dtResult
+            If Date.TryParse(sValue, CultureInfo.CurrentCulture, DateTimeStyles.AllowWhiteSpaces, dtResult) Then Return dtResult
+            If Date.TryParse(sValue, CultureInfo.InvariantCulture, DateTimeStyles.AllowWhiteSpaces, dtResult) Then Return dtResult
+            Return Date.MinValue
+        End Function
+
+        ''' <summary>True if the value is a real date (not empty, not the zero date of an unset field).</summary>
+        Public Function gbDate(ByVal vntValue As Object) As Boolean
+            Dim dtValue As Date = gdtCDate(vntValue)
+            Return dtValue.Year > 1900
+        End Function
+
+        Public Function gsFormatNumber(ByVal vntValue As Object, Optional ByVal lDecimals As Integer = 2) As String
+            If lDecimals < 0 Then lDecimals = 2
+            Return Strings.FormatNumber(gdCDbl(vntValue), lDecimals, TriState.True, TriState.False, TriState.True)
+        End Function
+
+        ''' <summary>Rounds to lDecimals places: commercially (half away from zero), always up or always down (by magnitude).</summary>
+        Public Function gcRound(ByVal vntValue As Object, Optional ByVal lDecimals As Integer = 2, Optional ByVal nMode As wfEnumRoundMode = wfEnumRoundMode.wfRndCommercial) As Decimal
+            Dim cValue As Decimal = gcCCur(vntValue)
+            Dim cFactor As Decimal = CDec(10 ^ lDecimals)
+            Select Case nMode
+                Case wfEnumRoundMode.wfRndUp
+                    Return Math.Sign(cValue) * Math.Ceiling(Math.Abs(cValue) * cFactor) / cFactor
+                Case wfEnumRoundMode.wfRndDown
+                    Return Math.Sign(cValue) * Math.Floor(Math.Abs(cValue) * cFactor) / cFactor
+                Case Else
+                    Return Math.Round(cValue, lDecimals, MidpointRounding.AwayFromZero)
+            End Select
+        End Function
+
+        Public Function IsNumeric(ByVal vntValue As Object) As Boolean
+            Return Information.IsNumeric(mvntUnwrap(vntValue))
+        End Function
+
+        Public Function IsDBNull(ByVal vntValue As Object) As Boolean
+            Return Information.IsDBNull(vntValue)
+        End Function
+
+        Public Function Val(ByVal vntValue As Object) As Double
+            Return Conversion.Val(If(mvntUnwrap(vntValue), ""))
+        End Function
+
+        Public Function Str(ByVal vntValue As Object) As String
+            Return Conversion.Str(mvntUnwrap(vntValue))
+        End Function
+
+        Public Function Abs(ByVal cValue As Decimal) As Decimal
+            Return Math.Abs(cValue)
+        End Function
+
+        Public Function Abs(ByVal dValue As Double) As Double
+            Return Math.Abs(dValue)
+        End Function
+
+        Public Function Abs(ByVal lValue As Integer) As Integer
+            Return Math.Abs(lValue)
+        End Function
+
+        Public Function Year(ByVal dtValue As Date) As Integer
+            Return dtValue.Year
+        End Function
+
+        Public Function Month(ByVal dtValue As Date) As Integer
+            Return dtValue.Month
+        End Function
+
+        Public Function Day(ByVal dtValue As Date) As Integer
+            Return dtValue.Day
+        End Function
+
+        ''' <summary>VB interval names, plus the SQL Server ones the code also writes.</summary>
+        Private Function msInterval(ByVal sInterval As String) As String
+            Select Case LCase(Strings.Trim(sInterval))
+                Case "mm", "month" : Return "m"
+                Case "dd", "day" : Return "d"
+                Case "yy", "year" : Return "yyyy"
+                Case "wk", "week" : Return "ww"
+                Case "qq", "quarter" : Return "q"
+                Case "hh", "hour" : Return "h"
+                Case "mi", "minute" : Return "n"
+                Case "ss", "second" : Return "s"
+                Case Else : Return sInterval
+            End Select
+        End Function
+
+        Public Function DateAdd(ByVal sInterval As String, ByVal dNumber As Double, ByVal vntDate As Object) As Date
+            Return DateAndTime.DateAdd(msInterval(sInterval), dNumber, gdtCDate(vntDate))
+        End Function
+
+        Public Function DateDiff(ByVal sInterval As String, ByVal vntDate1 As Object, ByVal vntDate2 As Object, Optional ByVal nDayOfWeek As FirstDayOfWeek = FirstDayOfWeek.Sunday, Optional ByVal nWeekOfYear As FirstWeekOfYear = FirstWeekOfYear.Jan1) As Long
+            Return DateAndTime.DateDiff(msInterval(sInterval), gdtCDate(vntDate1), gdtCDate(vntDate2), nDayOfWeek, nWeekOfYear)
+        End Function
+
+    End Module
+
+End Namespace

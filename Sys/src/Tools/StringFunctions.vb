@@ -1,0 +1,100 @@
+Imports Microsoft.VisualBasic
+
+Namespace Global.dorrador.Sys.Tools
+
+    ''' <summary>
+    ''' String helpers of the framework. Files that import dorrador.Sys.Tools see these members instead of
+    ''' the VB runtime functions of the same name, so each one accepts the VB call forms and behaves like
+    ''' VB's; the optional Boolean flag of Replace/InStr means text (case-insensitive) comparison.
+    ''' </summary>
+    Public Module StringFunctions
+
+        Private Function mnCompare(ByVal bTextCompare As Boolean) As CompareMethod
+            Return If(bTextCompare, CompareMethod.Text, CompareMethod.Binary)
+        End Function
+
+        Public Function Replace(ByVal sExpression As String, ByVal sFind As String, ByVal sReplacement As String) As String
+            Return Replace(sExpression, sFind, sReplacement, CompareMethod.Binary)
+        End Function
+
+        Public Function Replace(ByVal sExpression As String, ByVal sFind As String, ByVal sReplacement As String, ByVal bTextCompare As Boolean) As String
+            Return Replace(sExpression, sFind, sReplacement, mnCompare(bTextCompare))
+        End Function
+
+        Public Function Replace(ByVal sExpression As String, ByVal sFind As String, ByVal sReplacement As String, ByVal nCompare As CompareMethod) As String
+            If sExpression Is Nothing OrElse sExpression = "" Then Return ""
+            If sFind Is Nothing OrElse sFind = "" Then Return sExpression
+            Return Strings.Replace(sExpression, sFind, If(sReplacement, ""), 1, -1, nCompare)
+        End Function
+
+        Public Function Replace(ByVal sExpression As String, ByVal sFind As String, ByVal sReplacement As String, ByVal lStart As Integer, Optional ByVal lCount As Integer = -1, Optional ByVal nCompare As CompareMethod = CompareMethod.Binary) As String
+            If sExpression Is Nothing OrElse sExpression = "" Then Return ""
+            If sFind Is Nothing OrElse sFind = "" Then Return sExpression
+            Return Strings.Replace(sExpression, sFind, If(sReplacement, ""), lStart, lCount, nCompare)
+        End Function
+
+        Public Function InStr(ByVal sString1 As String, ByVal sString2 As String) As Integer
+            Return InStr(1, sString1, sString2, CompareMethod.Binary)
+        End Function
+
+        Public Function InStr(ByVal sString1 As String, ByVal sString2 As String, ByVal nCompare As CompareMethod) As Integer
+            Return InStr(1, sString1, sString2, nCompare)
+        End Function
+
+        Public Function InStr(ByVal lStart As Integer, ByVal sString1 As String, ByVal sString2 As String, Optional ByVal bTextCompare As Boolean = False) As Integer
+            Return InStr(lStart, sString1, sString2, mnCompare(bTextCompare))
+        End Function
+
+        ''' <summary>Like VB's InStr; a start below 1 searches from the beginning.</summary>
+        Public Function InStr(ByVal lStart As Integer, ByVal sString1 As String, ByVal sString2 As String, ByVal nCompare As CompareMethod) As Integer
+            If lStart < 1 Then lStart = 1
+            Return Strings.InStr(lStart, If(sString1, ""), If(sString2, ""), nCompare)
+        End Function
+
+        Public Function Mid(ByVal sString As String, ByVal lStart As Integer) As String
+            Return Strings.Mid(If(sString, ""), lStart)
+        End Function
+
+        Public Function Mid(ByVal sString As String, ByVal lStart As Integer, ByVal lLength As Integer) As String
+            Return Strings.Mid(If(sString, ""), lStart, lLength)
+        End Function
+
+        Public Function Left(ByVal sString As String, ByVal lLength As Integer) As String
+            Return Strings.Left(If(sString, ""), lLength)
+        End Function
+
+        Public Function Right(ByVal sString As String, ByVal lLength As Integer) As String
+            Return Strings.Right(If(sString, ""), lLength)
+        End Function
+
+        Public Function Len(ByVal sString As String) As Integer
+            Return If(sString, "").Length
+        End Function
+
+        Public Function Split(ByVal sExpression As String, Optional ByVal sDelimiter As String = " ", Optional ByVal lLimit As Integer = -1, Optional ByVal nCompare As CompareMethod = CompareMethod.Binary) As String()
+            Return Strings.Split(sExpression, sDelimiter, lLimit, nCompare)
+        End Function
+
+        Public Function Trim(ByVal sString As String) As String
+            Return Strings.Trim(sString)
+        End Function
+
+        Public Function UCase(ByVal sString As String) As String
+            Return Strings.UCase(If(sString, ""))
+        End Function
+
+        Public Function LCase(ByVal sString As String) As String
+            Return Strings.LCase(If(sString, ""))
+        End Function
+
+        Public Function Format(ByVal vntExpression As Object, Optional ByVal sStyle As String = "") As String
+            Return Strings.Format(vntExpression, sStyle)
+        End Function
+
+        Public Function vbCrLf() As String
+            Return Constants.vbCrLf
+        End Function
+
+    End Module
+
+End Namespace
