@@ -9,13 +9,16 @@ Namespace Global.dorrador.Sys.Tools
     Public Class DynamicObject
         Private moProps As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
 
+        ''' <summary>
+        ''' Sets a property (o.Prop(n) = v). Read, it gives a handle whose Value reads and writes the
+        ''' property, so o.Prop(n).Value = v works as well.
+        ''' </summary>
         Default Public Property Prop(ByVal sName As String) As Object
             Get
-                Dim vntValue As Object = Nothing
-                moProps.TryGetValue(sName, vntValue)
-                Return vntValue
+                Return New DynamicObjectProperty(Me, sName)
             End Get
             Set(ByVal value As Object)
+                If TypeOf value Is DynamicObjectProperty Then value = DirectCast(value, DynamicObjectProperty).vntValue
                 moProps(sName) = value
             End Set
         End Property
@@ -55,7 +58,7 @@ Namespace Global.dorrador.Sys.Tools
         End Function
 
         Public Function oProp(ByVal sName As String) As Object
-            Return Prop(sName)
+            Return vntProp(sName)
         End Function
 
         Public Function vntProp(ByVal sName As String, Optional ByVal vntDefault As Object = Nothing) As Object
@@ -77,10 +80,45 @@ Namespace Global.dorrador.Sys.Tools
         Public Function gbNew(ByVal oSource As DynamicObject) As Boolean
             If oSource Is Nothing Then Return False
             For Each sName As String In oSource.gcolGetNames()
-                moProps(sName) = oSource.Prop(sName)
+                moProps(sName) = oSource.vntProp(sName)
             Next
             Return True
         End Function
     End Class
+
+    ''' <summary>One property of a DynamicObject: its name and its value (read and written through).</summary>
+    Public Class DynamicObjectProperty
+        Private moOwner As DynamicObject
+
+        Public ReadOnly Property sName As String
+
+        Public Sub New(ByVal oOwner As DynamicObject, ByVal sPropName As String)
+            moOwner = oOwner
+            sName = sPropName
+        End Sub
+
+        Public Property Value As Object
+            Get
+                Return moOwner.vntProp(sName)
+            End Get
+            Set(ByVal value As Object)
+                moOwner.Prop(sName) = value
+            End Set
+        End Property
+
+        Public ReadOnly Property vntValue As Object
+            Get
+                Return moOwner.vntProp(sName)
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>The accessor form o.set_Prop(n, v) that files call directly.</summary>
+    Public Module DynamicObjectExtensions
+        <System.Runtime.CompilerServices.Extension()>
+        Public Sub set_Prop(ByVal oObject As DynamicObject, ByVal sName As String, ByVal vntValue As Object)
+            oObject.Prop(sName) = vntValue
+        End Sub
+    End Module
 
 End Namespace
