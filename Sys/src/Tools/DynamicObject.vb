@@ -7,6 +7,8 @@ Namespace Global.dorrador.Sys.Tools
     ''' property reads as Nothing / "" / 0 / False / Date.MinValue or the default given.
     ''' </summary>
     Public Class DynamicObject
+        Implements System.Collections.IEnumerable
+
         Private moProps As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
 
         ''' <summary>
@@ -52,9 +54,35 @@ Namespace Global.dorrador.Sys.Tools
             Return DataTypeFunctions.gbCBool(moProps(sName))
         End Function
 
-        Public Function dtProp(ByVal sName As String) As Date
-            If Not moProps.ContainsKey(sName) Then Return Date.MinValue
+        Public Function dtProp(ByVal sName As String, Optional ByVal dtDefault As Date = Nothing) As Date
+            If Not moProps.ContainsKey(sName) Then Return dtDefault
             Return DataTypeFunctions.gdtCDate(moProps(sName))
+        End Function
+
+        ''' <summary>The accessor forms o.get_lProp(n, default) ... that files call directly.</summary>
+        Public Function get_lProp(ByVal sName As String, ByVal lDefault As Integer) As Integer
+            Return lProp(sName, lDefault)
+        End Function
+
+        Public Function get_sProp(ByVal sName As String, ByVal sDefault As String) As String
+            Return sProp(sName, sDefault)
+        End Function
+
+        Public Function get_cProp(ByVal sName As String, ByVal cDefault As Decimal) As Decimal
+            Return cProp(sName, cDefault)
+        End Function
+
+        Public Function get_dtProp(ByVal sName As String, ByVal dtDefault As Date) As Date
+            Return dtProp(sName, dtDefault)
+        End Function
+
+        ''' <summary>For Each over the properties (DynamicObjectProperty), in the order they were first set.</summary>
+        Public Function GetEnumerator() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
+            Dim colProps As New List(Of DynamicObjectProperty)
+            For Each sName As String In moProps.Keys
+                colProps.Add(New DynamicObjectProperty(Me, sName))
+            Next
+            Return colProps.GetEnumerator()
         End Function
 
         Public Function oProp(ByVal sName As String) As Object
@@ -91,6 +119,9 @@ Namespace Global.dorrador.Sys.Tools
         Private moOwner As DynamicObject
 
         Public ReadOnly Property sName As String
+
+        Public Sub New()
+        End Sub
 
         Public Sub New(ByVal oOwner As DynamicObject, ByVal sPropName As String)
             moOwner = oOwner

@@ -33,6 +33,15 @@ Namespace Global.dorrador.Sys.Tools
             Return Strings.Replace(sExpression, sFind, If(sReplacement, ""), lStart, lCount, nCompare)
         End Function
 
+        ''' <summary>Replace with a replacement of any type (numbers as files pass them), as text.</summary>
+        Public Function Replace(ByVal sExpression As String, ByVal sFind As String, ByVal vntReplacement As Object) As String
+            Return Replace(sExpression, sFind, DataTypeFunctions.gsCStr(vntReplacement))
+        End Function
+
+        Public Function Replace(ByVal sExpression As String, ByVal sFind As String, ByVal vntReplacement As Object, ByVal bTextCompare As Boolean) As String
+            Return Replace(sExpression, sFind, DataTypeFunctions.gsCStr(vntReplacement), bTextCompare)
+        End Function
+
         Public Function InStr(ByVal sString1 As String, ByVal sString2 As String) As Integer
             Return InStr(1, sString1, sString2, CompareMethod.Binary)
         End Function
