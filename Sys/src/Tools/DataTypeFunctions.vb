@@ -172,6 +172,37 @@ Namespace Global.dorrador.Sys.Tools
             Return DateAndTime.DateDiff(msInterval(sInterval), gdtCDate(vntDate1), gdtCDate(vntDate2), nDayOfWeek, nWeekOfYear)
         End Function
 
+
+        ''' <summary>The kinds of value glGetDataType tells apart.</summary>
+        Public Enum wfEnumDataTypes
+            wfUnknown = 0
+            wfString = 1
+            wfInteger = 2
+            wfDecimal = 3
+            wfDate = 4
+            wfBoolean = 5
+        End Enum
+
+        Public Function glGetDataType(ByVal vntValue As Object) As wfEnumDataTypes
+            If vntValue Is Nothing OrElse TypeOf vntValue Is DBNull Then Return wfEnumDataTypes.wfUnknown
+            If TypeOf vntValue Is String Then Return wfEnumDataTypes.wfString
+            If TypeOf vntValue Is Date Then Return wfEnumDataTypes.wfDate
+            If TypeOf vntValue Is Boolean Then Return wfEnumDataTypes.wfBoolean
+            If TypeOf vntValue Is Integer OrElse TypeOf vntValue Is Long OrElse TypeOf vntValue Is Short OrElse TypeOf vntValue Is Byte Then Return wfEnumDataTypes.wfInteger
+            If TypeOf vntValue Is Decimal OrElse TypeOf vntValue Is Double OrElse TypeOf vntValue Is Single Then Return wfEnumDataTypes.wfDecimal
+            Return wfEnumDataTypes.wfUnknown
+        End Function
+
+        ''' <summary>The time of day of a date, on day zero.</summary>
+        Public Function gdtTime(ByVal dtValue As Date) As Date
+            Return Date.MinValue.Add(dtValue.TimeOfDay)
+        End Function
+
+        ''' <summary>The day of dtDate with the time of day of dtTime.</summary>
+        Public Function goMakeDate(ByVal dtDate As Date, ByVal dtTime As Date) As Date
+            Return dtDate.Date.Add(dtTime.TimeOfDay)
+        End Function
+
     End Module
 
 End Namespace

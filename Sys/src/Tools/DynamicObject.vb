@@ -85,6 +85,11 @@ Namespace Global.dorrador.Sys.Tools
             Return colProps.GetEnumerator()
         End Function
 
+        ''' <summary>Removes a property; For Each walks a copy, so this may run inside the loop.</summary>
+        Public Function gbRemoveProperty(ByVal sName As String) As Boolean
+            Return moProps.Remove(sName)
+        End Function
+
         Public Function oProp(ByVal sName As String) As Object
             Return vntProp(sName)
         End Function

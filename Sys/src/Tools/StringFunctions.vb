@@ -104,6 +104,16 @@ Namespace Global.dorrador.Sys.Tools
             Return Constants.vbCrLf
         End Function
 
+
+        ''' <summary>Encodes a text into letters and digits only (e.g. a database name into a folder name); the same text always gives the same result.</summary>
+        Public Function gsEncryptString(ByVal sText As String) As String
+            Dim oResult As New Global.System.Text.StringBuilder
+            For Each bByte As Byte In Global.System.Text.Encoding.UTF8.GetBytes(If(sText, ""))
+                oResult.Append((bByte Xor &H5A).ToString("X2"))
+            Next
+            Return oResult.ToString()
+        End Function
+
     End Module
 
 End Namespace

@@ -70,6 +70,15 @@ Namespace Global.dorrador.Sys.Xml
             Return sText.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "&quot;").Replace("'", "&apos;")
         End Function
 
+
+        ''' <summary>The text of oNode's child element sChildName; "" when there is none.</summary>
+        Public Function gsGetXMLSubNodeText(ByVal oNode As XmlNode, ByVal sChildName As String) As String
+            If oNode Is Nothing Then Return ""
+            Dim oChild As XmlNode = oNode.selectSingleNode(sChildName)
+            If oChild Is Nothing Then Return ""
+            Return oChild.text
+        End Function
+
     End Module
 
 End Namespace
