@@ -50,6 +50,10 @@ Namespace Global.dorrador.Sys.Tools
             Return mlIndexOf(sKey) >= 0
         End Function
 
+        Public Function bItemExists(ByVal sKey As String) As Boolean
+            Return Exists(sKey)
+        End Function
+
         Public Sub Remove(ByVal lIndex As Integer)
             maItems.RemoveAt(lIndex)
             masKeys.RemoveAt(lIndex)

@@ -181,6 +181,11 @@ Namespace Global.dorrador.Sys.Tools
             wfDecimal = 3
             wfDate = 4
             wfBoolean = 5
+            ' Column types as Field.Type reports them (names used by the parts).
+            wfLong = 2
+            wfDouble = 3
+            wfDateOnly = 4
+            wfDateTime = 6
         End Enum
 
         Public Function glGetDataType(ByVal vntValue As Object) As wfEnumDataTypes
