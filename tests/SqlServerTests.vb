@@ -165,7 +165,17 @@ Public Class SqlServerTests
         Using oConn = moFx.goOpen("sqltest")
             Assert.Equal("7,3", SqlServerFixture.gsRun(oConn, "SELECT x.ID, (SELECT COUNT(*) FROM tdA) FROM second..tsX x"))
         End Using
-        Dim ex = Assert.Throws(Of SqlException)(Sub() moFx.goOpen("nosuchdb"))
+        Dim sBackup As String = Path.Combine(moFx.msFolder, "second.bak")
+        Using oConn = moFx.goOpen("master")
+            SqlServerFixture.gsRun(oConn, "BACKUP DATABASE [second] TO DISK ='" & sBackup & "' WITH Nounload")
+            Dim sFiles As String = SqlServerFixture.gsRun(oConn, "RESTORE FileListOnly FROM DISK ='" & sBackup & "' WITH File=1")
+            Assert.StartsWith("second,", sFiles)
+            Assert.Contains(";second_log,", sFiles)
+            SqlServerFixture.gsRun(oConn, "ALTER DATABASE [third] SET SINGLE_USER WITH ROLLBACK IMMEDIATE RESTORE DATABASE [third] FROM DISK ='" & sBackup & "' WITH File=1, unload, Replace")
+            SqlServerFixture.gsRun(oConn, "DROP DATABASE [second]")
+            Assert.Equal("third,7", SqlServerFixture.gsRun(oConn, "SELECT d.name, x.ID FROM sysdatabases d, third.dbo.tsX x WHERE d.name LIKE 'SEC%' OR d.name LIKE 'thi%'"))
+        End Using
+        Dim ex = Assert.Throws(Of SqlException)(Sub() moFx.goOpen("second"))
         Assert.Equal(4060, ex.Number)
     End Sub
 

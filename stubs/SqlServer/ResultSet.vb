@@ -17,6 +17,10 @@ Friend Class ResultSet
     Public mcScales As New List(Of Integer)
     Public mcRows As New List(Of Object())
 
+    Public Sub AddColumn(ByVal sName As String, ByVal sKind As String)
+        mcNames.Add(sName) : mcKinds.Add(sKind) : mcScales.Add(0)
+    End Sub
+
     ' Reads all rows (the column types must be known before the first row is sent).
     Public Shared Function goRead(ByVal oReader As SqliteDataReader, ByVal bSchemaOnly As Boolean) As ResultSet
         Dim oResult As New ResultSet()

@@ -517,6 +517,9 @@ Friend Class Session
                     Attach(sDb)
                 Next
                 If oStmt.mbSysDatabases Then FillSysDatabases()
+                For Each sDb In oStmt.mcCatalogs
+                    FillCatalog(sDb)
+                Next
                 If mbFmtOnly AndAlso oStmt.mlCurCmd <> &HC1 Then o.Done(lDone, 0, 0, 0) : Return
                 Using oCmd = moDb.CreateCommand()
                     oCmd.CommandText = oStmt.msSql
@@ -579,7 +582,148 @@ Friend Class Session
 
     ' DROP / BACKUP / RESTORE DATABASE, RESTORE FILELISTONLY: file operations on the data folder.
     Private Sub DatabaseAdmin(ByVal o As TdsWriter, ByVal oStmt As Statement, ByVal lDone As Integer)
-        Throw New SqlError(40000, "Statement not supported by the SQL Server stand-in: " & oStmt.msKind)
+        Dim sName As String = oStmt.msArg
+        Dim sPath As String = oStmt.msArg2
+        Select Case oStmt.msKind
+            Case "DROPDB"
+                Dim sFile As String = moServer.gsFindDatabaseFile(sName)
+                If sFile = "" OrElse String.Equals(sName, "master", StringComparison.OrdinalIgnoreCase) Then
+                    Throw New SqlError(3701, "Cannot drop the database '" & sName & "', because it does not exist or you do not have permission.")
+                End If
+                If String.Equals(sName, msDatabase, StringComparison.OrdinalIgnoreCase) Then
+                    Throw New SqlError(3702, "Cannot drop database """ & sName & """ because it is currently in use.")
+                End If
+                Detach(sName)
+                DeleteDatabaseFiles(sFile)
+                moServer.BumpGeneration(sName)
+            Case "BACKUP"
+                Dim sFile As String = moServer.gsFindDatabaseFile(sName)
+                If sFile = "" Then Throw New SqlError(911, "Database '" & sName & "' does not exist. Make sure that the name is entered correctly.")
+                If File.Exists(sPath) Then File.Delete(sPath)
+                Using oConn As New SqliteConnection("Data Source=" & sFile & ";FailIfMissing=True")
+                    oConn.Open()
+                    Using oCmd = oConn.CreateCommand()
+                        oCmd.CommandText = "PRAGMA busy_timeout=10000; VACUUM INTO @path"
+                        oCmd.Parameters.AddWithValue("@path", sPath)
+                        oCmd.ExecuteNonQuery()
+                    End Using
+                End Using
+                ' the backup remembers the database's name for RESTORE FILELISTONLY
+                Using oConn As New SqliteConnection("Data Source=" & sPath & ";FailIfMissing=True")
+                    oConn.Open()
+                    Using oCmd = oConn.CreateCommand()
+                        oCmd.CommandText = "CREATE TABLE " & gsBackupTable & " (DatabaseName nvarchar(128)); INSERT INTO " & gsBackupTable & " VALUES (@name)"
+                        oCmd.Parameters.AddWithValue("@name", Path.GetFileNameWithoutExtension(sFile))
+                        oCmd.ExecuteNonQuery()
+                    End Using
+                End Using
+            Case "RESTORE"
+                If Not File.Exists(sPath) Then Throw New SqlError(3201, "Cannot open backup device '" & sPath & "'. Operating system error 2(The system cannot find the file specified.).")
+                If String.Equals(sName, msDatabase, StringComparison.OrdinalIgnoreCase) Then
+                    Throw New SqlError(3101, "Exclusive access could not be obtained because the database is in use.")
+                End If
+                Detach(sName)
+                Dim sFile As String = moServer.gsDatabaseFilePath(sName)
+                DeleteDatabaseFiles(sFile)
+                File.Copy(sPath, sFile)
+                Using oConn As New SqliteConnection("Data Source=" & sFile & ";FailIfMissing=True")
+                    oConn.Open()
+                    Using oCmd = oConn.CreateCommand()
+                        oCmd.CommandText = "DROP TABLE IF EXISTS " & gsBackupTable & "; PRAGMA journal_mode=WAL"
+                        oCmd.ExecuteNonQuery()
+                    End Using
+                End Using
+                moServer.BumpGeneration(sName)
+            Case "RESTOREFILELISTONLY"
+                If Not File.Exists(sPath) Then Throw New SqlError(3201, "Cannot open backup device '" & sPath & "'. Operating system error 2(The system cannot find the file specified.).")
+                Dim sLogical As String = Path.GetFileNameWithoutExtension(sPath)
+                Using oConn As New SqliteConnection("Data Source=" & sPath & ";FailIfMissing=True;Read Only=True")
+                    oConn.Open()
+                    Using oCmd = oConn.CreateCommand()
+                        oCmd.CommandText = "SELECT DatabaseName FROM " & gsBackupTable
+                        Try
+                            sLogical = CStr(oCmd.ExecuteScalar())
+                        Catch
+                        End Try
+                    End Using
+                End Using
+                Dim lSize As Long = New FileInfo(sPath).Length
+                Dim oResult As New ResultSet()
+                oResult.AddColumn("LogicalName", "nvarchar") : oResult.AddColumn("PhysicalName", "nvarchar") : oResult.AddColumn("Type", "nvarchar")
+                oResult.AddColumn("FileGroupName", "nvarchar") : oResult.AddColumn("Size", "bigint") : oResult.AddColumn("MaxSize", "bigint") : oResult.AddColumn("FileId", "bigint")
+                oResult.mcRows.Add(New Object() {sLogical, moServer.gsDatabaseFilePath(sLogical), "D", "PRIMARY", lSize, -1L, 1L})
+                oResult.mcRows.Add(New Object() {sLogical & "_log", Path.ChangeExtension(moServer.gsDatabaseFilePath(sLogical), ".ldf"), "L", DBNull.Value, 0L, -1L, 2L})
+                oResult.WriteMetadata(o)
+                oResult.WriteRows(o)
+                o.Done(lDone, &H10, &HC1, 2)
+                Return
+            Case Else
+                Throw New SqlError(40000, "Statement not supported by the SQL Server stand-in: " & oStmt.msKind)
+        End Select
+        o.Done(lDone, 0, 0, 0)
+    End Sub
+
+    Private Const gsBackupTable As String = "sqlstandin_backup"
+
+    Private Shared Sub DeleteDatabaseFiles(ByVal sFile As String)
+        For Each sSuffix In {"", "-wal", "-shm", "-journal"}
+            If File.Exists(sFile & sSuffix) Then File.Delete(sFile & sSuffix)
+        Next
+    End Sub
+
+    ' sysobjects / sysreferences of a database: its tables and views and their foreign keys, as temporary tables
+    Private Sub FillCatalog(ByVal sDb As String)
+        Dim sFile As String = moServer.gsFindDatabaseFile(sDb)
+        If sFile = "" Then Throw New SqlError(911, "Database '" & sDb & "' does not exist. Make sure that the name is entered correctly.")
+        Dim sObjects As String = "temp.""sysobjects__" & sDb.ToLowerInvariant() & """"
+        Dim sRefs As String = "temp.""sysreferences__" & sDb.ToLowerInvariant() & """"
+        Exec("CREATE TEMP TABLE IF NOT EXISTS ""sysobjects__" & sDb.ToLowerInvariant() & """ (name nvarchar(128) COLLATE NOCASE, id int, xtype nvarchar(2) COLLATE NOCASE, type nvarchar(2) COLLATE NOCASE, uid int, parent_obj int, crdate DATETIME TEXT)")
+        Exec("CREATE TEMP TABLE IF NOT EXISTS ""sysreferences__" & sDb.ToLowerInvariant() & """ (constid int, fkeyid int, rkeyid int)")
+        Exec("DELETE FROM " & sObjects & "; DELETE FROM " & sRefs)
+        Dim cIds As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
+        Dim cRefs As New List(Of String())
+        Using oConn As New SqliteConnection("Data Source=" & sFile & ";FailIfMissing=True;Read Only=True")
+            oConn.Open()
+            Dim cObjects As New List(Of String())
+            Using oCmd = oConn.CreateCommand()
+                oCmd.CommandText = "SELECT name, type FROM sqlite_master WHERE type IN ('table', 'view') AND name NOT LIKE 'sqlite%' ORDER BY name"
+                Using oReader = oCmd.ExecuteReader()
+                    While oReader.Read()
+                        cObjects.Add(New String() {oReader.GetString(0), oReader.GetString(1)})
+                    End While
+                End Using
+            End Using
+            For Each asObj In cObjects
+                cIds(asObj(0)) = 1000 + cIds.Count
+                If asObj(1) <> "table" Then Continue For
+                Using oCmd = oConn.CreateCommand()
+                    oCmd.CommandText = "PRAGMA foreign_key_list(""" & asObj(0).Replace("""", """""") & """)"
+                    Using oReader = oCmd.ExecuteReader()
+                        While oReader.Read()
+                            cRefs.Add(New String() {asObj(0), oReader.GetString(2)})
+                        End While
+                    End Using
+                End Using
+            Next
+            For Each asObj In cObjects
+                Using oCmd = moDb.CreateCommand()
+                    oCmd.CommandText = "INSERT INTO " & sObjects & " VALUES (@name, @id, @type, @type, 1, 0, '2000-01-01 00:00:00.000')"
+                    oCmd.Parameters.AddWithValue("@name", asObj(0))
+                    oCmd.Parameters.AddWithValue("@id", cIds(asObj(0)))
+                    oCmd.Parameters.AddWithValue("@type", If(asObj(1) = "table", "U", "V"))
+                    oCmd.ExecuteNonQuery()
+                End Using
+            Next
+        End Using
+        For Each asRef In cRefs
+            If Not cIds.ContainsKey(asRef(1)) Then Continue For
+            Using oCmd = moDb.CreateCommand()
+                oCmd.CommandText = "INSERT INTO " & sRefs & " VALUES (0, @f, @r)"
+                oCmd.Parameters.AddWithValue("@f", cIds(asRef(0)))
+                oCmd.Parameters.AddWithValue("@r", cIds(asRef(1)))
+                oCmd.ExecuteNonQuery()
+            End Using
+        Next
     End Sub
 
     ' master..sysdatabases: the database files of the data folder, as a temporary table

@@ -1,6 +1,8 @@
 ' Stand-in replacing SQL Server for this program: SQL Server's built-in functions and its typed "+"
 ' as SQLite functions (registered for every connection the stand-in opens).
 Imports System.Globalization
+Imports System.Text
+Imports System.Text.RegularExpressions
 Imports Mono.Data.Sqlite
 
 Friend Class SqlFunctions
@@ -272,6 +274,14 @@ Friend Class FnGetDate
     End Function
 End Class
 
+<SqliteFunction(Name:="getutcdate", Arguments:=0, FuncType:=FunctionType.Scalar)>
+Friend Class FnGetUtcDate
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(ByVal a() As Object) As Object
+        Return SqlFunctions.gsDate(DateTime.UtcNow)
+    End Function
+End Class
+
 <SqliteFunction(Name:="tsql_convert", Arguments:=-1, FuncType:=FunctionType.Scalar)>
 Friend Class FnConvert
     Inherits SqliteFunction
@@ -468,5 +478,76 @@ Friend Class FnCeiling
     Public Overrides Function Invoke(ByVal a() As Object) As Object
         If a(0) Is DBNull.Value Then Return DBNull.Value
         Return CLng(Math.Ceiling(Convert.ToDouble(a(0), CultureInfo.InvariantCulture)))
+    End Function
+End Class
+
+' SQL Server's default collation: case-insensitive (also for umlauts), trailing blanks ignored.
+<SqliteFunction(Name:="NOCASE", FuncType:=FunctionType.Collation)>
+Friend Class CollationNoCase
+    Inherits SqliteFunction
+    Public Overrides Function Compare(ByVal s1 As String, ByVal s2 As String) As Integer
+        Return String.Compare(s1.TrimEnd(" "c), s2.TrimEnd(" "c), CultureInfo.InvariantCulture, CompareOptions.IgnoreCase)
+    End Function
+End Class
+
+' x LIKE pattern as SQL Server matches it: case-insensitive, with [abc], [a-z], [^a] and ESCAPE.
+<SqliteFunction(Name:="like", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Friend Class FnLike
+    Inherits SqliteFunction
+
+    Private Shared ReadOnly gcCache As New Dictionary(Of String, Regex)
+
+    Public Overrides Function Invoke(ByVal a() As Object) As Object
+        Return goLike(a(0), a(1), "")
+    End Function
+
+    Public Shared Function goLike(ByVal oPattern As Object, ByVal oValue As Object, ByVal sEscape As String) As Object
+        If oPattern Is DBNull.Value OrElse oValue Is DBNull.Value Then Return DBNull.Value
+        Dim sPattern As String = ResultSet.gsToText(oPattern)
+        Dim oRegex As Regex = Nothing
+        SyncLock gcCache
+            If Not gcCache.TryGetValue(sEscape & ChrW(0) & sPattern, oRegex) Then
+                oRegex = New Regex(gsToRegex(sPattern, sEscape), RegexOptions.IgnoreCase Or RegexOptions.CultureInvariant Or RegexOptions.Singleline)
+                gcCache(sEscape & ChrW(0) & sPattern) = oRegex
+            End If
+        End SyncLock
+        Return If(oRegex.IsMatch(ResultSet.gsToText(oValue)), 1L, 0L)
+    End Function
+
+    Private Shared Function gsToRegex(ByVal sPattern As String, ByVal sEscape As String) As String
+        Dim sb As New StringBuilder("^")
+        Dim i As Integer = 0
+        While i < sPattern.Length
+            Dim ch As Char = sPattern(i)
+            If sEscape <> "" AndAlso ch = sEscape(0) AndAlso i + 1 < sPattern.Length Then
+                sb.Append(Regex.Escape(sPattern(i + 1))) : i += 2 : Continue While
+            End If
+            Select Case ch
+                Case "%"c : sb.Append(".*")
+                Case "_"c : sb.Append("."c)
+                Case "["c
+                    Dim lEnd As Integer = sPattern.IndexOf("]"c, i + 2)
+                    If lEnd < 0 Then
+                        sb.Append("\[")
+                    Else
+                        Dim sClass As String = sPattern.Substring(i + 1, lEnd - i - 1)
+                        Dim bNot As Boolean = sClass.StartsWith("^")
+                        If bNot Then sClass = sClass.Substring(1)
+                        sb.Append("[").Append(If(bNot, "^", "")).Append(sClass.Replace("\", "\\").Replace("[", "\[")).Append("]")
+                        i = lEnd
+                    End If
+                Case Else : sb.Append(Regex.Escape(ch))
+            End Select
+            i += 1
+        End While
+        Return sb.Append("$").ToString()
+    End Function
+End Class
+
+<SqliteFunction(Name:="like", Arguments:=3, FuncType:=FunctionType.Scalar)>
+Friend Class FnLikeEscape
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(ByVal a() As Object) As Object
+        Return FnLike.goLike(a(0), a(1), If(a(2) Is DBNull.Value, "", CStr(a(2))))
     End Function
 End Class

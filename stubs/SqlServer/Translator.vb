@@ -59,6 +59,7 @@ Friend Class Statement
     Public mcDatabases As New List(Of String)
     Public mcVariables As New List(Of String)
     Public mbSysDatabases As Boolean
+    Public mcCatalogs As New List(Of String)
     Public mcOptions As New List(Of String)
 End Class
 
@@ -225,7 +226,7 @@ Partial Friend Class Translator
                     Case "INSERT"
                         bContinue = False
                 End Select
-                If sFirst = "BEGIN" AndAlso cCur.Count = 1 AndAlso t.IsWord("DISTRIBUTED") Then bContinue = True
+                If oPrev.IsWord("WITH") Then bContinue = True
                 If Not bContinue Then
                     cList.Add(cCur)
                     cCur = New List(Of Tok)

@@ -379,7 +379,6 @@ Partial Friend Class Translator
         Next
         c = gcMapTokens(c)
         c = gcRemoveHints(c)
-        LikePatterns(c)
         c = gcArithmetic(c)
         c = gcSelects(c)
         Return c
@@ -435,6 +434,8 @@ Partial Friend Class Translator
                 If oNext IsNot Nothing AndAlso oNext.Kind = TokKind.Group Then
                     Select Case sUpper
                         Case "ISNULL" : cOut.Add(W("ifnull")) : i += 1 : Continue While
+                        Case "SCOPE_IDENTITY", "GETUTCDATE"
+                            cOut.Add(Raw(If(sUpper = "GETUTCDATE", "getutcdate()", "last_insert_rowid()"))) : i += 2 : Continue While
                         Case "LEFT" : cOut.Add(W("tsql_left")) : i += 1 : Continue While
                         Case "RIGHT" : cOut.Add(W("tsql_right")) : i += 1 : Continue While
                         Case "CONVERT"
@@ -470,14 +471,23 @@ Partial Friend Class Translator
     End Function
 
     Private Shared Function gbIsCatalog(ByVal s As String) As Boolean
-        Return String.Equals(s, "sysdatabases", StringComparison.OrdinalIgnoreCase)
+        Select Case s.ToLowerInvariant()
+            Case "sysdatabases", "sysobjects", "sysreferences" : Return True
+        End Select
+        Return False
     End Function
 
     ' schema.table for a name in another database (attached under its own name)
     Private Sub AddQualified(ByVal cOut As List(Of Tok), ByVal sDb As String, ByVal oTable As Tok)
         If gbIsCatalog(oTable.Text) Then
-            moStmt.mbSysDatabases = True
-            cOut.Add(Raw("temp")) : cOut.Add(New Tok(TokKind.Op, ".")) : cOut.Add(New Tok(TokKind.QIdent, oTable.Text.ToLowerInvariant()))
+            Dim sCatalog As String = oTable.Text.ToLowerInvariant()
+            If sCatalog = "sysdatabases" Then
+                moStmt.mbSysDatabases = True
+            Else
+                If Not moStmt.mcCatalogs.Contains(sDb) Then moStmt.mcCatalogs.Add(sDb)
+                sCatalog &= "__" & sDb.ToLowerInvariant()
+            End If
+            cOut.Add(Raw("temp")) : cOut.Add(New Tok(TokKind.Op, ".")) : cOut.Add(New Tok(TokKind.QIdent, sCatalog))
             Return
         End If
         If String.Equals(sDb, msDatabase, StringComparison.OrdinalIgnoreCase) Then
@@ -518,32 +528,6 @@ Partial Friend Class Translator
     Private Shared Function gbIsHintGroup(ByVal t As Tok) As Boolean
         Return t.Kind = TokKind.Group AndAlso t.Children.Count > 0 AndAlso t.Children(0).Kind = TokKind.Word AndAlso gcHints.Contains(t.Children(0).Text)
     End Function
-
-    ' LIKE '[_]x': SQL Server's bracket escapes become SQLite's ESCAPE
-    Private Shared Sub LikePatterns(ByVal c As List(Of Tok))
-        For i As Integer = 0 To c.Count - 2
-            If Not c(i).IsWord("LIKE") OrElse c(i + 1).Kind <> TokKind.Str OrElse Not c(i + 1).Text.Contains("[") Then Continue For
-            Dim s As String = c(i + 1).Text
-            Dim sb As New StringBuilder()
-            Dim bOk As Boolean = True
-            Dim j As Integer = 0
-            While j < s.Length
-                If s(j) = "["c Then
-                    If j + 2 < s.Length AndAlso s(j + 2) = "]"c Then
-                        If s(j + 1) = "_"c OrElse s(j + 1) = "%"c OrElse s(j + 1) = "\"c Then sb.Append("\"c)
-                        sb.Append(s(j + 1))
-                        j += 3 : Continue While
-                    End If
-                    bOk = False : Exit While
-                End If
-                If s(j) = "\"c Then sb.Append("\"c)
-                sb.Append(s(j)) : j += 1
-            End While
-            If Not bOk OrElse (i + 2 < c.Count AndAlso c(i + 2).IsWord("ESCAPE")) Then Continue For
-            c(i + 1) = New Tok(TokKind.Str, sb.ToString())
-            c.Insert(i + 2, W("ESCAPE")) : c.Insert(i + 3, New Tok(TokKind.Str, "\"))
-        Next
-    End Sub
 
     ' a + b -> tsql_add(a, b) (text is concatenated, numbers are added, dates move by days)
     Private Shared Function gcArithmetic(ByVal c As List(Of Tok)) As List(Of Tok)
