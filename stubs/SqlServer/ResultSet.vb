@@ -12,6 +12,7 @@ Friend Class ResultSet
         "yyyy-MM-dd", "yyyy-MM-ddTHH:mm:ss", "yyyy-MM-ddTHH:mm:ss.fff", "yyyy-MM-dd HH:mm:ss.FFFFFFF", "yyyy-MM-ddTHH:mm:ss.FFFFFFF",
         "yyyyMMdd", "yyyyMMdd HH:mm:ss", "yyyyMMdd HH:mm"}
 
+    Private Shared ReadOnly goPlainName As New Text.RegularExpressions.Regex("^[\p{L}\p{N}_$#@ .]+$")
     Public mcNames As New List(Of String)
     Public mcKinds As New List(Of String)
     Public mcScales As New List(Of Integer)
@@ -28,7 +29,8 @@ Friend Class ResultSet
         Dim asDecl(lCount - 1) As String
         For i As Integer = 0 To lCount - 1
             Dim sName As String = oReader.GetName(i)
-            If sName Is Nothing OrElse sName.IndexOfAny("(+*/'=<>|".ToCharArray()) >= 0 OrElse IsNumeric(sName) Then sName = ""
+            ' an expression without alias has no name in SQL Server
+            If sName Is Nothing OrElse Not goPlainName.IsMatch(sName) OrElse Char.IsDigit(sName(0)) Then sName = ""
             oResult.mcNames.Add(sName)
             Try
                 asDecl(i) = If(oReader.GetDataTypeName(i), "").ToUpperInvariant()

@@ -21,6 +21,7 @@ Friend Class Tok
     Public Kind As TokKind
     Public Text As String
     Public Children As List(Of Tok)
+    Public Collate As Boolean   ' a text literal compared under SQL Server's collation
 
     Public Sub New(ByVal lKind As TokKind, ByVal sText As String, Optional ByVal cChildren As List(Of Tok) = Nothing)
         Kind = lKind : Text = sText : Children = cChildren
@@ -246,7 +247,9 @@ Partial Friend Class Translator
         For Each t In c
             If oPrev IsNot Nothing AndAlso Not t.IsOp(".") AndAlso Not oPrev.IsOp(".") AndAlso Not (t.Kind = TokKind.Group AndAlso oPrev.Kind = TokKind.Word AndAlso Not gbIsKeyword(oPrev.Text)) Then sb.Append(" "c)
             Select Case t.Kind
-                Case TokKind.Str : sb.Append("'"c).Append(t.Text.Replace("'", "''")).Append("'"c)
+                Case TokKind.Str
+                    sb.Append("'"c).Append(t.Text.Replace("'", "''")).Append("'"c)
+                    If t.Collate Then sb.Append(" COLLATE NOCASE")
                 Case TokKind.QIdent : sb.Append(""""c).Append(t.Text.Replace("""", """""")).Append(""""c)
                 Case TokKind.Group : sb.Append("("c).Append(gsRender(t.Children)).Append(")"c)
                 Case TokKind.CaseGroup : sb.Append("CASE ").Append(gsRender(t.Children)).Append(" END")

@@ -380,6 +380,7 @@ Partial Friend Class Translator
         c = gcMapTokens(c)
         c = gcRemoveHints(c)
         c = gcArithmetic(c)
+        MarkCompared(c)
         c = gcSelects(c)
         Return c
     End Function
@@ -527,6 +528,29 @@ Partial Friend Class Translator
 
     Private Shared Function gbIsHintGroup(ByVal t As Tok) As Boolean
         Return t.Kind = TokKind.Group AndAlso t.Children.Count > 0 AndAlso t.Children(0).Kind = TokKind.Word AndAlso gcHints.Contains(t.Children(0).Text)
+    End Function
+
+    ' text literals compared with =, <>, IN (..) or CASE .. WHEN compare case-insensitively even
+    ' against expressions (which carry no column collation in SQLite)
+    Private Shared Sub MarkCompared(ByVal c As List(Of Tok))
+        For i As Integer = 0 To c.Count - 1
+            Dim t As Tok = c(i)
+            If t.Kind = TokKind.Str Then
+                If (i > 0 AndAlso gbIsComparison(c(i - 1))) OrElse (i + 1 < c.Count AndAlso gbIsComparison(c(i + 1))) OrElse (i > 0 AndAlso c(i - 1).IsWord("WHEN")) OrElse (i + 1 < c.Count AndAlso c(i + 1).IsWord("IN", "NOT")) Then t.Collate = True
+            ElseIf t.Kind = TokKind.Group AndAlso i > 0 AndAlso c(i - 1).IsWord("IN") Then
+                For Each oChild In t.Children
+                    If oChild.Kind = TokKind.Str Then oChild.Collate = True
+                Next
+            End If
+        Next
+    End Sub
+
+    Private Shared Function gbIsComparison(ByVal t As Tok) As Boolean
+        If t.Kind <> TokKind.Op Then Return False
+        Select Case t.Text
+            Case "=", "<>", "!=", "<", ">", "<=", ">=" : Return True
+        End Select
+        Return False
     End Function
 
     ' a + b -> tsql_add(a, b) (text is concatenated, numbers are added, dates move by days)
