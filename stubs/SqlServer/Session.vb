@@ -426,7 +426,8 @@ Friend Class Session
     Private Sub BeginTran()
         If mlTranCount = 0 Then
             CheckGenerations()
-            Exec("BEGIN")
+            ' the write lock is taken at once, so a transaction never fails later on a stale snapshot
+            Exec("BEGIN IMMEDIATE")
             mlTranCounter += 1
             mlTranId = (CLng(mlSpid) << 32) Or mlTranCounter
         End If

@@ -79,7 +79,7 @@ Partial Friend Class Translator
     Private Shared ReadOnly gcStarters As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
         "SELECT", "INSERT", "UPDATE", "DELETE", "CREATE", "DROP", "ALTER", "USE", "SET", "BEGIN", "COMMIT", "ROLLBACK", "SAVE",
         "DECLARE", "EXEC", "EXECUTE", "PRINT", "BACKUP", "RESTORE", "IF", "TRUNCATE"}
-    Private Shared ReadOnly goDateLiteral As New Regex("^\d{4}-\d{2}-\d{2}([ T]\d{2}:\d{2}(:\d{2}(\.\d{1,7})?)?)?$")
+    Private Shared ReadOnly goDateLiteral As New Regex("^(\d{4}-\d{2}-\d{2}|(17|18|19|20|21)\d{2}(0[1-9]|1[0-2])(0[1-9]|[12]\d|3[01]))([ T]\d{2}:\d{2}(:\d{2}(\.\d{1,7})?)?)?$")
 
     Private msDatabase As String
     Private moStmt As Statement

@@ -254,23 +254,39 @@ Partial Friend Class Translator
         If lGroup < 0 Then Generic(c) : Return
         Dim cName As List(Of Tok) = gcMapTokens(c.GetRange(2, lGroup - 2))
         Dim cDefs As New List(Of List(Of Tok))
+        Dim sIdentity As String = ""
         For Each cDef In gcSplitCommas(c(lGroup).Children)
-            If cDef.Count > 0 Then cDefs.Add(gcColumnDef(cDef))
+            If cDef.Count = 0 Then Continue For
+            Dim bIdentity As Boolean = False
+            cDefs.Add(gcColumnDef(cDef, bIdentity))
+            If bIdentity Then sIdentity = cDef(0).Text
         Next
+        If sIdentity <> "" Then
+            ' IDENTITY with a primary key constraint on that column: SQLite's INTEGER PRIMARY KEY AUTOINCREMENT
+            Dim lPk As Integer = cDefs.FindIndex(Function(d) d.Exists(Function(x) x.IsWord("PRIMARY")) AndAlso d(0).IsWord("CONSTRAINT", "PRIMARY"))
+            If lPk >= 0 Then
+                Dim oCols As Tok = cDefs(lPk).Find(Function(x) x.Kind = TokKind.Group)
+                If oCols IsNot Nothing AndAlso oCols.Children.Count > 0 AndAlso String.Equals(oCols.Children(0).Text, sIdentity, StringComparison.OrdinalIgnoreCase) AndAlso Not oCols.Children.Exists(Function(x) x.IsOp(",")) Then
+                    cDefs.RemoveAt(lPk)
+                    Dim cCol As List(Of Tok) = cDefs.Find(Function(d) String.Equals(d(0).Text, sIdentity, StringComparison.OrdinalIgnoreCase))
+                    cCol(1) = W("INTEGER")
+                    cCol.InsertRange(2, {W("PRIMARY"), W("KEY"), W("AUTOINCREMENT")})
+                End If
+            End If
+        End If
         Dim cOut As New List(Of Tok) From {W("CREATE"), W("TABLE")}
         cOut.AddRange(cName)
         cOut.Add(G(gcJoinCommas(cDefs)))
         moStmt.msSql = gsRender(cOut)
     End Sub
 
-    Private Function gcColumnDef(ByVal cDef As List(Of Tok)) As List(Of Tok)
+    Private Function gcColumnDef(ByVal cDef As List(Of Tok), Optional ByRef bIdentity As Boolean = False) As List(Of Tok)
         Dim cOut As New List(Of Tok)
         Dim bConstraint As Boolean = cDef(0).IsWord("CONSTRAINT", "PRIMARY", "UNIQUE", "FOREIGN", "CHECK", "INDEX")
         Dim p As Integer = 0
         Dim bText As Boolean = False
-        Dim bIdentity As Boolean = False
         If Not bConstraint Then
-            cOut.Add(cDef(0))
+            cOut.Add(New Tok(TokKind.QIdent, cDef(0).Text))
             p = 1
             If p < cDef.Count Then
                 Dim sType As String = cDef(p).Text.ToUpperInvariant()
@@ -318,6 +334,7 @@ Partial Friend Class Translator
         End While
         cRest = gcTranslateList(cRest)
         If bIdentity AndAlso cRest.Exists(Function(x) x.IsWord("PRIMARY")) Then
+            bIdentity = False
             cOut(1) = W("INTEGER")
             Dim lKey As Integer = cRest.FindIndex(Function(x) x.IsWord("KEY"))
             cRest.Insert(lKey + 1, W("AUTOINCREMENT"))
@@ -357,6 +374,9 @@ Partial Friend Class Translator
                 If cDef.Count = 0 Then Continue For
                 If cDef(0).IsWord("COLUMN") Then cDef.RemoveAt(0)
                 Dim cOne As New List(Of Tok)(cHead)
+                ' SQLite adds a NOT NULL column only with a default
+                Dim lNot As Integer = cDef.FindIndex(Function(x) x.IsWord("NOT"))
+                If lNot > 0 AndAlso lNot + 1 < cDef.Count AndAlso cDef(lNot + 1).IsWord("NULL") AndAlso Not cDef.Exists(Function(x) x.IsWord("DEFAULT")) Then cDef.RemoveRange(lNot, 2)
                 cOne.Add(W("ADD")) : cOne.Add(W("COLUMN")) : cOne.AddRange(gcColumnDef(cDef))
                 cParts.Add(gsRender(cOne))
             Next
@@ -458,6 +478,7 @@ Partial Friend Class Translator
                             End If
                     End Select
                 End If
+                If gcSqliteWords.Contains(sUpper) Then cOut.Add(New Tok(TokKind.QIdent, t.Text)) : i += 1 : Continue While
                 If sUpper = "CURRENT_TIMESTAMP" Then cOut.Add(Raw("getdate()")) : i += 1 : Continue While
                 If sUpper = "COLLATE" AndAlso oNext IsNot Nothing Then
                     cOut.Add(t)
@@ -470,6 +491,9 @@ Partial Friend Class Translator
         End While
         Return cOut
     End Function
+
+    ' words SQLite reserves that SQL Server takes as plain names
+    Private Shared ReadOnly gcSqliteWords As New HashSet(Of String) From {"LIMIT", "WINDOW", "NATURAL", "NOTHING", "GLOB", "REGEXP", "INDEXED", "NOTNULL", "RETURNING", "FILTER", "AUTOINCREMENT", "DEFERRABLE"}
 
     Private Shared Function gbIsCatalog(ByVal s As String) As Boolean
         Select Case s.ToLowerInvariant()
@@ -502,7 +526,7 @@ Partial Friend Class Translator
 
     ' date literals take the one stored text format
     Private Shared Function gsNormalizeDate(ByVal s As String) As String
-        If s.Length < 10 OrElse s.Length > 27 OrElse Not goDateLiteral.IsMatch(s) Then Return s
+        If s.Length < 8 OrElse s.Length > 27 OrElse Not goDateLiteral.IsMatch(s) Then Return s
         Dim dt As DateTime
         If ResultSet.gbParseDate(s, dt) Then Return dt.ToString(ResultSet.gsDateFormat, CultureInfo.InvariantCulture)
         Return s
