@@ -339,6 +339,24 @@ Friend Class Session
                     dt = New DateTime(1900, 1, 1).AddDays(lDays).AddMinutes(oRd.U16())
                 End If
                 Return dt.ToString(ResultSet.gsDateFormat, CultureInfo.InvariantCulture)
+            Case &H6E ' MONEYN
+                oRd.U8()
+                Dim l As Integer = oRd.U8()
+                If l = 0 Then Return DBNull.Value
+                If l = 4 Then Return oRd.I32() / 10000.0
+                Dim lHigh As Long = oRd.I32()
+                Dim lLow As Long = oRd.U32()
+                Return ((lHigh << 32) Or lLow) / 10000.0
+            Case &H29 ' TIMEN
+                Dim lScale As Integer = oRd.U8()
+                Dim l As Integer = oRd.U8()
+                If l = 0 Then Return DBNull.Value
+                Dim ab As Byte() = oRd.Take(l)
+                Dim lTime As Long = 0
+                For i As Integer = ab.Length - 1 To 0 Step -1
+                    lTime = (lTime << 8) Or ab(i)
+                Next
+                Return New DateTime(1900, 1, 1).AddTicks(CLng(lTime * Math.Pow(10, 7 - lScale))).ToString(ResultSet.gsDateFormat, CultureInfo.InvariantCulture)
             Case &H28, &H2A ' DATEN, DATETIME2N
                 Dim lScale As Integer = If(lType = &H2A, oRd.U8(), 0)
                 Dim l As Integer = oRd.U8()

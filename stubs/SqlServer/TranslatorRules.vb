@@ -431,6 +431,16 @@ Partial Friend Class Translator
                     cOut.Add(New Tok(TokKind.Str, gsNormalizeDate(t.Text)))
                     i += 1 : Continue While
             End Select
+            ' ODBC escapes {d '..'}, {ts '..'}, {t '..'}
+            If t.IsOp("{") AndAlso i + 3 < c.Count AndAlso c(i + 1).IsWord("d", "ts", "t") AndAlso c(i + 2).Kind = TokKind.Str AndAlso c(i + 3).IsOp("}") Then
+                cOut.Add(New Tok(TokKind.Str, gsNormalizeDate(c(i + 2).Text)))
+                i += 4 : Continue While
+            End If
+            ' #temp tables
+            If t.Kind = TokKind.Word AndAlso t.Text.StartsWith("#") Then
+                cOut.Add(Raw("temp")) : cOut.Add(New Tok(TokKind.Op, ".")) : cOut.Add(New Tok(TokKind.QIdent, t.Text))
+                i += 1 : Continue While
+            End If
             If (t.Kind = TokKind.Word OrElse t.Kind = TokKind.QIdent) AndAlso Not bAfterDot Then
                 ' db..table, db.dbo.table
                 If i + 3 < c.Count AndAlso c(i + 1).IsOp(".") AndAlso c(i + 2).IsOp(".") AndAlso (c(i + 3).Kind = TokKind.Word OrElse c(i + 3).Kind = TokKind.QIdent) Then
