@@ -479,7 +479,6 @@ Friend Class Session
     Private Sub Execute(ByVal o As TdsWriter, ByVal sSql As String, ByVal cParams As Dictionary(Of String, Object), ByVal bInProc As Boolean)
         Dim lDone As Integer = If(bInProc, &HFF, &HFD)
         Dim cStatements As List(Of Statement)
-        Dim lStart As Integer = o.Length
         Try
             CheckGenerations()
             cStatements = Translator.gcTranslate(sSql, msDatabase)

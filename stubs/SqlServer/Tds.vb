@@ -39,12 +39,6 @@ Friend Class TdsWriter
         U16(s.Length) : Bytes(Encoding.Unicode.GetBytes(s))
     End Sub
 
-    Public ReadOnly Property Length As Integer
-        Get
-            Return CInt(moStream.Length)
-        End Get
-    End Property
-
     ' ENVCHANGE with B_VARCHAR values (database, language, packet size)
     Public Sub EnvChange(ByVal lType As Integer, ByVal sNew As String, ByVal sOld As String)
         Dim lLen As Integer = 1 + 1 + sNew.Length * 2 + 1 + sOld.Length * 2

@@ -61,7 +61,6 @@ Friend Class Statement
     Public mcVariables As New List(Of String)
     Public mbSysDatabases As Boolean
     Public mcCatalogs As New List(Of String)
-    Public mcOptions As New List(Of String)
 End Class
 
 Partial Friend Class Translator
@@ -204,12 +203,14 @@ Partial Friend Class Translator
         Dim cCur As New List(Of Tok)
         For i As Integer = 0 To cTokens.Count - 1
             Dim t As Tok = cTokens(i)
-            If t.IsOp(";") Then
+            If t.IsOp(";") AndAlso Not (cCur.Count > 1 AndAlso cCur(0).IsWord("CREATE", "ALTER") AndAlso cCur(1).IsWord("PROCEDURE", "PROC", "FUNCTION", "TRIGGER")) Then
                 If cCur.Count > 0 Then cList.Add(cCur)
                 cCur = New List(Of Tok)
                 Continue For
             End If
-            If cCur.Count > 0 AndAlso t.Kind = TokKind.Word AndAlso gcStarters.Contains(t.Text) Then
+            ' CREATE PROCEDURE / FUNCTION / TRIGGER / VIEW takes the rest of the batch
+            Dim bModule As Boolean = cCur.Count > 1 AndAlso cCur(0).IsWord("CREATE", "ALTER") AndAlso cCur(1).IsWord("PROCEDURE", "PROC", "FUNCTION", "TRIGGER", "VIEW")
+            If cCur.Count > 0 AndAlso Not bModule AndAlso t.Kind = TokKind.Word AndAlso gcStarters.Contains(t.Text) Then
                 Dim sFirst As String = cCur(0).Text.ToUpperInvariant()
                 Dim oPrev As Tok = cCur(cCur.Count - 1)
                 Dim bContinue As Boolean = False
@@ -217,7 +218,6 @@ Partial Friend Class Translator
                     Case "SELECT"
                         bContinue = oPrev.IsWord("UNION", "ALL", "EXCEPT", "INTERSECT")
                         If sFirst = "INSERT" AndAlso Not cCur.Exists(Function(x) x.IsWord("SELECT", "VALUES")) Then bContinue = True
-                        If sFirst = "CREATE" AndAlso oPrev.IsWord("AS") Then bContinue = True
                     Case "SET"
                         bContinue = sFirst = "UPDATE" OrElse sFirst = "ALTER"
                     Case "DROP"

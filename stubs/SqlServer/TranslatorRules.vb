@@ -60,6 +60,7 @@ Partial Friend Class Translator
                 End Select
             Case "ALTER"
                 If sSecond = "TABLE" Then AlterTable(c) Else moStmt.msKind = "NOOP"
+                If sSecond = "VIEW" Then Throw New SqlError(40000, "ALTER VIEW is not supported by the SQL Server stand-in.")
             Case "TRUNCATE"
                 c.RemoveRange(0, 2)
                 c.InsertRange(0, {W("DELETE"), W("FROM")})
