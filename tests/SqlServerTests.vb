@@ -105,10 +105,10 @@ Public Class SqlServerTests
 
     <Fact>
     Public Sub ReturnsSqlServerTypesAndNulls()
-        Using oConn = moFx.goOpen("sqltest"), oCmd As New SqlCommand("SELECT ID, Price, Created, Name, Note, CONVERT(float, Qty) / 2, CONVERT(bigint, 5000000000) FROM tdA WHERE ID = 1", oConn), oReader = oCmd.ExecuteReader()
+        Using oConn = moFx.goOpen("sqltest"), oCmd As New SqlCommand("SELECT ID, Price, Created, Name, Note, CONVERT(float, Qty) / 2, CONVERT(bigint, 5000000000), CAST(1 AS bit) FROM tdA WHERE ID = 1", oConn), oReader = oCmd.ExecuteReader()
             Assert.True(oReader.Read())
-            Assert.Equal(New Type() {GetType(Integer), GetType(Decimal), GetType(DateTime), GetType(String), GetType(String), GetType(Double), GetType(Long)},
-                         Enumerable.Range(0, 7).Select(Function(i) oReader.GetFieldType(i)).ToArray())
+            Assert.Equal(New Type() {GetType(Integer), GetType(Decimal), GetType(DateTime), GetType(String), GetType(String), GetType(Double), GetType(Long), GetType(Boolean)},
+                         Enumerable.Range(0, 8).Select(Function(i) oReader.GetFieldType(i)).ToArray())
             Assert.Equal(1.5D, oReader.GetDecimal(1))
             Assert.Equal(New DateTime(2024, 3, 5, 10, 30, 0), oReader.GetDateTime(2))
             Assert.True(oReader.IsDBNull(4))

@@ -23,7 +23,7 @@ Friend Class ResultSet
     End Sub
 
     ' Reads all rows (the column types must be known before the first row is sent).
-    Public Shared Function goRead(ByVal oReader As SqliteDataReader, ByVal bSchemaOnly As Boolean) As ResultSet
+    Public Shared Function goRead(ByVal oReader As SqliteDataReader, ByVal bSchemaOnly As Boolean, ByVal cTypeHints As List(Of String)) As ResultSet
         Dim oResult As New ResultSet()
         Dim lCount As Integer = oReader.FieldCount
         Dim asDecl(lCount - 1) As String
@@ -37,6 +37,7 @@ Friend Class ResultSet
             Catch
                 asDecl(i) = ""
             End Try
+            If asDecl(i) = "" AndAlso i < cTypeHints.Count Then asDecl(i) = cTypeHints(i)
         Next
         If Not bSchemaOnly Then
             While oReader.Read()
@@ -94,42 +95,52 @@ Friend Class ResultSet
             sKind = "nvarchar"
         End If
         If sKind = "" Then
-            ' an expression: the first value that is not NULL decides
+            ' an expression: its values decide (numbers mixed with fractions are float, any text makes text)
+            Dim bInt, bFloat, bDec, bText, bBool, bBinary, bDate, bBig As Boolean
             For Each ao In mcRows
                 Dim v As Object = ao(i)
                 If v Is DBNull.Value OrElse v Is Nothing Then Continue For
                 If TypeOf v Is Boolean Then
-                    sKind = "bit"
+                    bBool = True
                 ElseIf TypeOf v Is Long OrElse TypeOf v Is Integer Then
-                    sKind = "int"
+                    bInt = True
+                    If CLng(v) > Integer.MaxValue OrElse CLng(v) < Integer.MinValue Then bBig = True
                 ElseIf TypeOf v Is Double OrElse TypeOf v Is Single Then
-                    sKind = "float"
+                    bFloat = True
                 ElseIf TypeOf v Is Decimal Then
-                    sKind = "decimal"
+                    bDec = True
                 ElseIf TypeOf v Is DateTime Then
-                    sKind = "datetime"
-                ElseIf TypeOf v Is Byte() Then
-                    sKind = "varbinary"
-                Else
-                    sKind = "nvarchar"
-                End If
-                Exit For
-            Next
-            If sKind = "" Then sKind = "nvarchar"
-            If sKind = "int" Then
-                For Each ao In mcRows
-                    If TypeOf ao(i) Is Long AndAlso (CLng(ao(i)) > Integer.MaxValue OrElse CLng(ao(i)) < Integer.MinValue) Then sKind = "bigint" : Exit For
-                Next
-            ElseIf sKind = "nvarchar" Then
-                ' a text column whose values are all dates in the fixed format is a date (GETDATE(), CONVERT(datetime, ..))
-                Dim bDate As Boolean = False
-                For Each ao In mcRows
-                    If ao(i) Is DBNull.Value Then Continue For
-                    Dim s As String = TryCast(ao(i), String)
-                    If s Is Nothing OrElse s.Length <> 23 OrElse s(4) <> "-"c OrElse s(10) <> " "c OrElse s(19) <> "."c Then bDate = False : Exit For
                     bDate = True
+                ElseIf TypeOf v Is Byte() Then
+                    bBinary = True
+                Else
+                    bText = True
+                End If
+            Next
+            If bText Then
+                sKind = "nvarchar"
+                ' text values that are all dates in the fixed format are dates (GETDATE(), CONVERT(datetime, ..))
+                Dim bAllDates As Boolean = Not (bInt OrElse bFloat OrElse bDec OrElse bBool OrElse bBinary)
+                For Each ao In mcRows
+                    If Not bAllDates Then Exit For
+                    Dim sValue As String = TryCast(ao(i), String)
+                    If sValue IsNot Nothing AndAlso (sValue.Length <> 23 OrElse sValue(4) <> "-"c OrElse sValue(10) <> " "c OrElse sValue(19) <> "."c) Then bAllDates = False
                 Next
-                If bDate Then sKind = "datetime"
+                If bAllDates Then sKind = "datetime"
+            ElseIf bBinary Then
+                sKind = "varbinary"
+            ElseIf bDate Then
+                sKind = "datetime"
+            ElseIf bFloat Then
+                sKind = "float"
+            ElseIf bDec Then
+                sKind = "decimal"
+            ElseIf bInt Then
+                sKind = If(bBig, "bigint", "int")
+            ElseIf bBool Then
+                sKind = "bit"
+            Else
+                sKind = "nvarchar"
             End If
         End If
         If sKind = "nvarchar" OrElse sKind = "varbinary" Then

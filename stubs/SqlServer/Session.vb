@@ -555,7 +555,7 @@ Friend Class Session
                     End If
                     Using oReader = oCmd.ExecuteReader()
                         If oReader.FieldCount > 0 Then
-                            Dim oResult As ResultSet = ResultSet.goRead(oReader, mbFmtOnly)
+                            Dim oResult As ResultSet = ResultSet.goRead(oReader, mbFmtOnly, oStmt.mcTypeHints)
                             oResult.WriteMetadata(o)
                             oResult.WriteRows(o)
                             o.Done(lDone, If(mbFmtOnly, 0, &H10), &HC1, oResult.mcRows.Count)

@@ -61,6 +61,7 @@ Friend Class Statement
     Public mcVariables As New List(Of String)
     Public mbSysDatabases As Boolean
     Public mcCatalogs As New List(Of String)
+    Public mcTypeHints As New List(Of String)   ' per result column: the type of a CAST/CONVERT item
 End Class
 
 Partial Friend Class Translator

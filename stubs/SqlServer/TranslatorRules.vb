@@ -92,7 +92,9 @@ Partial Friend Class Translator
         c = gcTranslateList(c)
         Dim sFirst As String = If(c(0).Kind = TokKind.Word, c(0).Text.ToUpperInvariant(), "SELECT")
         Select Case sFirst
-            Case "SELECT" : moStmt.mlCurCmd = &HC1
+            Case "SELECT"
+                moStmt.mlCurCmd = &HC1
+                TypeHints(c)
             Case "INSERT"
                 moStmt.mlCurCmd = &HC3
                 If Not c(1).IsWord("INTO") Then c.Insert(1, W("INTO"))
@@ -104,6 +106,22 @@ Partial Friend Class Translator
                 c = gcUpdate(c)
         End Select
         moStmt.msSql = gsRender(c)
+    End Sub
+
+    ' The result column types of CAST/CONVERT items, which SQLite does not keep.
+    Private Sub TypeHints(ByVal c As List(Of Tok))
+        Dim p As Integer = 1
+        If p < c.Count AndAlso c(p).IsWord("DISTINCT", "ALL") Then p += 1
+        Dim lEnd As Integer = glFindWord(c, p, "FROM", "INTO", "UNION", "WHERE", "ORDER", "GROUP", "LIMIT")
+        If lEnd < 0 Then lEnd = c.Count
+        For Each cItem In gcSplitCommas(c.GetRange(p, lEnd - p))
+            If cItem.Exists(Function(x) x.IsOp("*")) AndAlso cItem.Count <= 3 Then moStmt.mcTypeHints.Clear() : Return
+            Dim sHint As String = ""
+            If cItem.Count >= 2 AndAlso cItem(0).IsWord("tsql_convert") AndAlso cItem(1).Kind = TokKind.Group AndAlso (cItem.Count = 2 OrElse cItem(2).IsWord("AS") OrElse (cItem.Count = 3 AndAlso cItem(2).IsIdent)) Then
+                sHint = cItem(1).Children(0).Text.ToUpperInvariant()
+            End If
+            moStmt.mcTypeHints.Add(sHint)
+        Next
     End Sub
 
     ' DELETE [FROM] t [WHERE ..] | DELETE t FROM t JOIN .. [WHERE ..] | DELETE [FROM] t JOIN .. [WHERE ..]
