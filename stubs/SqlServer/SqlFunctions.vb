@@ -551,3 +551,53 @@ Friend Class FnLikeEscape
         Return FnLike.goLike(a(0), a(1), If(a(2) Is DBNull.Value, "", CStr(a(2))))
     End Function
 End Class
+
+' REPLACE compares under the case-insensitive collation, as SQL Server's does
+<SqliteFunction(Name:="replace", Arguments:=3, FuncType:=FunctionType.Scalar)>
+Friend Class FnReplace
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(ByVal a() As Object) As Object
+        Dim s As String = SqlFunctions.gsText(a(0))
+        Dim sFind As String = SqlFunctions.gsText(a(1))
+        Dim sWith As String = SqlFunctions.gsText(a(2))
+        If s Is Nothing OrElse sFind Is Nothing OrElse sWith Is Nothing Then Return DBNull.Value
+        If sFind = "" Then Return s
+        Return Regex.Replace(s, Regex.Escape(sFind), sWith.Replace("$", "$$"), RegexOptions.IgnoreCase Or RegexOptions.CultureInvariant)
+    End Function
+End Class
+
+<SqliteFunction(Name:="concat", Arguments:=-1, FuncType:=FunctionType.Scalar)>
+Friend Class FnConcat
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(ByVal a() As Object) As Object
+        Dim sb As New StringBuilder()
+        For Each v In a
+            If v IsNot DBNull.Value Then sb.Append(ResultSet.gsToText(v))
+        Next
+        Return sb.ToString()
+    End Function
+End Class
+
+<SqliteFunction(Name:="ascii", Arguments:=1, FuncType:=FunctionType.Scalar)>
+Friend Class FnAscii
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(ByVal a() As Object) As Object
+        Dim s As String = SqlFunctions.gsText(a(0))
+        If String.IsNullOrEmpty(s) Then Return DBNull.Value
+        Return CLng(AscW(s(0)))
+    End Function
+End Class
+
+<SqliteFunction(Name:="datename", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Friend Class FnDateName
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(ByVal a() As Object) As Object
+        Dim dt As DateTime
+        If Not SqlFunctions.gbToDate(a(1), dt) Then Return DBNull.Value
+        Select Case SqlFunctions.gsPart(a(0))
+            Case "mm" : Return dt.ToString("MMMM", CultureInfo.InvariantCulture)
+            Case "dw" : Return dt.ToString("dddd", CultureInfo.InvariantCulture)
+            Case Else : Return ResultSet.gsToText(SqlFunctions.goDatePart(a(0), a(1)))
+        End Select
+    End Function
+End Class
