@@ -723,6 +723,16 @@ Partial Friend Class Translator
             cOut.AddRange(c.GetRange(lFromEnd, c.Count - lFromEnd))
         End If
         If cLimit IsNot Nothing Then cOut.Add(W("LIMIT")) : cOut.Add(cLimit)
+        ' ORDER BY .. OFFSET n ROWS [FETCH NEXT m ROWS ONLY] -> LIMIT m OFFSET n
+        Dim lOffset As Integer = glFindWord(cOut, 0, "OFFSET")
+        If lOffset > 0 AndAlso lOffset + 2 < cOut.Count AndAlso cOut(lOffset + 2).IsWord("ROWS", "ROW") Then
+            Dim oSkip As Tok = cOut(lOffset + 1)
+            Dim oTake As Tok = Raw("-1")
+            Dim lFetch As Integer = glFindWord(cOut, lOffset, "FETCH")
+            If lFetch > 0 AndAlso lFetch + 2 < cOut.Count Then oTake = cOut(lFetch + 2)
+            cOut.RemoveRange(lOffset, cOut.Count - lOffset)
+            cOut.AddRange({W("LIMIT"), oTake, W("OFFSET"), oSkip})
+        End If
         Return cOut
     End Function
 
