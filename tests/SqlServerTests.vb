@@ -18,11 +18,11 @@ Public Class SqlServerFixture
             gsRun(oConn, "CREATE DATABASE sqltest")
         End Using
         Using oConn = goOpen("sqltest")
-            gsRun(oConn, "CREATE TABLE dbo.tdA (ID int NOT NULL PRIMARY KEY, Name nvarchar(50), Qty int, Price decimal(19,4), Created datetime, Note nvarchar(200))" & vbCrLf &
+            gsRun(oConn, "CREATE TABLE dbo.tdA (ID int NOT NULL PRIMARY KEY, Name nvarchar(50), Qty int, Price decimal(19,4), Created datetime, Note nvarchar(max), Day date)" & vbCrLf &
                          "CREATE TABLE tdB (BID int, AID int, Amount float)" & vbCrLf &
                          "INSERT tdA (ID, Name, Qty, Price, Created, Note) VALUES (1, N'Apfel', 5, 1.5, '2024-03-05 10:30:00', NULL)" & vbCrLf &
-                         "INSERT INTO tdA VALUES (2, 'Birne', 7, 2.25, '2024-03-06', 'a_b')" & vbCrLf &
-                         "INSERT tdA VALUES (3, 'Zitrone', 0, 0, NULL, 'a%b')" & vbCrLf &
+                         "INSERT INTO tdA VALUES (2, 'Birne', 7, 2.25, '2024-03-06', 'a_b', '2024-03-06')" & vbCrLf &
+                         "INSERT tdA VALUES (3, 'Zitrone', 0, 0, NULL, 'a%b', NULL)" & vbCrLf &
                          "INSERT tdB VALUES (10, 1, 1.5); INSERT tdB VALUES (11, 1, 2); INSERT tdB VALUES (12, 2, 4)")
         End Using
     End Sub

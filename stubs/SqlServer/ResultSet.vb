@@ -15,11 +15,11 @@ Friend Class ResultSet
     Private Shared ReadOnly goPlainName As New Text.RegularExpressions.Regex("^[\p{L}\p{N}_$#@ .]+$")
     Public mcNames As New List(Of String)
     Public mcKinds As New List(Of String)
-    Public mcScales As New List(Of Integer)
+    Public mcSizes As New List(Of Integer)      ' decimal: scale; nvarchar: length in characters
     Public mcRows As New List(Of Object())
 
     Public Sub AddColumn(ByVal sName As String, ByVal sKind As String)
-        mcNames.Add(sName) : mcKinds.Add(sKind) : mcScales.Add(0)
+        mcNames.Add(sName) : mcKinds.Add(sKind) : mcSizes.Add(0)
     End Sub
 
     ' Reads all rows (the column types must be known before the first row is sent).
@@ -51,7 +51,7 @@ Friend Class ResultSet
         For i As Integer = 0 To lCount - 1
             Dim lScale As Integer = 4
             oResult.mcKinds.Add(oResult.gsKind(asDecl(i), i, lScale))
-            oResult.mcScales.Add(lScale)
+            oResult.mcSizes.Add(lScale)
         Next
         Return oResult
     End Function
@@ -73,6 +73,8 @@ Friend Class ResultSet
         Dim sKind As String = ""
         If sDecl.Contains("TIMESTAMP") OrElse sDecl.Contains("BLOB") OrElse sDecl.Contains("BINARY") OrElse sDecl.Contains("IMAGE") Then
             sKind = "varbinary"
+        ElseIf sDecl = "DATE" OrElse sDecl.StartsWith("DATE ") Then
+            sKind = "date"
         ElseIf sDecl.Contains("DATE") OrElse sDecl.Contains("TIME") Then
             sKind = "datetime"
         ElseIf sDecl.Contains("BIGINT") Then
@@ -93,6 +95,8 @@ Friend Class ResultSet
             End If
         ElseIf sDecl.Contains("CHAR") OrElse sDecl.Contains("TEXT") OrElse sDecl.Contains("CLOB") OrElse sDecl.Contains("XML") OrElse sDecl.Contains("SYSNAME") Then
             sKind = "nvarchar"
+            Dim lOpen As Integer = sDecl.IndexOf("("c)
+            If lOpen > 0 AndAlso Not Integer.TryParse(sDecl.Substring(lOpen + 1).Split(")"c)(0).Trim(), lScale) Then lScale = 4000
         End If
         If sKind = "" Then
             ' an expression: its values decide (numbers mixed with fractions are float, any text makes text)
@@ -143,8 +147,10 @@ Friend Class ResultSet
                 sKind = "nvarchar"
             End If
         End If
+        If sKind = "nvarchar" AndAlso (lScale < 1 OrElse lScale > 4000 OrElse Not sDecl.Contains("(")) Then lScale = 4000
         If sKind = "nvarchar" OrElse sKind = "varbinary" Then
             For Each ao In mcRows
+                If TypeOf ao(i) Is String AndAlso CStr(ao(i)).Length > lScale Then lScale = 4000
                 Dim v As Object = ao(i)
                 If (TypeOf v Is String AndAlso CStr(v).Length > 4000) OrElse (TypeOf v Is Byte() AndAlso CType(v, Byte()).Length > 8000) Then
                     sKind &= "max" : Exit For
@@ -166,8 +172,9 @@ Friend Class ResultSet
                 Case "float" : o.B(&H6D) : o.B(8)
                 Case "bit" : o.B(&H68) : o.B(1)
                 Case "datetime" : o.B(&H6F) : o.B(8)
-                Case "decimal" : o.B(&H6A) : o.B(17) : o.B(38) : o.B(mcScales(i))
-                Case "nvarchar" : o.B(&HE7) : o.U16(8000) : o.Bytes(TdsWriter.gabCollation)
+                Case "date" : o.B(&H28)
+                Case "decimal" : o.B(&H6A) : o.B(17) : o.B(38) : o.B(mcSizes(i))
+                Case "nvarchar" : o.B(&HE7) : o.U16(mcSizes(i) * 2) : o.Bytes(TdsWriter.gabCollation)
                 Case "nvarcharmax" : o.B(&HE7) : o.U16(&HFFFF) : o.Bytes(TdsWriter.gabCollation)
                 Case "varbinary" : o.B(&HA5) : o.U16(8000)
                 Case "varbinarymax" : o.B(&HA5) : o.U16(&HFFFF)
@@ -180,7 +187,7 @@ Friend Class ResultSet
         For Each ao In mcRows
             o.B(&HD1)
             For i As Integer = 0 To ao.Length - 1
-                WriteValue(o, mcKinds(i), mcScales(i), ao(i))
+                WriteValue(o, mcKinds(i), mcSizes(i), ao(i))
             Next
         Next
     End Sub
@@ -212,6 +219,13 @@ Friend Class ResultSet
                     Dim lTicks As Long = CLng(Math.Round(dt.TimeOfDay.TotalMilliseconds * 0.3))
                     If lTicks >= 300L * 86400 Then lDays += 1 : lTicks -= 300L * 86400
                     o.B(8) : o.I32(lDays) : o.I32(CInt(lTicks))
+                End If
+            Case "date"
+                If bNull Then
+                    o.B(0)
+                Else
+                    Dim lDays As Integer = CInt((CDate(v).Date - DateTime.MinValue).TotalDays)
+                    o.B(3) : o.B(lDays) : o.B(lDays >> 8) : o.B(lDays >> 16)
                 End If
             Case "decimal"
                 If bNull Then
@@ -254,7 +268,7 @@ Friend Class ResultSet
             Case "bit"
                 If TypeOf v Is String Then Return CStr(v) <> "0" AndAlso CStr(v) <> ""
                 Return Convert.ToDouble(v) <> 0
-            Case "datetime"
+            Case "datetime", "date"
                 If TypeOf v Is DateTime Then Return v
                 Dim dt As DateTime
                 If TypeOf v Is String AndAlso gbParseDate(CStr(v), dt) Then Return dt

@@ -444,8 +444,8 @@ Friend Class Session
     Private Sub BeginTran()
         If mlTranCount = 0 Then
             CheckGenerations()
-            ' the write lock is taken at once, so a transaction never fails later on a stale snapshot
-            Exec("BEGIN IMMEDIATE")
+            ' deferred: a connection outside the transaction may still write until this one does
+            Exec("BEGIN")
             mlTranCounter += 1
             mlTranId = (CLng(mlSpid) << 32) Or mlTranCounter
         End If

@@ -311,12 +311,16 @@ Partial Friend Class Translator
                 Dim sType As String = cDef(p).Text.ToUpperInvariant()
                 Dim oLen As Tok = If(p + 1 < cDef.Count AndAlso cDef(p + 1).Kind = TokKind.Group, cDef(p + 1), Nothing)
                 p += If(oLen Is Nothing, 1, 2)
+                ' (max) has no length in SQLite
+                If oLen IsNot Nothing AndAlso oLen.Children.Exists(Function(x) x.IsWord("MAX")) Then oLen = Nothing
                 Select Case sType
                     Case "CHAR", "VARCHAR", "NCHAR", "NVARCHAR", "TEXT", "NTEXT", "SYSNAME", "XML"
                         cOut.Add(W(sType))
                         If oLen IsNot Nothing Then cOut.Add(oLen)
                         bText = True
-                    Case "DATETIME", "SMALLDATETIME", "DATE", "DATETIME2", "TIME", "DATETIMEOFFSET"
+                    Case "DATE"
+                        cOut.Add(Raw("DATE TEXT"))
+                    Case "DATETIME", "SMALLDATETIME", "DATETIME2", "TIME", "DATETIMEOFFSET"
                         cOut.Add(Raw("DATETIME TEXT"))
                     Case "UNIQUEIDENTIFIER"
                         cOut.Add(Raw("NVARCHAR(36)")) : bText = True
