@@ -1,0 +1,108 @@
+Imports System.IO
+Imports System.Reflection
+
+Namespace Global.dorrador.Sys.Tools
+
+    ''' <summary>Basic helpers: creating a class of the program by name, the application's event log.</summary>
+    Public Module BasicFunctions
+
+        Private ReadOnly moTypes As New Dictionary(Of String, Type)(StringComparer.OrdinalIgnoreCase)
+        Private ReadOnly moLogLock As New Object
+
+        ''' <summary>
+        ''' Makes an object of the class sClassName (full name) from the assembly sAssemblyName. The stored assembly
+        ''' name may be an old one: then the program's assemblies (loaded ones, then the DLLs beside this one and in
+        ''' bin) are searched for the full class name. With one argument it is the class name. Nothing if not found.
+        ''' </summary>
+        Public Function CreateObject(ByVal sAssemblyName As String, Optional ByVal sClassName As String = "") As Object
+            If sClassName Is Nothing OrElse sClassName = "" Then sClassName = sAssemblyName
+            Dim oType As Type = goFindType(sAssemblyName, sClassName)
+            If oType Is Nothing Then Return Nothing
+            Return Activator.CreateInstance(oType)
+        End Function
+
+        ''' <summary>The type of a class by assembly and full name (see CreateObject); Nothing if not found.</summary>
+        Public Function goFindType(ByVal sAssemblyName As String, ByVal sClassName As String) As Type
+            Dim oType As Type = Nothing
+            Dim sKey As String = sAssemblyName & "|" & sClassName
+            SyncLock moTypes
+                If moTypes.TryGetValue(sKey, oType) Then Return oType
+            End SyncLock
+            Try
+                If sAssemblyName IsNot Nothing AndAlso sAssemblyName <> "" AndAlso sAssemblyName <> sClassName Then
+                    oType = Assembly.Load(sAssemblyName).GetType(sClassName, False, True)
+                End If
+            Catch ex As Exception
+                oType = Nothing
+            End Try
+            If oType Is Nothing Then oType = moSearchLoaded(sClassName)
+            If oType Is Nothing Then
+                For Each sFile As String In mcolProgramDlls()
+                    Try
+                        Dim sName As String = AssemblyName.GetAssemblyName(sFile).Name
+                        If AppDomain.CurrentDomain.GetAssemblies().Any(Function(a) a.GetName().Name = sName) Then Continue For
+                        oType = Assembly.Load(AssemblyName.GetAssemblyName(sFile)).GetType(sClassName, False, True)
+                    Catch ex As Exception
+                        oType = Nothing
+                    End Try
+                    If oType IsNot Nothing Then Exit For
+                Next
+            End If
+            If oType IsNot Nothing Then
+                SyncLock moTypes
+                    moTypes(sKey) = oType
+                End SyncLock
+            End If
+            Return oType
+        End Function
+
+        Private Function moSearchLoaded(ByVal sClassName As String) As Type
+            For Each oAssembly As Assembly In AppDomain.CurrentDomain.GetAssemblies()
+                Dim oType As Type = Nothing
+                Try
+                    oType = oAssembly.GetType(sClassName, False, True)
+                Catch ex As Exception
+                End Try
+                If oType IsNot Nothing Then Return oType
+            Next
+            Return Nothing
+        End Function
+
+        Private Function mcolProgramDlls() As List(Of String)
+            Dim colFolders As New List(Of String)
+            colFolders.Add(AppDomain.CurrentDomain.BaseDirectory)
+            colFolders.Add(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "bin"))
+            Try
+                colFolders.Add(Path.GetDirectoryName(New Uri(GetType(BasicFunctions).Assembly.CodeBase).LocalPath))
+            Catch ex As Exception
+            End Try
+            Dim colFiles As New List(Of String)
+            For Each sFolder As String In colFolders
+                If Directory.Exists(sFolder) Then colFiles.AddRange(Directory.GetFiles(sFolder, "*.dll"))
+            Next
+            Return colFiles
+        End Function
+
+        ''' <summary>Path of the application's event log file (appSettings "LogFile", else dorrador.log in the temp folder).</summary>
+        Public Function gsLogFile() As String
+            Dim sFile As String = Global.System.Configuration.ConfigurationManager.AppSettings("LogFile")
+            If sFile Is Nothing OrElse sFile = "" Then sFile = Path.Combine(Path.GetTempPath(), "dorrador.log")
+            Return sFile
+        End Function
+
+        ''' <summary>Writes a line to the application's event log (time, source, type, id, text).</summary>
+        Public Sub LogSysEvent(ByVal sMessage As String, Optional ByVal sSource As String = "dorrador", Optional ByVal lEventType As Integer = 0, Optional ByVal lEventID As Integer = 0)
+            Dim sLine As String = Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & vbTab & sSource & vbTab & lEventType & vbTab & lEventID & vbTab & sMessage
+            Global.System.Diagnostics.Trace.WriteLine(sLine)
+            Try
+                SyncLock moLogLock
+                    File.AppendAllText(gsLogFile(), sLine & Environment.NewLine)
+                End SyncLock
+            Catch ex As IOException
+            Catch ex As UnauthorizedAccessException
+            End Try
+        End Sub
+
+    End Module
+
+End Namespace
