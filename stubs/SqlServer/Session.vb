@@ -493,6 +493,8 @@ Friend Class Session
                 ExecuteStatement(o, oStmt, cParams, lDone)
                 bAny = True
             Catch ex As Exception
+                ' a syntax error shows the translated statement (the translation may be at fault)
+                If TypeOf ex Is SqliteException AndAlso ex.Message.Contains("syntax error") Then ex = New SqlError(102, "Incorrect syntax: " & ex.Message.Replace(vbLf, " ") & " [SQLite: " & oStmt.msSql & "]")
                 WriteError(o, ex)
                 o.Done(lDone, 2, 0, 0)
                 Return
