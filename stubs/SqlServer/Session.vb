@@ -514,7 +514,7 @@ Friend Class Session
         If TypeOf ex Is SqliteException Then
             sMsg = sMsg.Replace(Environment.NewLine, " ").Replace(vbLf, " ")
             If sMsg.Contains("no such table") Then
-                lNumber = 208 : sMsg = "Invalid object name '" & sMsg.Substring(sMsg.IndexOf("no such table") + 14).Trim(" "c, ":"c) & "'."
+                lNumber = 208 : sMsg = "Invalid object name '" & sMsg.Substring(sMsg.IndexOf("no such table") + 14).Trim(" "c, ":"c).Replace("main.", "") & "'."
             ElseIf sMsg.Contains("no such column") Then
                 lNumber = 207 : sMsg = "Invalid column name '" & sMsg.Substring(sMsg.IndexOf("no such column") + 15).Trim(" "c, ":"c) & "'."
             ElseIf sMsg.Contains("syntax error") Then
