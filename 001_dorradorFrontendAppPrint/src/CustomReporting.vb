@@ -355,8 +355,9 @@ Exit_Module:
                 Case 1
                     sDataSource = DataMethods.gsGetDBValue(oClientInfo, "ReportingPage", "tdCustomReports", "ReportID=" & sReportID)
 
-                    sAssy = DataMethods.gsGetDBValue(oClientInfo, "BusinessComponent", "tsReportingPage", "ReportingName='" & gsSqlText(sDataSource) & "'", "", PublicEnums.wfEnumDataSources.wfDataSourceSystem) & Sys.Data.SysOptions.sVersion & "." & DataMethods.gsGetDBValue(oClientInfo, "BusinessTask", "tsReportingPage", "ReportingName='" & gsSqlText(sDataSource) & "'", "", PublicEnums.wfEnumDataSources.wfDataSourceSystem)
-                    sReportIDent = DataMethods.gsGetDBValue(oClientInfo, "BusinessTaskFullName", "tsReportingPage", "ReportingName='" & gsSqlText(sDataSource) & "'", "", PublicEnums.wfEnumDataSources.wfDataSourceSystem) & Sys.Data.SysOptions.sVersion & "." & DataMethods.gsGetDBValue(oClientInfo, "BusinessTask", "tsReportingPage", "ReportingName='" & gsSqlText(sDataSource) & "'", "", PublicEnums.wfEnumDataSources.wfDataSourceSystem)
+                    sAssy = DataMethods.gsGetDBValue(oClientInfo, "BusinessComponent", "tsReportingPage", "ReportingName='" & gsSqlText(sDataSource) & "'", "", PublicEnums.wfEnumDataSources.wfDataSourceSystem)
+                    sReportIDent = DataMethods.gsGetDBValue(oClientInfo, "BusinessTaskFullName", "tsReportingPage", "ReportingName='" & gsSqlText(sDataSource) & "'", "", PublicEnums.wfEnumDataSources.wfDataSourceSystem)
+                    Dim sBusinessTask As String = DataMethods.gsGetDBValue(oClientInfo, "BusinessTask", "tsReportingPage", "ReportingName='" & gsSqlText(sDataSource) & "'", "", PublicEnums.wfEnumDataSources.wfDataSourceSystem)
 
                     ' Without a BusinessComponent the standard report class is used. Otherwise,
                     ' when no BusinessTaskFullName is set, the class name is built under
@@ -370,9 +371,9 @@ Exit_Module:
                             'OK, do nothing here
                         Else
                             If LCase(Left(sAssy, 5)) = "wfrpt" Then
-                                sReportIDent = "dorrador.BusinessTasks.Reporting." & Mid(sAssy, 6) & "." & sReportIDent
+                                sReportIDent = "dorrador.BusinessTasks.Reporting." & Mid(sAssy, 6) & "." & sBusinessTask
                             Else
-                                sReportIDent = "dorrador.BusinessTasks.Reporting." & sAssy & "." & sReportIDent
+                                sReportIDent = "dorrador.BusinessTasks.Reporting." & sAssy & "." & sBusinessTask
 
                             End If
                         End If

@@ -279,7 +279,7 @@ Partial Public Class DataFunctions
                                 sMessyCellContent = msInsertData(sCellContent)
 
                                 If bNoExecuteSql = False Then sMessyCellContent = msExecuteSQL(sMessyCellContent)
-                                If bNoExecuteSql = False Then sMessyCellContent = dorrador.BusinessTier.Reporting.ToolFunctions.gsCheckConditions(oClientInfo, sMessyCellContent)
+                                If bNoExecuteSql = False Then sMessyCellContent = ToolFunctions.gsCheckConditions(oClientInfo, sMessyCellContent)
 
                                 sUncFieldContent = sMessyCellContent
                             Else
@@ -294,17 +294,17 @@ Partial Public Class DataFunctions
                             sMessyCellContent = sCellContent
                             'Ist TextImage etc.
                             If mbCalculateBarcodes = True Then
-                                sMessyCellContent = dorrador.BusinessTier.Reporting.ToolFunctions.gsFillBarcodes(oClientInfo, sMessyCellContent)
+                                sMessyCellContent = ToolFunctions.gsFillBarcodes(oClientInfo, sMessyCellContent)
                             End If
 
                             If mbCalculateTextImages = True Then
-                                sMessyCellContent = dorrador.BusinessTier.Reporting.ToolFunctions.gsFillTextImages(oClientInfo, sMessyCellContent)
+                                sMessyCellContent = ToolFunctions.gsFillTextImages(oClientInfo, sMessyCellContent)
                             End If
 
                             sMessyCellContent = msInsertData(sMessyCellContent)
                             If bNoExecuteSql = False Then sMessyCellContent = msExecuteSQL(sMessyCellContent)
-                            If bNoExecuteSql = False Then sMessyCellContent = dorrador.BusinessTier.Reporting.ToolFunctions.gsCheckConditions(oClientInfo, sMessyCellContent)
-                            If bNoExecuteSql = False Then sMessyCellContent = dorrador.BusinessTier.Reporting.ToolFunctions.gsCheckFormats(oClientInfo, sMessyCellContent)
+                            If bNoExecuteSql = False Then sMessyCellContent = ToolFunctions.gsCheckConditions(oClientInfo, sMessyCellContent)
+                            If bNoExecuteSql = False Then sMessyCellContent = ToolFunctions.gsCheckFormats(oClientInfo, sMessyCellContent)
                             If bNoExecuteSql = False Then sMessyCellContent = msSearchGlobalParams(sMessyCellContent)
 
                             sUncFieldContent = sMessyCellContent

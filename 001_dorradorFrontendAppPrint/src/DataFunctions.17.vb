@@ -350,7 +350,7 @@ Partial Public Class DataFunctions
 
                     End If
                     Select Case lOrderDataType
-                        Case wfEnOderDataType.SalesOrder
+                        Case wfEnOderDataType.Sales
                             Dim nProspectID As Integer = oDynOrderMember.lProp("ProspectID")
                             sOrderInfo = sOrderInfo & "<TR " & sFontSizeInclInfo & "><TD width='50%'>"
 
@@ -477,7 +477,7 @@ Partial Public Class DataFunctions
                     sTaxBase = Dictionary.gsTranslateUserLanguage(oClientInfo, "% aus", oDynOrderMember.sProp("Language"))
                     sOrderInfo = "<TABLE>"
                     Select Case lOrderDataType
-                        Case wfEnOderDataType.SalesOrder
+                        Case wfEnOderDataType.Sales
                             ' One row is added per tax entry. With no taxes, or for any other
                             ' order data type, the result is an empty table.
                             For Each oCurrSalesTax In oSalesOrder.Taxes
@@ -507,7 +507,7 @@ Partial Public Class DataFunctions
                     If sFontSizeInclInfo = "" Then sFontSizeInclInfo = "10"
                     sFontSizeInclInfo = " Style='FONT-SIZE: " & sFontSizeInclInfo & "pt;'"
                     Select Case lOrderDataType
-                        Case wfEnOderDataType.SalesOrder
+                        Case wfEnOderDataType.Sales
                             sPaymentInfo = SalesOrderInfo.gsGetPaymentText(moClientInfo, oSalesOrder)
                         Case wfEnOderDataType.Purchase
                             sPaymentInfo = PurchaseOrderInfo.gsGetPaymentText(moClientInfo, oPurchaseOrder)

@@ -29,8 +29,8 @@ Partial Public Class DataFunctions
     ''' <param name="bShortMode">Short mode</param>
     Private Function msGetAddressAction(ByRef sAddressType As String,
                                         ByRef sAktParams As String,
-                                        ByRef sHeader As String,
-                                        ByRef bWithAddressLine As Boolean,
+                                        Optional ByRef sHeader As String = "",
+                                        Optional ByRef bWithAddressLine As Boolean = False,
                                         Optional bShortMode As Boolean = False) As String
         ' Builds one address block as an HTML table from the fields of oDynOrderMember. The ByRef
         ' parameters are only read here, never assigned.

@@ -25,6 +25,13 @@ Partial Public Class DataFunctions
         Report = 1
         DataView = 2
         Reminder = 3
+        wfOrder = 0
+        wfReport = 1
+        wfDataview = 2
+        wfReminder = 3
+        SQL = 1
+        UserDataView = 2
+        Query = 3
     End Enum
 
     Private moClientInfo As ClientInfo
@@ -182,7 +189,7 @@ Partial Public Class DataFunctions
     End Function
 
 
-    Private Function msAddNodeProp(ByRef sNode As String, ByRef oObj As dorrador.Sys.Tools.DynamicObject, ByRef nType As Integer) As String
+    Private Function msAddNodeProp(ByRef sNode As String, ByRef oObj As dorrador.Sys.Tools.DynamicObject, Optional ByRef nType As Integer = 0) As String
 
         Dim sResult As String
         sResult = ""

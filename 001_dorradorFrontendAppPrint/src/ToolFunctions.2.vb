@@ -125,7 +125,7 @@ Partial Public Class ToolFunctions
             oClientInfo.oSessionCache.gbSetValue("AspPrint", "Mode", "Pdf", 0)
         End If
 
-        sOrderHTML = DataFunctions.gfsGetOrderHTML(oClientInfo, lOrderID, lFormID, sOrderType)
+        sOrderHTML = DataFunctions.gfsGetOrderHTML(oClientInfo, lOrderID, lFormID, sOrderType, False)
         ' Only the HTML output gets the doctype and UTF-8 meta header. The private path stores
         ' it as UTF-8 bytes, which matches this header. The PDF writer receives the bare
         ' markup.

@@ -207,7 +207,7 @@ Partial Public Class ToolFunctions
                     ' A data source type other than reporting or data view matches no case, and
                     ' the result stays Nothing.
                     Select Case lDataSource
-                        Case PublicEnums.wfEnumReportDS.ReportingID
+                        Case Sys.Data.PublicEnums.wfEnumReportDS.ReportingID
                             Dim sReportingPage As String
                             Dim sBusComp As String
                             Dim sBusTask As String
@@ -216,9 +216,9 @@ Partial Public Class ToolFunctions
                             sReportingPage = DataMethods.gsGetDBValue(oClientInfo, "ReportingPage", "tdCustomReports", "ReportID=" & DataTools.gsStr2Sql(sReportID))
 
                             ' in der tsReportingPage nachsehen
-                            sBusComp = DataMethods.gsGetDBValue(oClientInfo, "BusinessComponent", "tsReportingPage", "ReportingName=" & DataTools.gsStr2Sql(sReportingPage), "", PublicEnums.wfEnumDataSources.tsdef)
-                            sBusTask = DataMethods.gsGetDBValue(oClientInfo, "BusinessTask", "tsReportingPage", "ReportingName=" & DataTools.gsStr2Sql(sReportingPage), "", PublicEnums.wfEnumDataSources.tsdef)
-                            sBusTaskFull = DataMethods.gsGetDBValue(oClientInfo, "BusinessTaskFullName", "tsReportingPage", "ReportingName=" & DataTools.gsStr2Sql(sReportingPage), "", PublicEnums.wfEnumDataSources.tsdef)
+                            sBusComp = DataMethods.gsGetDBValue(oClientInfo, "BusinessComponent", "tsReportingPage", "ReportingName=" & DataTools.gsStr2Sql(sReportingPage), "", Sys.Data.PublicEnums.wfEnumDataSources.tsdef)
+                            sBusTask = DataMethods.gsGetDBValue(oClientInfo, "BusinessTask", "tsReportingPage", "ReportingName=" & DataTools.gsStr2Sql(sReportingPage), "", Sys.Data.PublicEnums.wfEnumDataSources.tsdef)
+                            sBusTaskFull = DataMethods.gsGetDBValue(oClientInfo, "BusinessTaskFullName", "tsReportingPage", "ReportingName=" & DataTools.gsStr2Sql(sReportingPage), "", Sys.Data.PublicEnums.wfEnumDataSources.tsdef)
 
 
                             ' Resolves the report class name. A blank component falls back to the
@@ -378,7 +378,7 @@ Partial Public Class ToolFunctions
                             rs.Close()
                             oReport = Nothing
 
-                        Case PublicEnums.wfEnumReportDS.DataView
+                        Case Sys.Data.PublicEnums.wfEnumReportDS.DataView
                             ' Datasource is a dataview
                             lDataView = DataMethods.glGetDBValue(oClientInfo _
                                 , "UserDataViewID" _
@@ -486,7 +486,7 @@ Partial Public Class ToolFunctions
                                 ' A column is also left out when tsFilterFieldsPrivate lists its
                                 ' name. This costs one count query per column.
                                 If InStr(1, .Fields(k).Name, "hidden") = 0 And InStr(1, .Fields(k).Name, "Entity") = 0 _
-                                        And DataMethods.glGetDBCount(oClientInfo, "tsFilterFieldsPrivate", "FieldName=" & DataTools.gsStr2Sql(.Fields(k).Name), "*", PublicEnums.wfEnumDataSources.tsdef) = 0 Then
+                                        And DataMethods.glGetDBCount(oClientInfo, "tsFilterFieldsPrivate", "FieldName=" & DataTools.gsStr2Sql(.Fields(k).Name), "*", Sys.Data.PublicEnums.wfEnumDataSources.tsdef) = 0 Then
                                     rsNew.AddNew()
                                     rsNew("Actionid").Value = 150 + k
                                     rsNew("ActionDesc").Value = Dictionary.gsGetDBFieldDescription(oClientInfo, .Fields(k).Name)

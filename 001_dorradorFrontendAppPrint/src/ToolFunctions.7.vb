@@ -3,12 +3,6 @@
 
 Partial Public Class ToolFunctions
 
-  Public Enum wfEnumOrderType
-    Sales = 1
-    Purchase = 2
-    Report = 3
-    Reminder = 4
-  End Enum
 
 
 #Region "Public Methods"

@@ -14,9 +14,7 @@ Partial Public Class ToolFunctions
 	Private Const csDefContent As String = ""
 	Private Const csDefActionID As Integer = 0
 	Private Const csDefActionText As String = ""
-	Private Const csDefAlign As String = "0;0"
 	Private Const csDefParamsPrintMode As String = "ColWidth:100;RowHeight:0.5;FontHeight:;PosTypeToShow:;ShowDate:;DateON:;BGColor:;ColSpan:;RowSpan:;Nobreak:;Border:;"
-	Private Const csDefParamsElse As String = "ColWidth:;RowHeight:;"
 
 	Private Const csStdFormParams As String = "AutoPB:-1;DefaultFontHeight:9;PosDocHeight:;PBFactor:1;FontFamily:;Debug:0;DocID:;DocWidth:;DocPrint:0;"
 #End Region
@@ -182,6 +180,10 @@ Partial Public Class ToolFunctions
 		ofrmPurchase4 = 2
 		oReports = 3
 		ofrmReminder = 4
+		Sales = 1
+		Purchase = 2
+		Report = 3
+		Reminder = 4
 	End Enum
 
 	Public Shared Function gsCreateFile(oClientInfo As Sys.Data.ClientInfo, sContent As Sys.Tools.FastString, Optional sName As String = "Temp.htm", Optional sPath As String = "", Optional bAppendTimeStamp As Boolean = True) As String

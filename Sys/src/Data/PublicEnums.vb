@@ -131,6 +131,42 @@ Namespace Global.dorrador.Sys.Data
             wfEnumBooleanNo = 0
         End Enum
 
+        ''' <summary>Member (section) types of a print form (tdPrintFormMembers.MemberTypeID) that the print engine tells apart.</summary>
+        Public Enum wfEnumFormMemberTypes
+            ' a free design section: its rows are rendered once, without page-height bookkeeping
+            eMTFormDesign = 0
+            eMTFormHeader = 4
+            eMTFormFooter = 5
+            eMTFormDetails = 99
+            eMTFormTaxes = 100
+        End Enum
+
+        ''' <summary>Where a custom report takes its data from (tdCustomReports.DataSourceType).</summary>
+        Public Enum wfEnumReportDS
+            ReportingID = 1
+            DataView = 2
+        End Enum
+
+        ''' <summary>-1/0 flags of order data.</summary>
+        Public Enum wfEnBoolean
+            wfTrue = -1
+            wfFalse = 0
+        End Enum
+
+        ''' <summary>Position types of order positions (PosType): 5 is a text, 7 a group title (used as literals).</summary>
+        Public Enum wfEnOrderPosTypes
+            OrderPos = 1
+            OrderPosOnTicket = 2
+            Discount = 3
+            PageBreak = 6
+        End Enum
+
+        ''' <summary>Whether order prices are net or gross (PriceType).</summary>
+        Public Enum wfNetPriceType
+            Net = 0
+            Gross = 1
+        End Enum
+
     End Module
 
     ''' <summary>Data-source names of the accounting and transfer code; both mean the customer database.</summary>

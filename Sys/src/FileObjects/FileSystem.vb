@@ -32,6 +32,18 @@ Namespace Global.dorrador.Sys.FileObjects
             IO.File.Copy(gsLocalPath(sSource), gsLocalPath(sTarget), bOverwrite)
         End Sub
 
+        ''' <summary>Creates the folder and any missing parent folders.</summary>
+        Public Shared Sub CreateFolder(ByVal sPath As String)
+            IO.Directory.CreateDirectory(gsLocalPath(sPath))
+        End Sub
+
+        ''' <summary>Opens a new text file (UTF-8) for writing; an existing file is replaced when bOverwrite is set.</summary>
+        Public Shared Function CreateTextFile(ByVal sPath As String, Optional ByVal bOverwrite As Boolean = True) As FileWriter
+            Dim sLocal As String = gsLocalPath(sPath)
+            If Not bOverwrite AndAlso IO.File.Exists(sLocal) Then Throw New IO.IOException("File exists: " & sPath)
+            Return New FileWriter(sLocal)
+        End Function
+
         Public Shared Sub DeleteFile(ByVal sPath As String, Optional ByVal bForce As Boolean = False)
             Dim sLocal As String = gsLocalPath(sPath)
             If bForce AndAlso IO.File.Exists(sLocal) Then IO.File.SetAttributes(sLocal, IO.FileAttributes.Normal)
@@ -81,6 +93,24 @@ Namespace Global.dorrador.Sys.FileObjects
                 Return msPath
             End Get
         End Property
+    End Class
+
+    ''' <summary>A text file opened for writing by FileSystem.CreateTextFile.</summary>
+    Public Class FileWriter
+        Private moWriter As IO.StreamWriter
+
+        Public Sub New(ByVal sPath As String)
+            moWriter = New IO.StreamWriter(sPath, False, New Text.UTF8Encoding(False))
+        End Sub
+
+        Public Sub Write(ByVal sText As String)
+            moWriter.Write(sText)
+        End Sub
+
+        Public Sub Close()
+            If moWriter IsNot Nothing Then moWriter.Close()
+            moWriter = Nothing
+        End Sub
     End Class
 
 End Namespace

@@ -9,6 +9,12 @@ Namespace Global.dorrador.Sys.Tools
         Private ReadOnly moTypes As New Dictionary(Of String, Type)(StringComparer.OrdinalIgnoreCase)
         Private ReadOnly moLogLock As New Object
 
+        ''' <summary>Like VB's IIf: bTrue's value when the condition holds, else bFalse's (both are evaluated).</summary>
+        Public Function IIf(ByVal bCondition As Boolean, ByVal vntTrue As Object, ByVal vntFalse As Object) As Object
+            If bCondition Then Return vntTrue
+            Return vntFalse
+        End Function
+
         ''' <summary>
         ''' Makes an object of the class sClassName (full name) from the assembly sAssemblyName. The stored assembly
         ''' name may be an old one: then the program's assemblies (loaded ones, then the DLLs beside this one and in

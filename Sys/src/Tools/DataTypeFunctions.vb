@@ -14,6 +14,8 @@ Namespace Global.dorrador.Sys.Tools
             wfRndCommercial = 0
             wfRndUp = 1
             wfRndDown = 2
+            ' Line counts of the print engine: a line begun takes a whole line.
+            Cols = 1
         End Enum
 
         ''' <summary>The value itself, or a field object's Value (fields are passed where values are meant).</summary>
@@ -186,6 +188,10 @@ Namespace Global.dorrador.Sys.Tools
             wfDouble = 3
             wfDateOnly = 4
             wfDateTime = 6
+            ' Field type names of the print engine (text and date columns).
+            wfText = 1
+            eDTText = 1
+            eDTDate = 4
         End Enum
 
         Public Function glGetDataType(ByVal vntValue As Object) As wfEnumDataTypes
@@ -206,6 +212,23 @@ Namespace Global.dorrador.Sys.Tools
         ''' <summary>The day of dtDate with the time of day of dtTime.</summary>
         Public Function goMakeDate(ByVal dtDate As Date, ByVal dtTime As Date) As Date
             Return dtDate.Date.Add(dtTime.TimeOfDay)
+        End Function
+
+        ''' <summary>Like VB's Fix: the integer part, truncated toward zero (12.7 gives 12, -12.7 gives -12).</summary>
+        Public Function Fix(ByVal vntValue As Object) As Object
+            Return Conversion.Fix(gcCCur(vntValue))
+        End Function
+
+        ''' <summary>The date in the short date form of the current culture.</summary>
+        Public Function gsFormatDate(ByVal dtValue As Date) As String
+            Return Strings.FormatDateTime(dtValue, DateFormat.ShortDate)
+        End Function
+
+        ''' <summary>Calendar week of a date, German rule (weeks start Monday, week 1 holds January 4th).</summary>
+        Public Function glDateToWeek(ByVal dtValue As Date) As Integer
+            ' The Thursday of the date's week decides the week's year and number
+            Dim dtThursday As Date = dtValue.Date.AddDays(3 - ((CInt(dtValue.DayOfWeek) + 6) Mod 7))
+            Return (dtThursday.DayOfYear - 1) \ 7 + 1
         End Function
 
     End Module

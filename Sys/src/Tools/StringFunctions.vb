@@ -114,6 +114,11 @@ Namespace Global.dorrador.Sys.Tools
             Return oResult.ToString()
         End Function
 
+        ''' <summary>The text encoded for a URL query string value.</summary>
+        Public Function gsEncodeStringURL(ByVal sText As String) As String
+            Return Global.System.Web.HttpUtility.UrlEncode(If(sText, ""))
+        End Function
+
     End Module
 
 End Namespace
