@@ -163,7 +163,9 @@ Public Class SqlServerTests
             Assert.Equal("second", oConn.Database)
         End Using
         Using oConn = moFx.goOpen("sqltest")
-            Assert.Equal("7,3", SqlServerFixture.gsRun(oConn, "SELECT x.ID, (SELECT COUNT(*) FROM tdA) FROM second..tsX x"))
+            Dim oTran As SqlTransaction = oConn.BeginTransaction()
+            Assert.Equal("7,3", SqlServerFixture.gsRun(oConn, "SELECT x.ID, (SELECT COUNT(*) FROM tdA) FROM second..tsX x", oTran))
+            oTran.Commit()
         End Using
         Dim sBackup As String = Path.Combine(moFx.msFolder, "second.bak")
         Using oConn = moFx.goOpen("master")

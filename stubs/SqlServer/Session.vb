@@ -213,6 +213,7 @@ Friend Class Session
 
     Private Sub Attach(ByVal sName As String)
         If mcAttached.ContainsKey(sName) Then Return
+        If mlTranCount > 0 Then Throw New SqlError(40000, "The SQL Server stand-in cannot open database '" & sName & "' inside this transaction.")
         Dim sFile As String = moServer.gsFindDatabaseFile(sName)
         If sFile = "" Then Throw New SqlError(208, "Invalid object name: database '" & sName & "' does not exist.")
         Using oCmd = moDb.CreateCommand()
@@ -444,6 +445,11 @@ Friend Class Session
     Private Sub BeginTran()
         If mlTranCount = 0 Then
             CheckGenerations()
+            ' SQLite attaches no database inside a transaction: the others are attached now for db..table
+            For Each sName In moServer.gcDatabaseNames()
+                If mcAttached.Count >= 8 Then Exit For
+                If Not String.Equals(sName, msDatabase, StringComparison.OrdinalIgnoreCase) Then Attach(sName)
+            Next
             ' deferred: a connection outside the transaction may still write until this one does
             Exec("BEGIN")
             mlTranCounter += 1
