@@ -167,6 +167,33 @@ Namespace Global.dorrador.Sys.Data
             Gross = 1
         End Enum
 
+        ''' <summary>How a data view clause compares its value.</summary>
+        Public Enum wfEnumCompareTypes
+            Equal = 0
+            Contains = 1
+        End Enum
+
+        ''' <summary>How a data view clause is joined with the others.</summary>
+        Public Enum wfEnumConcatTypes
+            AND_Type = 0
+            OR_Type = 1
+        End Enum
+
+        ''' <summary>Kind of a data view field.</summary>
+        Public Enum wfEnumFieldTypes
+            String_Type = 0
+            Number_Type = 1
+            Date_Type = 2
+            Boolean_Type = 3
+        End Enum
+
+        ''' <summary>Modes of a CMS page (query Mode) that the data views look at.</summary>
+        Public Enum wfEnumCMSModes
+            CMS_Edit = 5
+            CMS_ViewData = 7
+            CMS_Add = 9
+        End Enum
+
     End Module
 
     ''' <summary>Data-source names of the accounting and transfer code; both mean the customer database.</summary>

@@ -109,6 +109,16 @@ Namespace Global.dorrador.Sys.Tools
             End Try
         End Sub
 
+        ''' <summary>Kind of an event log entry (the code spells each kind in several ways).</summary>
+        Public Enum wfEnumEventLogEntryTypes
+            wfError = 1
+            wfEventLogEntryTypeError = 1
+            wfEventTypeError = 1
+            wfWarning = 2
+            wfInformation = 4
+            wfEventTypeAuditFailure = 16
+        End Enum
+
     End Module
 
 End Namespace
