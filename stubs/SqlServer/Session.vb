@@ -534,7 +534,11 @@ Friend Class Session
         o.Message(True, lNumber, sMsg, 16)
     End Sub
 
+    ' SQLSTANDIN_TRACE=1 in the environment prints every translated statement to stderr
+    Private Shared ReadOnly gbTrace As Boolean = Environment.GetEnvironmentVariable("SQLSTANDIN_TRACE") = "1"
+
     Private Sub ExecuteStatement(ByVal o As TdsWriter, ByVal oStmt As Statement, ByVal cParams As Dictionary(Of String, Object), ByVal lDone As Integer)
+        If gbTrace Then Console.Error.WriteLine("[" & mlSpid & " " & msDatabase & "] " & oStmt.msKind & ": " & oStmt.msSql)
         Select Case oStmt.msKind
             Case "SQL"
                 For Each sDb In oStmt.mcDatabases
