@@ -499,6 +499,8 @@ Friend Class Session
                 ExecuteStatement(o, oStmt, cParams, lDone)
                 bAny = True
             Catch ex As Exception
+                ' a syntax error shows the translated statement (the translation may be at fault)
+                If TypeOf ex Is SqliteException AndAlso ex.Message.Contains("syntax error") Then ex = New SqlError(102, "Incorrect syntax: " & ex.Message.Replace(vbLf, " ") & " [SQLite: " & oStmt.msSql & "]")
                 WriteError(o, ex)
                 o.Done(lDone, 2, 0, 0)
                 Return
@@ -518,7 +520,7 @@ Friend Class Session
         If TypeOf ex Is SqliteException Then
             sMsg = sMsg.Replace(Environment.NewLine, " ").Replace(vbLf, " ")
             If sMsg.Contains("no such table") Then
-                lNumber = 208 : sMsg = "Invalid object name '" & sMsg.Substring(sMsg.IndexOf("no such table") + 14).Trim(" "c, ":"c) & "'."
+                lNumber = 208 : sMsg = "Invalid object name '" & sMsg.Substring(sMsg.IndexOf("no such table") + 14).Trim(" "c, ":"c).Replace("main.", "") & "'."
             ElseIf sMsg.Contains("no such column") Then
                 lNumber = 207 : sMsg = "Invalid column name '" & sMsg.Substring(sMsg.IndexOf("no such column") + 15).Trim(" "c, ":"c) & "'."
             ElseIf sMsg.Contains("syntax error") Then

@@ -89,6 +89,8 @@ Partial Friend Class Translator
     End Function
 
     Private Sub Generic(ByVal c As List(Of Tok))
+        ' a plain table name means the current database, never one attached for db..table
+        mbQualify = c(0).IsWord("SELECT", "INSERT", "UPDATE", "DELETE") OrElse c(0).Kind = TokKind.Group
         c = gcTranslateList(c)
         Dim sFirst As String = If(c(0).Kind = TokKind.Word, c(0).Text.ToUpperInvariant(), "SELECT")
         Select Case sFirst
@@ -98,6 +100,7 @@ Partial Friend Class Translator
             Case "INSERT"
                 moStmt.mlCurCmd = &HC3
                 If Not c(1).IsWord("INTO") Then c.Insert(1, W("INTO"))
+                Qualify(c, 2)
             Case "DELETE"
                 moStmt.mlCurCmd = &HC4
                 c = gcDelete(c)
@@ -142,6 +145,7 @@ Partial Friend Class Translator
         Dim cOut As New List(Of Tok) From {W("DELETE"), W("FROM")}
         If cFrom Is Nothing Then
             cOut.AddRange(c.GetRange(lTargetStart, c.Count - lTargetStart))
+            Qualify(cOut, 2)
             Return cOut
         End If
         Dim cTable As List(Of Tok) = gcTableOfAlias(cFrom, cTarget)
@@ -174,6 +178,7 @@ Partial Friend Class Translator
         If lFrom < 0 Then
             cOut.AddRange(cTarget) : cOut.Add(W("SET")) : cOut.AddRange(gcJoinCommas(cAssign))
             cOut.AddRange(c.GetRange(lSetEnd, c.Count - lSetEnd))
+            Qualify(cOut, 1)
             Return cOut
         End If
         Dim lFromEnd As Integer = If(lWhere >= 0, lWhere, c.Count)
@@ -256,6 +261,16 @@ Partial Friend Class Translator
         Next
         Return cTarget
     End Function
+
+    Private mbQualify As Boolean
+
+    ' name -> main.name at position i (a one-part table name)
+    Private Sub Qualify(ByVal c As List(Of Tok), ByVal i As Integer)
+        If Not mbQualify OrElse i >= c.Count OrElse Not c(i).IsIdent Then Return
+        If i + 1 < c.Count AndAlso c(i + 1).IsOp(".") Then Return
+        If i > 0 AndAlso c(i - 1).IsOp(".") Then Return
+        c.InsertRange(i, {Raw("main"), New Tok(TokKind.Op, ".")})
+    End Sub
 
     Private Shared Function glSkipName(ByVal c As List(Of Tok), ByVal p As Integer) As Integer
         If p >= c.Count Then Return p
@@ -723,7 +738,9 @@ Partial Friend Class Translator
             Dim lFromEnd As Integer = glFindWord(c, lFrom + 1, "WHERE", "GROUP", "ORDER", "HAVING")
             If lFromEnd < 0 Then lFromEnd = c.Count
             cOut.Add(c(lFrom))
+            mbQualifyFrom = c(lFrom).IsWord("FROM")
             cOut.AddRange(gcNestJoins(c.GetRange(lFrom + 1, lFromEnd - lFrom - 1)))
+            mbQualifyFrom = False
             cOut.AddRange(c.GetRange(lFromEnd, c.Count - lFromEnd))
         End If
         If cLimit IsNot Nothing Then cOut.Add(W("LIMIT")) : cOut.Add(cLimit)
@@ -743,6 +760,7 @@ Partial Friend Class Translator
     ' --- joins: A JOIN B JOIN C ON c1 ON c2  ->  A JOIN (B JOIN C ON c1) ON c2 ----------------------
 
     Private mcJ As List(Of Tok)
+    Private mbQualifyFrom As Boolean
     Private mlJ As Integer
 
     Private Function gcNestJoins(ByVal c As List(Of Tok)) As List(Of Tok)
@@ -805,7 +823,9 @@ Partial Friend Class Translator
         End If
         If mlJ < mcJ.Count AndAlso mcJ(mlJ).IsWord("AS") Then mlJ += 1
         If mlJ < mcJ.Count AndAlso (mcJ(mlJ).IsIdent OrElse mcJ(mlJ).Kind = TokKind.Str) AndAlso Not gbIsJoinStart(mcJ, mlJ) Then mlJ += 1
-        Return mcJ.GetRange(lStart, mlJ - lStart)
+        Dim cPrim As List(Of Tok) = mcJ.GetRange(lStart, mlJ - lStart)
+        If mbQualifyFrom Then Qualify(cPrim, 0)
+        Return cPrim
     End Function
 
     Private Function gcJoinOp() As List(Of Tok)
