@@ -49,7 +49,10 @@ Namespace Global.dorrador.Sys.Tools
         Public Function glCInt(ByVal vntValue As Object) As Integer
             vntValue = mvntUnwrap(vntValue)
             If mbEmpty(vntValue) Then Return 0
-            If TypeOf vntValue Is String Then Return CInt(gdCDbl(vntValue))
+            ' Fractions are cut off (as the callers' period arithmetic expects)
+            If TypeOf vntValue Is String Then Return CInt(Math.Truncate(gdCDbl(vntValue)))
+            If TypeOf vntValue Is Double OrElse TypeOf vntValue Is Single Then Return CInt(Math.Truncate(CDbl(vntValue)))
+            If TypeOf vntValue Is Decimal Then Return CInt(Math.Truncate(CDec(vntValue)))
             Return CInt(vntValue)
         End Function
 

@@ -62,7 +62,7 @@ Namespace Global.dorrador.Sys.Xml
         End Function
 
         Private Function msDate2Sql(ByVal sValue As String) As String
-            Return "'" & Tools.DataTypeFunctions.gdtCDate(sValue).ToString("yyyy-MM-dd HH:mm:ss", Global.System.Globalization.CultureInfo.InvariantCulture) & "'"
+            Return Data.DataTools.gsDate2Sql(sValue)
         End Function
 
         Public Function gsXMLEncode(ByVal sText As String) As String

@@ -1,0 +1,244 @@
+Imports dorrador.Sys.Data
+Imports dorrador.Sys.Tools
+
+Namespace Global.dorrador.BusinessTasks.Sales.Orders
+
+    ''' <summary>Loading and saving sales orders over tdSalesOrders, tdSalesOrderPos, tdSalesOrderPosVar, tdSalesOrderPayments.</summary>
+    Public Class SalesOrderTools
+
+        Friend Shared Function gbLoadOrder(ByVal oClientInfo As ClientInfo, ByVal oOrder As SalesOrder, ByVal lOrderID As Integer) As Boolean
+            Dim rs As Recordset = RowStore.grsSelect(oClientInfo, "tdSalesOrders", "OrderID", lOrderID, "")
+            If rs.EOF Then Return False
+            oOrder.oMember = New DynamicObject
+            RowStore.gReadRow(rs, oOrder.oMember)
+            oOrder.Positions = New SalesOrderItems(Of SalesOrderPos)
+            rs = RowStore.grsSelect(oClientInfo, "tdSalesOrderPos", "OrderID", lOrderID, "PosNumber, OrderPosID")
+            While Not rs.EOF
+                Dim oPos As New SalesOrderPos
+                RowStore.gReadRow(rs, oPos.oMember)
+                oPos.oMember.Prop("PosDeleted") = 0
+                oOrder.Positions.bAdd(oPos)
+                rs.MoveNext()
+            End While
+            For Each oPos As SalesOrderPos In oOrder.Positions
+                rs = RowStore.grsSelect(oClientInfo, "tdSalesOrderPosVar", "OrderPosID", oPos.oMember.lProp("OrderPosID"), "PosVarID")
+                While Not rs.EOF
+                    Dim oVar As New SalesOrderPosVar
+                    RowStore.gReadRow(rs, oVar.oMember)
+                    oPos.Variants.bAdd(oVar)
+                    rs.MoveNext()
+                End While
+            Next
+            oOrder.Payments = New SalesOrderItems(Of SalesOrderPayment)
+            rs = RowStore.grsSelect(oClientInfo, "tdSalesOrderPayments", "OrderID", lOrderID, "PaymentID")
+            While Not rs.EOF
+                Dim oPayment As New SalesOrderPayment
+                RowStore.gReadRow(rs, oPayment.oMember)
+                oOrder.Payments.bAdd(oPayment)
+                rs.MoveNext()
+            End While
+            Return True
+        End Function
+
+        ''' <summary>
+        ''' Writes the order: a new order (OrderID 0) gets its ID, which is also its number;
+        ''' positions, variant lines and payments are written anew (deleted positions left out), each
+        ''' position with its base quantity and internal turnover (quantity × price), the order with its sum.
+        ''' </summary>
+        Friend Shared Function glSaveOrder(ByVal oClientInfo As ClientInfo, ByVal oOrder As SalesOrder) As Integer
+            Dim o As DynamicObject = oOrder.oMember
+            Dim lOrderID As Integer = o.lProp("OrderID")
+            Dim cSum As Decimal = 0
+            Dim lPosNumber As Integer = 0
+
+            o.Prop("Message") = ""
+            If lOrderID = 0 Then
+                lOrderID = RecordID.glGetNextRecordID(oClientInfo, "tdSalesOrders")
+                o.Prop("OrderID") = lOrderID
+                o.Prop("OrderNumber") = CStr(lOrderID)
+                o.Prop("CreationDate") = Date.Today
+                o.Prop("UserName") = oClientInfo.oClientProperties.sCurrentUser
+                If Not DataTypeFunctions.gbDate(o.Prop("BookingDate")) Then o.Prop("BookingDate") = oClientInfo.oClientProperties.dtBookingDate
+                If o.bPropExists("DivisionNr") = False Then o.Prop("DivisionNr") = oClientInfo.oClientProperties.lDivisionNr
+            Else
+                RowStore.glDelete(oClientInfo, "tdSalesOrderPosVar", "OrderID", lOrderID)
+                RowStore.glDelete(oClientInfo, "tdSalesOrderPos", "OrderID", lOrderID)
+                RowStore.glDelete(oClientInfo, "tdSalesOrderPayments", "OrderID", lOrderID)
+                RowStore.glDelete(oClientInfo, "tdSalesOrders", "OrderID", lOrderID)
+            End If
+
+            For Each oPos As SalesOrderPos In oOrder.Positions
+                Dim p As DynamicObject = oPos.oMember
+                If p.lProp("PosDeleted") = 0 Then
+                    lPosNumber += 1
+                    If p.lProp("OrderPosID") = 0 Then p.Prop("OrderPosID") = RecordID.glGetNextRecordID(oClientInfo, "tdSalesOrderPos")
+                    p.Prop("OrderID") = lOrderID
+                    p.Prop("PosNumber") = lPosNumber
+                    If p.cProp("UnitConversion") = 0 Then p.Prop("UnitConversion") = 1
+                    p.Prop("BaseQuantity") = p.cProp("Quantity") * p.cProp("UnitConversion")
+                    p.Prop("InternalTurnover") = p.cProp("Quantity") * p.cProp("Price")
+                    cSum += p.cProp("InternalTurnover")
+                    RowStore.gInsert(oClientInfo, "tdSalesOrderPos", p)
+                    For Each oVar As SalesOrderPosVar In oPos.Variants
+                        If oVar.oMember.lProp("PosVarID") = 0 Then oVar.oMember.Prop("PosVarID") = RecordID.glGetNextRecordID(oClientInfo, "tdSalesOrderPosVar")
+                        oVar.oMember.Prop("OrderPosID") = p.lProp("OrderPosID")
+                        oVar.oMember.Prop("OrderID") = lOrderID
+                        RowStore.gInsert(oClientInfo, "tdSalesOrderPosVar", oVar.oMember)
+                    Next
+                End If
+            Next
+            For Each oPayment As SalesOrderPayment In oOrder.Payments
+                If oPayment.oMember.lProp("PaymentID") = 0 Then oPayment.oMember.Prop("PaymentID") = RecordID.glGetNextRecordID(oClientInfo, "tdSalesOrderPayments")
+                oPayment.oMember.Prop("OrderID") = lOrderID
+                RowStore.gInsert(oClientInfo, "tdSalesOrderPayments", oPayment.oMember)
+            Next
+            o.Prop("OrderSum") = cSum
+            RowStore.gInsert(oClientInfo, "tdSalesOrders", o)
+            Return lOrderID
+        End Function
+    End Class
+
+    ''' <summary>Creating sales orders.</summary>
+    Public Class SalesOrderMethods
+
+        ''' <summary>
+        ''' A new, unsaved order of type lOrderType copied from the order sSourceOrderID (header, positions,
+        ''' variant lines, payments, all with new IDs): the customer lCustomerID when given, else the source's
+        ''' (its defaults taken anew unless bPreserveCustomer); booking date today's booking date. With
+        ''' bAddNewPos an empty entry line leads the positions.
+        ''' </summary>
+        Public Shared Function goCreateSalesOrder2(ByVal oClientInfo As ClientInfo, ByVal lOrderType As Integer, ByVal sSourceOrderID As String, ByVal lCustomerID As Integer, ByVal bAddNewPos As Boolean, Optional ByVal lDivisionNr As Integer = 0, Optional ByVal bPreserveCustomer As Boolean = False) As SalesOrder
+            Dim oOrder As New SalesOrder
+            Dim oSource As New SalesOrder
+
+            If DataTypeFunctions.glCInt(sSourceOrderID) <> 0 AndAlso oSource.gbLoad(oClientInfo, DataTypeFunctions.glCInt(sSourceOrderID)) Then
+                oOrder.oMember.gbNew(oSource.oMember)
+                For Each oSourcePos As SalesOrderPos In oSource.Positions
+                    Dim oPos As New SalesOrderPos
+                    oPos.oMember.gbNew(oSourcePos.oMember)
+                    oPos.oMember.Prop("OrderPosID") = 0
+                    For Each oSourceVar As SalesOrderPosVar In oSourcePos.Variants
+                        Dim oVar As New SalesOrderPosVar
+                        oVar.oMember.gbNew(oSourceVar.oMember)
+                        oVar.oMember.Prop("PosVarID") = 0
+                        oPos.Variants.bAdd(oVar)
+                    Next
+                    oOrder.Positions.bAdd(oPos)
+                Next
+                For Each oSourcePayment As SalesOrderPayment In oSource.Payments
+                    Dim oPayment As New SalesOrderPayment
+                    oPayment.oMember.gbNew(oSourcePayment.oMember)
+                    oPayment.oMember.Prop("PaymentID") = 0
+                    oOrder.Payments.bAdd(oPayment)
+                Next
+            End If
+            oOrder.oMember.Prop("OrderID") = 0
+            oOrder.oMember.Prop("OrderNumber") = ""
+            oOrder.oMember.Prop("OrderType") = lOrderType
+            oOrder.oMember.Prop("OrderState") = 0
+            oOrder.oMember.Prop("BookingDate") = oClientInfo.oClientProperties.dtBookingDate
+            If lDivisionNr <> 0 Then oOrder.oMember.Prop("DivisionNr") = lDivisionNr
+            If lCustomerID <> 0 Then
+                SalesOrderMethods2.gbSetCustomer(oClientInfo, oOrder, lCustomerID)
+            ElseIf Not bPreserveCustomer AndAlso oOrder.oMember.lProp("CustomerID") <> 0 Then
+                SalesOrderMethods2.gbSetCustomer(oClientInfo, oOrder, oOrder.oMember.lProp("CustomerID"))
+            End If
+            If bAddNewPos Then
+                Dim oNewPos As New SalesOrderPos
+                oNewPos.oMember.Prop("OrderPosID") = 0
+                oNewPos.oMember.Prop("PosType") = 1
+                oNewPos.oMember.Prop("PosDeleted") = 0
+                Dim oPositions As New SalesOrderItems(Of SalesOrderPos)
+                oPositions.bAdd(oNewPos)
+                For Each oPos As SalesOrderPos In oOrder.Positions
+                    oPositions.bAdd(oPos)
+                Next
+                oOrder.Positions = oPositions
+            End If
+            Return oOrder
+        End Function
+    End Class
+
+    ''' <summary>Changing an order's customer, currency, price type and payment.</summary>
+    Public Class SalesOrderMethods2
+
+        ''' <summary>Sets the customer and takes its defaults (price type, currency, conditions, representative, payment).</summary>
+        Public Shared Function gbSetCustomer(ByVal oClientInfo As ClientInfo, ByVal oOrder As SalesOrder, ByVal lCustomerID As Integer) As Boolean
+            Dim rs As Recordset = RowStore.grsSelect(oClientInfo, "tdCustomers", "CustomerID", lCustomerID, "")
+            If rs.EOF Then Return False
+            With oOrder.oMember
+                .Prop("CustomerID") = lCustomerID
+                .Prop("CustomerNumber") = rs.Fields("CustomerNumber").sValue
+                .Prop("Matchcode") = rs.Fields("Matchcode").sValue
+                .Prop("CustomerGroup") = rs.Fields("CustomerGroup").sValue
+                .Prop("PriceType") = rs.Fields("PriceType").lValue
+                .Prop("CurrUnit") = rs.Fields("CurrencyUnit").sValue
+                .Prop("ShipmentCondition") = rs.Fields("ShipmentCondition").lValue
+                .Prop("DeliveryCondition") = rs.Fields("DeliveryCondition").lValue
+                .Prop("RepresentativeID") = rs.Fields("RepresentativeID").lValue
+                .Prop("RepresentativeGroup") = rs.Fields("RepresentativeGroup").sValue
+            End With
+            Return gbSetPayment(oClientInfo, oOrder, rs.Fields("PaymentConditions").lValue)
+        End Function
+
+        ''' <summary>Sets the order's currency (the position prices are kept as they are).</summary>
+        Public Shared Function gbChangeCurrency(ByVal oClientInfo As ClientInfo, ByVal oOrder As SalesOrder, ByVal sCurrUnit As String) As Boolean
+            oOrder.oMember.Prop("CurrUnit") = sCurrUnit
+            Return True
+        End Function
+
+        Public Shared Function gbChangePriceType(ByVal oClientInfo As ClientInfo, ByVal oOrder As SalesOrder, ByVal lPriceType As Integer) As Boolean
+            oOrder.oMember.Prop("PriceType") = lPriceType
+            Return True
+        End Function
+
+        ''' <summary>Sets the payment condition of the order's payment (a payment line is added when there is none).</summary>
+        Public Shared Function gbSetPayment(ByVal oClientInfo As ClientInfo, ByVal oOrder As SalesOrder, ByVal lPaymentCondition As Integer) As Boolean
+            If oOrder.Payments.lCount = 0 Then oOrder.Payments.bAdd(New SalesOrderPayment)
+            oOrder.Payments.oItem(0).oMember.Prop("PaymentCondition") = lPaymentCondition
+            Return True
+        End Function
+    End Class
+
+    ''' <summary>Saving sales orders.</summary>
+    Public Class SalesOrderMethodsT
+
+        ''' <summary>Saves the order and returns its OrderID (0 if it could not be saved; the reason in oMember "Message").</summary>
+        Public Shared Function glSaveSalesOrder(ByVal oClientInfo As ClientInfo, ByVal oOrder As SalesOrder, Optional ByVal bRaiseEvents As Boolean = True) As Integer
+            Dim sMessage As String = ""
+            If bRaiseEvents AndAlso Not Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesOrder", "Save", "", oOrder, sMessage) Then
+                oOrder.oMember.Prop("Message") = sMessage
+                Return 0
+            End If
+            Dim lOrderID As Integer = SalesOrderTools.glSaveOrder(oClientInfo, oOrder)
+            If bRaiseEvents Then Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesOrder", "Save", "", oOrder, sMessage)
+            Return lOrderID
+        End Function
+    End Class
+
+    ''' <summary>Changing order positions.</summary>
+    Public Class SalesOrderPosMethods
+
+        ''' <summary>Sets the position's product from tdProducts: number, name, base unit (factor 1), quantity decimals; the price stays.</summary>
+        Public Shared Function gbSetProduct(ByVal oClientInfo As ClientInfo, ByVal oOrder As SalesOrder, ByVal oPos As SalesOrderPos, ByVal lProductID As Integer, ByVal bNewPos As Boolean) As Boolean
+            Dim rs As Recordset = RowStore.grsSelect(oClientInfo, "tdProducts", "ProductID", lProductID, "")
+            If rs.EOF Then Return False
+            With oPos.oMember
+                .Prop("ProductID") = lProductID
+                .Prop("ProductNumber") = rs.Fields("ProductNumber").sValue
+                .Prop("Name1") = rs.Fields("Name1").sValue
+                .Prop("Unit") = rs.Fields("BaseUnit").sValue
+                .Prop("UnitConversion") = 1
+                .Prop("QuantityDecimals") = rs.Fields("BaseDecimals").lValue
+                .Prop("BaseQuantity") = .cProp("Quantity")
+            End With
+            Return True
+        End Function
+
+        Public Shared Function gbSetDeliveryDate(ByVal oClientInfo As ClientInfo, ByVal oOrder As SalesOrder, ByVal oPos As SalesOrderPos, ByVal dtDate As Date) As Boolean
+            oPos.oMember.Prop("DeliveryDate") = dtDate
+            Return True
+        End Function
+    End Class
+
+End Namespace
