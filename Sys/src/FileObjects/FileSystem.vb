@@ -49,6 +49,45 @@ Namespace Global.dorrador.Sys.FileObjects
             If bForce AndAlso IO.File.Exists(sLocal) Then IO.File.SetAttributes(sLocal, IO.FileAttributes.Normal)
             IO.File.Delete(sLocal)
         End Sub
+
+        Public Shared Function GetDirectoryName(ByVal sPath As String) As String
+            Return IO.Path.GetDirectoryName(gsLocalPath(sPath))
+        End Function
+
+        Public Shared Function GetFile(ByVal sPath As String) As File
+            If Not IO.File.Exists(gsLocalPath(sPath)) Then Throw New IO.FileNotFoundException("File not found", sPath)
+            Return New File(gsLocalPath(sPath))
+        End Function
+
+        ''' <summary>Opens a text file for reading.</summary>
+        Public Shared Function OpenTextFile(ByVal sPath As String) As FileReader
+            Return New FileReader(gsLocalPath(sPath))
+        End Function
+
+        ''' <summary>Opens a text file for appending (made when missing).</summary>
+        Public Shared Function AppendTextFile(ByVal sPath As String) As FileWriter
+            Return New FileWriter(gsLocalPath(sPath), True)
+        End Function
+
+        ''' <summary>Opens a new UTF-16 text file for writing.</summary>
+        Public Shared Function CreateTextFileUnicode(ByVal sPath As String, Optional ByVal bOverwrite As Boolean = True) As FileWriter
+            Dim sLocal As String = gsLocalPath(sPath)
+            If Not bOverwrite AndAlso IO.File.Exists(sLocal) Then Throw New IO.IOException("File exists: " & sPath)
+            Return New FileWriter(sLocal, False, New Text.UnicodeEncoding())
+        End Function
+
+        Public Shared Function gbCreateFolder(ByVal sPath As String) As Boolean
+            IO.Directory.CreateDirectory(gsLocalPath(sPath))
+            Return True
+        End Function
+
+        ''' <summary>Deletes a folder, with everything in it when bRecursive is set.</summary>
+        Public Shared Function gbDeleteFolder(ByVal sPath As String, Optional ByVal bRecursive As Boolean = False) As Boolean
+            Dim sLocal As String = gsLocalPath(sPath)
+            If Not IO.Directory.Exists(sLocal) Then Return False
+            IO.Directory.Delete(sLocal, bRecursive)
+            Return True
+        End Function
     End Class
 
     Public Class Folder
@@ -61,6 +100,22 @@ Namespace Global.dorrador.Sys.FileObjects
         Public ReadOnly Property Path As String
             Get
                 Return msPath
+            End Get
+        End Property
+
+        Public ReadOnly Property Name As String
+            Get
+                Return IO.Path.GetFileName(msPath.TrimEnd("/"c, "\"c))
+            End Get
+        End Property
+
+        Public ReadOnly Property SubFolders As List(Of Folder)
+            Get
+                Dim colFolders As New List(Of Folder)
+                For Each sFolder As String In IO.Directory.GetDirectories(msPath)
+                    colFolders.Add(New Folder(sFolder))
+                Next
+                Return colFolders
             End Get
         End Property
 
@@ -93,6 +148,17 @@ Namespace Global.dorrador.Sys.FileObjects
                 Return msPath
             End Get
         End Property
+
+        Public Property bReadOnly As Boolean
+            Get
+                Return (IO.File.GetAttributes(msPath) And IO.FileAttributes.ReadOnly) <> 0
+            End Get
+            Set(ByVal bValue As Boolean)
+                Dim nAttributes As IO.FileAttributes = IO.File.GetAttributes(msPath)
+                If bValue Then nAttributes = nAttributes Or IO.FileAttributes.ReadOnly Else nAttributes = nAttributes And Not IO.FileAttributes.ReadOnly
+                IO.File.SetAttributes(msPath, nAttributes)
+            End Set
+        End Property
     End Class
 
     ''' <summary>A text file opened for writing by FileSystem.CreateTextFile.</summary>
@@ -103,13 +169,44 @@ Namespace Global.dorrador.Sys.FileObjects
             moWriter = New IO.StreamWriter(sPath, False, New Text.UTF8Encoding(False))
         End Sub
 
+        Public Sub New(ByVal sPath As String, ByVal bAppend As Boolean, Optional ByVal oEncoding As Text.Encoding = Nothing)
+            moWriter = New IO.StreamWriter(sPath, bAppend, If(oEncoding, New Text.UTF8Encoding(False)))
+        End Sub
+
         Public Sub Write(ByVal sText As String)
             moWriter.Write(sText)
+        End Sub
+
+        Public Sub WriteLine(ByVal sText As String)
+            moWriter.Write(sText & vbCrLf)
         End Sub
 
         Public Sub Close()
             If moWriter IsNot Nothing Then moWriter.Close()
             moWriter = Nothing
+        End Sub
+    End Class
+
+    ''' <summary>A text file opened for reading by FileSystem.OpenTextFile.</summary>
+    Public Class FileReader
+        Private moReader As IO.StreamReader
+
+        Public Sub New(ByVal sPath As String)
+            moReader = New IO.StreamReader(sPath, True)
+        End Sub
+
+        ''' <summary>The next line; "" at the end of the file.</summary>
+        Public Function ReadLine() As String
+            Return If(moReader.ReadLine(), "")
+        End Function
+
+        Public Function ReadAll() As String
+            Return moReader.ReadToEnd()
+        End Function
+
+        Public Sub Close()
+            If moReader IsNot Nothing Then moReader.Close()
+            moReader = Nothing
         End Sub
     End Class
 

@@ -119,6 +119,44 @@ Namespace Global.dorrador.Sys.Tools
             wfEventTypeAuditFailure = 16
         End Enum
 
+        ''' <summary>A random password of lLength letters and digits (without the easily confused 0, O, 1, l, I).</summary>
+        Public Function gsCreatePassword(Optional ByVal lLength As Integer = 6) As String
+            Const sChars As String = "abcdefghijkmnpqrstuvwxyzABCDEFGHJKLMNPQRSTUVWXYZ23456789"
+            Dim abRandom(Math.Max(lLength, 1) - 1) As Byte
+            Using oRng As New Global.System.Security.Cryptography.RNGCryptoServiceProvider
+                oRng.GetBytes(abRandom)
+            End Using
+            Dim oResult As New Global.System.Text.StringBuilder
+            For i As Integer = 0 To lLength - 1
+                oResult.Append(sChars(abRandom(i) Mod sChars.Length))
+            Next
+            Return oResult.ToString()
+        End Function
+
+        ''' <summary>True when the text is a plausible mail address (name@domain.tld).</summary>
+        Public Function gbCheckEmailAdress(ByVal sAddress As String) As Boolean
+            If String.IsNullOrEmpty(sAddress) Then Return False
+            Return Global.System.Text.RegularExpressions.Regex.IsMatch(sAddress.Trim(), "^[^@\s]+@[^@\s]+\.[^@\s]+$")
+        End Function
+
+        ''' <summary>Checks a text against a format: KEY = letters, digits, "_", "-" and "." only; NUMBER = digits only.</summary>
+        Public Function gbCheckFormat(ByVal sFormat As String, ByVal sText As String) As Boolean
+            If sText Is Nothing Then Return False
+            Select Case UCase(sFormat)
+                Case "KEY"
+                    Return Global.System.Text.RegularExpressions.Regex.IsMatch(sText, "^[A-Za-z0-9_\-\.]*$")
+                Case "NUMBER"
+                    Return Global.System.Text.RegularExpressions.Regex.IsMatch(sText, "^[0-9]*$")
+                Case Else
+                    Return True
+            End Select
+        End Function
+
+        ''' <summary>True for Nothing and database NULL.</summary>
+        Public Function IsNull(ByVal vntValue As Object) As Boolean
+            Return vntValue Is Nothing OrElse TypeOf vntValue Is DBNull
+        End Function
+
     End Module
 
 End Namespace

@@ -191,6 +191,8 @@ Namespace Global.dorrador.Sys.Tools
             wfDouble = 3
             wfDateOnly = 4
             wfDateTime = 6
+            wfDataTypeString = 1
+            wfDataTypeDateTime = 6
             ' Field type names of the print engine (text and date columns).
             wfText = 1
             eDTText = 1

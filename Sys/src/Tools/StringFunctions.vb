@@ -119,6 +119,28 @@ Namespace Global.dorrador.Sys.Tools
             Return Global.System.Web.HttpUtility.UrlEncode(If(sText, ""))
         End Function
 
+        ''' <summary>Replace for the first occurrence only (bTextCompare: case-insensitive).</summary>
+        Public Function ReplaceFirst(ByVal sExpression As String, ByVal sFind As String, ByVal vntReplacement As Object, Optional ByVal bTextCompare As Boolean = False) As String
+            If String.IsNullOrEmpty(sExpression) OrElse String.IsNullOrEmpty(sFind) Then Return If(sExpression, "")
+            Dim lPos As Integer = sExpression.IndexOf(sFind, If(bTextCompare, StringComparison.OrdinalIgnoreCase, StringComparison.Ordinal))
+            If lPos < 0 Then Return sExpression
+            Return sExpression.Substring(0, lPos) & CStr(If(vntReplacement, "")) & sExpression.Substring(lPos + sFind.Length)
+        End Function
+
+        ''' <summary>The inverse of gsEncryptString.</summary>
+        Public Function gsDecryptString(ByVal sText As String) As String
+            If String.IsNullOrEmpty(sText) OrElse sText.Length Mod 2 <> 0 Then Return ""
+            Dim abBytes(sText.Length \ 2 - 1) As Byte
+            Try
+                For i As Integer = 0 To abBytes.Length - 1
+                    abBytes(i) = CByte(Convert.ToByte(sText.Substring(i * 2, 2), 16) Xor &H5A)
+                Next
+            Catch
+                Return ""
+            End Try
+            Return Global.System.Text.Encoding.UTF8.GetString(abBytes)
+        End Function
+
     End Module
 
 End Namespace

@@ -150,6 +150,16 @@ Namespace Global.dorrador.Sys.Xml
         Public Function appendChild(ByVal oChild As XmlNode) As XmlNode
             Return XmlNode.goWrap(moDoc.AppendChild(oChild.oInnerNode))
         End Function
+
+        ''' <summary>Writes the document indented to a file.</summary>
+        Public Function saveFormated(ByVal sPath As String) As Boolean
+            Dim oSettings As New Global.System.Xml.XmlWriterSettings
+            oSettings.Indent = True
+            Using oWriter As Global.System.Xml.XmlWriter = Global.System.Xml.XmlWriter.Create(Sys.FileObjects.FileSystem.gsLocalPath(sPath), oSettings)
+                oInnerDocument.Save(oWriter)
+            End Using
+            Return True
+        End Function
     End Class
 
 End Namespace

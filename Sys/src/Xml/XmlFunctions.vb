@@ -72,10 +72,10 @@ Namespace Global.dorrador.Sys.Xml
 
 
         ''' <summary>The text of oNode's child element sChildName; "" when there is none.</summary>
-        Public Function gsGetXMLSubNodeText(ByVal oNode As XmlNode, ByVal sChildName As String) As String
-            If oNode Is Nothing Then Return ""
+        Public Function gsGetXMLSubNodeText(ByVal oNode As XmlNode, ByVal sChildName As String, Optional ByVal sDefault As String = "") As String
+            If oNode Is Nothing Then Return sDefault
             Dim oChild As XmlNode = oNode.selectSingleNode(sChildName)
-            If oChild Is Nothing Then Return ""
+            If oChild Is Nothing Then Return sDefault
             Return oChild.text
         End Function
 
