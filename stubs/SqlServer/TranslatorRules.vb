@@ -149,8 +149,10 @@ Partial Friend Class Translator
             Return cOut
         End If
         Dim cTable As List(Of Tok) = gcTableOfAlias(cFrom, cTarget)
-        Dim cSub As New List(Of Tok) From {W("SELECT"), cTarget(cTarget.Count - 1), New Tok(TokKind.Op, "."), W("rowid"), W("FROM")}
-        cSub.AddRange(cFrom)
+        Dim sTarget As String = cTarget(cTarget.Count - 1).Text
+        Dim sRowid As String = If(gbExposeRowid(cFrom, sTarget, cTable, Not ReferenceEquals(cTable, cTarget), sTarget), "rowid__u", "rowid")
+        Dim cSub As New List(Of Tok) From {W("SELECT"), New Tok(TokKind.QIdent, sTarget), New Tok(TokKind.Op, "."), New Tok(TokKind.QIdent, sRowid), W("FROM")}
+        cSub.AddRange(gcNestJoins(cFrom))
         cSub.AddRange(c.GetRange(lWhere, c.Count - lWhere))
         cOut.AddRange(cTable)
         cOut.Add(W("WHERE")) : cOut.Add(W("rowid")) : cOut.Add(W("IN")) : cOut.Add(G(cSub))
@@ -187,8 +189,31 @@ Partial Friend Class Translator
         Dim sCopy As String = sTarget & "__u"
         Dim cTable As List(Of Tok) = gcTableOfAlias(cFrom, cTarget)
         Dim bAlias As Boolean = Not ReferenceEquals(cTable, cTarget)
-        Dim bNamed As Boolean = False
-        ' the declaration of the target in the join becomes a subquery that shows its rowid
+        Dim bNamed As Boolean = gbExposeRowid(cFrom, sTarget, cTable, bAlias, sCopy)
+        RenameRefs(cFrom, sTarget, sCopy)
+        If Not bNamed Then
+            ' UPDATE t SET .. FROM x WHERE ..: SQLite's own form
+            cOut.AddRange(cTarget) : cOut.Add(W("SET")) : cOut.AddRange(gcJoinCommas(cAssign))
+            cOut.AddRange(c.GetRange(lSetEnd, c.Count - lSetEnd))
+            Return cOut
+        End If
+        cOut.AddRange(cTable)
+        If Not ReferenceEquals(cTable, cTarget) Then cOut.Add(W("AS")) : cOut.Add(New Tok(TokKind.QIdent, sTarget))
+        cOut.Add(W("SET")) : cOut.AddRange(gcJoinCommas(cAssign))
+        cOut.Add(W("FROM")) : cOut.AddRange(gcNestJoins(cFrom))
+        cOut.Add(W("WHERE"))
+        cOut.Add(New Tok(TokKind.QIdent, sTarget)) : cOut.Add(New Tok(TokKind.Op, ".")) : cOut.Add(W("rowid"))
+        cOut.Add(New Tok(TokKind.Op, "="))
+        cOut.Add(New Tok(TokKind.QIdent, sCopy)) : cOut.Add(New Tok(TokKind.Op, ".")) : cOut.Add(New Tok(TokKind.QIdent, "rowid__u"))
+        If lWhere >= 0 Then
+            cOut.Add(W("AND")) : cOut.Add(G(c.GetRange(lWhere + 1, c.Count - lWhere - 1)))
+        End If
+        Return cOut
+    End Function
+
+    ' The declaration of the target table in a FROM clause becomes (SELECT rowid AS rowid__u, * FROM table) AS
+    ' sNewAlias: a joined table shows no rowid in SQLite once joins are nested.
+    Private Shared Function gbExposeRowid(ByVal cFrom As List(Of Tok), ByVal sTarget As String, ByVal cTable As List(Of Tok), ByVal bAlias As Boolean, ByVal sNewAlias As String) As Boolean
         For i As Integer = 0 To cFrom.Count - 1
             Dim t As Tok = cFrom(i)
             If Not t.IsIdent OrElse Not String.Equals(t.Text, sTarget, StringComparison.OrdinalIgnoreCase) Then Continue For
@@ -204,29 +229,10 @@ Partial Friend Class Translator
             Dim cSub As New List(Of Tok) From {W("SELECT"), W("rowid"), W("AS"), New Tok(TokKind.QIdent, "rowid__u"), New Tok(TokKind.Op, ","), New Tok(TokKind.Op, "*"), W("FROM")}
             cSub.AddRange(cTable)
             cFrom.RemoveRange(lStart, i - lStart + 1)
-            cFrom.InsertRange(lStart, {G(cSub), W("AS"), New Tok(TokKind.QIdent, sCopy)})
-            bNamed = True
-            Exit For
+            cFrom.InsertRange(lStart, {G(cSub), W("AS"), New Tok(TokKind.QIdent, sNewAlias)})
+            Return True
         Next
-        RenameRefs(cFrom, sTarget, sCopy)
-        If Not bNamed Then
-            ' UPDATE t SET .. FROM x WHERE ..: SQLite's own form
-            cOut.AddRange(cTarget) : cOut.Add(W("SET")) : cOut.AddRange(gcJoinCommas(cAssign))
-            cOut.AddRange(c.GetRange(lSetEnd, c.Count - lSetEnd))
-            Return cOut
-        End If
-        cOut.AddRange(cTable)
-        If Not ReferenceEquals(cTable, cTarget) Then cOut.Add(W("AS")) : cOut.Add(New Tok(TokKind.QIdent, sTarget))
-        cOut.Add(W("SET")) : cOut.AddRange(gcJoinCommas(cAssign))
-        cOut.Add(W("FROM")) : cOut.AddRange(cFrom)
-        cOut.Add(W("WHERE"))
-        cOut.Add(New Tok(TokKind.QIdent, sTarget)) : cOut.Add(New Tok(TokKind.Op, ".")) : cOut.Add(W("rowid"))
-        cOut.Add(New Tok(TokKind.Op, "="))
-        cOut.Add(New Tok(TokKind.QIdent, sCopy)) : cOut.Add(New Tok(TokKind.Op, ".")) : cOut.Add(New Tok(TokKind.QIdent, "rowid__u"))
-        If lWhere >= 0 Then
-            cOut.Add(W("AND")) : cOut.Add(G(c.GetRange(lWhere + 1, c.Count - lWhere - 1)))
-        End If
-        Return cOut
+        Return False
     End Function
 
     ' x.col -> copy.col inside nested groups
