@@ -58,6 +58,32 @@ Public Class CoreTests
         End SyncLock
         Dim rs As Recordset = DataMethods.grsGetDBRecordsetPage(oCI, lPage, 3, "ID AS RowKey, Name", "tdCorePages", "", "", "RowKey")
         Assert.Equal(sExpected, String.Join(";", mcolValues(rs, "rowkey")))
+        Assert.Equal(5, DataMethods.glGetDBCount(oCI, "(SELECT ID FROM tdCorePages WHERE ID > 2) AS tPages", ""))
+    End Sub
+
+    <Fact>
+    Public Sub RecordsetsAreWritableInMemory()
+        Dim oCI As ClientInfo = moCore.oClientInfo
+        Dim rs As Recordset = DataMethods.grsGetDBRecordsetDirect(oCI, "SELECT UserName, UserInitials AS UserName, AspDatabaseName, NULL AS Nothing1 FROM tsUsers WHERE UserInitials='ADMIN'", PublicEnums.wfEnumDataSources.wfSysData)
+        Assert.Equal("Admin", rs("username").sValue)
+        Assert.Equal("ADMIN", rs(1).sValue)
+        Assert.Equal({"", "0", "False"}, {rs("Nothing1").sValue, CStr(rs("Nothing1").lValue), CStr(rs("Nothing1").bValue)})
+        Dim rsCopy As Recordset = DataTools.grsCopyRecordset(rs)
+        rsCopy("AspDatabaseName").Value = "changed"
+        rsCopy.AddNew()
+        rsCopy.Fields("UserName").Value = "Second"
+        Assert.Equal(2, rsCopy.RecordCount)
+        rsCopy.MoveFirst()
+        Assert.Equal("changed", rsCopy.Item("aspdatabasename").sValue)
+        rsCopy.Delete()
+        Assert.Equal("Second", rsCopy("UserName").sValue)
+        Assert.Equal(1, rsCopy.RecordCount)
+        Assert.Equal("wfUser_Demo", rs("AspDatabaseName").sValue)
+        Dim rsEmpty As Recordset = DataMethods.grsGetDBRecordset(oCI, "*", "tsUsers", "1=2", "", "", PublicEnums.wfEnumDataSources.wfSysData)
+        Assert.True(rsEmpty.EOF)
+        rsEmpty.AddNew()
+        rsEmpty("UserName").Value = "New"
+        Assert.Equal("New", rsEmpty.Fields("USERNAME").sValue)
     End Sub
 
     <Fact>
