@@ -5,6 +5,12 @@ Namespace Global.dorrador.Sys.Data
     ''' <summary>Runs SQL for the data functions on the database a data source stands for.</summary>
     Friend Module DataCore
 
+        ''' <summary>The client's connections; without a client (before a login) the system database's own.</summary>
+        Private Function goConn(ByVal oClientInfo As ClientInfo) As DataConn
+            If oClientInfo Is Nothing Then Return New DataConn
+            Return oClientInfo.oDataConn
+        End Function
+
         Friend Sub gAddParameters(ByVal oCmd As SqlCommand, ByVal avValues As Object())
             If avValues Is Nothing Then Return
             For lIndex As Integer = 0 To avValues.Length - 1
@@ -25,7 +31,7 @@ Namespace Global.dorrador.Sys.Data
         Friend Function goOpen(Of T As {Recordset, New})(ByVal oClientInfo As ClientInfo, ByVal sSQL As String, ByVal lDataSource As Integer, ByVal lSkip As Integer, ByVal lTake As Integer, Optional ByVal avValues As Object() = Nothing) As T
             Dim bOwns As Boolean
             Dim rs As New T
-            Dim oCmd As SqlCommand = oClientInfo.oDataConn.goGetCommand(oClientInfo, sSQL, lDataSource, bOwns)
+            Dim oCmd As SqlCommand = goConn(oClientInfo).goGetCommand(oClientInfo, sSQL, lDataSource, bOwns)
             Try
                 gAddParameters(oCmd, avValues)
                 Using oReader As SqlDataReader = oCmd.ExecuteReader()
@@ -43,7 +49,7 @@ Namespace Global.dorrador.Sys.Data
         ''' <summary>Runs a statement and returns the number of rows it changed.</summary>
         Friend Function glExecute(ByVal oClientInfo As ClientInfo, ByVal sSQL As String, ByVal lDataSource As Integer, Optional ByVal avValues As Object() = Nothing) As Integer
             Dim bOwns As Boolean
-            Dim oCmd As SqlCommand = oClientInfo.oDataConn.goGetCommand(oClientInfo, sSQL, lDataSource, bOwns)
+            Dim oCmd As SqlCommand = goConn(oClientInfo).goGetCommand(oClientInfo, sSQL, lDataSource, bOwns)
             Try
                 gAddParameters(oCmd, avValues)
                 Return Math.Max(oCmd.ExecuteNonQuery(), 0)
