@@ -701,56 +701,96 @@ Friend Class Session
         Next
     End Sub
 
-    ' sysobjects / sysreferences of a database: its tables and views and their foreign keys, as temporary tables
+    ' The catalog of a database as temporary tables: sysobjects, sysreferences, syscolumns and
+    ' INFORMATION_SCHEMA TABLES, COLUMNS, TABLE_CONSTRAINTS, KEY_COLUMN_USAGE (primary keys).
     Private Sub FillCatalog(ByVal sDb As String)
         Dim sFile As String = moServer.gsFindDatabaseFile(sDb)
         If sFile = "" Then Throw New SqlError(911, "Database '" & sDb & "' does not exist. Make sure that the name is entered correctly.")
-        Dim sObjects As String = "temp.""sysobjects__" & sDb.ToLowerInvariant() & """"
-        Dim sRefs As String = "temp.""sysreferences__" & sDb.ToLowerInvariant() & """"
-        Exec("CREATE TEMP TABLE IF NOT EXISTS ""sysobjects__" & sDb.ToLowerInvariant() & """ (name nvarchar(128) COLLATE NOCASE, id int, xtype nvarchar(2) COLLATE NOCASE, type nvarchar(2) COLLATE NOCASE, uid int, parent_obj int, crdate DATETIME TEXT)")
-        Exec("CREATE TEMP TABLE IF NOT EXISTS ""sysreferences__" & sDb.ToLowerInvariant() & """ (constid int, fkeyid int, rkeyid int)")
-        Exec("DELETE FROM " & sObjects & "; DELETE FROM " & sRefs)
+        sDb = Path.GetFileNameWithoutExtension(sFile)
+        Dim cObjects, cRefs, cColumns, cTables, cIsColumns, cConstraints, cKeys As New List(Of Object())
         Dim cIds As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
-        Dim cRefs As New List(Of String())
         Using oConn As New SqliteConnection("Data Source=" & sFile & ";FailIfMissing=True;Read Only=True")
             oConn.Open()
-            Dim cObjects As New List(Of String())
+            Dim cNames As New List(Of String())
             Using oCmd = oConn.CreateCommand()
                 oCmd.CommandText = "SELECT name, type FROM sqlite_master WHERE type IN ('table', 'view') AND name NOT LIKE 'sqlite%' ORDER BY name"
                 Using oReader = oCmd.ExecuteReader()
                     While oReader.Read()
-                        cObjects.Add(New String() {oReader.GetString(0), oReader.GetString(1)})
+                        cNames.Add(New String() {oReader.GetString(0), oReader.GetString(1)})
+                        cIds(oReader.GetString(0)) = 1000 + cIds.Count
                     End While
                 End Using
             End Using
-            For Each asObj In cObjects
-                cIds(asObj(0)) = 1000 + cIds.Count
-                If asObj(1) <> "table" Then Continue For
+            For Each asObj In cNames
+                Dim sName As String = asObj(0)
+                Dim bTable As Boolean = asObj(1) = "table"
+                cObjects.Add(New Object() {sName, cIds(sName), If(bTable, "U", "V"), If(bTable, "U", "V"), 1, 0, "2000-01-01 00:00:00.000"})
+                cTables.Add(New Object() {sDb, "dbo", sName, If(bTable, "BASE TABLE", "VIEW")})
+                Dim sQuoted As String = """" & sName.Replace("""", """""") & """"
+                Dim cPk As New SortedDictionary(Of Integer, String)
                 Using oCmd = oConn.CreateCommand()
-                    oCmd.CommandText = "PRAGMA foreign_key_list(""" & asObj(0).Replace("""", """""") & """)"
+                    oCmd.CommandText = "PRAGMA table_info(" & sQuoted & ")"
                     Using oReader = oCmd.ExecuteReader()
                         While oReader.Read()
-                            cRefs.Add(New String() {asObj(0), oReader.GetString(2)})
+                            Dim lOrdinal As Integer = CInt(oReader.GetValue(0)) + 1
+                            Dim sColumn As String = oReader.GetValue(1).ToString()
+                            Dim sType As String = oReader.GetValue(2).ToString().ToLowerInvariant()
+                            Dim lLength As Object = DBNull.Value
+                            Dim lParen As Integer = sType.IndexOf("("c)
+                            If lParen > 0 Then
+                                Dim lValue As Integer
+                                If Integer.TryParse(sType.Substring(lParen + 1).Split(","c, ")"c)(0), lValue) AndAlso sType.Contains("char") Then lLength = lValue
+                                sType = sType.Substring(0, lParen)
+                            End If
+                            If sType.EndsWith(" text") Then sType = sType.Substring(0, sType.Length - 5)
+                            Dim bNullable As Boolean = CLng(oReader.GetValue(3)) = 0
+                            cColumns.Add(New Object() {sColumn, cIds(sName), lOrdinal, If(lLength Is DBNull.Value, 0, lLength), If(bNullable, 1, 0)})
+                            cIsColumns.Add(New Object() {sDb, "dbo", sName, sColumn, lOrdinal, oReader.GetValue(4), If(bNullable, "YES", "NO"), sType.Trim(), lLength})
+                            Dim lPk As Integer = CInt(oReader.GetValue(5))
+                            If lPk > 0 Then cPk(lPk) = sColumn
+                        End While
+                    End Using
+                End Using
+                If cPk.Count > 0 Then
+                    cConstraints.Add(New Object() {sDb, "dbo", "PK_" & sName, sDb, "dbo", sName, "PRIMARY KEY"})
+                    Dim lKey As Integer = 0
+                    For Each sKey In cPk.Values
+                        lKey += 1
+                        cKeys.Add(New Object() {sDb, "dbo", "PK_" & sName, sDb, "dbo", sName, sKey, lKey})
+                    Next
+                End If
+                If Not bTable Then Continue For
+                Using oCmd = oConn.CreateCommand()
+                    oCmd.CommandText = "PRAGMA foreign_key_list(" & sQuoted & ")"
+                    Using oReader = oCmd.ExecuteReader()
+                        While oReader.Read()
+                            If cIds.ContainsKey(oReader.GetString(2)) Then cRefs.Add(New Object() {0, cIds(sName), cIds(oReader.GetString(2))})
                         End While
                     End Using
                 End Using
             Next
-            For Each asObj In cObjects
-                Using oCmd = moDb.CreateCommand()
-                    oCmd.CommandText = "INSERT INTO " & sObjects & " VALUES (@name, @id, @type, @type, 1, 0, '2000-01-01 00:00:00.000')"
-                    oCmd.Parameters.AddWithValue("@name", asObj(0))
-                    oCmd.Parameters.AddWithValue("@id", cIds(asObj(0)))
-                    oCmd.Parameters.AddWithValue("@type", If(asObj(1) = "table", "U", "V"))
-                    oCmd.ExecuteNonQuery()
-                End Using
-            Next
         End Using
-        For Each asRef In cRefs
-            If Not cIds.ContainsKey(asRef(1)) Then Continue For
+        Const sText As String = "nvarchar(128) COLLATE NOCASE"
+        FillTemp("sysobjects", sDb, "name " & sText & ", id int, xtype " & sText & ", type " & sText & ", uid int, parent_obj int, crdate DATETIME TEXT", cObjects)
+        FillTemp("sysreferences", sDb, "constid int, fkeyid int, rkeyid int", cRefs)
+        FillTemp("syscolumns", sDb, "name " & sText & ", id int, colid int, length int, isnullable int", cColumns)
+        FillTemp("is_tables", sDb, "TABLE_CATALOG " & sText & ", TABLE_SCHEMA " & sText & ", TABLE_NAME " & sText & ", TABLE_TYPE " & sText, cTables)
+        FillTemp("is_columns", sDb, "TABLE_CATALOG " & sText & ", TABLE_SCHEMA " & sText & ", TABLE_NAME " & sText & ", COLUMN_NAME " & sText & ", ORDINAL_POSITION int, COLUMN_DEFAULT " & sText & ", IS_NULLABLE " & sText & ", DATA_TYPE " & sText & ", CHARACTER_MAXIMUM_LENGTH int", cIsColumns)
+        FillTemp("is_table_constraints", sDb, "CONSTRAINT_CATALOG " & sText & ", CONSTRAINT_SCHEMA " & sText & ", CONSTRAINT_NAME " & sText & ", TABLE_CATALOG " & sText & ", TABLE_SCHEMA " & sText & ", TABLE_NAME " & sText & ", CONSTRAINT_TYPE " & sText, cConstraints)
+        FillTemp("is_key_column_usage", sDb, "CONSTRAINT_CATALOG " & sText & ", CONSTRAINT_SCHEMA " & sText & ", CONSTRAINT_NAME " & sText & ", TABLE_CATALOG " & sText & ", TABLE_SCHEMA " & sText & ", TABLE_NAME " & sText & ", COLUMN_NAME " & sText & ", ORDINAL_POSITION int", cKeys)
+    End Sub
+
+    Private Sub FillTemp(ByVal sCatalog As String, ByVal sDb As String, ByVal sColumns As String, ByVal cRows As List(Of Object()))
+        Dim sTable As String = "temp.""" & sCatalog & "__" & sDb.ToLowerInvariant() & """"
+        Exec("CREATE TABLE IF NOT EXISTS " & sTable & " (" & sColumns & "); DELETE FROM " & sTable)
+        For Each ao In cRows
             Using oCmd = moDb.CreateCommand()
-                oCmd.CommandText = "INSERT INTO " & sRefs & " VALUES (0, @f, @r)"
-                oCmd.Parameters.AddWithValue("@f", cIds(asRef(0)))
-                oCmd.Parameters.AddWithValue("@r", cIds(asRef(1)))
+                Dim asNames As New List(Of String)
+                For i As Integer = 0 To ao.Length - 1
+                    asNames.Add("@v" & i)
+                    oCmd.Parameters.AddWithValue("@v" & i, ao(i))
+                Next
+                oCmd.CommandText = "INSERT INTO " & sTable & " VALUES (" & String.Join(", ", asNames) & ")"
                 oCmd.ExecuteNonQuery()
             End Using
         Next

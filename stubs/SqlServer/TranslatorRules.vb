@@ -495,6 +495,15 @@ Partial Friend Class Translator
                     AddQualified(cOut, t.Text, c(i + 4))
                     i += 5 : Continue While
                 End If
+                ' [db.]INFORMATION_SCHEMA.view
+                If i + 4 < c.Count AndAlso c(i + 1).IsOp(".") AndAlso String.Equals(c(i + 2).Text, "INFORMATION_SCHEMA", StringComparison.OrdinalIgnoreCase) AndAlso c(i + 3).IsOp(".") Then
+                    AddQualified(cOut, t.Text, New Tok(TokKind.QIdent, "is_" & c(i + 4).Text))
+                    i += 5 : Continue While
+                End If
+                If i + 2 < c.Count AndAlso String.Equals(t.Text, "INFORMATION_SCHEMA", StringComparison.OrdinalIgnoreCase) AndAlso c(i + 1).IsOp(".") Then
+                    AddQualified(cOut, msDatabase, New Tok(TokKind.QIdent, "is_" & c(i + 2).Text))
+                    i += 3 : Continue While
+                End If
                 ' dbo.x
                 If String.Equals(t.Text, "dbo", StringComparison.OrdinalIgnoreCase) AndAlso oNext IsNot Nothing AndAlso oNext.IsOp(".") Then
                     i += 2 : Continue While
@@ -551,7 +560,7 @@ Partial Friend Class Translator
 
     Private Shared Function gbIsCatalog(ByVal s As String) As Boolean
         Select Case s.ToLowerInvariant()
-            Case "sysdatabases", "sysobjects", "sysreferences" : Return True
+            Case "sysdatabases", "sysobjects", "sysreferences", "syscolumns", "is_tables", "is_columns", "is_table_constraints", "is_key_column_usage" : Return True
         End Select
         Return False
     End Function
