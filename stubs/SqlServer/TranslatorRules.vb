@@ -464,7 +464,7 @@ Partial Friend Class Translator
                         Case "@@ROWCOUNT" : cOut.Add(Raw("changes()"))
                         Case "@@VERSION" : cOut.Add(New Tok(TokKind.Str, "Microsoft SQL Server 2014 - 12.0.4000.0 (SQL Server stand-in over SQLite)"))
                         Case "@@SPID" : cOut.Add(Raw("51"))
-                        Case "@@TRANCOUNT" : cOut.Add(Raw("0"))
+                        Case "@@TRANCOUNT", "@@ERROR" : cOut.Add(Raw("0"))
                         Case Else
                             Dim sName As String = t.Text.Substring(1).ToLowerInvariant()
                             If Not moStmt.mcVariables.Contains(sName) Then moStmt.mcVariables.Add(sName)
