@@ -15,3 +15,11 @@ CREATE TABLE tsRecordIDs (TableName nvarchar(100), LastID int);
 INSERT INTO tsUsers (UserName, UserPWD, UserDesc, UserInitials, UserEMail, UserLanguage, AspDatabaseName, InActive) VALUES ('Admin', '3B3E373334', 'Administrator', 'ADMIN', 'admin@company.example', 'D', 'wfUser_Demo', 0);
 INSERT INTO tsDatabases (DatabaseName, ServerName, DBName, DatabaseDesc) VALUES ('wfUser_Demo', '127.0.0.1', 'wfUser_Demo', 'Demo');
 INSERT INTO tsUserDatabases (UserID, DatabaseName) VALUES ('ADMIN', 'wfUser_Demo');
+
+-- Translations of the program's German texts (Sys.Main.Dictionary.gsTranslate).
+CREATE TABLE tsDictionary (DictText nvarchar(400), Language nvarchar(10), Translation nvarchar(400));
+-- The entities of the program and the fields of an entity that must be unique (Sys.Main.Entities).
+CREATE TABLE tsEntities (EntityID int, EntityName nvarchar(50), DBTableName nvarchar(100), DBIndexField nvarchar(100), ItemDescription nvarchar(100));
+CREATE TABLE tsEntityUniqueFields (EntityName nvarchar(50), FieldName nvarchar(50), ControlName nvarchar(50));
+-- The save handlers (IBaseUpdate) of the edit forms, run in SortIndex order by ie50/system/editsave.aspx.
+CREATE TABLE tsEditFormUpdates (EditName nvarchar(100), SortIndex int, AssemblyName nvarchar(200), ClassName nvarchar(200));

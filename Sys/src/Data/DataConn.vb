@@ -124,6 +124,7 @@ Namespace Global.dorrador.Sys.Data
         ''' disposes the command's connection.
         ''' </summary>
         Friend Function goGetCommand(ByVal oClientInfo As ClientInfo, ByVal sSQL As String, ByVal lDataSource As Integer, ByRef bOwnsConnection As Boolean) As SqlCommand
+            lDataSource = DataSourceRouting.glResolve(Me, oClientInfo, sSQL, lDataSource)
             Return goGetCommandForDatabase(gsGetDatabaseName(oClientInfo, lDataSource), sSQL, bOwnsConnection)
         End Function
 

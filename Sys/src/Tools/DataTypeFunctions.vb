@@ -173,8 +173,8 @@ Namespace Global.dorrador.Sys.Tools
             Return DateAndTime.DateAdd(msInterval(sInterval), dNumber, gdtCDate(vntDate))
         End Function
 
-        Public Function DateDiff(ByVal sInterval As String, ByVal vntDate1 As Object, ByVal vntDate2 As Object, Optional ByVal nDayOfWeek As FirstDayOfWeek = FirstDayOfWeek.Sunday, Optional ByVal nWeekOfYear As FirstWeekOfYear = FirstWeekOfYear.Jan1) As Long
-            Return DateAndTime.DateDiff(msInterval(sInterval), gdtCDate(vntDate1), gdtCDate(vntDate2), nDayOfWeek, nWeekOfYear)
+        Public Function DateDiff(ByVal sInterval As String, ByVal vntDate1 As Object, ByVal vntDate2 As Object, Optional ByVal nDayOfWeek As FirstDayOfWeek = FirstDayOfWeek.Sunday, Optional ByVal nWeekOfYear As FirstWeekOfYear = FirstWeekOfYear.Jan1) As Integer
+            Return CInt(DateAndTime.DateDiff(msInterval(sInterval), gdtCDate(vntDate1), gdtCDate(vntDate2), nDayOfWeek, nWeekOfYear))
         End Function
 
 

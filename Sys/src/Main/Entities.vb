@@ -1,0 +1,62 @@
+Imports dorrador.Sys.Data
+
+Namespace Global.dorrador.Sys.Main
+
+    ''' <summary>The program's entities as tsEntities describes them (table, index field, ...).</summary>
+    Public Module Entities
+
+        ''' <summary>
+        ''' Checks the fields of an entity that must be unique (tsEntityUniqueFields: EntityName,
+        ''' FieldName, ControlName) against the entity's table: a non-empty posted value that
+        ''' another record already has fails, with the message in sMsg. sRecordID is the record
+        ''' being saved ("" for a new one).
+        ''' </summary>
+        Public Function gbCheckUnique(ByVal oClientInfo As ClientInfo, ByVal sEntityName As String, ByVal sRecordID As String,
+                                      ByVal sXmlValues As String, ByRef sMsg As String) As Boolean
+            Dim rsEntity As Recordset = DataParams.grsGetParamRecordset(oClientInfo,
+                "SELECT DBTableName, DBIndexField FROM tsEntities WHERE EntityName=@p0",
+                wfEnumDataSources.wfServerTableData, sEntityName)
+            If rsEntity.EOF Then
+                rsEntity.Close()
+                Return True
+            End If
+            Dim sTable As String = rsEntity.Fields("DBTableName").sValue
+            Dim sIndexField As String = rsEntity.Fields("DBIndexField").sValue
+            rsEntity.Close()
+
+            Dim oDoc As New Global.System.Xml.XmlDocument
+            Try
+                oDoc.LoadXml(sXmlValues)
+            Catch ex As Exception
+                sMsg = Dictionary.gsTranslate(oClientInfo, "Die Formulardaten sind fehlerhaft.")
+                Return False
+            End Try
+
+            Dim rsFields As Recordset = DataParams.grsGetParamRecordset(oClientInfo,
+                "SELECT FieldName, ControlName FROM tsEntityUniqueFields WHERE EntityName=@p0",
+                wfEnumDataSources.wfServerTableData, sEntityName)
+            Dim bResult As Boolean = True
+            Do While Not rsFields.EOF
+                Dim sField As String = rsFields.Fields("FieldName").sValue
+                Dim oNode As Global.System.Xml.XmlNode = oDoc.SelectSingleNode("//" & rsFields.Fields("ControlName").sValue)
+                If oNode IsNot Nothing AndAlso oNode.InnerText.Trim() <> "" Then
+                    Dim sSQL As String = "SELECT COUNT(*) FROM " & sTable & " WHERE " & sField & "=@p0"
+                    Dim lRecordID As Integer
+                    If Integer.TryParse(sRecordID, lRecordID) Then sSQL &= " AND " & sIndexField & "<>@p1"
+                    Dim vCount As Object = DataParams.gvntGetParamValue(oClientInfo, sSQL,
+                        wfEnumDataSources.wfDataSourceDB, 0, oNode.InnerText.Trim(), lRecordID)
+                    If CInt(vCount) > 0 Then
+                        sMsg = Dictionary.gsTranslate(oClientInfo, "Dieser Wert ist bereits vergeben:") & " " & oNode.InnerText.Trim() & " (" & sField & ")"
+                        bResult = False
+                        Exit Do
+                    End If
+                End If
+                rsFields.MoveNext()
+            Loop
+            rsFields.Close()
+            Return bResult
+        End Function
+
+    End Module
+
+End Namespace

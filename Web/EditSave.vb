@@ -1,0 +1,90 @@
+Imports System.Web
+Imports dorrador.Sys.Data
+Imports dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate
+
+''' <summary>
+''' ie50/system/editsave.aspx: saves an edit form. It takes the form's name (EditName), the
+''' record ID (RecordID, empty for a new record) and the posted new and original values
+''' (XmlNewValues, XmlOrigValues), runs the IBaseUpdate classes registered for the form in
+''' tsEditFormUpdates in their order in one transaction, and shows the result, the new record
+''' ID, whether the form must reload, and the errors.
+''' </summary>
+Public Class EditSave
+    Implements IHttpHandler, System.Web.SessionState.IRequiresSessionState
+
+    Public ReadOnly Property IsReusable As Boolean Implements IHttpHandler.IsReusable
+        Get
+            Return True
+        End Get
+    End Property
+
+    Public Sub ProcessRequest(ByVal oContext As HttpContext) Implements IHttpHandler.ProcessRequest
+        Dim oClientInfo As ClientInfo = Nothing
+        ' The login page keeps the client in the session under "ClientInfo".
+        If oContext.Session IsNot Nothing Then oClientInfo = TryCast(oContext.Session("ClientInfo"), ClientInfo)
+        oContext.Response.ContentType = "text/html"
+        If oClientInfo Is Nothing Then
+            oContext.Response.StatusCode = 401
+            oContext.Response.Write("<html><body><a href=""../login.aspx"">Login</a></body></html>")
+            Return
+        End If
+        Dim oRequest As HttpRequest = oContext.Request
+        Dim oUpdate As New BaseUpdateInfo
+        oUpdate.sEditName = If(oRequest("EditName"), "")
+        oUpdate.sRecordID = If(oRequest("RecordID"), "")
+        oUpdate.sXmlNewValues = If(oRequest("XmlNewValues"), "")
+        oUpdate.sXmlOrigValues = If(oRequest("XmlOrigValues"), "")
+        If oUpdate.sXmlOrigValues = "" Then oUpdate.sXmlOrigValues = "<DlgParams/>"
+        oUpdate.sAppPath = oRequest.PhysicalApplicationPath.TrimEnd("/"c, "\"c)
+
+        Dim bResult As Boolean = gbRunBaseUpdates(oClientInfo, oUpdate)
+        Dim oOut As New System.Text.StringBuilder
+        oOut.Append("<html><head><title>").Append(HttpUtility.HtmlEncode(oUpdate.sEditName)).Append("</title></head><body>")
+        oOut.Append("<div id=""Result"">").Append(If(bResult, "OK", "ERROR")).Append("</div>")
+        oOut.Append("<div id=""RecordID"">").Append(HttpUtility.HtmlEncode(If(oUpdate.sNewRecordID <> "", oUpdate.sNewRecordID, oUpdate.sRecordID))).Append("</div>")
+        oOut.Append("<div id=""Reload"">").Append(If(oUpdate.bReload, "-1", "0")).Append("</div>")
+        oOut.Append("<ul id=""Errors"">")
+        For Each oError As ClientErrors.ClientError In oClientInfo.oErrors
+            oOut.Append("<li>").Append(HttpUtility.HtmlEncode(oError.sDescription)).Append("</li>")
+        Next
+        oClientInfo.oErrors.bClear()
+        oOut.Append("</ul></body></html>")
+        oContext.Response.Write(oOut.ToString())
+    End Sub
+
+    ''' <summary>
+    ''' Runs the save handlers registered for oUpdate.sEditName in order. A handler that returns
+    ''' False (or throws) stops the save and rolls back what the handlers before it wrote.
+    ''' </summary>
+    Public Shared Function gbRunBaseUpdates(ByVal oClientInfo As ClientInfo, ByVal oUpdate As BaseUpdateInfo) As Boolean
+        Dim rs As Recordset = DataParams.grsGetParamRecordset(oClientInfo,
+            "SELECT AssemblyName, ClassName FROM tsEditFormUpdates WHERE EditName=@p0 ORDER BY SortIndex",
+            wfEnumDataSources.wfServerTableData, oUpdate.sEditName)
+        Dim aoHandlers As New List(Of IBaseUpdate)
+        Do While Not rs.EOF
+            aoHandlers.Add(DirectCast(Sys.Tools.BasicFunctions.CreateObject(rs.Fields("AssemblyName").sValue, rs.Fields("ClassName").sValue), IBaseUpdate))
+            rs.MoveNext()
+        Loop
+        rs.Close()
+        If aoHandlers.Count = 0 Then
+            oClientInfo.oErrors.bAdd(0, Sys.Main.Dictionary.gsTranslate(oClientInfo, "Für dieses Formular ist keine Speicherung eingerichtet:") & " " & oUpdate.sEditName, "editsave")
+            Return False
+        End If
+
+        If Not oClientInfo.oDataConn.gbBeginTrans(oClientInfo) Then Return False
+        Try
+            For Each oHandler As IBaseUpdate In aoHandlers
+                If Not oHandler.gbBaseUpdate(oClientInfo, oUpdate) Then
+                    oClientInfo.oDataConn.gbRollbackTrans(oClientInfo)
+                    Return False
+                End If
+            Next
+        Catch ex As Exception
+            oClientInfo.oDataConn.gbRollbackTrans(oClientInfo)
+            oClientInfo.oErrors.bAdd(0, ex.Message, "editsave")
+            Return False
+        End Try
+        Return oClientInfo.oDataConn.gbCommitTrans(oClientInfo)
+    End Function
+
+End Class
