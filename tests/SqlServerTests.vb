@@ -86,6 +86,7 @@ Public Class SqlServerTests
     <InlineData("SELECT a.Name, c.Amount FROM tdA a INNER JOIN tdB b LEFT JOIN tdB c ON c.BID = b.BID + 1 ON a.ID = b.AID ORDER BY b.BID", "Apfel,2;Apfel,4;Birne,NULL")>
     <InlineData("SELECT COUNT(*) FROM sqltest..tdA a JOIN sqltest.dbo.tdB b ON a.ID = b.AID", "3")>
     <InlineData("SELECT name FROM master..sysdatabases WHERE name = 'SQLTEST'", "sqltest")>
+    <InlineData("SELECT k.COLUMN_NAME, c.DATA_TYPE FROM INFORMATION_SCHEMA.KEY_COLUMN_USAGE k INNER JOIN INFORMATION_SCHEMA.COLUMNS c ON c.TABLE_NAME = k.TABLE_NAME AND c.COLUMN_NAME = k.COLUMN_NAME WHERE k.TABLE_NAME = 'TDA'", "ID,int")>
     <InlineData("INSERT tdB (BID, AID) VALUES (13, 3); SELECT COUNT(*) FROM tdB WHERE AID = 3", "1")>
     <InlineData("DELETE tdB WHERE AID = 1; SELECT COUNT(*) FROM tdB", "1")>
     <InlineData("DELETE b FROM tdB b INNER JOIN tdA a ON a.ID = b.AID WHERE a.Name = 'Birne'; SELECT COUNT(*) FROM tdB", "2")>
