@@ -38,6 +38,15 @@ Namespace Global.dorrador.Sys.Document
             Return sText
         End Function
 
+        ''' <summary>Deletes a document: its row, its stored content (private documents) and its permission rows.</summary>
+        Public Shared Function gbDeleteDocument(ByVal oClientInfo As ClientInfo, ByVal lDocumentID As Integer) As Boolean
+            Const lDS As Integer = PublicEnums.wfEnumDataSources.wfDataSourceDefault
+            Dim lStorageID As Integer = DataTypeFunctions.glCInt(DataParams.gvntGetParamValue(oClientInfo, "SELECT PrivateDocID FROM tdDocuments WHERE DocumentID=@p0", lDS, 0, lDocumentID))
+            If lStorageID > 0 Then DataParams.glParamExecute(oClientInfo, "DELETE FROM tdDocumentStorage WHERE StorageID=@p0", lDS, lStorageID)
+            DataParams.glParamExecute(oClientInfo, "DELETE FROM tsSecItemApprovals WHERE EntityID=@p0 AND ItemID=@p1", lDS, DocPermissions.glDocumentEntityID, lDocumentID)
+            Return DataParams.glParamExecute(oClientInfo, "DELETE FROM tdDocuments WHERE DocumentID=@p0", lDS, lDocumentID) > 0
+        End Function
+
     End Class
 
 End Namespace

@@ -75,12 +75,24 @@ Namespace Global.dorrador.BusinessTasks.Sales.Orders
         End Sub
     End Class
 
+    ''' <summary>The tax of one tax key of an order: the positions' total (base), the rate in percent and the tax.</summary>
+    Public Class SalesOrderTax
+        Inherits SalesOrderItem
+
+        Public lTaxKey As Integer
+        Public cTaxRate As Decimal
+        Public cTaxBase As Decimal
+        Public cTaxValue As Decimal
+    End Class
+
     ''' <summary>A sales order (tdSalesOrders) with its positions and payments.</summary>
     Public Class SalesOrder
         Inherits SalesOrderItem
 
         Public Positions As New SalesOrderItems(Of SalesOrderPos)
         Public Payments As New SalesOrderItems(Of SalesOrderPayment)
+        ''' <summary>The order's taxes, one line per tax key of its positions (made when the order is loaded).</summary>
+        Public Taxes As New SalesOrderItems(Of SalesOrderTax)
 
         ''' <summary>Loads the order lOrderID with positions, variant lines and payments.</summary>
         Public Function gbLoad(ByVal oClientInfo As ClientInfo, ByVal lOrderID As Integer, Optional ByVal bLock As Boolean = False) As Boolean

@@ -37,8 +37,47 @@ Namespace Global.dorrador.BusinessTasks.Sales.Orders
                 oOrder.Payments.bAdd(oPayment)
                 rs.MoveNext()
             End While
+            gLoadPrintValues(oClientInfo, oOrder)
             Return True
         End Function
+
+        ''' <summary>
+        ''' Values the order's printout shows beside its columns: the address of the order (AddressID, else
+        ''' the customer's) as Name1, Name2, Street, PostalCode, City, Country, Language; each position's total
+        ''' PriceS (quantity × price); the taxes per tax key (TaxKey, TaxRate of the positions, rounded to 2).
+        ''' </summary>
+        Friend Shared Sub gLoadPrintValues(ByVal oClientInfo As ClientInfo, ByVal oOrder As SalesOrder)
+            Dim o As DynamicObject = oOrder.oMember
+            Dim lAddressID As Integer = o.lProp("AddressID")
+            If lAddressID = 0 Then lAddressID = DataTypeFunctions.glCInt(DataParams.gvntGetParamValue(oClientInfo, "SELECT AddressID FROM tdCustomers WHERE CustomerID=@p0", PublicEnums.wfEnumDataSources.wfDataSourceDefault, 0, o.lProp("CustomerID")))
+            If lAddressID <> 0 Then
+                Dim rs As Recordset = DataParams.grsGetParamRecordset(oClientInfo, "SELECT Name1, Name2, Street, PostalCode, City, Country, Language FROM tdAddresses WHERE AddressID=@p0", PublicEnums.wfEnumDataSources.wfDataSourceDefault, lAddressID)
+                If Not rs.EOF Then
+                    For Each sName As String In New String() {"Name1", "Name2", "Street", "PostalCode", "City", "Country", "Language"}
+                        If o.sProp(sName) = "" Then o.Prop(sName) = rs(sName).sValue
+                    Next
+                End If
+            End If
+            oOrder.Taxes = New SalesOrderItems(Of SalesOrderTax)
+            For Each oPos As SalesOrderPos In oOrder.Positions
+                Dim p As DynamicObject = oPos.oMember
+                If Not p.bPropExists("PriceS") Then p.Prop("PriceS") = p.cProp("Quantity") * p.cProp("Price")
+                If p.lProp("PosDeleted") = 0 AndAlso (p.lProp("PosType") = 1 OrElse p.lProp("PosType") = 2) Then
+                    Dim oTax As SalesOrderTax = Nothing
+                    For Each oLine As SalesOrderTax In oOrder.Taxes
+                        If oLine.lTaxKey = p.lProp("TaxKey") Then oTax = oLine
+                    Next
+                    If oTax Is Nothing Then
+                        oTax = New SalesOrderTax
+                        oTax.lTaxKey = p.lProp("TaxKey")
+                        oTax.cTaxRate = p.cProp("TaxRate")
+                        oOrder.Taxes.bAdd(oTax)
+                    End If
+                    oTax.cTaxBase += p.cProp("PriceS")
+                    oTax.cTaxValue = Math.Round(oTax.cTaxBase * oTax.cTaxRate / 100D, 2, MidpointRounding.AwayFromZero)
+                End If
+            Next
+        End Sub
 
         ''' <summary>
         ''' Writes the order: a new order (OrderID 0) gets its ID, which is also its number;
@@ -100,6 +139,26 @@ Namespace Global.dorrador.BusinessTasks.Sales.Orders
 
     ''' <summary>Creating sales orders.</summary>
     Public Class SalesOrderMethods
+
+        ''' <summary>
+        ''' Sorts the order's positions by the position property sOrderField (as numbers when bNumSort,
+        ''' else as text); equal values keep their order.
+        ''' </summary>
+        Public Shared Function gbSortPos(ByVal oClientInfo As ClientInfo, ByVal oOrder As SalesOrder, ByVal sOrderField As String, ByVal bNumSort As Boolean) As Boolean
+            Dim colPositions As New List(Of SalesOrderPos)(oOrder.Positions)
+            Dim colSorted As List(Of SalesOrderPos)
+            If sOrderField Is Nothing OrElse sOrderField.Trim() = "" Then Return False
+            If bNumSort Then
+                colSorted = colPositions.OrderBy(Function(oPos) oPos.oMember.dProp(sOrderField.Trim())).ToList()
+            Else
+                colSorted = colPositions.OrderBy(Function(oPos) oPos.oMember.sProp(sOrderField.Trim()), StringComparer.CurrentCultureIgnoreCase).ToList()
+            End If
+            oOrder.Positions = New SalesOrderItems(Of SalesOrderPos)
+            For Each oPos As SalesOrderPos In colSorted
+                oOrder.Positions.bAdd(oPos)
+            Next
+            Return True
+        End Function
 
         ''' <summary>
         ''' A new, unsaved order of type lOrderType copied from the order sSourceOrderID (header, positions,
