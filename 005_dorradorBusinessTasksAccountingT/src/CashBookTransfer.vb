@@ -88,12 +88,13 @@ Public Class CashBookTransfer
 			'Wenn Nicht, Sitzung anlegen
 			Dim oSession as BusinessTasks.Accounting.Main.Session = 	SessionMethods.goCreateNewSession(oClientInfo, sCaption, wfEnumSessionModes.wfAccountingTransferSession)
 
-			' SessionType, DivisionNr, BookingJournalID and ReferenceID are fields the lookup
-			' above filters on. Without them a later run would not find this session.
+			' SessionType, DivisionNr, BookingJournalID, ReferenceID and BookingPeriod are fields
+			' the lookup above filters on. Without them a later run would not find this session.
 			oSession.oMember.Prop("SessionType").Value = wfEnumAccountingSessionTypes.wfCashBookTransfer
 			oSession.oMember.Prop("DivisionNr").Value = lDivisionNr
 			oSession.oMember.Prop("BookingJournalID").Value = lBookingJournalID
 			oSession.oMember.Prop("ReferenceID").Value = lCashBookID
+			oSession.oMember.Prop("BookingPeriod").Value = lBookingPeriod
 
 			If Not oSession.bInsert(oClientInfo) Then
 				oClientInfo.oErrors.bAdd(Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Erstellen der Buchungssitzung für die Übergabe."))

@@ -81,6 +81,7 @@ Public Class BatchTransfer
         If Sys.Main.SysLocks.gbSetSysLock(oClientInfo, wfEnumSysLockTypes.wfSysLockRecord, "TransferAccounting", CStr(lTransferID), sLockMessage) = False Then
             oClientInfo.oErrors.bAdd(0, sLockMessage, "", wfEnumErrorTypes.wfErrorInternal)
             bResult = False
+            GoTo ErrExit
         End If
         If 1 = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "TransferStatus", "tdTransferAccounting", "TransferID=" & lTransferID, 0, DataSources.wfDBDataSource) Then
             oClientInfo.oErrors.bAdd(0, Sys.Tools.StringFunctions.Replace(Sys.Main.Dictionary.gsTranslate(oClientInfo, "Der Satz '$1' wurde breits übergeben"), "$1", CStr(lTransferID), True), "", wfEnumErrorTypes.wfErrorInternal)

@@ -46,7 +46,7 @@ Public Class TaxKeysTaxCodes
             'set all data lines 
             For i = 0 To lCount - 1
                 'get values
-                lTaxRelationID = 0 : lTaxKey = 0 : sTaxKeyExt = "" : sTaxCode = "" : sStartDate = ""
+                lTaxRelationID = 0 : lTaxKey = 0 : sTaxKeyExt = "" : sTaxCode = "" : sTaxCode2 = "" : sStartDate = ""
                 xmlField = xmlRoot.selectSingleNode("txtTaxRelationID_R" & CStr(i))
                 If Not xmlField Is Nothing Then lTaxRelationID = CInt(xmlField.text)
                 xmlField = xmlRoot.selectSingleNode("txtTaxKey_R" & CStr(i))

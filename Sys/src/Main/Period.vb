@@ -1,0 +1,66 @@
+Imports dorrador.Sys.Data
+
+Namespace Main
+
+    ''' <summary>
+    ''' Booking periods of the company (tdPeriods). A period number is year * 1000 + number within
+    ''' the year, e.g. 2026003. Where tdPeriods holds no row for a date, calendar months stand in.
+    ''' </summary>
+    Public Module Period
+
+        ''' <summary>
+        ''' The period holding dtDate. A date before the first stored period maps to that first
+        ''' period, so walking back from it ends there.
+        ''' </summary>
+        Public Function glDate2Period(ByVal oClientInfo As ClientInfo, ByVal dtDate As Date) As Integer
+            Dim rs As Recordset
+
+            rs = SqlParams.grsQuery(oClientInfo, "SELECT PeriodID FROM tdPeriods WHERE StartDate<=@p0 AND EndDate>=@p0", dtDate.Date)
+            If Not rs.EOF Then Return rs(0).lValue
+
+            rs = SqlParams.grsQuery(oClientInfo, "SELECT TOP 1 PeriodID, StartDate FROM tdPeriods ORDER BY StartDate")
+            If Not rs.EOF Then
+                If dtDate.Date < rs("StartDate").dtValue Then Return rs(0).lValue
+            End If
+
+            Return dtDate.Year * 1000 + dtDate.Month
+        End Function
+
+        ''' <summary>First (bFirstDay) or last day of a period.</summary>
+        Public Function gdtPeriod2Date(ByVal oClientInfo As ClientInfo, ByVal lPeriod As Integer, ByVal bFirstDay As Boolean) As Date
+            Dim rs As Recordset
+            Dim dtFirst As Date
+
+            rs = SqlParams.grsQuery(oClientInfo, "SELECT StartDate, EndDate FROM tdPeriods WHERE PeriodID=@p0", lPeriod)
+            If Not rs.EOF Then
+                If bFirstDay Then Return rs("StartDate").dtValue
+                Return rs("EndDate").dtValue
+            End If
+
+            dtFirst = New Date(lPeriod \ 1000, Math.Max(1, Math.Min(12, lPeriod Mod 1000)), 1)
+            If bFirstDay Then Return dtFirst
+            Return dtFirst.AddMonths(1).AddDays(-1)
+        End Function
+
+        Public Function gbPeriodClosed(ByVal oClientInfo As ClientInfo, ByVal lPeriod As Integer) As Boolean
+            Return SqlParams.grsQuery(oClientInfo, "SELECT PeriodID FROM tdPeriods WHERE PeriodID=@p0 AND IsClosed=-1", lPeriod).EOF = False
+        End Function
+
+        Public Function gbPeriodLocked(ByVal oClientInfo As ClientInfo, ByVal lPeriod As Integer) As Boolean
+            Return SqlParams.grsQuery(oClientInfo, "SELECT PeriodID FROM tdPeriods WHERE PeriodID=@p0 AND IsLocked=-1", lPeriod).EOF = False
+        End Function
+
+        ''' <summary>The stored description, else "MM/yyyy".</summary>
+        Public Function gsGetPeriodCaption(ByVal oClientInfo As ClientInfo, ByVal lPeriod As Integer) As String
+            Dim rs As Recordset
+
+            rs = SqlParams.grsQuery(oClientInfo, "SELECT PeriodDesc FROM tdPeriods WHERE PeriodID=@p0", lPeriod)
+            If Not rs.EOF Then
+                If rs(0).sValue <> "" Then Return rs(0).sValue
+            End If
+            Return (lPeriod Mod 1000).ToString("00") & "/" & (lPeriod \ 1000).ToString()
+        End Function
+
+    End Module
+
+End Namespace
