@@ -141,7 +141,7 @@ Public Class BatchReport
 
     End Function
 
-    Public Function goGetRptGroupFooter(oClientInfo As ClientInfo, sParams As String, vntGroupValue As Object) As clsRptFooter
+    Public Function goGetRptGroupFooter(oClientInfo As ClientInfo, sParams As String, vntGroupValue As Object) As clsRptFooter Implements IRptInterface.goGetRptGroupFooter
 
     End Function
 

@@ -351,7 +351,7 @@ Public Class OpenReport
 		wfIRptInterface_glGetRptPageCount = lPageCount
 	End Function
 	
-	Public Function goGetRptGroupFooter(oClientInfo As ClientInfo, sParams As String, vntGroupValue As Object) As Reporting.wfIRptInterface.clsRptFooter
+	Public Function goGetRptGroupFooter(oClientInfo As ClientInfo, sParams As String, vntGroupValue As Object) As Reporting.wfIRptInterface.clsRptFooter Implements Reporting.wfIRptInterface.IRptInterface.goGetRptGroupFooter
 		
 		goGetRptGroupFooter = Nothing
 		
