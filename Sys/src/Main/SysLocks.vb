@@ -12,7 +12,7 @@ Namespace Main
         ''' Sets the lock sLockName/sKey. Returns False with sMessage naming the holder when another
         ''' session holds it.
         ''' </summary>
-        Public Function gbSetSysLock(ByVal oClientInfo As ClientInfo, ByVal nLockType As PublicEnums.wfEnumSysLockTypes, _
+        Public Function gbSetSysLock(ByVal oClientInfo As ClientInfo, ByVal nLockType As wfEnumSysLockTypes, _
                 ByVal sLockName As String, ByVal sKey As String, ByRef sMessage As String) As Boolean
             Dim rs As Recordset
             Dim sOwner As String = msLockOwner(oClientInfo)
