@@ -1,5 +1,82 @@
 -- Part 011 (open-items transfer): customer database.
 
+-- Master data and documents the transfer reads (the columns 005 and 011 use).
+CREATE TABLE tdDivisions (
+    DivisionID int NOT NULL PRIMARY KEY,
+    DivisionDesc nvarchar(100) NULL
+)
+GO
+CREATE TABLE tdAddresses (
+    AddressID int NOT NULL PRIMARY KEY,
+    Matchcode nvarchar(100) NULL,
+    CreationDate datetime NULL,
+    ChangeDate datetime NULL
+)
+GO
+CREATE TABLE tdCustomers (
+    CustomerID int NOT NULL PRIMARY KEY,
+    CustomerNumber nvarchar(50) NULL,
+    CustomerGroup nvarchar(50) NULL,
+    Division int NULL,
+    AddressID int NULL,
+    CreationDate datetime NULL,
+    ChangeDate datetime NULL
+)
+GO
+CREATE TABLE tdSuppliers (
+    SupplierID int NOT NULL PRIMARY KEY,
+    SupplierNumber nvarchar(50) NULL,
+    SupplierGroup nvarchar(50) NULL,
+    Division int NULL,
+    AddressID int NULL,
+    CreationDate datetime NULL,
+    ChangeDate datetime NULL
+)
+GO
+CREATE TABLE tdCustomerGroups (
+    CustomerGroupName nvarchar(50) NOT NULL,
+    CustomerGroupTree nvarchar(100) NULL
+)
+GO
+CREATE TABLE tdSupplierGroups (
+    SupplierGroupName nvarchar(50) NOT NULL,
+    SupplierGroupTree nvarchar(100) NULL
+)
+GO
+CREATE TABLE tdSalesOrders (
+    OrderID int NOT NULL PRIMARY KEY,
+    OrderNumber nvarchar(50) NULL,
+    CustomerID int NULL,
+    BookingDate datetime NULL,
+    OrderSum decimal(18,2) NULL,
+    CurrUnit nvarchar(10) NULL
+)
+GO
+CREATE TABLE tdPurchaseOrders (
+    OrderID int NOT NULL PRIMARY KEY,
+    OrderNumber nvarchar(50) NULL,
+    SupplierID int NULL,
+    BookingDate datetime NULL,
+    OrderSum decimal(18,2) NULL,
+    CurrUnit nvarchar(10) NULL
+)
+GO
+CREATE TABLE tdPaymentConditions (
+    PaymentConditionID int NOT NULL PRIMARY KEY,
+    PaymentConditionDesc nvarchar(100) NULL,
+    DueDays int NULL
+)
+GO
+CREATE TABLE tdGeneralProperties (
+    PropertyName nvarchar(100) NULL,
+    PropertyValue nvarchar(4000) NULL,
+    DivisionNr int NULL,
+    FiscalYear int NULL
+)
+GO
+INSERT INTO tdDivisions (DivisionID, DivisionDesc) VALUES (1, 'Hauptbetrieb')
+GO
+
 CREATE TABLE tdTransferAccounting (
     TransferID int NOT NULL PRIMARY KEY,
     ItemType int NOT NULL,

@@ -12,7 +12,7 @@ Namespace Main
         Public Function gsCurrUnitInternal(ByVal oClientInfo As ClientInfo, ByVal lPeriod As Integer) As String
             Dim rs As Recordset
 
-            rs = SqlParams.grsQuery(oClientInfo, "SELECT TOP 1 CurrUnit FROM tdCurrencies WHERE InternalFromPeriod<=@p0 ORDER BY InternalFromPeriod DESC", lPeriod)
+            rs = DataParams.grsGetParamRecordset(oClientInfo, "SELECT TOP 1 CurrUnit FROM tdCurrencies WHERE InternalFromPeriod<=@p0 ORDER BY InternalFromPeriod DESC", glDataSourceCustomer, lPeriod)
             If rs.EOF Then Return ""
             Return rs(0).sValue
         End Function
@@ -27,7 +27,7 @@ Namespace Main
             If sCurrUnit = "" Then Return 1D
             If String.Equals(sCurrUnit, gsCurrUnitInternal(oClientInfo, Period.glDate2Period(oClientInfo, dtDate)), StringComparison.OrdinalIgnoreCase) Then Return 1D
 
-            rs = SqlParams.grsQuery(oClientInfo, "SELECT TOP 1 CurrRate FROM tdCurrencyRates WHERE CurrUnit=@p0 AND ValidFrom<=@p1 ORDER BY ValidFrom DESC", sCurrUnit, dtDate)
+            rs = DataParams.grsGetParamRecordset(oClientInfo, "SELECT TOP 1 CurrRate FROM tdCurrencyRates WHERE CurrUnit=@p0 AND ValidFrom<=@p1 ORDER BY ValidFrom DESC", glDataSourceCustomer, sCurrUnit, dtDate)
             If rs.EOF Then Return 0D
             Return rs(0).cValue
         End Function

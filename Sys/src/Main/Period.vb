@@ -15,10 +15,10 @@ Namespace Main
         Public Function glDate2Period(ByVal oClientInfo As ClientInfo, ByVal dtDate As Date) As Integer
             Dim rs As Recordset
 
-            rs = SqlParams.grsQuery(oClientInfo, "SELECT PeriodID FROM tdPeriods WHERE StartDate<=@p0 AND EndDate>=@p0", dtDate.Date)
+            rs = DataParams.grsGetParamRecordset(oClientInfo, "SELECT PeriodID FROM tdPeriods WHERE StartDate<=@p0 AND EndDate>=@p0", glDataSourceCustomer, dtDate.Date)
             If Not rs.EOF Then Return rs(0).lValue
 
-            rs = SqlParams.grsQuery(oClientInfo, "SELECT TOP 1 PeriodID, StartDate FROM tdPeriods ORDER BY StartDate")
+            rs = DataParams.grsGetParamRecordset(oClientInfo, "SELECT TOP 1 PeriodID, StartDate FROM tdPeriods ORDER BY StartDate", glDataSourceCustomer)
             If Not rs.EOF Then
                 If dtDate.Date < rs("StartDate").dtValue Then Return rs(0).lValue
             End If
@@ -31,7 +31,7 @@ Namespace Main
             Dim rs As Recordset
             Dim dtFirst As Date
 
-            rs = SqlParams.grsQuery(oClientInfo, "SELECT StartDate, EndDate FROM tdPeriods WHERE PeriodID=@p0", lPeriod)
+            rs = DataParams.grsGetParamRecordset(oClientInfo, "SELECT StartDate, EndDate FROM tdPeriods WHERE PeriodID=@p0", glDataSourceCustomer, lPeriod)
             If Not rs.EOF Then
                 If bFirstDay Then Return rs("StartDate").dtValue
                 Return rs("EndDate").dtValue
@@ -43,18 +43,18 @@ Namespace Main
         End Function
 
         Public Function gbPeriodClosed(ByVal oClientInfo As ClientInfo, ByVal lPeriod As Integer) As Boolean
-            Return SqlParams.grsQuery(oClientInfo, "SELECT PeriodID FROM tdPeriods WHERE PeriodID=@p0 AND IsClosed=-1", lPeriod).EOF = False
+            Return DataParams.grsGetParamRecordset(oClientInfo, "SELECT PeriodID FROM tdPeriods WHERE PeriodID=@p0 AND IsClosed=-1", glDataSourceCustomer, lPeriod).EOF = False
         End Function
 
         Public Function gbPeriodLocked(ByVal oClientInfo As ClientInfo, ByVal lPeriod As Integer) As Boolean
-            Return SqlParams.grsQuery(oClientInfo, "SELECT PeriodID FROM tdPeriods WHERE PeriodID=@p0 AND IsLocked=-1", lPeriod).EOF = False
+            Return DataParams.grsGetParamRecordset(oClientInfo, "SELECT PeriodID FROM tdPeriods WHERE PeriodID=@p0 AND IsLocked=-1", glDataSourceCustomer, lPeriod).EOF = False
         End Function
 
         ''' <summary>The stored description, else "MM/yyyy".</summary>
         Public Function gsGetPeriodCaption(ByVal oClientInfo As ClientInfo, ByVal lPeriod As Integer) As String
             Dim rs As Recordset
 
-            rs = SqlParams.grsQuery(oClientInfo, "SELECT PeriodDesc FROM tdPeriods WHERE PeriodID=@p0", lPeriod)
+            rs = DataParams.grsGetParamRecordset(oClientInfo, "SELECT PeriodDesc FROM tdPeriods WHERE PeriodID=@p0", glDataSourceCustomer, lPeriod)
             If Not rs.EOF Then
                 If rs(0).sValue <> "" Then Return rs(0).sValue
             End If

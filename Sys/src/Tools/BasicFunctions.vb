@@ -9,6 +9,11 @@ Namespace Global.dorrador.Sys.Tools
         Private ReadOnly moTypes As New Dictionary(Of String, Type)(StringComparer.OrdinalIgnoreCase)
         Private ReadOnly moLogLock As New Object
 
+        ''' <summary>Like VB's UBound: the last index of the array's dimension lRank.</summary>
+        Public Function UBound(ByVal aArray As Array, Optional ByVal lRank As Integer = 1) As Integer
+            Return aArray.GetUpperBound(lRank - 1)
+        End Function
+
         ''' <summary>Like VB's IIf: bTrue's value when the condition holds, else bFalse's (both are evaluated).</summary>
         Public Function IIf(ByVal bCondition As Boolean, ByVal vntTrue As Object, ByVal vntFalse As Object) As Object
             If bCondition Then Return vntTrue

@@ -160,6 +160,35 @@ Namespace Global.dorrador.Sys.Xml
             End Using
             Return True
         End Function
+
+        ''' <summary>The document's top-level nodes: declaration, document type, root element.</summary>
+        Public ReadOnly Property childNodes As List(Of XmlNode)
+            Get
+                Return New XmlNode(moDoc).childNodes
+            End Get
+        End Property
+
+        ''' <summary>A DOCTYPE node; its external DTD is named, never fetched.</summary>
+        Public Function createDocumentType(ByVal sName As String, ByVal sPublicID As String, ByVal sSystemID As String, ByVal sInternalSubset As String) As XmlNode
+            moDoc.XmlResolver = Nothing
+            Return New XmlNode(moDoc.CreateDocumentType(sName, sPublicID, sSystemID, sInternalSubset))
+        End Function
+
+        Public Function InsertAfter(ByVal oNewChild As XmlNode, ByVal oRefChild As XmlNode) As XmlNode
+            Return XmlNode.goWrap(moDoc.InsertAfter(oNewChild.oInnerNode, oRefChild.oInnerNode))
+        End Function
+
+        ''' <summary>A copy of a node of another document, owned by this one.</summary>
+        Public Function ImportNode(ByVal oNode As XmlNode, ByVal bDeep As Boolean) As XmlNode
+            Return XmlNode.goWrap(moDoc.ImportNode(oNode.oInnerNode, bDeep))
+        End Function
+
+        ''' <summary>The whole document as text, declaration and document type included.</summary>
+        Public ReadOnly Property innerXml_Original As String
+            Get
+                Return moDoc.InnerXml
+            End Get
+        End Property
     End Class
 
 End Namespace

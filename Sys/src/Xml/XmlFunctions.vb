@@ -71,7 +71,7 @@ Namespace Global.dorrador.Sys.Xml
         End Function
 
 
-        ''' <summary>The text of oNode's child element sChildName; "" when there is none.</summary>
+        ''' <summary>The text of oNode's child element sChildName; sDefault when there is none.</summary>
         Public Function gsGetXMLSubNodeText(ByVal oNode As XmlNode, ByVal sChildName As String, Optional ByVal sDefault As String = "") As String
             If oNode Is Nothing Then Return sDefault
             Dim oChild As XmlNode = oNode.selectSingleNode(sChildName)

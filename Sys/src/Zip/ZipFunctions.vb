@@ -31,7 +31,7 @@ Namespace Zip
                 End Using
                 Return True
             Catch ex As Exception
-                oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Erstellen des ZIP-Archivs") & " " & ex.Message)
+                oClientInfo.oErrors.bAdd(Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Erstellen des ZIP-Archivs") & " " & ex.Message)
                 Return False
             End Try
         End Function

@@ -1,0 +1,154 @@
+Imports System.IO
+Imports dorrador.Sys.Data
+Imports dorrador.Sys.Main
+Imports dorrador.BusinessTasks.OpenItems.TransferAccounting
+Imports Xunit
+
+' Part 011: transfers to the accounting program (its stand-in wfTransferAccountingStub, the application
+' of division 1) as library calls. Rows use keys 1100-1999.
+<Collection("Core")>
+Public Class TransferAccountingTests
+    Private ReadOnly moCore As CoreFixture
+    Private ReadOnly moCI As ClientInfo
+    Private Shared mbSetUp As Boolean
+
+    Public Sub New(ByVal oCore As CoreFixture)
+        moCore = oCore
+        moCI = Tools.goLoginUser(CoreFixture.gsAdminUser, CoreFixture.gsAdminPassword, CoreFixture.gsCustomerDatabase, "dorrador", 1, Date.MinValue, 0)
+        SyncLock GetType(TransferAccountingTests)
+            If Not mbSetUp Then
+                mExec("INSERT INTO tdTransferAccountingSettings (Setting, DivisionNr, SettingValue) VALUES ('StubStoreFolder', 1, @p0)", Path.Combine(moCore.sDataFolder, "ledger"))
+                mbSetUp = True
+            End If
+        End SyncLock
+    End Sub
+
+    Private Function mExec(ByVal sSQL As String, ByVal ParamArray avValues() As Object) As Integer
+        Return DataParams.glParamExecute(moCI, sSQL, PublicEnums.glDataSourceCustomer, avValues)
+    End Function
+
+    Private Function mvValue(ByVal sSQL As String, ByVal ParamArray avValues() As Object) As Object
+        Return DataParams.gvntGetParamValue(moCI, sSQL, PublicEnums.glDataSourceCustomer, Nothing, avValues)
+    End Function
+
+    ' A customer (or supplier) with its address; the number is "N" & ID.
+    Private Sub mAddPartner(ByVal sPartner As String, ByVal lID As Integer, ByVal sGroup As String)
+        mExec("INSERT INTO tdAddresses (AddressID, Matchcode, CreationDate) VALUES (@p0, @p1, @p2)", lID, "Partner " & lID, Date.Today)
+        mExec("INSERT INTO td" & sPartner & "s (" & sPartner & "ID, " & sPartner & "Number, " & sPartner & "Group, Division, AddressID, CreationDate) VALUES (@p0, @p1, @p2, 1, @p0, @p3)", lID, "N" & lID, sGroup, Date.Today)
+    End Sub
+
+    ' A sales order of lCustomerID and its open transfer row; returns the TransferID (= order ID).
+    Private Function mlAddOrderTransfer(ByVal lOrderID As Integer, ByVal lCustomerID As Integer, ByVal dtLog As Date) As Integer
+        mExec("INSERT INTO tdSalesOrders (OrderID, OrderNumber, CustomerID, BookingDate, OrderSum, CurrUnit) VALUES (@p0, @p1, @p2, @p3, 119.5, 'EUR')", lOrderID, "A" & lOrderID, lCustomerID, dtLog)
+        mExec("INSERT INTO tdTransferAccounting (TransferID, ItemType, ItemID, DivisionNr, TransferStatus, LogDate) VALUES (@p0, 1, @p0, 1, 0, @p1)", lOrderID, dtLog)
+        Return lOrderID
+    End Function
+
+    Private Function mlStatus(ByVal lTransferID As Integer) As Integer
+        Return CInt(mvValue("SELECT TransferStatus FROM tdTransferAccounting WHERE TransferID=@p0", lTransferID))
+    End Function
+
+    <Fact>
+    Public Sub CustomerListIsTransferredToTheProgram()
+        mAddPartner("Customer", 1101, "TAList")
+        mAddPartner("Customer", 1102, "TAList")
+
+        Dim sResult As String = BaseTransfer.gsGetCustomerList(moCI, "<Params><cboCustomerGroup>TAList</cboCustomerGroup></Params>")
+
+        Assert.Equal("OK2;2", sResult)
+        Dim sStore As String = File.ReadAllText(Path.Combine(moCore.sDataFolder, "ledger", "ledger1.xml"))
+        Assert.Contains("<Customer ID=""1101"" Number=""N1101"" Account=""DN1101"" />", sStore)
+        Assert.Contains("<Customer ID=""1102""", sStore)
+        Assert.NotNull(mvValue("SELECT SettingValue FROM tdTransferAccountingSettings WHERE Setting='LastCustDate' AND DivisionNr=1"))
+    End Sub
+
+    <Theory>
+    <InlineData("1201", "OK")>
+    <InlineData("1202,1299", "Fehler beim Übertragen des Lieferanten 1299")>
+    Public Sub SuppliersAreTransferred(ByVal sIDs As String, ByVal sExpected As String)
+        For Each sID As String In sIDs.Split(","c)
+            If sID <> "1299" Then mAddPartner("Supplier", CInt(sID), "")
+        Next
+
+        Assert.StartsWith(sExpected, BaseTransfer.gsTransferSuppliers(moCI, sIDs))
+    End Sub
+
+    <Theory>
+    <InlineData(1311, True, 1, "B")>
+    <InlineData(1312, False, 2, "")>
+    Public Sub ItemIsTransferredAndLogged(ByVal lID As Integer, ByVal bCustomerKnown As Boolean, ByVal lStatus As Integer, ByVal sExternalPrefix As String)
+        mAddPartner("Customer", lID, "")
+        If bCustomerKnown Then BaseTransfer.gsTransferCustomers(moCI, CStr(lID))
+        mlAddOrderTransfer(lID, lID, New Date(2030, 1, 5))
+
+        Assert.Equal(bCustomerKnown, BatchTransfer.gbTransferItem(moCI, lID, 0))
+
+        Assert.Equal(lStatus, mlStatus(lID))
+        Dim rs As Recordset = DataParams.grsGetParamRecordset(moCI, "SELECT TransferStatus, ErrorMessage, ExternalID FROM tdTransferAccountingBatchItems WHERE TransferID=@p0", PublicEnums.glDataSourceCustomer, lID)
+        Assert.Equal(lStatus, rs("TransferStatus").lValue)
+        Assert.StartsWith(sExternalPrefix, rs("ExternalID").sValue)
+        Assert.Equal(Not bCustomerKnown, rs("ErrorMessage").sValue.Contains("Debitor " & lID & " ist nicht angelegt"))
+    End Sub
+
+    <Fact>
+    Public Sub BatchTransfersOpenItemsOfThePeriod()
+        mAddPartner("Customer", 1321, "")
+        BaseTransfer.gsTransferCustomers(moCI, "1321")
+        mlAddOrderTransfer(1321, 1321, New Date(2031, 3, 1))
+        mlAddOrderTransfer(1322, 1321, New Date(2031, 3, 2))
+
+        Dim lBatchID As Integer = BatchTransfer.glTransferBatch(moCI, 1, New Date(2031, 3, 1), New Date(2031, 3, 31), 1, "März")
+
+        Assert.NotEqual(0, lBatchID)
+        Assert.Equal("März", CStr(mvValue("SELECT BatchDesc FROM tdTransferAccountingBatches WHERE BatchID=@p0", lBatchID)))
+        Assert.Equal(2, CInt(mvValue("SELECT COUNT(*) FROM tdTransferAccountingBatchItems WHERE BatchID=@p0 AND TransferStatus=1", lBatchID)))
+        Assert.Equal(1, mlStatus(1322))
+    End Sub
+
+    <Fact>
+    Public Sub UndoResetsTransferAndCancelsPosting()
+        mAddPartner("Customer", 1331, "")
+        BaseTransfer.gsTransferCustomers(moCI, "1331")
+        mlAddOrderTransfer(1331, 1331, New Date(2030, 2, 1))
+        BatchTransfer.gbTransferItem(moCI, 1331, 0)
+
+        Assert.True(BatchTransfer.gbUndoTransferItems(moCI, "1331"))
+
+        Assert.Equal(0, mlStatus(1331))
+        Assert.Equal(3, CInt(mvValue("SELECT TransferStatus FROM tdTransferAccountingBatchItems WHERE TransferID=1331")))
+        Assert.DoesNotContain("A1331", BatchTransfer.gsXmlGetCustomerOpenItems(moCI, 1331))
+    End Sub
+
+    <Fact>
+    Public Sub OpenItemsOfCustomerComeFromTheProgram()
+        mAddPartner("Customer", 1341, "")
+        BaseTransfer.gsTransferCustomers(moCI, "1341")
+        mlAddOrderTransfer(1341, 1341, New Date(2030, 3, 1))
+        BatchTransfer.gbTransferItem(moCI, 1341, 0)
+
+        Dim sXml As String = BatchTransfer.gsXmlGetCustomerOpenItems(moCI, 1341)
+
+        Assert.Contains("<OpenItem><Number>A1341</Number><InitialDate>2030-03-01</InitialDate>", sXml)
+        Assert.Matches("<SumInvoiced>119\.50?</SumInvoiced>", sXml)
+    End Sub
+
+    <Fact>
+    Public Sub TaxKeyGridSavesInsertsAndDeletes()
+        Assert.True(TaxKeysTaxCodes.gbUpdateTaxKeysTaxCodes(moCI, 7, "<Values><txtTaxKey_R0>3</txtTaxKey_R0><txtTaxCode_R0>V19</txtTaxCode_R0><txtTaxCode2_R0>X</txtTaxCode2_R0>" &
+            "<txtTaxKey_R1>5</txtTaxKey_R1><txtTaxCode_R1>V7</txtTaxCode_R1></Values>"))
+        Dim lID As Integer = CInt(mvValue("SELECT TaxRelationID FROM tdTaxKeysTaxCodes WHERE TaxAppType=7 AND TaxKey=3"))
+        ' The second row has no TaxCode2 of its own: it stays empty.
+        Assert.Equal("", CStr(mvValue("SELECT TaxCode2 FROM tdTaxKeysTaxCodes WHERE TaxAppType=7 AND TaxKey=5")))
+
+        Assert.True(TaxKeysTaxCodes.gbUpdateTaxKeysTaxCodes(moCI, 7, "<Values><txtTaxRelationID_R0>" & lID & "</txtTaxRelationID_R0></Values>"))
+
+        Assert.Equal(1, CInt(mvValue("SELECT COUNT(*) FROM tdTaxKeysTaxCodes WHERE TaxAppType=7")))
+    End Sub
+
+    <Fact>
+    Public Sub TaxAccountGridSavesSalesSide()
+        Assert.True(TaxKeysTaxCodes.gbUpdateTaxAccounts(moCI, True, "<Values><txtTaxKey_R0>91</txtTaxKey_R0><txtTaxKey_R0Ext>91</txtTaxKey_R0Ext><txtTaxAccount_R0>1776</txtTaxAccount_R0></Values>"))
+
+        Assert.Equal(1776, CInt(mvValue("SELECT TaxAccount FROM tdTaxAccounts WHERE SalesTax=-1 AND TaxKey=91")))
+    End Sub
+End Class
