@@ -59,3 +59,12 @@ CREATE TABLE tsAccountTemplateTaxAccounts (
     AccountTemplate nvarchar(50) NULL
 )
 GO
+
+-- The cash book mirrors postings on its account (CashBookFMS after a session position is saved) and
+-- removes the mirror before the position is undone (CashBookFMSUndo).
+INSERT INTO tsSysEvents (EventID, Publisher, EventName, AssemblyName, ClassName, SortOrder, Active)
+VALUES (501, 'SessionPos', 'Save', 'dorrador.BusinessTasks.Accounting.Tools', 'dorrador.BusinessTasks.Accounting.Tools.CashBookFMS', 10, -1)
+GO
+INSERT INTO tsSysEvents (EventID, Publisher, EventName, AssemblyName, ClassName, SortOrder, Active)
+VALUES (502, 'SessionPos', 'Undo', 'dorrador.BusinessTasks.Accounting.Tools', 'dorrador.BusinessTasks.Accounting.Tools.CashBookFMSUndo', 10, -1)
+GO
