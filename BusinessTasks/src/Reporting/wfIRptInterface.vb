@@ -77,6 +77,13 @@ Namespace Global.dorrador.BusinessTasks.Reporting.wfIRptInterface
     Public Class clsRptHeader
         Private mcolItems As New Collection
 
+        Public Function gbTranslateDescriptions(ByVal oClientInfo As ClientInfo, Optional ByVal sLanguage As String = "", Optional ByVal sEdition As String = "*") As Boolean
+            For Each oItem As clsRptHeaderItem In mcolItems
+                oItem.sDesc = Sys.Main.Dictionary.gsTranslate(oClientInfo, oItem.sDesc)
+            Next
+            Return True
+        End Function
+
         Public Sub gAddItem(ByVal sWidth As String, ByVal sDesc As String, Optional ByVal AddItemAlign As wfEnumAligns = wfEnumAligns.wfAlignLeft, Optional ByVal sName As String = "", Optional ByVal lFormat As Integer = 0)
             Dim oItem As New clsRptHeaderItem
             oItem.sWidth = sWidth
