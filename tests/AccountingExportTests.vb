@@ -140,4 +140,15 @@ W+b8O/19gPKJeRItMMN8FNI=
         Assert.Equal(59, AccountTemplates.glGetCurrentAccountTemplate(moCI))
         Assert.Equal("5961-5961", CStr(gvValue(moCI, "SELECT Accounts FROM tdBalancePositions p INNER JOIN tdBalances b ON p.BalanceID=b.BalanceID WHERE b.BalanceDesc='GuV 59'")))
     End Sub
+
+    <Fact>
+    Public Sub OnlyUnusedAccountsAreDeleted()
+        gAddAccount(moCI, 5970)
+        gAddCashBook(moCI, 5975, 0)
+
+        Assert.True(AccountTemplates.gbDeleteUnusedAccounts(moCI))
+
+        Assert.Null(gvValue(moCI, "SELECT AccountID FROM tdImpersonalAccounts WHERE AccountID=5970"))
+        Assert.NotNull(gvValue(moCI, "SELECT AccountID FROM tdImpersonalAccounts WHERE AccountID=5975"))
+    End Sub
 End Class

@@ -67,13 +67,6 @@ CREATE TABLE tdPaymentConditions (
     DueDays int NULL
 )
 GO
-CREATE TABLE tdGeneralProperties (
-    PropertyName nvarchar(100) NULL,
-    PropertyValue nvarchar(4000) NULL,
-    DivisionNr int NULL,
-    FiscalYear int NULL
-)
-GO
 INSERT INTO tdDivisions (DivisionID, DivisionDesc) VALUES (1, 'Hauptbetrieb')
 GO
 

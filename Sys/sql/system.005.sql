@@ -68,3 +68,24 @@ GO
 INSERT INTO tsSysEvents (EventID, Publisher, EventName, AssemblyName, ClassName, SortOrder, Active)
 VALUES (502, 'SessionPos', 'Undo', 'dorrador.BusinessTasks.Accounting.Tools', 'dorrador.BusinessTasks.Accounting.Tools.CashBookFMSUndo', 10, -1)
 GO
+
+-- Entities the accounting tools name (dorrador.Sys.Main.Entities): the description field of an entity
+-- (gsGetEntityDesc) and the tables that refer to it, which keep it from being deleted (gbDeleteEntity).
+ALTER TABLE tsEntities ADD DBDescField nvarchar(100)
+GO
+CREATE TABLE tsEntityReferences (
+    EntityName nvarchar(50) NOT NULL,
+    RefTable nvarchar(100) NOT NULL,
+    RefField nvarchar(100) NOT NULL
+)
+GO
+INSERT INTO tsEntities (EntityID, EntityName, DBTableName, DBIndexField, ItemDescription, DBDescField) VALUES (5001, 'ImpersonalAccounts', 'tdImpersonalAccounts', 'AccountID', 'Sachkonten', 'AccountDesc')
+GO
+INSERT INTO tsEntities (EntityID, EntityName, DBTableName, DBIndexField, ItemDescription, DBDescField) VALUES (5002, 'CashBooks', 'tdCashBooks', 'CashBookID', 'Kassenbücher', 'CashBookDesc')
+GO
+INSERT INTO tsEntityReferences (EntityName, RefTable, RefField) VALUES ('ImpersonalAccounts', 'tdBookingJournalPos', 'AccountID')
+GO
+INSERT INTO tsEntityReferences (EntityName, RefTable, RefField) VALUES ('ImpersonalAccounts', 'tdCashBooks', 'AccountID')
+GO
+INSERT INTO tsEntityReferences (EntityName, RefTable, RefField) VALUES ('ImpersonalAccounts', 'tdBookingAccounts', 'ImpersonalAccountID')
+GO

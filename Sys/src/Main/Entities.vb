@@ -57,6 +57,47 @@ Namespace Global.dorrador.Sys.Main
             Return bResult
         End Function
 
+
+        ''' <summary>
+        ''' The description of record vntID of an entity: tsEntities names its table, index field and
+        ''' description field (DBDescField). "" when the entity or the record is unknown.
+        ''' </summary>
+        Public Function gsGetEntityDesc(ByVal oClientInfo As ClientInfo, ByVal sEntityName As String, ByVal vntID As Object) As String
+            Dim rsEntity As Recordset = DataParams.grsGetParamRecordset(oClientInfo,
+                "SELECT DBTableName, DBIndexField, DBDescField FROM tsEntities WHERE EntityName=@p0",
+                wfEnumDataSources.wfServerTableData, sEntityName)
+            If rsEntity.EOF OrElse rsEntity("DBDescField").sValue = "" Then Return ""
+            Return Sys.Tools.DataTypeFunctions.gsCStr(DataParams.gvntGetParamValue(oClientInfo,
+                "SELECT " & rsEntity("DBDescField").sValue & " FROM " & rsEntity("DBTableName").sValue & " WHERE " & rsEntity("DBIndexField").sValue & "=@p0",
+                glDataSourceCustomer, "", vntID))
+        End Function
+
+        ''' <summary>
+        ''' Deletes record vntID of an entity unless another table still refers to it
+        ''' (tsEntityReferences: EntityName, RefTable, RefField); a used record stays and the
+        ''' reason goes to oErrors.
+        ''' </summary>
+        Public Function gbDeleteEntity(ByVal oClientInfo As ClientInfo, ByVal sEntityName As String, ByVal vntID As Object, ByVal sParams As String) As Boolean
+            Dim rsEntity As Recordset = DataParams.grsGetParamRecordset(oClientInfo,
+                "SELECT DBTableName, DBIndexField FROM tsEntities WHERE EntityName=@p0",
+                wfEnumDataSources.wfServerTableData, sEntityName)
+            If rsEntity.EOF Then Return False
+            Dim rsRefs As Recordset = DataParams.grsGetParamRecordset(oClientInfo,
+                "SELECT RefTable, RefField FROM tsEntityReferences WHERE EntityName=@p0",
+                wfEnumDataSources.wfServerTableData, sEntityName)
+            Do While Not rsRefs.EOF
+                If Not DataParams.grsGetParamRecordset(oClientInfo, "SELECT " & rsRefs("RefField").sValue & " FROM " & rsRefs("RefTable").sValue &
+                        " WHERE " & rsRefs("RefField").sValue & "=@p0", glDataSourceCustomer, vntID).EOF Then
+                    oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Der Datensatz wird noch verwendet und kann nicht gelöscht werden."))
+                    Return False
+                End If
+                rsRefs.MoveNext()
+            Loop
+            DataParams.glParamExecute(oClientInfo, "DELETE FROM " & rsEntity("DBTableName").sValue & " WHERE " & rsEntity("DBIndexField").sValue & "=@p0",
+                glDataSourceCustomer, vntID)
+            Return True
+        End Function
+
     End Module
 
 End Namespace
