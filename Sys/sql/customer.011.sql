@@ -6,22 +6,19 @@ CREATE TABLE tdDivisions (
     DivisionDesc nvarchar(100) NULL
 )
 GO
-CREATE TABLE tdAddresses (
-    AddressID int NOT NULL PRIMARY KEY,
-    Matchcode nvarchar(100) NULL,
-    CreationDate datetime NULL,
-    ChangeDate datetime NULL
-)
+ALTER TABLE tdAddresses ADD Matchcode nvarchar(100)
 GO
-CREATE TABLE tdCustomers (
-    CustomerID int NOT NULL PRIMARY KEY,
-    CustomerNumber nvarchar(50) NULL,
-    CustomerGroup nvarchar(50) NULL,
-    Division int NULL,
-    AddressID int NULL,
-    CreationDate datetime NULL,
-    ChangeDate datetime NULL
-)
+ALTER TABLE tdAddresses ADD CreationDate datetime
+GO
+ALTER TABLE tdAddresses ADD ChangeDate datetime
+GO
+ALTER TABLE tdCustomers ADD CustomerGroup nvarchar(50)
+GO
+ALTER TABLE tdCustomers ADD Division int
+GO
+ALTER TABLE tdCustomers ADD CreationDate datetime
+GO
+ALTER TABLE tdCustomers ADD ChangeDate datetime
 GO
 CREATE TABLE tdSuppliers (
     SupplierID int NOT NULL PRIMARY KEY,
