@@ -1,6 +1,7 @@
 Imports System.Web
 Imports System.Web.SessionState
 Imports dorrador.Sys.Data
+Imports dorrador.Sys.Main
 
 ''' <summary>
 ''' ie50/login.aspx: the login form (user, password, database). A posted login goes through the framework's
@@ -29,20 +30,20 @@ Public Class LoginPage
                 oClientInfo.sDocPath = IO.Path.Combine(oClientInfo.sAppPath, "CustomUpload")
                 oClientInfo.sWebPageRoot = If(HttpRuntime.AppDomainAppVirtualPath, "").TrimEnd("/"c)
                 If oContext.Session IsNot Nothing Then oContext.Session(gsSessionKey) = oClientInfo
-                oContext.Response.Write("<html><head><title>dorrador ERP</title></head><body><p id=""login"">Angemeldet: " &
+                oContext.Response.Write("<html><head><title>dorrador ERP</title></head><body><p id=""login"">" & Dictionary.gsTranslate(oClientInfo, "Angemeldet") & ": " &
                     HttpUtility.HtmlEncode(oClientInfo.oClientProperties.sCurrentUser) & " (" & HttpUtility.HtmlEncode(oClientInfo.oClientProperties.sCurrentDatabase) & ")</p>" &
-                    "<a href=""logoff.aspx"">Abmelden</a></body></html>")
+                    "<a href=""logoff.aspx"">" & Dictionary.gsTranslate(oClientInfo, "Abmelden") & "</a></body></html>")
                 Return
             End If
-            sMessage = "Anmeldung fehlgeschlagen: Benutzer, Kennwort oder Datenbank ist falsch."
+            sMessage = Dictionary.gsTranslate(Nothing, "Anmeldung fehlgeschlagen: Benutzer, Kennwort oder Datenbank ist falsch.")
         End If
-        oContext.Response.Write("<html><head><title>dorrador ERP - Anmeldung</title></head><body>" &
+        oContext.Response.Write("<html><head><title>dorrador ERP - " & Dictionary.gsTranslate(Nothing, "Anmeldung") & "</title></head><body>" &
             If(sMessage = "", "", "<p id=""error"">" & HttpUtility.HtmlEncode(sMessage) & "</p>") &
             "<form method=""post"" action=""login.aspx"">" &
-            "<label>Benutzer <input name=""UserName"" value=""" & HttpUtility.HtmlAttributeEncode(sUser) & """/></label> " &
-            "<label>Kennwort <input type=""password"" name=""Password""/></label> " &
-            "<label>Datenbank <input name=""Database"" value=""" & HttpUtility.HtmlAttributeEncode(sDatabase) & """/></label> " &
-            "<input type=""submit"" value=""Anmelden""/></form></body></html>")
+            "<label>" & Dictionary.gsTranslate(Nothing, "Benutzer") & " <input name=""UserName"" value=""" & HttpUtility.HtmlAttributeEncode(sUser) & """/></label> " &
+            "<label>" & Dictionary.gsTranslate(Nothing, "Kennwort") & " <input type=""password"" name=""Password""/></label> " &
+            "<label>" & Dictionary.gsTranslate(Nothing, "Datenbank") & " <input name=""Database"" value=""" & HttpUtility.HtmlAttributeEncode(sDatabase) & """/></label> " &
+            "<input type=""submit"" value=""" & Dictionary.gsTranslate(Nothing, "Anmelden") & """/></form></body></html>")
     End Sub
 End Class
 
@@ -65,6 +66,6 @@ Public Class LogoffPage
             oContext.Session.Remove(LoginPage.gsSessionKey)
             oContext.Session.Abandon()
         End If
-        oContext.Response.Write("<html><head><title>dorrador ERP</title></head><body><p id=""logoff"">Abgemeldet.</p><a href=""login.aspx"">Anmelden</a></body></html>")
+        oContext.Response.Write("<html><head><title>dorrador ERP</title></head><body><p id=""logoff"">" & Dictionary.gsTranslate(oClientInfo, "Abgemeldet.") & "</p><a href=""login.aspx"">" & Dictionary.gsTranslate(oClientInfo, "Anmelden") & "</a></body></html>")
     End Sub
 End Class
