@@ -22,6 +22,7 @@ CREATE TABLE tdReminderLevels (LevelID int, PaymentPeriod int, ReminderCondition
 CREATE TABLE tdReminderConditions (ConditionID int, InterestRate decimal(18,4));
 CREATE TABLE tdDocumentStorage (StorageID int, BinaryData varbinary(max));
 CREATE TABLE tdMails (MailID int, MailFrom nvarchar(255), MailTo nvarchar(1000), MailCC nvarchar(1000), MailBCC nvarchar(1000), Subject nvarchar(255), Body nvarchar(max), Priority int, IsHTML int, MailState nvarchar(50), DocumentIDs nvarchar(255), AddressID int, UserName nvarchar(50), CreationDate datetime);
+CREATE TABLE tsTaskPermissions (TaskName nvarchar(100), UserName nvarchar(50), UserType int);
 CREATE TABLE tdSalesContacts (ContactID int, AddressID int, TypeID int, ContactDesc nvarchar(255), Subject nvarchar(255), MailID int, UserName nvarchar(50), ContactDate datetime);
 
 INSERT INTO tdPrintFormsMemberTypes (MemberTypeID, MemberTypeDesc, DesignType) VALUES (4, 'Kopf', 0);

@@ -11,3 +11,4 @@ CREATE TABLE tdAddresses (AddressID int, Name1 nvarchar(100), Name2 nvarchar(100
 CREATE TABLE tdCustomers (CustomerID int, CustomerNumber nvarchar(50), AddressID int);
 CREATE TABLE tdDocuments (DocumentID int, DocumentDesc nvarchar(255), FileName nvarchar(255), UserName nvarchar(50), CreationDate datetime, DocumentType int, DocumentTypeDesc nvarchar(100), DivisionNR int, DocumentPath nvarchar(255), PrivateDocID int, DocumentGroup nvarchar(100), SystemDoc int);
 CREATE TABLE tsSecItemApprovals (EntityID int, ItemID int, UserName nvarchar(50), UserType int, Permission int);
+CREATE TABLE tsUserGroupMembers (UserGroup nvarchar(50), MemberName nvarchar(50), MemberType int);

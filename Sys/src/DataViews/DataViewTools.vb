@@ -44,6 +44,59 @@ Namespace Global.dorrador.Sys.DataViews
             Return True
         End Function
 
+        ''' <summary>
+        ''' The fields of user data view lDataView in their order (tdUserDataViewFields; a name without
+        ''' "View." belongs to the main view), each a DynamicObject with DVName, FieldName, FieldDesc
+        ''' (tsDataViewFields) and DVDesc (the user data view's description). With sFields "*" and no
+        ''' fields chosen, all fields of the main view (tsDataViewFields) are listed.
+        ''' </summary>
+        Public Shared Function gcolGetUserDataViewFieldsAll(ByVal oClientInfo As ClientInfo, ByVal lDataView As Integer, Optional ByVal sFields As String = "*") As Sys.Tools.Collection
+            Dim colFields As New Sys.Tools.Collection
+            Dim eDS As wfEnumDataSources = wfEnumDataSources.wfDataSourceDB
+            Dim rs As Recordset = DataParams.grsGetParamRecordset(oClientInfo, "SELECT DataViewName, UserDataViewDesc FROM tdUserDataViews WHERE UserDataViewID=@p0", eDS, lDataView)
+            If rs.EOF Then Return colFields
+            Dim sMainView As String = rs("DataViewName").sValue
+            Dim sDVDesc As String = rs("UserDataViewDesc").sValue
+            Dim colNames As New List(Of String)
+            rs = DataParams.grsGetParamRecordset(oClientInfo, "SELECT FieldName FROM tdUserDataViewFields WHERE UserDataViewID=@p0 ORDER BY FieldIndex", eDS, lDataView)
+            Do While Not rs.EOF
+                colNames.Add(rs("FieldName").sValue)
+                rs.MoveNext()
+            Loop
+            If colNames.Count = 0 AndAlso sFields = "*" Then
+                rs = DataParams.grsGetParamRecordset(oClientInfo, "SELECT FieldName FROM tsDataViewFields WHERE DataViewName=@p0", eDS, sMainView)
+                Do While Not rs.EOF
+                    colNames.Add(sMainView & "." & rs("FieldName").sValue)
+                    rs.MoveNext()
+                Loop
+            End If
+            For Each sName As String In colNames
+                Dim oField As New Sys.Tools.DynamicObject
+                Dim sView As String = sMainView
+                Dim sField As String = sName
+                If sName.Contains(".") Then
+                    sView = sName.Substring(0, sName.IndexOf("."c))
+                    sField = sName.Substring(sName.IndexOf("."c) + 1)
+                End If
+                oField.Prop("DVName") = sView
+                oField.Prop("FieldName") = sField
+                oField.Prop("FieldDesc") = Sys.Tools.DataTypeFunctions.gsCStr(DataParams.gvntGetParamValue(oClientInfo, "SELECT FieldDesc FROM tsDataViewFields WHERE DataViewName=@p0 AND FieldName=@p1", eDS, sField, sView, sField))
+                oField.Prop("DVDesc") = sDVDesc
+                colFields.Add(oField, sView & "." & sField)
+            Next
+            Return colFields
+        End Function
+
+        ''' <summary>Gives the data view oDataView the fields of user data view lDataView (see gcolGetUserDataViewFieldsAll).</summary>
+        Public Shared Function gbSetDataViewFieldsAll(ByVal oClientInfo As ClientInfo, ByVal oDataView As DataView, ByVal lDataView As Integer, Optional ByVal sFields As String = "*") As Boolean
+            Dim colNames As New List(Of String)
+            For Each oField As Sys.Tools.DynamicObject In gcolGetUserDataViewFieldsAll(oClientInfo, lDataView, sFields)
+                colNames.Add(oField.sProp("DVName") & "." & oField.sProp("FieldName"))
+            Next
+            oDataView.DataViewFields = New Sys.Tools.Collection
+            Return oDataView.bAddDataFields(oClientInfo, String.Join(";", colNames))
+        End Function
+
     End Class
 
 End Namespace

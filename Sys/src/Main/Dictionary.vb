@@ -20,6 +20,28 @@ Namespace Global.dorrador.Sys.Main
             Return CStr(vValue)
         End Function
 
+        ''' <summary>sText in the language sLanguage (e.g. an order's language); "" means the user's language.</summary>
+        Public Function gsTranslateUserLanguage(ByVal oClientInfo As ClientInfo, ByVal sText As String, Optional ByVal sLanguage As String = "") As String
+            Return gsTranslate(oClientInfo, sText, sLanguage)
+        End Function
+
+        ''' <summary>Translates every text of the array in place into the user's language.</summary>
+        Public Function gbTranslateArray(ByVal oClientInfo As ClientInfo, ByVal asTexts() As String) As Boolean
+            If asTexts Is Nothing Then Return False
+            For lIndex As Integer = 0 To asTexts.Length - 1
+                asTexts(lIndex) = gsTranslate(oClientInfo, asTexts(lIndex))
+            Next
+            Return True
+        End Function
+
+        ''' <summary>The description of a database field (tsDataViewFields.FieldDesc), translated; the field name if it has none.</summary>
+        Public Function gsGetDBFieldDescription(ByVal oClientInfo As ClientInfo, ByVal sFieldName As String) As String
+            Dim vValue As Object = DataParams.gvntGetParamValue(oClientInfo, "SELECT TOP 1 FieldDesc FROM tsDataViewFields WHERE FieldName=@p0 AND FieldDesc<>''",
+                wfEnumDataSources.wfDataSourceSystem, Nothing, sFieldName)
+            If vValue Is Nothing OrElse IsDBNull(vValue) Then Return sFieldName
+            Return gsTranslate(oClientInfo, CStr(vValue))
+        End Function
+
     End Module
 
 End Namespace

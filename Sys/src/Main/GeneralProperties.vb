@@ -62,6 +62,12 @@ Namespace Global.dorrador.Sys.Main
                 wfEnumDataSources.wfDataSourceDB, sName, sValue) = 1
         End Function
 
+        ''' <summary>The property's value for division lDivisionNr (else the general one), sDefault if it is not set.</summary>
+        Public Function gsGetGeneralPropertyDefault(ByVal oClientInfo As ClientInfo, ByVal sName As String, ByVal sDefault As String,
+                                                    Optional ByVal lDivisionNr As Integer = 0) As String
+            Return gsGetGeneralProperty(oClientInfo, sName, sDefault, lDivisionNr)
+        End Function
+
     End Module
 
 End Namespace
