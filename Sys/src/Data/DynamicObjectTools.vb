@@ -144,6 +144,20 @@ Namespace Global.dorrador.Sys.Data
             Return False
         End Function
 
+
+        ''' <summary>
+        ''' The column and value lists of an INSERT from a form's XML and a table definition file
+        ''' (Sys.Main.TableDefFunctions.gbBuildInsertExpression).
+        ''' </summary>
+        Public Function gbBuildInsertExpression(ByVal oClientInfo As ClientInfo, ByVal sXml As String, ByVal sTableDefXmlFile As String, ByRef sFields As String, ByRef sValues As String, ByRef sMsg As String, ByVal bCheckRequired As Boolean, ByVal lRow As Integer) As Boolean
+            Return Sys.Main.TableDefFunctions.gbBuildInsertExpression(oClientInfo, sXml, sTableDefXmlFile, sFields, sValues, sMsg, bCheckRequired, lRow)
+        End Function
+
+        ''' <summary>The same without a client (texts of the system database).</summary>
+        Public Function gbBuildInsertExpression(ByVal sXml As String, ByVal sTableDefXmlFile As String, ByRef sFields As String, ByRef sValues As String, ByRef sMsg As String, Optional ByVal bCheckRequired As Boolean = True, Optional ByVal lRow As Integer = -1) As Boolean
+            Return Sys.Main.TableDefFunctions.gbBuildInsertExpression(Nothing, sXml, sTableDefXmlFile, sFields, sValues, sMsg, bCheckRequired, lRow)
+        End Function
+
     End Module
 
 End Namespace

@@ -23,6 +23,12 @@ Namespace Global.dorrador.Sys.Main
             Return lSize
         End Function
 
+
+        ''' <summary>A setting of the installation (tsSettings of the system database); sDefault when it is not set.</summary>
+        Public Function gsGetSetting(ByVal oClientInfo As ClientInfo, ByVal sSetting As String, Optional ByVal sDefault As String = "") As String
+            Return CStr(DataParams.gvntGetParamValue(oClientInfo, "SELECT SettingValue FROM tsSettings WHERE Setting=@p0", Data.PublicEnums.wfEnumDataSources.wfSysData, sDefault, sSetting))
+        End Function
+
     End Module
 
 End Namespace

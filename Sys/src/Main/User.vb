@@ -31,6 +31,14 @@ Namespace Global.dorrador.Sys.Main
             Return sResult
         End Function
 
+
+        ''' <summary>Sets the language the client works in (texts are translated into it from then on).</summary>
+        Public Function gbSetUserLanguage(ByVal oClientInfo As ClientInfo, ByVal sAppName As String, ByVal sLanguage As String) As Boolean
+            If oClientInfo Is Nothing OrElse String.IsNullOrEmpty(sLanguage) Then Return False
+            oClientInfo.oClientProperties.sCurrentLanguage = sLanguage
+            Return True
+        End Function
+
     End Module
 
 End Namespace
