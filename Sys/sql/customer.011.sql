@@ -20,15 +20,17 @@ ALTER TABLE tdCustomers ADD CreationDate datetime
 GO
 ALTER TABLE tdCustomers ADD ChangeDate datetime
 GO
-CREATE TABLE tdSuppliers (
-    SupplierID int NOT NULL PRIMARY KEY,
-    SupplierNumber nvarchar(50) NULL,
-    SupplierGroup nvarchar(50) NULL,
-    Division int NULL,
-    AddressID int NULL,
-    CreationDate datetime NULL,
-    ChangeDate datetime NULL
-)
+ALTER TABLE tdSuppliers ADD SupplierNumber nvarchar(50)
+GO
+ALTER TABLE tdSuppliers ADD SupplierGroup nvarchar(50)
+GO
+ALTER TABLE tdSuppliers ADD Division int
+GO
+ALTER TABLE tdSuppliers ADD AddressID int
+GO
+ALTER TABLE tdSuppliers ADD CreationDate datetime
+GO
+ALTER TABLE tdSuppliers ADD ChangeDate datetime
 GO
 CREATE TABLE tdCustomerGroups (
     CustomerGroupName nvarchar(50) NOT NULL,
