@@ -151,4 +151,20 @@ Public Class TransferAccountingTests
 
         Assert.Equal(1776, CInt(mvValue("SELECT TaxAccount FROM tdTaxAccounts WHERE SalesTax=-1 AND TaxKey=91")))
     End Sub
+
+    <Fact>
+    Public Sub ItemIsNotTransferredWhileAnotherSessionHoldsItsLock()
+        mAddPartner("Customer", 1351, "")
+        BaseTransfer.gsTransferCustomers(moCI, "1351")
+        mlAddOrderTransfer(1351, 1351, New Date(2030, 4, 1))
+        Dim oOther As ClientInfo = goDivisionClient()
+        Assert.True(SysLocks.gbSetSysLock(oOther, wfEnumSysLockTypes.wfSysLockRecord, "TransferAccounting", "1351", ""))
+
+        Assert.False(BatchTransfer.gbTransferItem(moCI, 1351, 0))
+
+        Assert.Equal(0, mlStatus(1351))
+        Assert.Null(mvValue("SELECT BatchItemID FROM tdTransferAccountingBatchItems WHERE TransferID=1351"))
+        SysLocks.gReleaseSysLock(oOther, "TransferAccounting", "1351")
+    End Sub
+
 End Class

@@ -169,9 +169,9 @@ Public Class AccInterface
             mAddText(oItem, "DocumentNr", oPosting.GetAttribute("DocumentNr"))
             mAddText(oItem, "DueDate", oPosting.GetAttribute("Date"))
             mAddText(oItem, "CurrUnit", oPosting.GetAttribute("CurrUnit"))
-            mAddText(oItem, "SumInvoiced", oPosting.GetAttribute("Amount"))
+            mAddText(oItem, "SumInvoiced", msAmount(oPosting))
             mAddText(oItem, "SumPayed", "0")
-            mAddText(oItem, "SumInvoicedInternal", oPosting.GetAttribute("Amount"))
+            mAddText(oItem, "SumInvoicedInternal", msAmount(oPosting))
             mAddText(oItem, "SumPayedInternal", "0")
             oSub = oOut.CreateElement("SubItem")
             oItem.AppendChild(oSub)
@@ -179,12 +179,17 @@ Public Class AccInterface
             mAddText(oSub, "DocumentNr", oPosting.GetAttribute("DocumentNr"))
             mAddText(oSub, "DocumentDate", oPosting.GetAttribute("Date"))
             mAddText(oSub, "BookingDate", oPosting.GetAttribute("Date"))
-            mAddText(oSub, "Invoiced", oPosting.GetAttribute("Amount"))
+            mAddText(oSub, "Invoiced", msAmount(oPosting))
             mAddText(oSub, "Payed", "0")
-            mAddText(oSub, "InvoicedInternal", oPosting.GetAttribute("Amount"))
+            mAddText(oSub, "InvoicedInternal", msAmount(oPosting))
             mAddText(oSub, "PayedInternal", "0")
         Next
         Return oOut.OuterXml
+    End Function
+
+    ' The stored amount as the ERP reads numbers: in its current culture.
+    Private Shared Function msAmount(ByVal oPosting As XmlElement) As String
+        Return Decimal.Parse(oPosting.GetAttribute("Amount"), CultureInfo.InvariantCulture).ToString(CultureInfo.CurrentCulture)
     End Function
 
     Private Shared Function mFind(ByVal oTransfer As Object, ByVal sElement As String, ByVal lID As Integer) As XmlElement
