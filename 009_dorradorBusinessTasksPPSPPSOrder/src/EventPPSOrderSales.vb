@@ -396,7 +396,7 @@ Public Class EventPPSOrderSales
                                 ' With no proposal and State_1 still 0, the setting is forced
                                 ' to -1 so the order's quantity and start state are written
                                 ' below.
-                                If oPPSOrder.oStates.cProp("State_1") = 0 Then
+                                If oPPSOrder.oStates.cProp("State1") = 0 Then
                                     lPPSOrderSalesCreateDirect = -1
                                 End If
                             End If

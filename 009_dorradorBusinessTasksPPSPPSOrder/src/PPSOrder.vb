@@ -42,7 +42,7 @@ Public Class PPSOrder
             Dim sWhere As String = ""
 
             'check for Suborder
-            sWhere = "tdPPSOrders.PPSOrderID=" & oMember.lProp("PPSOrderID")
+            sWhere = "tdPPSOrderPositions.PPSOrderID=" & oMember.lProp("PPSOrderID")
             ' KeepTogether is stored as -1 for true. bSave passes True, so only these sub-orders
             ' get its changes.
             If bOnlyKeepTogether Then
@@ -305,7 +305,7 @@ _Exit:
         ' A non-zero ID counts as True. 0 means no matching external, non-information position was
         ' found.
         If lPPSOrderPosID Then
-            oExternal.bLoad(oclientinfo, lPPSOrderPosID)
+            oExternal.bLoad(oclientinfo, lPPSOrderPosID, False)
 
             Return oExternal
 

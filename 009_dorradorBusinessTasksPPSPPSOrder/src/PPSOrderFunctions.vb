@@ -251,6 +251,7 @@ Public Class PPSOrderFunctions
 
             If oComponentRecordset.EOF Then
                 oclientinfo.oErrors.bAdd(gsTranslate(oclientinfo, "Der PPS Auftrag kann nicht angelegt werden: unbekannte StücklistenID:") & lComponentID)
+                oclientinfo.oDataConn.gbRollbackTrans(oclientinfo)
                 Return 0
             End If
 
@@ -1234,6 +1235,7 @@ Public Class PPSOrderFunctions
 
             If oComponentPosRecordset.EOF Then
                 oclientinfo.oErrors.bAdd(gsTranslate(oclientinfo, "Der PPS Unterauftrag kann nicht angelegt werden: unbekannte Stücklistenposition:") & lComponentPosID)
+                oclientinfo.oDataConn.gbRollbackTrans(oclientinfo)
                 Return 0
             End If
 
@@ -1264,6 +1266,7 @@ Public Class PPSOrderFunctions
 
             If oComponentRecordset.EOF Then
                 oclientinfo.oErrors.bAdd(gsTranslate(oclientinfo, "Der PPS Auftrag kann nicht angelegt werden: unbekannte StücklistenID:") & lComponentID)
+                oclientinfo.oDataConn.gbRollbackTrans(oclientinfo)
                 Return 0
             End If
 
@@ -1849,10 +1852,12 @@ Public Class PPSOrderFunctions
             ' Löschen der Produktionsteilung von Kapazitäts- und Produktionseinplanung
             If Not PPSOrderProductPlannungFunctions.gbOrderClearProductPlanning(oclientinfo, oPPSOrder, True) Then
                 ' Both calls clear the product planning, once with True and once with False.
+                oclientinfo.oDataConn.gbRollbackTrans(oclientinfo)
                 Return False
             End If
 
             If Not PPSOrderProductPlannungFunctions.gbOrderClearProductPlanning(oclientinfo, oPPSOrder, False) Then
+                oclientinfo.oDataConn.gbRollbackTrans(oclientinfo)
                 Return False
             End If
 

@@ -576,6 +576,7 @@ Public Class PPSOrderPosFunctions
       If oPos.lComponentPosTypeID = PPSEnums.wfEnumPPSOrderPosTypes.wfPPSOrderPosTypeWorkProcess Then
         If mbSetTimeValues(oClientinfo, oPos) = False Then
 
+          oClientinfo.oDataConn.gbRollbackTrans(oClientinfo)
           Return False
         End If
       End If
@@ -586,6 +587,7 @@ Public Class PPSOrderPosFunctions
         'Kostensatz anlegen
         If mbSetCostValues(oClientinfo, oPos) = False Then
 
+          oClientinfo.oDataConn.gbRollbackTrans(oClientinfo)
           Return False
         End If
       End If

@@ -77,11 +77,11 @@ Public Class PPSOrderPosStateFunctions
                Dim oPPSOrderPositions As New PPSOrderPositions
                If lPPSOrderPosID = 0 Then
                    Dim oPPSOrder As New PPSOrder
-                   oPPSOrder.bLoad(oclientinfo, lPPSOrderID, , True)
+                   oPPSOrder.bLoad(oclientinfo, lPPSOrderID, False, True)
                    oPPSOrderPositions = oPPSOrder.oPositions
                Else
                    Dim oPPSOrderPos As New PPSOrderPos
-                   If oPPSOrderPos.bLoad(oclientinfo, lPPSOrderPosID) = False Then
+                   If oPPSOrderPos.bLoad(oclientinfo, lPPSOrderPosID, True) = False Then
                        oclientinfo.oErrors.bAdd(Dictionary.gsTranslate(oclientinfo, "Fehler beim Laden des Auftragsposition (Positionsstatus (Direkt) setzen)"))
                        Return False
                    End If
@@ -131,11 +131,11 @@ Public Class PPSOrderPosStateFunctions
                Dim oPPSOrder As PPSOrder
                If lPPSOrderPosID = 0 Then
                    oPPSOrder = New PPSOrder
-                   oPPSOrder.bLoad(oclientInfo, lPPSOrderID, , True)
+                   oPPSOrder.bLoad(oclientInfo, lPPSOrderID, False, True)
                    oPPSOrderPositions = oPPSOrder.oPositions
                Else
                    Dim oPPSOrderPos As New PPSOrderPos
-                   If oPPSOrderPos.bLoad(oclientInfo, lPPSOrderPosID) = False Then
+                   If oPPSOrderPos.bLoad(oclientInfo, lPPSOrderPosID, True) = False Then
                        oclientInfo.oErrors.bAdd(Dictionary.gsTranslate(oclientInfo, "Fehler beim Laden des Auftragsposition (Positionsstatus reduzieren)"))
                        oclientInfo.oDataConn.gbRollbackTrans(oclientInfo)
                        Return False
@@ -151,7 +151,7 @@ Public Class PPSOrderPosStateFunctions
                        lPPSOrderID = oPPSOrderPos.oMember.lProp("PPSOrderID")
                    End If
                    oPPSOrder = New PPSOrder
-                   If oPPSOrder.bLoad(oclientInfo, lPPSOrderID, , True) = False Then
+                   If oPPSOrder.bLoad(oclientInfo, lPPSOrderID, False, True) = False Then
                        oclientInfo.oDataConn.gbRollbackTrans(oclientInfo)
                        Return False
                    End If

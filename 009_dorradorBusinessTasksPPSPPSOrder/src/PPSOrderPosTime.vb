@@ -54,7 +54,7 @@ Public Class PPSOrderPosTime
         Return False
       End If
 
-      oMember.Prop("BaseTimeValue") = gcConvert2BaseTimeValue(oclientinfo, _
+      oMember.Prop("BaseTimeValue") = PPSOrderScheduleFunctions.gcConvert2BaseTimeValue(oclientinfo, _
                                                               cTimeValue, sTimeUnit)
 
       ' The new ID is set on oMember before the insert expression is built, so it goes into the
@@ -155,7 +155,7 @@ Public Class PPSOrderPosTime
         oMember.Prop("ResourceGroupID") = 0
       End If
 
-      oMember.Prop("BaseTimeValue") = gcConvert2BaseTimeValue(oclientinfo, _
+      oMember.Prop("BaseTimeValue") = PPSOrderScheduleFunctions.gcConvert2BaseTimeValue(oclientinfo, _
                                                               cTimeValue, sTimeUnit)
 
       ' A zero base time is rejected here, e.g. for an empty or zero TimeValue. bInsert has no

@@ -186,11 +186,11 @@ Public Class PPSOrderPrintFunctions
                     ' part not yet covered by State4 or StatePrint. If the variant row is
                     ' missing, ePrintType keeps its default value.
                     Select Case ePrintType
-                        Case PPSEnums.wfEnumPPSOrderPrintCreateType.wfEnumPPSOrderPrintCreateTypeNew
+                        Case PPSEnums.wfEnumPPSOrderPrintCreateType.wfEnumPPSOrderPrintCreateTypeCheckNoState
                             cBaseQuantiy = cQuantity
-                        Case PPSEnums.wfEnumPPSOrderPrintCreateType.wfEnumPPSOrderPrintCreateTypeOpen4
+                        Case PPSEnums.wfEnumPPSOrderPrintCreateType.wfEnumPPSOrderPrintCreateTypeCheckState4
                             cBaseQuantiy = cQuantity - oPos.oStates.cProp("State4", 0)
-                        Case PPSEnums.wfEnumPPSOrderPrintCreateType.wfEnumPPSOrderPrintCreateTypeOpenPrint
+                        Case PPSEnums.wfEnumPPSOrderPrintCreateType.wfEnumPPSOrderPrintCreateTypeCheckStatePrint
                             cBaseQuantiy = cQuantity - oPos.oStates.cProp("StatePrint", 0)
                     End Select
 
@@ -390,11 +390,11 @@ Public Class PPSOrderPrintFunctions
                     ' New counts the whole quantity; the other types subtract the amount
                     ' already covered by State4 or StatePrint.
                     Select Case ePrintType
-                        Case PPSEnums.wfEnumPPSOrderPrintCreateType.wfEnumPPSOrderPrintCreateTypeNew
+                        Case PPSEnums.wfEnumPPSOrderPrintCreateType.wfEnumPPSOrderPrintCreateTypeCheckNoState
                             cBaseTimeValue = 0
-                        Case PPSEnums.wfEnumPPSOrderPrintCreateType.wfEnumPPSOrderPrintCreateTypeOpen4
+                        Case PPSEnums.wfEnumPPSOrderPrintCreateType.wfEnumPPSOrderPrintCreateTypeCheckState4
                             cBaseTimeValue = oPos.oStates.cProp("State4", 0)
-                        Case PPSEnums.wfEnumPPSOrderPrintCreateType.wfEnumPPSOrderPrintCreateTypeOpenPrint
+                        Case PPSEnums.wfEnumPPSOrderPrintCreateType.wfEnumPPSOrderPrintCreateTypeCheckStatePrint
                             cBaseTimeValue = oPos.oStates.cProp("StatePrint", 0)
                     End Select
 

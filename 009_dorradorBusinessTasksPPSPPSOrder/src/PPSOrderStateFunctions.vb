@@ -544,11 +544,11 @@ Public Class PPSOrderStateFunctions
             End If
 
             'Update Journal
-            bRecordExist = DataMethods.gbDBExists(oclientinfo, "PPSJournalID", "tdPPSJournalOrderStates", "PPSJournalID=" & lJournalID, PublicEnums.wfEnumDataSources.wfSQL)
+            bRecordExist = DataMethods.gbDBExists(oclientinfo, "PPSJournalID", "tdPPSJournalOrderStates", "PPSJournalID=" & lJournalID & " AND PPSOrderID=" & lPPSOrderID, PublicEnums.wfEnumDataSources.wfSQL)
             If bRecordExist Then
 
                 ' The journal stores this call's difference. Example: 5 to 8 stores 3.
-                If DataMethods2.glDBUpdate(oclientinfo, "tdPPSJournalOrderStates", sStateField & "=" & DataTypeFunctions.Str(cQuantity - cCurrentQuantity), "PPSJournalID=" & lJournalID) = 0 Then
+                If DataMethods2.glDBUpdate(oclientinfo, "tdPPSJournalOrderStates", sStateField & "=" & DataTypeFunctions.Str(cQuantity - cCurrentQuantity), "PPSJournalID=" & lJournalID & " AND PPSOrderID=" & lPPSOrderID) = 0 Then
                     oclientinfo.oErrors.bAdd(Dictionary.gsTranslate(oclientinfo, "Fehler bei Aktualisieren des Auftragsjournals:") & lPPSOrderID)
                     Return False
                 End If
@@ -708,7 +708,7 @@ Public Class PPSOrderStateFunctions
             End If
             'invoke Event
             oDynamic = New DynamicObject
-            oDynamic.set_Prop("PPSOrderID", oPPSOrder)
+            oDynamic.set_Prop("PPSOrderID", oPPSOrder.oMember.lProp("PPSOrderID"))
             oDynamic.set_Prop("StateID", lStateID)
             oDynamic.set_Prop("StateTypeID", lStateTypeID)
             oDynamic.set_Prop("Quantity", cQuantity)
@@ -767,7 +767,7 @@ Public Class PPSOrderStateFunctions
             End If
 
             oDynamic = New DynamicObject
-            oDynamic.set_Prop("PPSOrderID", oPPSOrder)
+            oDynamic.set_Prop("PPSOrderID", oPPSOrder.oMember.lProp("PPSOrderID"))
             oDynamic.set_Prop("StateID", lStateID)
             oDynamic.set_Prop("StateTypeID", lStateTypeID)
             oDynamic.set_Prop("Quantity", cQuantity)
@@ -824,7 +824,7 @@ Public Class PPSOrderStateFunctions
 
             'invoke Event
             oDynamic = New DynamicObject
-            oDynamic.set_Prop("PPSOrderID", oPPSOrder)
+            oDynamic.set_Prop("PPSOrderID", oPPSOrder.oMember.lProp("PPSOrderID"))
             oDynamic.set_Prop("StateID", lStateID)
             oDynamic.set_Prop("StateTypeID", lStateTypeID)
             oDynamic.set_Prop("rs", rs)

@@ -104,7 +104,7 @@ Public Class PPSOrderStockFunctions
                 ' Prüfen ob Variantenaufteilung
                 cNewScrapQuantity = cQuantity * cScrapPercentage / 100
 
-                sVariantList = gsGetVariantInfo(oclientInfo, lPPSOrderID, cNewScrapQuantity)
+                sVariantList = gsGetVariantInfo(oclientInfo, lPPSOrderID, cNewScrapQuantity, True)
 
                 lNewPPSFinalStockID = glAddNewStockInEntry(oclientInfo, lPPSOrderID, lScrapProductID,
                                                             lScrapWarehouseID, cNewScrapQuantity, sScrapUnit,
@@ -187,7 +187,7 @@ Public Class PPSOrderStockFunctions
 
         Try
             Dim cTempPrice, cThisQuantity, cTempAssignQty, cAssignQty As Decimal
-            Dim rsStock As Recordset
+            Dim rsStock, rsReservations As Recordset
             Dim lProductID, lParentPPSOrderID, lNewReservationID, lTempPPSOrderPosID As Integer
             Dim lReservationID As Integer
             Dim lSessionID As Integer
@@ -235,7 +235,7 @@ Public Class PPSOrderStockFunctions
 
                     ' Wenn Artikel-Variantcode-Kombination identisch mit Auftrag, dann Reservierungen anpassen
                     If rsStock.Item("ProductID").lValue = oPPSOrder.oMember.lProp("ProductID") And
-                        rsStock.Item("MainVariantID").lValue = oPPSOrder.oMember.lProp("ProductID") Then
+                        rsStock.Item("MainVariantID").lValue = oPPSOrder.oMember.lProp("VariantID") Then
 
                         lParentPPSOrderID = oPPSOrder.oMember.lProp("ParentPPSOrderID")
 
@@ -248,15 +248,15 @@ Public Class PPSOrderStockFunctions
                                                                                     "tdPPSOrderPositions",
                                                                                     "PPSSubOrderID=" & oPPSOrder.oMember.lProp("PPSOrderID"))
 
-                            rsStock = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "ReservationPosID",
+                            rsReservations = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "ReservationPosID",
                                                                                 "tdStockReservationPositions",
                                                                                 "RelReferenceEntityID=11100 and RelReferenceID=" & lTempPPSOrderPosID)
 
                             cThisQuantity = rsStock.Item("Quantity").cValue
 
-                            Do Until rsStock.EOF
+                            Do Until rsReservations.EOF
 
-                                lReservationID = rsStock.Item("ReservationPosID").lValue
+                                lReservationID = rsReservations.Item("ReservationPosID").lValue
                                 ' Änderung der Reservierung der oberen Auftragsposition nicht durchführen, wenn für diese Position Mengen vorhanden sind.
                                 If cThisQuantity > 0 Then
                                     cTempAssignQty = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "sum(tdStockReservationAssignStocks.BaseQuantity) as Assigned ",
@@ -285,7 +285,7 @@ Public Class PPSOrderStockFunctions
 
                                 End If
 
-                                rsStock.MoveNext()
+                                rsReservations.MoveNext()
 
                             Loop
 
@@ -942,7 +942,7 @@ Public Class PPSOrderStockFunctions
 
             If sVariantInfo = "" Then
 
-                oPPSData = DataMethods.grsGetDBRecordset(oclientinfo, "ProductID,VariantID", "tdPPSOrders",
+                oPPSData = DataMethods.grsGetDBRecordset(oclientinfo, "ProductID,VariantID,ScrapProductID,ScrapVariantID", "tdPPSOrders",
                                         "PPSOrderID=" & lPPSOrderID)
 
                 If oPPSData.EOF Then

@@ -4,7 +4,7 @@ Imports dorrador.Sys.Data.PublicEnums
 Imports dorrador.BusinessTasks.Resources.PublicEnums
 Imports dorrador.BusinessTasks.Resources
 Imports dorrador.Sys.Main
-Imports dorrador.BusinessTasks.PPS.PPSEnums
+Imports dorrador.BusinessTasks.PPS.PPSOrders.PPSEnums
 
 
 ''' <summary>
@@ -305,7 +305,7 @@ Public Class PPSOrderWorkPlanFunctions
                 If bReduceComplete = True Then
                     oWorkPlanPos.bDelete(oClientInfo)
                 Else
-                    oWorkPlanPos.oMember.Prop(" ") = -1
+                    oWorkPlanPos.oMember.Prop("IsReduced") = -1
                     oWorkPlanPos.bUpdate(oClientInfo)
                     lPlanID = oWorkPlanPos.oMember.lProp("PlanningID", 0)
                     If lPlanID <> 0 Then

@@ -721,7 +721,7 @@ Public Class PPSResource
                         dblReturnValue = dblReturnValue + (dtEndDate - dtStartTime).TotalSeconds
                     End If
                     If dtStartDate > dtEndTime And dtEndDate < dtStartTime Then
-                        dblReturnValue = dblReturnValue + (dtEndDate - dtStartDate).Seconds
+                        dblReturnValue = dblReturnValue + (dtEndDate - dtStartDate).TotalSeconds
                     End If
                 Else
                     ' On the first day, a window counts from the later of the range start and

@@ -112,7 +112,7 @@ Public Class ProcessPPSSetBatchPrint
 			sSQL = sSQL & "<PPSOrderID>" & sItemID & "</PPSOrderID>"
 			sSQL = sSQL & "<PPSPrintJobID>" & CStr(lErrorValue) & "</PPSPrintJobID>"
 			sSQL = sSQL & "<BatchID>" & CStr(lBatchID) & "</BatchID>"
-			sSQL = sSQL & "<BatchDataDesc>" & oPPSOrder.oMember.get_sProp("OrderNumber", "") & "</BatchDataDesc>"
+			sSQL = sSQL & "<BatchDataDesc>" & oPPSOrder.oMember.get_sProp("PPSOrderNumber", "") & "</BatchDataDesc>"
 			sSQL = sSQL & "<FormID>" & CStr(lFormID) & "</FormID>"
 			sSQL = sSQL & "</Params></Call>"
 

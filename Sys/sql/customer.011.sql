@@ -48,7 +48,9 @@ CREATE TABLE tdSalesOrders (
     CustomerID int NULL,
     BookingDate datetime NULL,
     OrderSum decimal(18,2) NULL,
-    CurrUnit nvarchar(10) NULL
+    CurrUnit nvarchar(10) NULL,
+    ProjectID int NULL,
+    AddressID int NULL
 )
 GO
 CREATE TABLE tdPurchaseOrders (
@@ -57,7 +59,14 @@ CREATE TABLE tdPurchaseOrders (
     SupplierID int NULL,
     BookingDate datetime NULL,
     OrderSum decimal(18,2) NULL,
-    CurrUnit nvarchar(10) NULL
+    CurrUnit nvarchar(10) NULL,
+    OrderType int NULL,
+    OrderState int NULL,
+    AddressID int NULL,
+    OrderDate datetime NULL,
+    DivisionNr int NULL,
+    CreationUser nvarchar(50) NULL,
+    CreationDate datetime NULL
 )
 GO
 CREATE TABLE tdPaymentConditions (

@@ -44,7 +44,7 @@ Namespace Global.dorrador.Sys.Data
         ''' ";"- or ","-list) and their SQL literals to sFields and sValues.
         ''' </summary>
         Public Function gbBuildInsertExpression(ByVal oClientInfo As ClientInfo, ByVal oDynamicObject As DynamicObject, ByVal rs As Recordset,
-                                                ByVal sExcludeField As String, ByRef sFields As String, ByRef sValues As String) As Boolean
+                                                Optional ByVal sExcludeField As String = "", Optional ByRef sFields As String = "", Optional ByRef sValues As String = "") As Boolean
             For Each oField As Field In rs.Fields
                 If mbExcluded(oField.Name, sExcludeField) OrElse Not oDynamicObject.bPropExists(oField.Name) Then Continue For
                 If (sFields & "") <> "" AndAlso mbListed(oField.Name, sFields) Then Continue For
@@ -63,7 +63,7 @@ Namespace Global.dorrador.Sys.Data
         ''' "" when nothing changed.
         ''' </summary>
         Public Function gbBuildUpdateExpression(ByVal oClientInfo As ClientInfo, ByVal oDynamicObject As DynamicObject, ByVal rs As Recordset,
-                                                ByVal sExcludeField As String, ByRef sSetList As String) As Boolean
+                                                Optional ByVal sExcludeField As String = "", Optional ByRef sSetList As String = "") As Boolean
             Dim sList As String = ""
             Dim bRow As Boolean = Not rs.EOF
             For Each oField As Field In rs.Fields

@@ -60,9 +60,10 @@ Namespace Global.dorrador.Sys.Main
 
         ''' <summary>
         ''' The description of record vntID of an entity: tsEntities names its table, index field and
-        ''' description field (DBDescField). "" when the entity or the record is unknown.
+        ''' description field (DBDescField). "" when the entity or the record is unknown. lFlags (the
+        ''' kind of description some callers pass) gives the same description.
         ''' </summary>
-        Public Function gsGetEntityDesc(ByVal oClientInfo As ClientInfo, ByVal sEntityName As String, ByVal vntID As Object) As String
+        Public Function gsGetEntityDesc(ByVal oClientInfo As ClientInfo, ByVal sEntityName As String, ByVal vntID As Object, Optional ByVal lFlags As Integer = 0) As String
             Dim rsEntity As Recordset = DataParams.grsGetParamRecordset(oClientInfo,
                 "SELECT DBTableName, DBIndexField, DBDescField FROM tsEntities WHERE EntityName=@p0",
                 wfEnumDataSources.wfServerTableData, sEntityName)

@@ -21,6 +21,7 @@ Namespace Global.dorrador.Sys.Tools
         ''' <summary>The value itself, or a field object's Value (fields are passed where values are meant).</summary>
         Private Function mvntUnwrap(ByVal vntValue As Object) As Object
             If vntValue Is Nothing OrElse TypeOf vntValue Is String OrElse vntValue.GetType().IsPrimitive Then Return vntValue
+            If TypeOf vntValue Is DynamicObjectProperty Then Return DirectCast(vntValue, DynamicObjectProperty).vntValue
             If vntValue.GetType().FullName = "dorrador.Sys.Data.Field" Then
                 Return vntValue.GetType().GetProperty("Value").GetValue(vntValue, Nothing)
             End If

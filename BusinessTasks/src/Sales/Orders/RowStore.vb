@@ -30,7 +30,7 @@ Namespace Global.dorrador.BusinessTasks.Sales.Orders
             Dim colValues As New List(Of Object)
             For Each oField As Field In rs.Fields
                 If oMember.bPropExists(oField.Name) Then
-                    Dim vntValue As Object = oMember.Prop(oField.Name)
+                    Dim vntValue As Object = oMember.vntProp(oField.Name)
                     If oField.Type = DataTypeFunctions.wfEnumDataTypes.wfDate OrElse oField.Type = DataTypeFunctions.wfEnumDataTypes.wfDateTime Then
                         If Not DataTypeFunctions.gbDate(vntValue) Then vntValue = Nothing Else vntValue = DataTypeFunctions.gdtCDate(vntValue)
                     End If

@@ -273,6 +273,25 @@ Namespace Global.dorrador.BusinessTasks.Sales.Orders
             If bRaiseEvents Then Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesOrder", "Save", "", oOrder, sMessage)
             Return lOrderID
         End Function
+
+        ''' <summary>
+        ''' Deletes the order with its positions, variant lines and payments. The before event
+        ''' (SalesOrder/Delete, with the order) may refuse; its message is then in oMember "Message".
+        ''' </summary>
+        Public Shared Function gbDeleteSalesOrder(ByVal oClientInfo As ClientInfo, ByVal oOrder As SalesOrder, Optional ByVal bRaiseEvents As Boolean = True) As Boolean
+            Dim sMessage As String = ""
+            Dim lOrderID As Integer = oOrder.oMember.lProp("OrderID")
+            If bRaiseEvents AndAlso Not Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesOrder", "Delete", "", oOrder, sMessage) Then
+                oOrder.oMember.Prop("Message") = sMessage
+                Return False
+            End If
+            RowStore.glDelete(oClientInfo, "tdSalesOrderPosVar", "OrderID", lOrderID)
+            RowStore.glDelete(oClientInfo, "tdSalesOrderPos", "OrderID", lOrderID)
+            RowStore.glDelete(oClientInfo, "tdSalesOrderPayments", "OrderID", lOrderID)
+            RowStore.glDelete(oClientInfo, "tdSalesOrders", "OrderID", lOrderID)
+            If bRaiseEvents Then Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesOrder", "Delete", "", oOrder, sMessage)
+            Return True
+        End Function
     End Class
 
     ''' <summary>Changing order positions.</summary>
@@ -289,6 +308,7 @@ Namespace Global.dorrador.BusinessTasks.Sales.Orders
                 .Prop("Unit") = rs.Fields("BaseUnit").sValue
                 .Prop("UnitConversion") = 1
                 .Prop("QuantityDecimals") = rs.Fields("BaseDecimals").lValue
+                .Prop("ProductType") = rs.Fields("ProductType").lValue
                 .Prop("BaseQuantity") = .cProp("Quantity")
             End With
             Return True

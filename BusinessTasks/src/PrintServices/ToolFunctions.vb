@@ -1,0 +1,45 @@
+Imports dorrador.Sys.Data
+
+Namespace Global.dorrador.BusinessTasks.PrintServices
+
+    ''' <summary>
+    ''' The print batch queue: a batch (tsPrintBatches) collects print jobs (tsPrintBatch), each
+    ''' described by a &lt;Call&gt;&lt;Params&gt;...&lt;/Params&gt;&lt;/Call&gt; document that the
+    ''' server print reads.
+    ''' </summary>
+    Public Class ToolFunctions
+
+        ''' <summary>
+        ''' Opens a new batch of the batch type and returns its ID.
+        ''' </summary>
+        Public Shared Function glGetNewPrintBatchID(ByVal oClientInfo As ClientInfo, ByVal sBatchDesc As String, ByVal lBatchTypeID As Integer) As Integer
+            Dim lBatchID As Integer
+
+            lBatchID = RecordID.glGetNextRecordID(oClientInfo, "tsPrintBatches")
+            BTDataAccess.glExecute(oClientInfo, "INSERT INTO tsPrintBatches (BatchID, BatchDesc, BatchTypeID, CreationUser, CreationDate) VALUES (@p0, @p1, @p2, @p3, @p4)",
+                                   lBatchID, sBatchDesc, lBatchTypeID, oClientInfo.oClientProperties.sCurrentUser, Date.Now)
+            Return lBatchID
+        End Function
+
+        ''' <summary>
+        ''' Queues one print job into the batch named by the document's BatchID and returns the
+        ''' new entry's ID (0 when the document names no batch).
+        ''' </summary>
+        Public Shared Function gnAddBatchData(ByVal oClientInfo As ClientInfo, ByVal lBatchTypeID As Integer, ByVal oXml As dorrador.Sys.Xml.XmlDocument) As Integer
+            Dim oNode As dorrador.Sys.Xml.XmlNode
+            Dim lBatchID As Integer
+            Dim lBatchDataID As Integer
+
+            oNode = oXml.selectSingleNode("//BatchID")
+            If oNode Is Nothing Then Return 0
+            Integer.TryParse(oNode.text, lBatchID)
+            If lBatchID = 0 Then Return 0
+            lBatchDataID = RecordID.glGetNextRecordID(oClientInfo, "tsPrintBatch")
+            BTDataAccess.glExecute(oClientInfo, "INSERT INTO tsPrintBatch (BatchDataID, BatchID, BatchTypeID, Parameter, CreationUser, CreationDate) VALUES (@p0, @p1, @p2, @p3, @p4, @p5)",
+                                   lBatchDataID, lBatchID, lBatchTypeID, oXml.xml, oClientInfo.oClientProperties.sCurrentUser, Date.Now)
+            Return lBatchDataID
+        End Function
+
+    End Class
+
+End Namespace

@@ -1,0 +1,33 @@
+Imports dorrador.Sys.Data
+
+Namespace Global.dorrador.Sys.Main
+
+    ''' <summary>
+    ''' Tax groups and tax keys: a product carries a tax group (tdProducts.TaxGroup); the tax key
+    ''' of a group for a taxation (domestic, EU, ...) comes from tdTaxKeys, valid from a date.
+    ''' </summary>
+    Public Class Tax
+
+        ''' <summary>
+        ''' The tax method (group and taxation) of a product for a sale or purchase: the product's
+        ''' tax group, or lDefault when the product has none.
+        ''' </summary>
+        Public Shared Function glGetTaxGroup(ByVal oClientInfo As ClientInfo, ByVal bSales As Boolean, ByVal lProductID As Integer, ByVal lTaxation As Integer, ByVal sTaxEuCountry As String, ByVal lDefault As Integer) As Integer
+            Dim lTaxGroup As Integer
+
+            lTaxGroup = Global.dorrador.Sys.Tools.DataTypeFunctions.glCInt(DataParams.gvntGetParamValue(oClientInfo, "SELECT TaxGroup FROM tdProducts WHERE ProductID=@p0", Data.PublicEnums.glDataSourceCustomer, 0, lProductID))
+            If lTaxGroup = 0 Then Return lDefault
+            Return Global.dorrador.Sys.Tools.DataTypeFunctions.glCInt(DataParams.gvntGetParamValue(oClientInfo, "SELECT TaxMethodID FROM tdTaxMethods WHERE TaxGroup=@p0 AND Taxation=@p1", Data.PublicEnums.glDataSourceCustomer, lDefault, lTaxGroup, lTaxation))
+        End Function
+
+        ''' <summary>
+        ''' The tax key of the tax method valid on dtDate (the latest one starting on or before it),
+        ''' 0 when there is none.
+        ''' </summary>
+        Public Shared Function glGetTaxKey(ByVal oClientInfo As ClientInfo, ByVal lTaxMethodID As Integer, ByVal sTaxEuCountry As String, ByVal dtDate As Date) As Integer
+            Return Global.dorrador.Sys.Tools.DataTypeFunctions.glCInt(DataParams.gvntGetParamValue(oClientInfo, "SELECT TaxKey FROM tdTaxKeys WHERE TaxMethodID=@p0 AND (ValidFrom IS NULL OR ValidFrom <= @p1) ORDER BY ValidFrom DESC", Data.PublicEnums.glDataSourceCustomer, 0, lTaxMethodID, dtDate))
+        End Function
+
+    End Class
+
+End Namespace
