@@ -1039,7 +1039,7 @@ Function_Exit:
         Try
             'Just update all datas
             oPlanner = New Planning
-            oPlanner.bInit(oClientInfo, oAppointmentResource.lPlanningAllocationID)
+            oPlanner.bInit(oClientInfo, oAppointmentResource.lPlanID)
             oPlanner.bSetState(oClientInfo, wfEnumPlanningState.etsDenied, oAppointmentResource.lPlanID, oAppointmentResource.lPlanningAllocationID)
             oPlanner.bAddLog(oClientInfo, sReason, oAppointmentResource.lPlanID, oAppointmentResource.lPlanningAllocationID)
 
@@ -1075,7 +1075,7 @@ Function_Exit:
         Try
             'Just update all datas
             oPlanner = New Planning
-            oPlanner.bInit(oClientInfo, oAppointmentResource.lPlanningAllocationID)
+            oPlanner.bInit(oClientInfo, oAppointmentResource.lPlanID)
             oPlanner.bSetState(oClientInfo, wfEnumPlanningState.etsUnderReservation, oAppointmentResource.lPlanID, oAppointmentResource.lPlanningAllocationID)
             oPlanner.bAddLog(oClientInfo, sReason, oAppointmentResource.lPlanID, oAppointmentResource.lPlanningAllocationID)
 

@@ -20,8 +20,8 @@ Public Class AppointmentTools
 
     ''' <summary>
     ''' This is the default horizon in days. It is also the cap on loop iterations and on days
-    ''' past TaskDate. It is shared across all calls, and the daily branch lowers it to 180 or
-    ''' 365.
+    ''' past TaskDate. Each series starts from 730; the daily branch lowers it to 180 or 365 for
+    ''' that series.
     ''' </summary>
     Private Shared lMaxDays As Integer = 730
 
@@ -223,6 +223,7 @@ Public Class AppointmentTools
         Dim bNextDate As Boolean
 
 
+        lMaxDays = 730
         lTaskID = oApp.lAppointmentID
         lMaxCount = oApp.oMember.lProp("TaskCycleCount")
         lSeriesCount = 0

@@ -1230,10 +1230,10 @@ Public Class ProductSuppliersT
 			' An existing pair is updated through the table definition. A new pair is inserted
 			' with the key columns added in front.
 			If DataMethods.gbDBExists(oClientInfo, "ProductID", "tdProductSuppliers", sWhere, PublicEnums.wfEnumDataSources.wfDataSourceDefault) Then
-				If Not TableDefFunctions.gbBuildUpdateExpression(oClientInfo, "<a></a>", oXmlHeaderValues.xml, sXmlFile, sUpdate, sXsl, True, -1) Then Exit Function
+				If Not TableDefFunctions.gbBuildUpdateExpression(oClientInfo, "<a></a>", oXmlHeaderValues.xml, sXmlFile, sUpdate, sXsl, True, -1) Then oClientInfo.oDataConn.gbRollbackTrans(oClientInfo) : Exit Function
 				DataMethods2.glDBUpdate(oClientInfo, "tdProductSuppliers", sUpdate, sWhere)
 			Else
-				If Not TableDefFunctions.gbBuildInsertExpression(oClientInfo, oXmlHeaderValues.xml, sXmlFile, sFields, sValues, sXsl, True, -1) Then Exit Function
+				If Not TableDefFunctions.gbBuildInsertExpression(oClientInfo, oXmlHeaderValues.xml, sXmlFile, sFields, sValues, sXsl, True, -1) Then oClientInfo.oDataConn.gbRollbackTrans(oClientInfo) : Exit Function
 				' SupplierID and ProductID are prepended to the generated lists. Fields and
 				' values must stay in the same order, for example "SupplierID,ProductID,Price"
 				' with "7,42,9.5".

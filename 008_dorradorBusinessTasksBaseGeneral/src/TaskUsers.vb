@@ -93,9 +93,9 @@ Public Class AppointmentResources
     ''' <summary>
     ''' Zugriff auf Mitglieder über Index
     ''' </summary>
-    Default Public ReadOnly Property oItem(ByVal lIndex As Integer) As TaskUser
+    Default Public ReadOnly Property oItem(ByVal lIndex As Integer) As AppointmentResource
         Get
-            Return DirectCast(mcolPositions(lIndex), TaskUser)
+            Return DirectCast(mcolPositions(lIndex), AppointmentResource)
         End Get
     End Property
     '************************************************************************************************
@@ -161,6 +161,7 @@ Public Class AppointmentResources
                 If (oResource.lPlanningAllocationID = oAppointmentResource.lPlanningAllocationID) Then
                     ' remove resource from list of users in collection
                     mcolPositions.Remove(lCount)
+                    lCount -= 1
 
                     ' remove resource from the conversation list in tsTasks
                     lTaskID = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientinfo, "TaskID",
@@ -180,7 +181,7 @@ Public Class AppointmentResources
                                                 " UserName=" & dorrador.Sys.Data.DataTools.gsStr2Sql(oAppointmentResource.sUserInitials) &
                                                 " AND TaskCommand LIKE " &
                                                 dorrador.Sys.Data.DataTools.gsStr2Sql("Tasks;" &
-                                                                    lTaskID) & "%")
+                                                                    lTaskID & "%"))
 
                     ' The deletion is committed only when it removed at most one row. If the
                     ' filter matched several rows, all of them are rolled back, so a broad match
@@ -232,6 +233,7 @@ Public Class AppointmentResources
 
                     ' remove resource from collection of users
                     mcolPositions.Remove(lCount)
+                    lCount -= 1
 
                     ' remove resource from the conversation list in tsTasks
                     lTaskID = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientinfo, "TaskID",
@@ -244,7 +246,7 @@ Public Class AppointmentResources
                     lDeletedRows = dorrador.Sys.Data.DataMethods2.glDBDelete(oClientinfo,
                                                "tsTasks",
                                                " UserName=" & dorrador.Sys.Data.DataTools.gsStr2Sql(oResource.sUserInitials) &
-                                               " AND TaskCommand LIKE " & dorrador.Sys.Data.DataTools.gsStr2Sql("Plannings;" & lTaskID) & "%")
+                                               " AND TaskCommand LIKE " & dorrador.Sys.Data.DataTools.gsStr2Sql("Plannings;" & oResource.lPlanID & ";" & oResource.lPlanningAllocationID & "%"))
 
                     ' The same rule applies here: commit when at most one row is deleted, roll
                     ' back when more are.
