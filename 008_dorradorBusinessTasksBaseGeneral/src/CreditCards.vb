@@ -139,7 +139,7 @@ Public Class CreditCards
 			End If
 		Next 
 		
-		If ((lSum + 9) \ 10 * 10 - lSum) = 0 Then
+		If (((lSum + 9) \ 10) * 10 - lSum) = 0 Then
 			mbCheckCheckNumber = True
 		Else
 			mbCheckCheckNumber = False

@@ -27,7 +27,7 @@ CREATE TABLE tdAddresses (AddressID int, AddressERPID nvarchar(50), AddressNumbe
     CreationDate datetime, CreationUser nvarchar(50), ChangeDate datetime, ChangeUser nvarchar(50));
 CREATE TABLE tdDoubleAddressAnalysis (MainAddressID int, SubAddressID int);
 CREATE TABLE tdDoubleAddressCombineJournal (JournalID int, UserName nvarchar(50), CombineDate datetime, TargetAddressID int, TargetAddressNumber nvarchar(50),
-    TargetMatchcode nvarchar(100), SubAddressID int, SubAddressNumber nvarchar(50), SubMatchcode nvarchar(100));
+    TargetAddressMatchcode nvarchar(100), SubAddressID int, SubAddressNumber nvarchar(50), SubAddressMatchcode nvarchar(100));
 CREATE TABLE tdContacts (ContactID int, AddressID int, ContactName nvarchar(100));
 ALTER TABLE tdAttributeValues ADD attr_Color nvarchar(50);
 CREATE TABLE tdCustomers (CustomerID int, AddressID int, CustomerERPID nvarchar(50), CreationDate datetime, CreationUser nvarchar(50), ChangeDate datetime, ChangeUser nvarchar(50));

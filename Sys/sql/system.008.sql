@@ -11,8 +11,8 @@ CREATE TABLE tsDataviewTemplates (DataviewTemplateName nvarchar(100), VersionID 
 CREATE TABLE tsFormTemplates (FormTemplateName nvarchar(100), VersionID int, Path nvarchar(255), FormTemplateDesc nvarchar(255), Datasource nvarchar(100));
 
 -- Entities the base tools work on.
-INSERT INTO tsEntities (EntityID, EntityName, DBTableName, DBIndexField, ItemDescription, ExternalIndexField, GroupTreeField, DBIndexFieldType, DataSource) VALUES (1000, 'Addresses', 'tdAddresses', 'AddressID', 'Adressen', 'AddressNumber', '', 0, 2);
-INSERT INTO tsEntities (EntityID, EntityName, DBTableName, DBIndexField, ItemDescription, ExternalIndexField, GroupTreeField, DBIndexFieldType, DataSource) VALUES (1100, 'ProductGroups', 'tdProductGroups', 'ProductGroupName', 'Artikelgruppen', '', 'ProductGroupTree', 1, 2);
+INSERT INTO tsEntities (EntityID, EntityName, DBTableName, DBIndexField, ItemDescription, ExternalIndexField, GroupTreeField, DBIndexFieldType, DataSource) VALUES (1000, 'Addresses', 'tdAddresses', 'AddressID', 'Adressen', 'AddressNumber', '', 1, 2);
+INSERT INTO tsEntities (EntityID, EntityName, DBTableName, DBIndexField, ItemDescription, ExternalIndexField, GroupTreeField, DBIndexFieldType, DataSource) VALUES (1100, 'ProductGroups', 'tdProductGroups', 'ProductGroupName', 'Artikelgruppen', '', 'ProductGroupTree', 0, 2);
 -- Search views of the addresses (BaseTools search clauses).
 INSERT INTO tsEntityViews (EntityName, EntityViewIndex, EntityViewDesc, SearchFieldType, SearchField, DBTables, DBClause) VALUES ('Addresses', 1, 'Suchbegriff', 0, 'Matchcode', '', '');
 INSERT INTO tsEntityViews (EntityName, EntityViewIndex, EntityViewDesc, SearchFieldType, SearchField, DBTables, DBClause) VALUES ('Addresses', 2, 'Ort', 0, 'City', '', '');
