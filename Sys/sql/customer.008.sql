@@ -11,26 +11,34 @@ CREATE TABLE tdDataviewTemplates (DataviewTemplateID int, DataviewTemplateName n
 CREATE TABLE tdFormTemplates (FormTemplateID int, FormTemplateName nvarchar(100), VersionID int, FormID int, UserName nvarchar(50), UserType int, ImportDate datetime, CustomReportID int);
 CREATE TABLE tdUserDataViews (UserDataViewID int, DataViewName nvarchar(100), UserDataViewDesc nvarchar(255), Owner nvarchar(50), DataViewXml nvarchar(max));
 CREATE TABLE tdUserDataViewFields (UserDataViewID int, FieldName nvarchar(100), FieldIndex int);
-CREATE TABLE tdPrintForms (FormID int, FormDesc nvarchar(255), PageSize nvarchar(50), Margins nvarchar(50), Params nvarchar(255), PageDisplayParams nvarchar(255), DesignType int);
-CREATE TABLE tdPrintFormMembers (MemberID int, MemberTypeID int, MemberDesc nvarchar(255));
-CREATE TABLE tdPrintFormsSettings (FormID int, MemberID int, Sequence int, PageDisplayParams nvarchar(255));
-CREATE TABLE tdCustomReports (ReportID int, ReportDesc nvarchar(255), DataSourceType int, FormID int, UserDataviewID int, Owner nvarchar(50));
 -- Users and user groups of the customer database (UserUpdate) and item approvals (Sys.Permissions)
 CREATE TABLE tsDatabaseUsers (UserInitials nvarchar(20), UserName nvarchar(100), UserType int);
 CREATE TABLE tsUserGroups (UserGroupInitials nvarchar(20), UserGroupDesc nvarchar(100));
 CREATE TABLE tsUserGroupMembers (UserGroup nvarchar(20), MemberName nvarchar(20), MemberType int);
-CREATE TABLE tsSecItemApprovals (EntityID int, ItemID int, UserName nvarchar(50), UserType int, Permission int);
 -- Addresses, duplicate analysis and address merge (DoubleAddressAnalysis, DoubleCheck), customers (CustomerServicesT)
-CREATE TABLE tdAddresses (AddressID int, AddressERPID nvarchar(50), AddressNumber nvarchar(50), Matchcode nvarchar(100), Name1 nvarchar(100), Name2 nvarchar(100),
-    Street nvarchar(100), Street2 nvarchar(100), PostalCode nvarchar(20), City nvarchar(100), Country nvarchar(10), POBox nvarchar(20), POPostalCode nvarchar(20),
-    PhoneNr nvarchar(50), FaxNr nvarchar(50), Email nvarchar(100), Homepage nvarchar(100), AddressGroup nvarchar(50),
-    CreationDate datetime, CreationUser nvarchar(50), ChangeDate datetime, ChangeUser nvarchar(50));
+ALTER TABLE tdAddresses ADD AddressERPID nvarchar(50);
+ALTER TABLE tdAddresses ADD AddressNumber nvarchar(50);
+ALTER TABLE tdAddresses ADD Matchcode nvarchar(100);
+ALTER TABLE tdAddresses ADD POBox nvarchar(20);
+ALTER TABLE tdAddresses ADD POPostalCode nvarchar(20);
+ALTER TABLE tdAddresses ADD PhoneNr nvarchar(50);
+ALTER TABLE tdAddresses ADD FaxNr nvarchar(50);
+ALTER TABLE tdAddresses ADD Homepage nvarchar(100);
+ALTER TABLE tdAddresses ADD AddressGroup nvarchar(50);
+ALTER TABLE tdAddresses ADD CreationDate datetime;
+ALTER TABLE tdAddresses ADD CreationUser nvarchar(50);
+ALTER TABLE tdAddresses ADD ChangeDate datetime;
+ALTER TABLE tdAddresses ADD ChangeUser nvarchar(50);
 CREATE TABLE tdDoubleAddressAnalysis (MainAddressID int, SubAddressID int);
 CREATE TABLE tdDoubleAddressCombineJournal (JournalID int, UserName nvarchar(50), CombineDate datetime, TargetAddressID int, TargetAddressNumber nvarchar(50),
     TargetAddressMatchcode nvarchar(100), SubAddressID int, SubAddressNumber nvarchar(50), SubAddressMatchcode nvarchar(100));
 CREATE TABLE tdContacts (ContactID int, AddressID int, ContactName nvarchar(100));
 ALTER TABLE tdAttributeValues ADD attr_Color nvarchar(50);
-CREATE TABLE tdCustomers (CustomerID int, AddressID int, CustomerERPID nvarchar(50), CreationDate datetime, CreationUser nvarchar(50), ChangeDate datetime, ChangeUser nvarchar(50));
+ALTER TABLE tdCustomers ADD CustomerERPID nvarchar(50);
+ALTER TABLE tdCustomers ADD CreationDate datetime;
+ALTER TABLE tdCustomers ADD CreationUser nvarchar(50);
+ALTER TABLE tdCustomers ADD ChangeDate datetime;
+ALTER TABLE tdCustomers ADD ChangeUser nvarchar(50);
 CREATE TABLE tdCountries (CountryID nvarchar(10), CountryGroup nvarchar(50), DefaultCustomer int);
 CREATE TABLE tdCountryGroups (CountryGroupName nvarchar(50), DefaultCustomer int);
 -- Appointments and tasks (Appointment, AppointmentTools, Task, TaskTools)
