@@ -18,16 +18,13 @@ CREATE TABLE tsUserGroupMembers (UserGroup nvarchar(20), MemberName nvarchar(20)
 -- Addresses, duplicate analysis and address merge (DoubleAddressAnalysis, DoubleCheck), customers (CustomerServicesT)
 ALTER TABLE tdAddresses ADD AddressERPID nvarchar(50);
 ALTER TABLE tdAddresses ADD AddressNumber nvarchar(50);
-ALTER TABLE tdAddresses ADD Matchcode nvarchar(100);
 ALTER TABLE tdAddresses ADD POBox nvarchar(20);
 ALTER TABLE tdAddresses ADD POPostalCode nvarchar(20);
 ALTER TABLE tdAddresses ADD PhoneNr nvarchar(50);
 ALTER TABLE tdAddresses ADD FaxNr nvarchar(50);
 ALTER TABLE tdAddresses ADD Homepage nvarchar(100);
 ALTER TABLE tdAddresses ADD AddressGroup nvarchar(50);
-ALTER TABLE tdAddresses ADD CreationDate datetime;
 ALTER TABLE tdAddresses ADD CreationUser nvarchar(50);
-ALTER TABLE tdAddresses ADD ChangeDate datetime;
 ALTER TABLE tdAddresses ADD ChangeUser nvarchar(50);
 CREATE TABLE tdDoubleAddressAnalysis (MainAddressID int, SubAddressID int);
 CREATE TABLE tdDoubleAddressCombineJournal (JournalID int, UserName nvarchar(50), CombineDate datetime, TargetAddressID int, TargetAddressNumber nvarchar(50),
@@ -35,9 +32,7 @@ CREATE TABLE tdDoubleAddressCombineJournal (JournalID int, UserName nvarchar(50)
 CREATE TABLE tdContacts (ContactID int, AddressID int, ContactName nvarchar(100));
 ALTER TABLE tdAttributeValues ADD attr_Color nvarchar(50);
 ALTER TABLE tdCustomers ADD CustomerERPID nvarchar(50);
-ALTER TABLE tdCustomers ADD CreationDate datetime;
 ALTER TABLE tdCustomers ADD CreationUser nvarchar(50);
-ALTER TABLE tdCustomers ADD ChangeDate datetime;
 ALTER TABLE tdCustomers ADD ChangeUser nvarchar(50);
 CREATE TABLE tdCountries (CountryID nvarchar(10), CountryGroup nvarchar(50), DefaultCustomer int);
 CREATE TABLE tdCountryGroups (CountryGroupName nvarchar(50), DefaultCustomer int);
