@@ -14,7 +14,6 @@ CREATE TABLE tdUserDataViewFields (UserDataViewID int, FieldName nvarchar(100), 
 -- Users and user groups of the customer database (UserUpdate) and item approvals (Sys.Permissions)
 CREATE TABLE tsDatabaseUsers (UserInitials nvarchar(20), UserName nvarchar(100), UserType int);
 CREATE TABLE tsUserGroups (UserGroupInitials nvarchar(20), UserGroupDesc nvarchar(100));
-CREATE TABLE tsUserGroupMembers (UserGroup nvarchar(20), MemberName nvarchar(20), MemberType int);
 -- Addresses, duplicate analysis and address merge (DoubleAddressAnalysis, DoubleCheck), customers (CustomerServicesT)
 ALTER TABLE tdAddresses ADD AddressERPID nvarchar(50);
 ALTER TABLE tdAddresses ADD AddressNumber nvarchar(50);
