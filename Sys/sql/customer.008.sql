@@ -94,3 +94,13 @@ CREATE TABLE tdChangeLog (ChangeLogID int, EntityName nvarchar(50), RecordID nva
 
 INSERT INTO tdBaseNumberFormats (EntityName, EntityDesc) VALUES ('Products', '');
 INSERT INTO tdBaseNumberFormats (EntityName, EntityDesc) VALUES ('Addresses', '');
+-- Resource planning of appointments (BusinessTasks.Resources.Planning)
+CREATE TABLE tdResources (ResourceID int, ResourceTypeID int, ResourceDesc nvarchar(100), UserInitials nvarchar(20), ResourceGroupID int, InActive int);
+CREATE TABLE tdResourceTypes (ResourceTypeID int, ResourceTypeDesc nvarchar(100), AutoAgree int);
+CREATE TABLE tdResourcePlannings (PlanningID int, PlanningDesc nvarchar(255), PlanningTypeID int, EntityMasterID int, StartTime datetime, EndTime datetime, CreationUser nvarchar(50), CreationDate datetime);
+CREATE TABLE tdResourcePlanningAllocation (PlanningAllocationID int, PlanningID int, ResourceID int, FromTime datetime, ToTime datetime, TimeDesc nvarchar(255),
+    Seconds decimal(19,6), Percentage decimal(19,6), Allocated int, AllocationTypeID int, CalendarID int, IsFixed int, PlanningAllocationDesc nvarchar(255), State int);
+CREATE TABLE tdResourceAllocation (AllocationID int, CalendarID int, AllocationPlanID int, PlanningAllocationID int, ResourceID int, AllocFrom datetime, AllocTo datetime,
+    AllocDesc nvarchar(255), AllocationReminderDate datetime);
+CREATE TABLE tdResourcePlanningLog (LogID int, PlanningID int, PlanningAllocationID int, LogDate datetime, UserName nvarchar(50), LogText nvarchar(255));
+INSERT INTO tdResourceTypes (ResourceTypeID, ResourceTypeDesc, AutoAgree) VALUES (99, 'Mitarbeiter', 0);
