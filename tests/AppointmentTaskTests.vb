@@ -1,0 +1,114 @@
+Imports dorrador.Sys.Data
+Imports dorrador.BusinessTasks.Base.General
+Imports Xunit
+
+' Part 008: appointments with their resources, agreements and series, and tasks with their users.
+<Collection("Core")>
+Public Class AppointmentTaskTests
+    Private ReadOnly moCore As CoreFixture
+
+    Public Sub New(ByVal oCore As CoreFixture)
+        moCore = oCore
+    End Sub
+
+    Private Function mvValue(ByVal sSQL As String, ByVal ParamArray avValues() As Object) As Object
+        Return BaseGeneralEventTests.gvValue(moCore.oClientInfo, sSQL, avValues)
+    End Function
+
+    Private Function moNewAppointment(ByVal sDesc As String, ByVal sFrom As String, ByVal sTo As String) As Appointment
+        Dim oApp As New Appointment
+        oApp.gbNew(moCore.oClientInfo)
+        oApp.oMember.Prop("TaskDesc") = sDesc
+        oApp.oMember.Prop("TaskDate") = sFrom
+        oApp.oMember.Prop("TaskDueDate") = sTo
+        oApp.oMember.Prop("TaskType") = 1
+        Return oApp
+    End Function
+
+    <Fact>
+    Public Sub AppointmentSavedWithResourceAgreementLoadedAndDeleted()
+        Dim oCI As ClientInfo = moCore.oClientInfo
+        Dim oApp As Appointment = moNewAppointment("Besprechung 008", "2026-03-02 10:00:00", "2026-03-02 11:30:00")
+        Assert.NotEqual(0, oApp.glAddAppointmentResource(oCI, "KB"))
+        Dim lID As Integer = oApp.glSave(oCI, False, True)
+        Assert.NotEqual(0, lID)
+        Dim lPlanID As Integer = CInt(mvValue("SELECT ResourcePlanningID FROM tsTasks WHERE TaskID=@p0 AND TaskDesc='Besprechung 008'", lID))
+        Dim lAllocID As Integer = CInt(mvValue("SELECT PlanningAllocationID FROM tdResourcePlanningAllocation WHERE PlanningID=@p0", lPlanID))
+        Assert.Equal("KB", mvValue("SELECT UserName FROM tsTasks WHERE TaskType=4 AND TaskCommand=@p0", "plannings;" & lPlanID & ";" & lAllocID))
+
+        Dim oLoaded As New Appointment
+        Assert.True(oLoaded.gbLoad(oCI, lID))
+        Assert.Equal(1, oLoaded.AppointmentResources.lCount)
+        Assert.Equal("KB", oLoaded.AppointmentResources(0).sUserInitials)
+        Assert.Equal(New Date(2026, 3, 2, 11, 30, 0), oLoaded.oMember.dtProp("TaskDueDate"))
+
+        Assert.True(oLoaded.gbDel())
+        Assert.Equal(0, CInt(mvValue("SELECT COUNT(*) FROM tsTasks WHERE TaskID=@p0", lID)))
+        Assert.Equal(0, CInt(mvValue("SELECT COUNT(*) FROM tdResourcePlannings WHERE PlanningID=@p0", lPlanID)))
+    End Sub
+
+    <Fact>
+    Public Sub AppointmentWithoutResourceIsTakenIntoTheCalendar()
+        Dim oCI As ClientInfo = moCore.oClientInfo
+        Dim oApp As Appointment = moNewAppointment("Kalender 008", "2026-03-03 08:00:00", "2026-03-03 09:00:00")
+        Dim lID As Integer = oApp.glSave(oCI)
+        Dim lPlanID As Integer = CInt(mvValue("SELECT ResourcePlanningID FROM tsTasks WHERE TaskID=@p0", lID))
+        Assert.Equal(1, CInt(mvValue("SELECT COUNT(*) FROM tdResourceAllocation WHERE AllocationPlanID=@p0 AND AllocFrom=@p1", lPlanID, New Date(2026, 3, 3, 8, 0, 0))))
+    End Sub
+
+    ' Daily, weekly, monthly and yearly series: the first appointment and its further elements.
+    <Theory>
+    <InlineData(1, "SeriesDayMode=0;SeriesDayCount=2", "2026-04-10", "04-02;04-04;04-06;04-08;04-10")>
+    <InlineData(2, "SeriesWeekCount=1;Monday=-1;Thursday=-1", "2026-04-16", "04-02;04-06;04-09;04-13;04-16")>
+    <InlineData(4, "SeriesMonthMode=1;SeriesMonthCount=1;SeriesMonthDayCount=2", "2026-07-02", "04-02;05-02;06-02;07-02")>
+    <InlineData(6, "SeriesYearMode=1;SeriesYearMonthID=4;SeriesYearDayCount=2", "2028-04-02", "04-02;04-02;04-02")>
+    Public Sub AppointmentSeriesElementsAreCreated(ByVal lCycle As Integer, ByVal sSettings As String, ByVal sEnd As String, ByVal sDays As String)
+        Dim oCI As ClientInfo = moCore.oClientInfo
+        Dim oApp As Appointment = moNewAppointment("Serie " & lCycle, "2026-04-02 09:00:00", "2026-04-02 10:00:00")
+        oApp.oMember.Prop("TaskCycle") = lCycle
+        oApp.oMember.Prop("SeriesEndDate") = Date.Parse(sEnd, Globalization.CultureInfo.InvariantCulture)
+        For Each sSetting As String In sSettings.Split(";"c)
+            oApp.oMember.Prop(sSetting.Split("="c)(0)) = CInt(sSetting.Split("="c)(1))
+        Next
+        Dim lID As Integer = oApp.glSave(oCI, True)
+        Dim lSeriesID As Integer = CInt(mvValue("SELECT TaskSeriesID FROM tsTasks WHERE TaskID=@p0", lID))
+        Dim rs As Recordset = DataParams.grsGetParamRecordset(oCI, "SELECT TaskDate FROM tsTasks WHERE TaskSeriesID=@p0 ORDER BY TaskDate", PublicEnums.glDataSourceCustomer, lSeriesID)
+        Dim colDates As New List(Of String)
+        Do While Not rs.EOF
+            ' Each element keeps the time of day; a month series' first candidate is the start day itself.
+            Assert.Equal(9, rs("TaskDate").dtValue.Hour)
+            If Not colDates.Contains(rs("TaskDate").dtValue.ToString("yyyy-MM-dd")) Then colDates.Add(rs("TaskDate").dtValue.ToString("yyyy-MM-dd"))
+            rs.MoveNext()
+        Loop
+        Assert.Equal(sDays, String.Join(";", colDates.ConvertAll(Function(s) s.Substring(5))))
+    End Sub
+
+    <Fact>
+    Public Sub TaskSavedWithUsersRequestedLoadedDoneAndDeleted()
+        Dim oCI As ClientInfo = moCore.oClientInfo
+        Dim oTask As New Task
+        oTask.gbNew(oCI)
+        oTask.oMember.Prop("TaskDesc") = "Angebot prüfen"
+        oTask.oMember.Prop("TaskDate") = New Date(2026, 5, 4, 9, 0, 0)
+        oTask.oMember.Prop("TaskDueDate") = New Date(2026, 5, 6, 17, 0, 0)
+        oTask.oMember.Prop("TaskType") = 2
+        oTask.oMember.Prop("UserName") = "ADMIN"
+        Dim oUser As New TaskUser
+        oUser.oMember.Prop("UserInitials") = "KB"
+        oTask.TaskUsers.bAdd(oUser)
+        Dim lID As Integer = oTask.glSave(oCI)
+        Assert.NotEqual(0, lID)
+        Assert.Equal(1, CInt(mvValue("SELECT COUNT(*) FROM tsTaskUsers WHERE TaskID=@p0 AND UserInitials='KB'", lID)))
+        Assert.True(oTask.gbSendTaskUserAgreements())
+        Assert.Equal("KB", mvValue("SELECT UserName FROM tsTasks WHERE TaskType=4 AND TaskCommand=@p0", "Tasks;" & lID))
+
+        Dim oLoaded As New Task
+        Assert.True(oLoaded.gbLoad(oCI, lID))
+        Assert.Equal(1, oLoaded.TaskUsers.lCount)
+        Assert.True(oLoaded.gbSetTaskDone(oCI))
+        Assert.Equal(-1, CInt(mvValue("SELECT TaskDone FROM tsTasks WHERE TaskID=@p0 AND TaskState=2", lID)))
+        Assert.True(oLoaded.gbDel())
+        Assert.Equal(0, CInt(mvValue("SELECT COUNT(*) FROM tsTasks WHERE TaskID=@p0 OR TaskCommand=@p1", lID, "Tasks;" & lID)))
+    End Sub
+
+End Class
