@@ -1,0 +1,51 @@
+Imports dorrador.Sys.Data
+Imports dorrador.BusinessTasks.Base.General
+Imports Xunit
+
+' Part 008: the grids of a product's customer, project and supplier terms.
+<Collection("Core")>
+Public Class ProductTermsTests
+    Private ReadOnly moCore As CoreFixture
+
+    Public Sub New(ByVal oCore As CoreFixture)
+        moCore = oCore
+    End Sub
+
+    Private Function mvValue(ByVal sSQL As String, ByVal ParamArray avValues() As Object) As Object
+        Return BaseGeneralEventTests.gvValue(moCore.oClientInfo, sSQL, avValues)
+    End Function
+
+    <Fact>
+    Public Sub ProductCustomersGridSavesTermsPricesAndDiscounts()
+        Dim sXml As String = "<DlgParams><txtCustomerID_R0>801</txtCustomerID_R0><txtPrice_R0>12.5</txtPrice_R0><txtDiscount_R0>3</txtDiscount_R0>" &
+            "<txtReferenceNumber_R0>KD-801</txtReferenceNumber_R0><txtXmlDetailValues_R0><DlgParams><txtName1>Spezialschraube</txtName1></DlgParams></txtXmlDetailValues_R0></DlgParams>"
+        Assert.True(ProductCustomersT.gbUpdateProductCustomers(moCore.oClientInfo, 800901, sXml))
+        Assert.Equal("Spezialschraube", mvValue("SELECT Name1 FROM tdProductCustomers WHERE ProductID=800901 AND CustomerID=801 AND ReferenceNumber='KD-801'"))
+        Assert.Equal(12.5D, CDec(mvValue("SELECT Price FROM tdProductCustomerPrices WHERE ProductID=800901 AND CustomerID=801 AND Quantity=0")))
+        Assert.Equal(3D, CDec(mvValue("SELECT Discount FROM tdProductCustomerDiscounts WHERE ProductID=800901 AND CustomerID=801 AND Quantity=0")))
+        ' Clearing the row removes the customer's terms.
+        Assert.True(ProductCustomersT.gbUpdateProductCustomers(moCore.oClientInfo, 800901, "<DlgParams><txtCustomerIDOrig_R0>801</txtCustomerIDOrig_R0><txtCustomerID_R0>0</txtCustomerID_R0></DlgParams>"))
+        Assert.Equal(0, CInt(mvValue("SELECT COUNT(*) FROM tdProductCustomerPrices WHERE ProductID=800901")))
+    End Sub
+
+    <Fact>
+    Public Sub ProjectProductsGridSavesPrices()
+        Assert.True(ProductProjectsT.gbUpdateProjectProducts(moCore.oClientInfo, 802, "<DlgParams><txtProductID_R0>800902</txtProductID_R0><txtPrice_R0>8</txtPrice_R0><txtReferenceNumber_R0>PR-1</txtReferenceNumber_R0></DlgParams>"))
+        Assert.Equal("PR-1", mvValue("SELECT ReferenceNumber FROM tdProductProjects WHERE ProjectID=802 AND ProductID=800902"))
+        Assert.Equal(8D, CDec(mvValue("SELECT Price FROM tdProductProjectPrices WHERE ProjectID=802 AND ProductID=800902")))
+    End Sub
+
+    <Fact>
+    Public Sub ProductSuppliersGridAndDialogSaveSupplierTerms()
+        Dim oCI As ClientInfo = moCore.oClientInfo
+        DataParams.glParamExecute(oCI, "INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit) VALUES (800903, 'P008-SUP', 'Stk')", PublicEnums.glDataSourceCustomer)
+        Assert.True(ProductSuppliersT.gbUpdateProductSuppliers(oCI, 800903, "<DlgParams><txtSupplierID_R0>803</txtSupplierID_R0><txtPrice_R0>4.5</txtPrice_R0><txtProductPurchaseNumber_R0>L-77</txtProductPurchaseNumber_R0></DlgParams>"))
+        Assert.Equal("L-77", mvValue("SELECT ProductPurchaseNumber FROM tdProductSuppliers WHERE ProductID=800903 AND SupplierID=803"))
+        Assert.Equal(4.5D, CDec(mvValue("SELECT Price FROM tdProductSuppliers WHERE ProductID=800903 AND SupplierID=803")))
+        ' The single dialog updates the pair through tableproductsuppliers.xml below the application path.
+        oCI.sAppPath = ProductSaveTests.gsWebPath()
+        Assert.True(ProductSuppliersT.gbUpdateProductSupplier(oCI, "<DlgParams><txtSupplierID>803</txtSupplierID><txtProductID>800903</txtProductID><txtPrice>5.25</txtPrice><txtProcurementTime>14</txtProcurementTime></DlgParams>"))
+        Assert.Equal(14, CInt(mvValue("SELECT ProcurementTime FROM tdProductSuppliers WHERE ProductID=800903 AND SupplierID=803 AND Price=5.25")))
+    End Sub
+
+End Class
