@@ -1,12 +1,8 @@
 -- Part 009 (production orders) and the modules it calls (stock, reservations, resources,
 -- purchase orders, bills of materials, number formats): tables and the seed rows its jobs need.
 
-CREATE TABLE tdBaseNumberFormats (
-    EntityName nvarchar(50),
-    EntityDesc nvarchar(50),
-    NumberFormat nvarchar(50),
-    LastNumber int DEFAULT 0
-);
+ALTER TABLE tdBaseNumberFormats ADD NumberFormat nvarchar(50);
+ALTER TABLE tdBaseNumberFormats ADD LastNumber int DEFAULT 0;
 CREATE TABLE tdCalculationCostTypeDefaults (
     CostTypeID int DEFAULT 0,
     UseProductionPos int DEFAULT 0,
@@ -399,19 +395,12 @@ CREATE TABLE tdPPSStateTypes (
     SetState5 int DEFAULT 0,
     StateTypeDesc nvarchar(255)
 );
-CREATE TABLE tdProductPlanning (
-    DeliveryDate datetime,
-    DivisionNr int DEFAULT 0,
-    IsConfirmed int DEFAULT 0,
-    MainPosID int DEFAULT 0,
-    OrderPosID int DEFAULT 0,
-    PlanningID int DEFAULT 0,
-    PlanningType int DEFAULT 0,
-    ProductID int DEFAULT 0,
-    Quantity decimal(19,6) DEFAULT 0,
-    StateID int DEFAULT 0,
-    VariantID int DEFAULT 0
-);
+ALTER TABLE tdProductPlanning ADD DivisionNr int DEFAULT 0;
+ALTER TABLE tdProductPlanning ADD IsConfirmed int DEFAULT 0;
+ALTER TABLE tdProductPlanning ADD MainPosID int DEFAULT 0;
+ALTER TABLE tdProductPlanning ADD OrderPosID int DEFAULT 0;
+ALTER TABLE tdProductPlanning ADD PlanningID int DEFAULT 0;
+ALTER TABLE tdProductPlanning ADD StateID int DEFAULT 0;
 CREATE TABLE tdProductionPriorities (
     IsChiefOrder int DEFAULT 0,
     PriorityID int DEFAULT 0
@@ -442,46 +431,6 @@ CREATE TABLE tdResourceAbsences (
     FromTime datetime,
     ResourceID int DEFAULT 0,
     ToTime datetime
-);
-CREATE TABLE tdResourceAllocation (
-    AllocationID int DEFAULT 0,
-    CalendarID int DEFAULT 0,
-    AllocationPlanID int DEFAULT 0,
-    PlanningAllocationID int DEFAULT 0,
-    ResourceID int DEFAULT 0,
-    AllocFrom datetime,
-    AllocTo datetime,
-    AllocDesc nvarchar(255)
-);
-CREATE TABLE tdResourcePlanningAllocation (
-    PlanningAllocationID int DEFAULT 0,
-    PlanningID int DEFAULT 0,
-    ResourceID int DEFAULT 0,
-    FromTime datetime,
-    ToTime datetime,
-    TimeDesc nvarchar(255),
-    Seconds decimal(19,6) DEFAULT 0,
-    Percentage decimal(19,6) DEFAULT 0,
-    Allocated int DEFAULT 0,
-    AllocationTypeID int DEFAULT 0,
-    CalendarID int DEFAULT 0,
-    IsFixed int DEFAULT 0
-);
-CREATE TABLE tdResourcePlannings (
-    PlanningID int DEFAULT 0,
-    PlanningDesc nvarchar(255),
-    PlanningTypeID int DEFAULT 0,
-    EntityMasterID int DEFAULT 0,
-    StartTime datetime,
-    EndTime datetime,
-    CreationUser nvarchar(50),
-    CreationDate datetime
-);
-CREATE TABLE tdResources (
-    InActive int DEFAULT 0,
-    ResourceGroupID int DEFAULT 0,
-    ResourceID int DEFAULT 0,
-    ResourceTypeID int DEFAULT 0
 );
 CREATE TABLE tdStockReservationAssignStocks (
     ReservationAssignStockID int DEFAULT 0,
@@ -712,7 +661,6 @@ CREATE TABLE tdStockJournalWarehouse (JournalWarehouseID int, JournalMainID int,
 ALTER TABLE tdProducts ADD Matchcode nvarchar(100);
 ALTER TABLE tdProducts ADD ProductGroup nvarchar(50);
 ALTER TABLE tdProducts ADD ProcurementTime int;
-ALTER TABLE tdProducts ADD VariantPrices int;
 ALTER TABLE tdProducts ADD TaxGroup int;
 ALTER TABLE tdSuppliers ADD taxation int;
 ALTER TABLE tdSuppliers ADD taxeucountry nvarchar(255);

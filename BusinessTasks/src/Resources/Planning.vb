@@ -3,7 +3,9 @@ Imports dorrador.Sys.Tools
 
 Namespace Global.dorrador.BusinessTasks.Resources
 
-    Public Module PublicEnums
+    ' A namespace, not a Module: files that import both this namespace and dorrador.Sys.Data write
+    ' PublicEnums.X for the data enums, which a second type named PublicEnums would make ambiguous.
+    Namespace PublicEnums
 
         ''' <summary>
         ''' Kinds of resource plans (tdResourcePlannings.PlanningTypeID).
@@ -13,14 +15,14 @@ Namespace Global.dorrador.BusinessTasks.Resources
             ResourcePlanningCategoryTemporary = 5
         End Enum
 
-    End Module
+    End Namespace
 
     ''' <summary>
     ''' A resource plan (tdResourcePlannings) with its planned allocations
     ''' (tdResourcePlanningAllocation). Allocations transferred into the resources' calendars live
     ''' in tdResourceAllocation (AllocationPlanID = the plan).
     ''' </summary>
-    Public Class Planning
+    Partial Public Class Planning
 
         Public oMember As New DynamicObject
         Private moClientInfo As ClientInfo
@@ -56,6 +58,10 @@ Namespace Global.dorrador.BusinessTasks.Resources
         ''' </summary>
         Public Function bTransferDirectToAlloc(ByVal oClientInfo As ClientInfo, ByVal lPlanningID As Integer, ByVal lPlanningAllocationID As Integer, Optional ByVal lCalendarID As Integer = 0) As Boolean
             Dim rs As Recordset
+
+            ' Plan 0 is the loaded plan; allocation -1 (as 0) takes all of the plan.
+            If lPlanningID = 0 Then lPlanningID = oMember.lProp("PlanningID", 0)
+            If lPlanningAllocationID < 0 Then lPlanningAllocationID = 0
 
             Try
                 rs = BTDataAccess.grsQuery(oClientInfo, "SELECT * FROM tdResourcePlanningAllocation WHERE PlanningID=@p0 AND (@p1 = 0 OR PlanningAllocationID=@p1)", lPlanningID, lPlanningAllocationID)

@@ -38,6 +38,24 @@ Namespace Global.dorrador.Sys.Main
             Return sFormat.Substring(0, lStart) & CStr(lNumber).PadLeft(lLength, "0"c) & sFormat.Substring(lStart + lLength)
         End Function
 
+        ''' <summary>
+        ''' A search text for the entity's number field in the entity's number format: a plain
+        ''' number is padded into the run of '#' of the stored format ("12" with "A-#####" gives
+        ''' "A-00012"); any other text, or an entity without a format, stays as it is.
+        ''' </summary>
+        Public Function gsFormatBaseNumberSearch(ByVal oClientInfo As ClientInfo, ByVal sSearch As String, ByVal sEntityName As String) As String
+            Dim lNumber As Integer
+            If sSearch Is Nothing OrElse Not Integer.TryParse(sSearch.Trim(), lNumber) OrElse lNumber < 0 Then Return sSearch
+            Dim sFormat As String = Sys.Tools.DataTypeFunctions.gsCStr(DataParams.gvntGetParamValue(oClientInfo, "SELECT NumberFormat FROM tdBaseNumberFormats WHERE EntityName=@p0", Data.PublicEnums.glDataSourceCustomer, "", sEntityName))
+            Dim lStart As Integer = sFormat.IndexOf("#"c)
+            If lStart < 0 Then Return sSearch
+            Dim lLength As Integer = 0
+            Do While lStart + lLength < sFormat.Length AndAlso sFormat.Chars(lStart + lLength) = "#"c
+                lLength += 1
+            Loop
+            Return sFormat.Substring(0, lStart) & CStr(lNumber).PadLeft(lLength, "0"c) & sFormat.Substring(lStart + lLength)
+        End Function
+
     End Module
 
 End Namespace
