@@ -111,4 +111,22 @@ Public Class AppointmentTaskTests
         Assert.Equal(0, CInt(mvValue("SELECT COUNT(*) FROM tsTasks WHERE TaskID=@p0 OR TaskCommand=@p1", lID, "Tasks;" & lID)))
     End Sub
 
+    <Fact>
+    Public Sub AppointmentResourceRemovedWithItsAgreementTask()
+        Dim oCI As ClientInfo = moCore.oClientInfo
+        Dim oApp As Appointment = moNewAppointment("Entfernen 008", "2026-03-04 14:00:00", "2026-03-04 15:00:00")
+        Dim lResourceID As Integer = oApp.glAddAppointmentResource(oCI, "RM")
+        oApp.glAddAppointmentResource(oCI, "")
+        Dim lID As Integer = oApp.glSave(oCI, False, True)
+        Dim oLoaded As New Appointment
+        oLoaded.gbLoad(oCI, lID)
+        Assert.Equal(2, oLoaded.AppointmentResources.lCount)
+        Dim lPlanID As Integer = oLoaded.lPlanID
+        Assert.Equal(1, CInt(mvValue("SELECT COUNT(*) FROM tsTasks WHERE TaskType=4 AND UserName='RM' AND TaskCommand LIKE @p0", "plannings;" & lPlanID & ";%")))
+        Assert.True(oLoaded.AppointmentResources.bRemove(oCI, lResourceID))
+        Assert.Equal(1, oLoaded.AppointmentResources.lCount)
+        Assert.Equal(0, CInt(mvValue("SELECT COUNT(*) FROM tsTasks WHERE TaskType=4 AND UserName='RM' AND TaskCommand LIKE @p0", "plannings;" & lPlanID & ";%")))
+        Assert.Equal(1, CInt(mvValue("SELECT COUNT(*) FROM tdResourcePlanningAllocation WHERE PlanningID=@p0", lPlanID)))
+    End Sub
+
 End Class

@@ -48,4 +48,13 @@ Public Class ProductTermsTests
         Assert.Equal(14, CInt(mvValue("SELECT ProcurementTime FROM tdProductSuppliers WHERE ProductID=800903 AND SupplierID=803 AND Price=5.25")))
     End Sub
 
+    <Fact>
+    Public Sub ProductSupplierDialogWithoutTableDefinitionLeavesNoOpenTransaction()
+        Dim oCI As ClientInfo = moCore.goNewClientInfo()
+        oCI.sAppPath = IO.Path.Combine(moCore.sDataFolder, "noapp")
+        DataParams.glParamExecute(oCI, "INSERT INTO tdProductSuppliers (ProductID, SupplierID) VALUES (800904, 804)", PublicEnums.glDataSourceCustomer)
+        Assert.False(ProductSuppliersT.gbUpdateProductSupplier(oCI, "<DlgParams><txtSupplierID>804</txtSupplierID><txtProductID>800904</txtProductID><txtPrice>1</txtPrice></DlgParams>"))
+        Assert.Equal(0, oCI.oDataConn.lTransLevel)
+    End Sub
+
 End Class
