@@ -33,6 +33,17 @@ Public Module PPSTestData
         Return lComponentID
     End Function
 
+    ''' <summary>
+    ''' A bill of materials of lProductID holding the sub-assembly lSubProductID (ComponentPosTypeID 1,
+    ''' fixed reference: it gets a sub-order) cQuantity times. Returns the ComponentPosID.
+    ''' </summary>
+    Public Function glNewSubAssemblyPos(ByVal oClientInfo As ClientInfo, ByVal lComponentID As Integer, ByVal lSubProductID As Integer, ByVal cQuantity As Decimal) As Integer
+        Dim lComponentPosID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdComponentPos")
+        mlExec(oClientInfo, "INSERT INTO tdComponentPos (ComponentPosID, ComponentID, ParentID, PosIndex, ComponentPosTypeID, ReferenceKeyID, ReferenceKeyVariantID, Quantity, ComponentPosUnit, ComponentPosDecimals, ReferenceIsFixed, BaseUnit, IsPrintable) VALUES (@p0, @p1, 0, 9, 1, @p2, 0, @p3, 'Stk', 0, -1, 'Stk', -1)",
+               lComponentPosID, lComponentID, lSubProductID, cQuantity)
+        Return lComponentPosID
+    End Function
+
     ''' <summary>A value of the customer database.</summary>
     Public Function gvPPSValue(ByVal oClientInfo As ClientInfo, ByVal sSql As String, ByVal ParamArray avValues() As Object) As Object
         Return DataParams.gvntGetParamValue(oClientInfo, sSql, PublicEnums.glDataSourceCustomer, Nothing, avValues)

@@ -6,3 +6,6 @@ INSERT INTO tsSysEvents (EventID, Publisher, EventName, AssemblyName, ClassName,
 INSERT INTO tsSysEvents (EventID, Publisher, EventName, AssemblyName, ClassName, SortOrder, Active) VALUES (903, 'SalesOrderPos', 'Delete', 'dorrador.BusinessTasks.PPS.PPSOrders', 'dorrador.BusinessTasks.PPS.PPSOrders.EventPPSOrderSales', 90, -1);
 -- The menu text: production menu entries follow the PPS settings (edition tags).
 INSERT INTO tsSysEvents (EventID, Publisher, EventName, AssemblyName, ClassName, SortOrder, Active) VALUES (904, 'Menu', 'GetMenu', 'dorrador.BusinessTasks.PPS.PPSOrders', 'dorrador.BusinessTasks.PPS.PPSOrders.EventPPSAttributes', 90, -1);
+-- Descriptions of the entities the production order prints name.
+UPDATE tsEntities SET DBDescField='Matchcode' WHERE EntityName='Products';
+INSERT INTO tsEntities (EntityID, EntityName, DBTableName, DBIndexField, ItemDescription, DBDescField) VALUES (901, 'WorkProcesses', 'tdWorkProcesses', 'WorkProcessID', 'Arbeitsgänge', 'Name1');

@@ -56,7 +56,7 @@ Namespace Global.dorrador.BusinessTasks.Manufacturing.Components
                     oRec.set_Prop("ReferenceKeyID", rs("ReferenceKeyID").lValue)
                     oRec.set_Prop("ReferenceNumber", rs("ProductNumber").sValue)
                     oRec.set_Prop("DescriptionText", If(rs("DescriptionText").sValue <> "", rs("DescriptionText").sValue, rs("Matchcode").sValue))
-                    oRec.set_Prop("CalcQuantity", cCalcQuantity)
+                    oRec.set_Prop("CalcQuantity", Decimal.Parse(cCalcQuantity.ToString("0.##########", Globalization.CultureInfo.InvariantCulture), Globalization.CultureInfo.InvariantCulture))
                     oRec.set_Prop("ComponentPosUnit", rs("ComponentPosUnit").sValue)
                     colMembers.Add(oRec)
                 End If

@@ -1,0 +1,170 @@
+Imports dorrador.Sys.Data
+Imports dorrador.BusinessTasks.PPS.PPSOrders
+Imports Xunit
+
+''' <summary>Part 009: production order functions that ERP pages call (sub-orders, quantity, delete, settings).</summary>
+<Collection("Core")>
+Public Class PPSOrderFunctionTests
+    Private ReadOnly moCore As CoreFixture
+
+    Public Sub New(ByVal oCore As CoreFixture)
+        moCore = oCore
+    End Sub
+
+    ''' <summary>
+    ''' An order of 2 of a product made of 3 parts and 4 sub-assemblies (each made of 2 parts,
+    ''' with their own sub-order). Returns the order; hands back the sub-assembly position.
+    ''' </summary>
+    Private Function mlNewOrderWithSubOrder(ByVal oClientInfo As ClientInfo, ByRef lComponentPosID As Integer, ByRef lPartID As Integer) As Integer
+        lPartID = glNewProduct(oClientInfo, 1)
+        Dim lSubID As Integer = glNewProduct(oClientInfo, 8)
+        glNewBOM(oClientInfo, lSubID, lPartID, 2D)
+        Dim lProductID As Integer = glNewProduct(oClientInfo, 8)
+        Dim lComponentID As Integer = glNewBOM(oClientInfo, lProductID, lPartID, 3D)
+        lComponentPosID = glNewSubAssemblyPos(oClientInfo, lComponentID, lSubID, 4D)
+        Return PPSOrderFunctions.glCreatePPSOrder(oClientInfo, lComponentID, 2D, "Stk")
+    End Function
+
+    <Fact>
+    Public Sub OrderGetsSubOrderForFixedSubAssembly()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lComponentPosID, lPartID As Integer
+        Dim lPPSOrderID As Integer = mlNewOrderWithSubOrder(oClientInfo, lComponentPosID, lPartID)
+
+        Assert.True(lPPSOrderID > 0, oClientInfo.oErrors.sErrText)
+        Dim lSubOrderID As Integer = CInt(gcPPSValue(oClientInfo, "SELECT PPSSubOrderID FROM tdPPSOrderPositions WHERE PPSOrderID=@p0 AND ComponentPosID=@p1", lPPSOrderID, lComponentPosID))
+        Assert.Equal(8D, gcPPSValue(oClientInfo, "SELECT BaseQuantity FROM tdPPSOrders WHERE PPSOrderID=@p0", lSubOrderID))
+        Assert.Equal(16D, gcPPSValue(oClientInfo, "SELECT PosQuantity FROM tdPPSOrderPositions WHERE PPSOrderID=@p0 AND ReferenceKeyID=@p1", lSubOrderID, lPartID))
+        Assert.Equal("PPSOrderID in (" & lPPSOrderID & "," & lSubOrderID & ")", PPSOrderFunctions.gsGetPPSSubClause(oClientInfo, lPPSOrderID, True))
+    End Sub
+
+    <Fact>
+    Public Sub CreatesSpecialSubOrderFromBOMPosition()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lComponentPosID, lPartID As Integer
+        Dim lPPSOrderID As Integer = mlNewOrderWithSubOrder(oClientInfo, lComponentPosID, lPartID)
+
+        Dim oMainOrder As New PPSOrder
+        Dim oParentPos As New PPSOrderPos
+        Assert.True(oMainOrder.bLoad(oClientInfo, lPPSOrderID, True))
+        Assert.True(oParentPos.bLoad(oClientInfo, CInt(gcPPSValue(oClientInfo, "SELECT PPSOrderPosID FROM tdPPSOrderPositions WHERE PPSOrderID=@p0 AND ComponentPosID=@p1", lPPSOrderID, lComponentPosID)), False, True))
+
+        Dim lSpecialID As Integer = PPSOrderFunctions.glCreateSpecialPPSOrder(oClientInfo, lComponentPosID, 2D, lPPSOrderID, False, oMainOrder, oParentPos, Nothing)
+
+        Assert.True(lSpecialID > 0, oClientInfo.oErrors.sErrText)
+        Assert.Equal(-1D, gcPPSValue(oClientInfo, "SELECT IsChangedSubOrder FROM tdPPSOrders WHERE PPSOrderID=@p0", lSpecialID))
+        Assert.Equal(8D, gcPPSValue(oClientInfo, "SELECT BaseQuantity FROM tdPPSOrders WHERE PPSOrderID=@p0", lSpecialID))
+    End Sub
+
+    <Fact>
+    Public Sub ChangesOrderQuantity()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lProductID As Integer = glNewProduct(oClientInfo, 8)
+        Dim lPartID As Integer = glNewProduct(oClientInfo, 1)
+        Dim lPPSOrderID As Integer = PPSOrderFunctions.glCreatePPSOrder(oClientInfo, glNewBOM(oClientInfo, lProductID, lPartID, 3D), 4D, "Stk")
+
+        Assert.True(PPSOrderFunctions.gbChangePPSOrderQuantity(oClientInfo, lPPSOrderID, 10D, False), oClientInfo.oErrors.sErrText)
+
+        Assert.Equal(10D, gcPPSValue(oClientInfo, "SELECT BaseQuantity FROM tdPPSOrders WHERE PPSOrderID=@p0", lPPSOrderID))
+        Assert.Equal(30D, gcPPSValue(oClientInfo, "SELECT PosQuantity FROM tdPPSOrderPositions WHERE PPSOrderID=@p0 AND ReferenceKeyID=@p1", lPPSOrderID, lPartID))
+    End Sub
+
+    <Fact>
+    Public Sub DeletesOrderWithSubOrders()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lComponentPosID, lPartID As Integer
+        Dim lPPSOrderID As Integer = mlNewOrderWithSubOrder(oClientInfo, lComponentPosID, lPartID)
+        Dim lSubOrderID As Integer = CInt(gcPPSValue(oClientInfo, "SELECT PPSSubOrderID FROM tdPPSOrderPositions WHERE PPSOrderID=@p0 AND ComponentPosID=@p1", lPPSOrderID, lComponentPosID))
+
+        Assert.True(PPSOrderFunctions.gbDeletePPSOrder(oClientInfo, lPPSOrderID), oClientInfo.oErrors.sErrText)
+
+        Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdPPSOrders WHERE PPSOrderID IN (@p0, @p1)", lPPSOrderID, lSubOrderID))
+        Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdPPSOrderPositions WHERE PPSOrderID IN (@p0, @p1)", lPPSOrderID, lSubOrderID))
+        Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdProductPlanning WHERE MainPosID IN (@p0, @p1)", lPPSOrderID, lSubOrderID))
+    End Sub
+
+    <Fact>
+    Public Sub ClosesOrderAndResetsLock()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lProductID As Integer = glNewProduct(oClientInfo, 8)
+        Dim lPPSOrderID As Integer = PPSOrderFunctions.glCreatePPSOrder(oClientInfo, glNewBOM(oClientInfo, lProductID, glNewProduct(oClientInfo, 1), 3D), 4D, "Stk")
+        DataParams.glParamExecute(oClientInfo, "UPDATE tdPPSOrders SET LockMode=1 WHERE PPSOrderID=@p0", PublicEnums.glDataSourceCustomer, lPPSOrderID)
+
+        Assert.True(PPSOrderFunctions.gbSetClosed(oClientInfo, lPPSOrderID, -1), oClientInfo.oErrors.sErrText)
+        Assert.True(PPSOrderFunctions.gbResetPPSOrderLock(oClientInfo, lPPSOrderID), oClientInfo.oErrors.sErrText)
+
+        Assert.Equal(-1D, gcPPSValue(oClientInfo, "SELECT IsClosed FROM tdPPSOrders WHERE PPSOrderID=@p0", lPPSOrderID))
+        Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT LockMode FROM tdPPSOrders WHERE PPSOrderID=@p0", lPPSOrderID))
+        Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdProductPlanning WHERE MainPosID=@p0", lPPSOrderID))
+    End Sub
+
+    <Fact>
+    Public Sub RenumbersPositions()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lProductID As Integer = glNewProduct(oClientInfo, 8)
+        Dim lComponentID As Integer = glNewBOM(oClientInfo, lProductID, glNewProduct(oClientInfo, 1), 3D, glNewProduct(oClientInfo, 1), 1D)
+        Dim lPPSOrderID As Integer = PPSOrderFunctions.glCreatePPSOrder(oClientInfo, lComponentID, 1D, "Stk")
+        DataParams.glParamExecute(oClientInfo, "UPDATE tdPPSOrderPositions SET PosNumber='x', OrderPosIndex=0 WHERE PPSOrderID=@p0", PublicEnums.glDataSourceCustomer, lPPSOrderID)
+
+        Assert.True(PPSOrderFunctions.gbReNumberPositions(oClientInfo, lPPSOrderID), oClientInfo.oErrors.sErrText)
+
+        Assert.Equal("1,2", String.Join(",", mlsValues(oClientInfo, "SELECT PosNumber FROM tdPPSOrderPositions WHERE PPSOrderID=@p0 ORDER BY PosIndex", lPPSOrderID)))
+    End Sub
+
+    ''' <summary>A property set in the table is read back; a session value (cache) goes before it.</summary>
+    <Theory>
+    <InlineData(False, "7")>
+    <InlineData(True, "9")>
+    Public Sub PPSPropertySetAndRead(ByVal bSessionValue As Boolean, ByVal sExpected As String)
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim sName As String = "TestProperty" & RecordID.glGetNextRecordID(oClientInfo, "tdPPSGeneralProperties")
+        Assert.True(PPSOrderFunctions.gbSetPPSProperty(oClientInfo, sName, "7"))
+        If bSessionValue Then PPSOrderFunctions.gbCachePPSProperty(oClientInfo, sName, "9")
+
+        Assert.Equal(sExpected, PPSOrderFunctions.gsGetPPSProperty(oClientInfo, sName, ""))
+        Assert.Equal(CInt(sExpected), PPSOrderFunctions.glGetPPSProperty(oClientInfo, sName))
+    End Sub
+
+    <Fact>
+    Public Sub PrintsBillOfMaterialsOfSalesPosition()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lProductID As Integer = glNewProduct(oClientInfo, 8)
+        Dim lPartID As Integer = glNewProduct(oClientInfo, 1, "Schraube")
+        glNewBOM(oClientInfo, lProductID, lPartID, 3D)
+
+        ' A sales position without a production order prints the released bill of materials.
+        Dim sHTML As String = PPSOrderFunctions.gsGetComponentPrintHTML(oClientInfo, RecordID.glGetNextRecordID(oClientInfo, "tdSalesOrderPos"), lProductID, 0, 2D, 0, False)
+
+        Assert.StartsWith("<TABLE", sHTML)
+        Assert.Contains(">P" & lPartID & "<", sHTML)
+        Assert.Contains("Schraube", sHTML)
+        Assert.Contains(">6<", sHTML)
+    End Sub
+
+    <Fact>
+    Public Sub PrintsProductionOrderOfSalesPosition()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lProductID As Integer = glNewProduct(oClientInfo, 8)
+        Dim lPartID As Integer = glNewProduct(oClientInfo, 1, "Mutter")
+        Dim lSalesOrderPosID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdSalesOrderPos")
+        Dim oParams As New dorrador.Sys.Tools.DynamicObject
+        oParams.Prop("SalesOrderPosID") = lSalesOrderPosID
+        PPSOrderFunctions.glCreatePPSOrder(oClientInfo, glNewBOM(oClientInfo, lProductID, lPartID, 3D), 2D, "Stk", 0, False, oParams)
+
+        Dim sHTML As String = PPSOrderFunctions.gsGetComponentPrintHTML(oClientInfo, lSalesOrderPosID, lProductID, 0, 2D, -1, False)
+
+        Assert.Contains("Mutter", sHTML)
+        Assert.Contains(">6 Stk<", sHTML)
+    End Sub
+
+    Private Function mlsValues(ByVal oClientInfo As ClientInfo, ByVal sSql As String, ByVal ParamArray avValues() As Object) As List(Of String)
+        Dim colValues As New List(Of String)
+        Dim rs As Recordset = DataParams.grsGetParamRecordset(oClientInfo, sSql, PublicEnums.glDataSourceCustomer, avValues)
+        Do While Not rs.EOF
+            colValues.Add(rs(0).sValue)
+            rs.MoveNext()
+        Loop
+        Return colValues
+    End Function
+
+End Class
