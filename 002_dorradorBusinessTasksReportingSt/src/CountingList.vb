@@ -125,7 +125,7 @@ Public Class CountingList
 
         'Work-around für falsches Matchcode Sortieren bei Artikel-Namen
         If bShowName Then
-            sMatchcodeSelect = ",CAST(tdProducts.Name1 + ' ' + Name1 AS VARCHAR(255)) AS Matchcode"
+            sMatchcodeSelect = ",CAST(tdProducts.Name1 + ' ' + tdProducts.Name2 AS VARCHAR(255)) AS Matchcode"
             sGroupSelect = ",tdProducts.Name1,tdProducts.Name2"
         Else
             'Standard-Matchcode-Behandlung
@@ -191,7 +191,7 @@ Public Class CountingList
         If "tdWarehouses.WarehouseDesc" = gsGetXMLText(sParams, "cboOrder") Or "tdProductGroups.ProductGroupName" = gsGetXMLText(sParams, "cboOrder") Then
             sOrderFields &= "," & gsGetXMLText(sParams, "cboOrder")
         End If
-        sGroupingFields = " tdWarehouses.WarehouseDesc, " & msGetOrderField(sParams)
+        sGroupingFields = " tdWarehouses.WarehouseDesc" & IIf(msGetOrderField(sParams) <> "", ", " & msGetOrderField(sParams), "")
 
         'Recordset holen
         rsTemp = grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sSelect, sFrom, sWhere, sGroupBy, sGroupingFields, wfSourceCustomDB)

@@ -337,7 +337,7 @@ Public Class CountingProtocol
             sVariantClause = sVariantClause & " ON tdInventoryPos.PosID = tdInventoryPosVariant.PosID "
 
             If bIsSerial Then
-                sVariantClause = sVariantClause & " AND tdInventoryPos.ProductID = tdSerialNumbers.ProductID "
+                sVariantClause = sVariantClause & " AND (tdInventoryPos.ProductID = tdSerialNumbers.ProductID or tdSerialNumbers.ProductID is null)"
             End If
 
         End If

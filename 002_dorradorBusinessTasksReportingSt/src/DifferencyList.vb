@@ -116,7 +116,7 @@ Public Class DifferencyList
            sWhere = msGetClause(oClientInfo, sParams)
 		
 		' Sortierung aufbauen
-           sOrder = " RptGroupValue, " & gsGetXMLText(sParams, "cboOrder", "")
+           sOrder = " RptGroupValue" & IIf(gsGetXMLText(sParams, "cboOrder", "") <> "", ", " & gsGetXMLText(sParams, "cboOrder", ""), "")
            sOrder = sOrder & sAddOrder
 		If Not bVnts Then sOrder = Replace(sOrder, ",tdProductVariants.VariantDesc", "", True)
 		
@@ -239,7 +239,7 @@ Public Class DifferencyList
 				sLeftOuterJoinVnt = sLeftOuterJoinVnt & " LEFT JOIN tdInventoryPosSerialNumbers " & "LEFT JOIN tdSerialNumbers " & " ON tdInventoryPosSerialNumbers.IdentGroup = tdSerialNumbers.IdentGroup " & " ON tdInventoryPosVariant.PosID = tdInventoryPosSerialNumbers.PosID " & " AND tdInventoryPosVariant.PosVariantID=tdInventoryPosSerialNumbers.PosVariantID " & " AND tdSerialNumbers.VariantID=tdInventoryPosVariant.VariantID"
 			End If
                sLeftOuterJoinVnt = sLeftOuterJoinVnt & " ON tdInventoryPos.PosID = tdInventoryPosVariant.PosID "
-			If bSerials Then sLeftOuterJoinVnt = sLeftOuterJoinVnt & " AND tdInventoryPos.ProductID = tdSerialNumbers.ProductID "
+			If bSerials Then sLeftOuterJoinVnt = sLeftOuterJoinVnt & " AND (tdInventoryPos.ProductID = tdSerialNumbers.ProductID or tdSerialNumbers.ProductID is null)"
 		End If
 		
            sFrom = "tdInventoryPos " & sLeftOuterJoinVnt & " INNER JOIN tdWarehouses " & " ON tdInventoryPos.WarehouseID = tdWarehouses.WarehouseID " & " INNER JOIN tdProducts " & " LEFT OUTER JOIN tdProductGroups" & " ON tdProducts.ProductGroup = tdProductGroups.ProductGroupName " & sLeftOuterJoinSupplier & " ON tdInventoryPos.ProductID = tdProducts.ProductID " & " LEFT JOIN tdProductVariants as FixVariants ON FixVariants.VariantID = tdInventoryPos.FixVariantID"

@@ -145,13 +145,13 @@ Public Class ValuationList
                                                                            lRet)
             rsData.Fields("PriceClose").Value = gsFormatNumber(rsData.Fields("HIDDENPriceClose").cValue, 4)
             rsData.Fields("PriceCloseSum").Value = gsFormatNumber(rsData.Fields("HIDDENPriceClose").cValue _
-                                                                  * rsData.Fields("BalanceCount").cValue, 4)
+                                                                  * rsData.Fields("HIDDENBalanceCount").cValue, 4)
             ' Difference is the counted value minus the book value, so a positive number means
             ' more value was counted than booked. The footers use the same sign.
             rsData.Fields("Difference").Value = gsFormatNumber((rsData.Fields("HIDDENPriceClose").cValue _
-                                                                  * rsData.Fields("BalanceCount").cValue) _
+                                                                  * rsData.Fields("HIDDENBalanceCount").cValue) _
                                                                   - (rsData.Fields("HIDDENPriceOpen").cValue _
-                                                                  * rsData.Fields("BalanceSystem").cValue), 4)
+                                                                  * rsData.Fields("HIDDENBalanceSystem").cValue), 4)
             rsData.MoveNext()
         Loop
         Return rsData

@@ -50,7 +50,7 @@ Public Class MovementList : Implements wfIRptInterface.IRptInterface
 
     Private Function goGetRptHeader(ByVal oClientInfo As ClientInfo, ByVal sParams As String) As wfIRptInterface.clsRptHeader Implements wfIRptInterface.IRptInterface.goGetRptHeader
 
-        Dim oHeader As New clsRptHeader
+        Dim oHeader As New wfIRptInterface.clsRptHeader
 
         oHeader.gAddItem("50", "Bew.Art.", wfEnumAligns.wfAlignLeft, "", 0)
         oHeader.gAddItem("50", "Artikelnummer", wfEnumAligns.wfAlignLeft, "", 0)
@@ -221,7 +221,7 @@ Public Class MovementList : Implements wfIRptInterface.IRptInterface
         ' This uses the same clause as the body so the count covers the same rows.
         sWhere = msGetClause(oClientInfo, sParams)
 
-        lCount = glGetDBCount(oClientInfo, "dbo.tdStockSessions s " _
+        lCount = glGetDBCount(oClientInfo, "(SELECT s.SessionID FROM dbo.tdStockSessions s " _
                                               & " INNER JOIN dbo.tdStockSessionPos sp " _
                                               & " ON s.SessionID = sp.SessionID" _
                                               & " INNER JOIN dbo.tdStockJournalMain sjm ON sp.PosID = sjm.PosID" _
@@ -236,7 +236,9 @@ Public Class MovementList : Implements wfIRptInterface.IRptInterface
                                               & " LEFT  OUTER JOIN dbo.tdWarehouses wt " _
                                               & " ON sp.TargetWarehouseID = wt.WarehouseID " _
                                               & " LEFT OUTER JOIN dbo.tdWarehouses ws" _
-                                              & " ON sp.SourceWarehouseID = ws.WarehouseID", sWhere, "*", wfEnumDataSources.wfDataLocalCached)
+                                              & " ON sp.SourceWarehouseID = ws.WarehouseID WHERE " & sWhere _
+                                              & " GROUP BY s.SessionID, sp.PosID, s.SessionDesc, mt.MovementName, p.ProductID, p.ProductNumber, p.Matchcode, pv.VariantDesc, ws.WarehouseDesc" _
+                                              & ", wt.WarehouseDesc, p.BaseUnit, p.StockUnit, " & IIf(XmlFunctions.gsGetXMLText(sParams, "chkShowDetails", "") = "-1", "sjw.QuantityAdded, sjw.QuantityRemoved, sjw.Unit, sjm.Price", "sjw.Unit") & ") AS temp", "", "*", wfEnumDataSources.wfDataLocalCached)
 
 
         If lCount > 0 Then

@@ -59,7 +59,7 @@ Public Class StockSerialNumberIndexAll
 
 		sClause = msGetClause(oClientInfo, sParams)
 
-		sOrder = gsGetXMLText(sParams, "cboOrder", "so.BookingDate")
+		sOrder = gsGetXMLText(sParams, "cboOrder", "p.ProductNumber, s.SerialNumber")
 
 		rs = DataMethods.grsGetDBRecordsetPage(oClientInfo,
 						 lPage, CInt(sPageSize), sFields, sTables, sClause, "", sOrder, wfEnumDataSources.wfResolveEntities)

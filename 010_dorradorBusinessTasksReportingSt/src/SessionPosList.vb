@@ -410,7 +410,8 @@ Public Class SessionPosList
 
         sSQLGroup = "s.SessionID, sp.PosID,sp.MovementDate, mt.MovementName, p.ProductID, p.ProductNumber, p.Matchcode"
         If blnWWS4 Then sSQLGroup = sSQLGroup & ", pv.VariantDesc"
-        sSQLGroup = sSQLGroup & ", ws.WarehouseDesc, wt.WarehouseDesc, sp.PosState, p.BaseUnit, p.StockUnit"
+        sSQLGroup = sSQLGroup & ",sjw.VariantID"
+        sSQLGroup = sSQLGroup & ", ws.WarehouseDesc, wt.WarehouseDesc,ws.WarehouseID, wt.WarehouseID, sp.PosState, p.BaseUnit, p.StockUnit"
         sSQLGroup = sSQLGroup & ", sjm.Unit,sp.Unit,sp.Price,sjm.Price,mt.AddPosition,mt.RemovePosition"
         sSQLGroup = sSQLGroup & ",mt.TransferWarehouse,mt.TransferWarehouseDevice,wsps.WarehouseDesc"
         sSQLGroup = sSQLGroup & ",wspt.WarehouseDesc,wspd.WarehouseDesc,s.MovementDate,sp.MovementDate"

@@ -251,7 +251,8 @@ Public Class StockChargeIndex
             sTables = sTables & " left JOIN tdProductVariants as pv ON pd.ProductID = pv.ProductID  and pv.VariantID = dc.Variantid"
 
             sClause = msGetClause(oClientInfo, sParams)
-            lRecordCount = glGetDBCount(oClientInfo, sTables, sClause)
+            lRecordCount = glGetDBCount(oClientInfo, "(SELECT c.ChargeID FROM " & sTables & IIf(sClause <> "", " WHERE " & sClause, "") & _
+                                        " GROUP BY p.ProductID, pv.VariantDesc, w.WarehouseID, w.WarehouseDesc, sw.WarehouseUnit, c.ChargeID) AS temp")
 
             If lRecordCount > 0 Then
                 lPageSize = glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfReportPageSize)

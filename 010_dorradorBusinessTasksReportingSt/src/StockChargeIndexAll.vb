@@ -199,7 +199,8 @@ Public Class StockChargeIndexAll
         sTables = " tdCharges As c"
         sTables = msTables(oClientInfo, sParams)
         sClause = msGetClause(oClientInfo, sParams)
-        lRecordCount = glGetDBCount(oClientInfo, sTables, sClause)
+        lRecordCount = glGetDBCount(oClientInfo, "(SELECT c.ChargeID FROM " & sTables & IIf(sClause <> "", " WHERE " & sClause, "") & _
+                                    " GROUP BY p.ProductID, p.ProductNumber, p.Matchcode, pv.VariantDesc, w.WarehouseID, w.WarehouseDesc, sw.WarehouseUnit, c.ChargeID) AS temp")
 
         If lRecordCount > 0 Then
             lPageSize = glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfReportPageSize)

@@ -67,6 +67,8 @@ Public Class StockSerialNumberIndex
                                    ByVal sParams As String) As clsRptHeader Implements IRptInterface.goGetRptHeader
 
         Dim oHead As clsRptHeader
+        ' The dimension list is built by the page count; fill it when it was not called first
+        If oDimList Is Nothing Then glGetRptPageCount(oClientInfo, sParams, "")
 
         oHead = New clsRptHeader
 
@@ -92,6 +94,7 @@ Public Class StockSerialNumberIndex
                                   ByVal lPage As Integer) As Recordset Implements IRptInterface.grsGetRptBody
 
         Dim lPageSize As Integer = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfRptPage)
+        If oDimList Is Nothing Then glGetRptPageCount(oClientInfo, sParams, "")
 
         Dim rsTmp As Recordset
 
@@ -136,14 +139,14 @@ Public Class StockSerialNumberIndex
             sFrom &= " LEFT OUTER JOIN tdSerialNumbers sntbl_" & oDimItem.lDimID & _
                      " ON sn.IdentGroup = sntbl_" & oDimItem.lDimID & ".IdentGroup " & _
                      " AND sn.ProductID = sntbl_" & oDimItem.lDimID & ".ProductID " & _
-                     " AND sn.DimensionID = sntbl_" & oDimItem.lDimID & ".DimensionID "
+                     " AND sntbl_" & oDimItem.lDimID & ".DimensionID = " & oDimItem.lDimID
         Next
 
         sClause = msGetClause(oClientInfo, sParams)
 
         sSort = XmlFunctions.gsGetXMLText(sParams, "cboOrder")
         If StringFunctions.Left(sSort, 2) <> "SN" Then _
-            sSort &= ", SN" & oDimList(0).lDimID
+            sSort &= If(sSort <> "", ", ", "") & "SN" & oDimList(0).lDimID
 
         rsTmp = DataMethods.grsGetDBRecordsetPage(oClientInfo,
                                       lPage, lPageSize,
@@ -237,7 +240,7 @@ Public Class StockSerialNumberIndex
             sSelect &= " LEFT OUTER JOIN tdSerialNumbers sntbl_" & oDimItem.lDimID & _
                      " ON sn.IdentGroup = sntbl_" & oDimItem.lDimID & ".IdentGroup " & _
                      " AND sn.ProductID = sntbl_" & oDimItem.lDimID & ".ProductID " & _
-                     " AND sn.DimensionID = sntbl_" & oDimItem.lDimID & ".DimensionID "
+                     " AND sntbl_" & oDimItem.lDimID & ".DimensionID = " & oDimItem.lDimID
         Next
 
         sClause = msGetClause(oClientInfo, sParams)

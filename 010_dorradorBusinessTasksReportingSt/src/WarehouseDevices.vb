@@ -287,7 +287,7 @@ Public Class WarehouseDevices
 
             ' GROUP BY is appended to the clause so that grouped rows are counted, not raw stock
             ' rows.
-            lRecordCount = glGetDBCount(oClientInfo, sTables, sClause & " GROUP BY " & sGroupBy)
+            lRecordCount = glGetDBCount(oClientInfo, "(SELECT p.ProductID FROM " & sTables & IIf(sClause <> "", " WHERE " & sClause, "") & " GROUP BY " & sGroupBy & ") AS temp")
         End If
 
         If lRecordCount > 0 Then

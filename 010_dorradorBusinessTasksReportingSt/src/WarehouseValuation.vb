@@ -177,7 +177,7 @@ Public Class WarehouseValuation
                                    sStockTable, _
                                    sClause, _
                                    sFieldsSQL, _
-                                   " w.WarehouseDesc, " & gsGetXMLText(sParams, "cboOrder"))
+                                   " w.WarehouseDesc" & IIf(gsGetXMLText(sParams, "cboOrder") <> "", ", " & gsGetXMLText(sParams, "cboOrder"), ""))
 
         rsPreview = grsCopyRecordset(rs)
         Dim dblQuantityInBaseUnit As Decimal
@@ -321,7 +321,7 @@ Public Class WarehouseValuation
         ' append the clause for the user selection
         sClause = msGetClause(oClientInfo, sParams)
 
-        sFieldsSQL = "p.ProductID,w.WarehouseID"
+        sFieldsSQL = "p.ProductID,w.WarehouseID,sw.WarehouseUnit"
         If bShowVariants Then
             sFieldsSQL = sFieldsSQL & ",PV.VariantID"
         End If

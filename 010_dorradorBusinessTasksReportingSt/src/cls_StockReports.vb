@@ -176,7 +176,7 @@ Public Class StockProductList
             End If
 
             ' Menge formatieren
-            rsSum.Fields("NewQuantity").Value = gsFormatUnit(oClientInfo, rsSum.Fields("RptGroupValue").lValue, rsSum.Fields("HIDDENStockUnit").sValue, cQuantity)
+            rsSum.Fields("NewQuantity").Value = gsFormatUnit(oClientInfo, rsSum.Fields("RptGroupValue").lValue, sUnit, cQuantity)
 
             ' vorhergehende Werte merken
             iPrevious = rsSum.Fields("RptGroupValue").lValue

@@ -57,21 +57,26 @@ Namespace Global.dorrador.Sys.Main
             Return bResult
         End Function
 
-
         ''' <summary>
-        ''' The description of record vntID of an entity: tsEntities names its table, index field and
-        ''' description field (DBDescField). "" when the entity or the record is unknown. lFlags (the
-        ''' kind of description some callers pass) gives the same description.
+        ''' Description of a record of an entity (tsEntities: table, key, number and description columns):
+        ''' with wfEntityDescNumberMatchcode the number and the description, else the description (or the
+        ''' number when the entity has no description column); "" for an unknown entity or record. nFlags is a
+        ''' PublicEnums.wfEnumEntityDescFlags value (callers also pass it as a number).
         ''' </summary>
-        Public Function gsGetEntityDesc(ByVal oClientInfo As ClientInfo, ByVal sEntityName As String, ByVal vntID As Object, Optional ByVal lFlags As Integer = 0) As String
-            Dim rsEntity As Recordset = DataParams.grsGetParamRecordset(oClientInfo,
-                "SELECT DBTableName, DBIndexField, DBDescField FROM tsEntities WHERE EntityName=@p0",
-                wfEnumDataSources.wfServerTableData, sEntityName)
-            If rsEntity.EOF OrElse rsEntity("DBDescField").sValue = "" Then Return ""
-            Return Sys.Tools.DataTypeFunctions.gsCStr(DataParams.gvntGetParamValue(oClientInfo,
-                "SELECT " & rsEntity("DBDescField").sValue & " FROM " & rsEntity("DBTableName").sValue & " WHERE " & rsEntity("DBIndexField").sValue & "=@p0",
-                glDataSourceCustomer, "", vntID))
+        Public Function gsGetEntityDesc(ByVal oClientInfo As ClientInfo, ByVal sEntityName As String, ByVal vntID As Object, Optional ByVal nFlags As Integer = 0) As String
+            Dim rs As Recordset = DataParams.grsGetParamRecordset(oClientInfo, "SELECT DBTableName, DBIndexField, DBNumberField, DBDescField FROM tsEntities WHERE EntityName=@p0", glDataSourceSystem, sEntityName)
+            If rs.EOF OrElse rs.Fields("DBTableName").sValue = "" Then Return ""
+            Dim sNumberField As String = rs.Fields("DBNumberField").sValue
+            Dim sDescField As String = rs.Fields("DBDescField").sValue
+            If sNumberField = "" AndAlso sDescField = "" Then Return ""
+            Dim rsRecord As Recordset = DataParams.grsGetParamRecordset(oClientInfo, "SELECT " & If(sNumberField = "", "''", sNumberField) & " AS EntityNumber, " & If(sDescField = "", "''", sDescField) & " AS EntityDesc FROM " & rs.Fields("DBTableName").sValue & " WHERE " & rs.Fields("DBIndexField").sValue & "=@p0", glDataSourceCustomer, vntID)
+            If rsRecord.EOF Then Return ""
+            Dim sNumber As String = rsRecord.Fields("EntityNumber").sValue
+            Dim sDesc As String = rsRecord.Fields("EntityDesc").sValue
+            If nFlags = PublicEnums.wfEnumEntityDescFlags.wfEntityDescNumberMatchcode Then Return (sNumber & " " & sDesc).Trim()
+            Return If(sDesc <> "", sDesc, sNumber)
         End Function
+
 
         ''' <summary>
         ''' Deletes record vntID of an entity unless another table still refers to it

@@ -34,4 +34,10 @@ Namespace Main.PublicEnums
         wfPgPrintreport = 3
     End Enum
 
+    ''' <summary>What Entities.gsGetEntityDesc returns of a record.</summary>
+    Public Enum wfEnumEntityDescFlags
+        wfEntityDescDefault = 0
+        wfEntityDescNumberMatchcode = 4
+    End Enum
+
 End Namespace

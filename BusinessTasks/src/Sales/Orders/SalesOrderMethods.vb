@@ -97,7 +97,7 @@ Namespace Global.dorrador.BusinessTasks.Sales.Orders
                 o.Prop("OrderNumber") = CStr(lOrderID)
                 o.Prop("CreationDate") = Date.Today
                 o.Prop("UserName") = oClientInfo.oClientProperties.sCurrentUser
-                If Not DataTypeFunctions.gbDate(o.Prop("BookingDate")) Then o.Prop("BookingDate") = oClientInfo.oClientProperties.dtBookingDate
+                If Not DataTypeFunctions.gbDate(o.vntProp("BookingDate")) Then o.Prop("BookingDate") = oClientInfo.oClientProperties.dtBookingDate
                 If o.bPropExists("DivisionNr") = False Then o.Prop("DivisionNr") = oClientInfo.oClientProperties.lDivisionNr
             Else
                 RowStore.glDelete(oClientInfo, "tdSalesOrderPosVar", "OrderID", lOrderID)

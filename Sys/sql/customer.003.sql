@@ -1,0 +1,25 @@
+-- Tables and columns of parts 002/010/003 (stock reports, sales contracts) and their seed rows.
+ALTER TABLE tdCustomers ADD Matchcode nvarchar(100);
+ALTER TABLE tdCustomers ADD CustomerGroup nvarchar(50);
+ALTER TABLE tdCustomers ADD PriceType int;
+ALTER TABLE tdCustomers ADD CurrencyUnit nvarchar(10);
+ALTER TABLE tdCustomers ADD PaymentConditions int;
+ALTER TABLE tdCustomers ADD ShipmentCondition int;
+ALTER TABLE tdCustomers ADD DeliveryCondition int;
+ALTER TABLE tdCustomers ADD RepresentativeID int;
+ALTER TABLE tdCustomers ADD RepresentativeGroup nvarchar(50);
+CREATE TABLE tdCustomerGroups (CustomerGroupName nvarchar(50), CustomerGroupTree nvarchar(255));
+CREATE TABLE tdSalesOrderTypes (OrderType int, OrderTypeDesc nvarchar(50), StateOutput int, PrintForms nvarchar(255));
+CREATE TABLE tdSalesOrders (OrderID int, OrderNumber nvarchar(50), OrderType int, OrderState int, CustomerID int, CustomerNumber nvarchar(50), Matchcode nvarchar(100), CustomerGroup nvarchar(50), DivisionNr int, BookingDate datetime, DeliveryDate datetime, ValutaDate datetime, ShipmentCondition int, DeliveryCondition int, PriceType int, CurrUnit nvarchar(10), RepresentativeID int, RepresentativeGroup nvarchar(50), HeaderText nvarchar(2000), OrderSum decimal(18,2), UserName nvarchar(50), CreationDate datetime);
+CREATE TABLE tdSalesOrderPos (OrderPosID int, OrderID int, PosNumber int, PosType int, ProductID int, ProductNumber nvarchar(50), Name1 nvarchar(100), VariantID int, Quantity decimal(19,4), QuantityDecimals int, BaseQuantity decimal(19,4), UnitConversion decimal(19,4), Unit nvarchar(20), Price decimal(19,4), InternalTurnover decimal(19,4), DeliveryDate datetime, Original_DeliveryDate datetime);
+CREATE TABLE tdSalesOrderPosVar (PosVarID int, OrderPosID int, OrderID int, VariantID int, Quantity decimal(19,4), BaseQuantity decimal(19,4));
+CREATE TABLE tdSalesOrderPayments (PaymentID int, OrderID int, PaymentCondition int);
+CREATE TABLE tdSalesOrderContracts (ContractID int, CustomerID int, OrderID int, ContractTypeName nvarchar(50), StartDate datetime, EndDate datetime, PositionType int, Active int, PreserveCustomer int, AddHeadText nvarchar(1000), IsCanceled int, CancelID int, NextCancelDate datetime);
+CREATE TABLE tdSalesOrderContractTerms (TermID int, IntervallValue int, IntervallType int, StandardIntervall int, SplitOrders int);
+CREATE TABLE tdSalesOrderContractOrders (ContractOrderID int, ContractID int, ContractTermID int, OrderType int, DueDateFirst int, BatchPrint int, PrintQuantity int);
+CREATE TABLE tdSalesOrderContractResults (ContractResultsID int, ContractBatchID int, ContractID int, OrderID int, StartDate datetime, EndDate datetime, ErrorText nvarchar(1000));
+CREATE TABLE tdSalesOrderContractBatches (ContractBatchID int, UserName nvarchar(50), CreationDate datetime, DueDate datetime, DivisionNr int, BatchDesc nvarchar(255));
+CREATE TABLE tdSalesOrderContractCancel (CancelID int, CancelType int, CancelIntervalls int, CancelRangeTyp int);
+CREATE TABLE tdSalesOrderContractsAdminReport (ReportID int, ReportDesc nvarchar(255), UserName nvarchar(50), CreationDate datetime);
+CREATE TABLE tdSalesOrderContractsAdminReportPos (ReportPosID int, ReportID int, OrderID int, OrderPosID int);
+CREATE TABLE tsTempSalesContractValues (SalesPeriod int, ContractID int, SalesValue decimal(19,4));
