@@ -61,7 +61,7 @@ CREATE TABLE tdProductStockInfo (ProductID int NOT NULL, DivisionNr int NOT NULL
     AveragePurchasePrice decimal(19,4) NULL, AverageManufacturingPrice decimal(19,4) NULL, LastManufacturingPrice decimal(19,4) NULL);
 -- Tables whose rows lock the base unit and the product type once the product is in use.
 CREATE TABLE tdStockMain (StockMainID int NOT NULL PRIMARY KEY, ProductID int NULL);
-CREATE TABLE tdSalesOrderPos (OrderPosID int NOT NULL PRIMARY KEY, ProductID int NULL);
+
 CREATE TABLE tdPurchaseOrderPos (OrderPosID int NOT NULL PRIMARY KEY, ProductID int NULL);
 CREATE TABLE tdComponents (ComponentID int NOT NULL PRIMARY KEY, ProductID int NULL, BaseUnit nvarchar(20) NULL);
 CREATE TABLE tdComponentPos (ComponentPosID int NOT NULL PRIMARY KEY, ComponentID int NULL, ReferenceKeyID int NULL, ComponentPosTypeID int NULL);

@@ -1,25 +1,14 @@
 -- Tables and columns of parts 002/010/003 (stock reports, sales contracts) and their seed rows.
-ALTER TABLE tdProducts ADD Matchcode nvarchar(100);
-ALTER TABLE tdProducts ADD ProductGroup nvarchar(50);
 CREATE TABLE tdProductGroups (ProductGroupName nvarchar(50), ProductGroupTree nvarchar(255));
 ALTER TABLE tdSuppliers ADD AddressID int;
 ALTER TABLE tdAddresses ADD Matchcode nvarchar(100);
 CREATE TABLE tdWarehouses (WarehouseID int, WarehouseDesc nvarchar(100), ParentID int, MainParentID int, WarehouseDeviceType int);
 CREATE TABLE tdWarehouseDeviceTypes (DeviceType int, DeviceTypeDesc nvarchar(100));
 CREATE TABLE tdWarehouseDivisions (DivisionID int, WarehouseID int);
-CREATE TABLE tdProductVariants (VariantID int, ProductID int, VariantDesc nvarchar(100), isExpired int, MainVariantID int);
-ALTER TABLE tdDimensions ADD DimensionName nvarchar(50);
-ALTER TABLE tdDimensionTypes ADD IsCharge int;
 CREATE TABLE tdDimensionCombinations (VariantID int, DimensionID int, DimensionValueID int);
 CREATE TABLE tdDimensionValues (DimensionID int, ValueID int, isExpired int);
 CREATE TABLE tdSerialNumbers (IdentGroup int, ProductID int, VariantID int, DimensionID int, SerialNumber nvarchar(50), IsUsed int);
 CREATE TABLE tdCharges (ChargeID int, ProductID int, ChargeNumber nvarchar(50), ChargeName nvarchar(100), ChargeDescription nvarchar(255), ChargeMemo nvarchar(2000), CreationDate datetime, ProductionDate datetime, ExpirationDate datetime);
-ALTER TABLE tdStockMain ADD Quantity decimal(19,4);
-CREATE TABLE tdStockWarehouses (StockWarehouseID int, StockMainID int, WarehouseID int, VariantID int, WarehouseQuantity decimal(19,4), WarehouseUnit nvarchar(20));
 CREATE TABLE tdStockSerialNumbers (StockWarehouseID int, IdentGroup int);
-CREATE TABLE tdStockSessions (SessionID int, SessionDesc nvarchar(100), MovementDate datetime, Username nvarchar(50), DivisionNr int);
-CREATE TABLE tdStockSessionPos (PosID int, SessionID int, MovementType int, ProductID int, SourceWarehouseID int, TargetWarehouseID int, PosState int, MovementDate datetime, Quantity decimal(19,4), Unit nvarchar(20), Price decimal(19,4), WarehouseDevice int, ReferenceInfo nvarchar(50), ReferenceEntity nvarchar(50));
-CREATE TABLE tdStockJournalMain (JournalMainID int, PosID int, ProductID int, Price decimal(19,4), Unit nvarchar(20), MovementDate datetime);
-CREATE TABLE tdStockJournalWarehouse (JournalWarehouseID int, JournalMainID int, WarehouseID int, VariantID int, QuantityAdded decimal(19,4), QuantityRemoved decimal(19,4), Unit nvarchar(20));
 CREATE TABLE tdStockJournalSerialNumbers (JournalWarehouseID int, IdentGroup int);
 CREATE TABLE tdStockMovementTypes (MovementID int, MovementName nvarchar(50), MovementDesc nvarchar(100), AddPosition int, RemovePosition int, TransferWarehouse int, TransferWarehouseDevice int);

@@ -6,13 +6,9 @@ CREATE TABLE tdDivisions (
     DivisionDesc nvarchar(100) NULL
 )
 GO
-ALTER TABLE tdAddresses ADD Matchcode nvarchar(100)
-GO
 ALTER TABLE tdAddresses ADD CreationDate datetime
 GO
 ALTER TABLE tdAddresses ADD ChangeDate datetime
-GO
-ALTER TABLE tdCustomers ADD CustomerGroup nvarchar(50)
 GO
 ALTER TABLE tdCustomers ADD Division int
 GO
@@ -26,33 +22,21 @@ ALTER TABLE tdSuppliers ADD SupplierGroup nvarchar(50)
 GO
 ALTER TABLE tdSuppliers ADD Division int
 GO
-ALTER TABLE tdSuppliers ADD AddressID int
-GO
 ALTER TABLE tdSuppliers ADD CreationDate datetime
 GO
 ALTER TABLE tdSuppliers ADD ChangeDate datetime
 GO
-CREATE TABLE tdCustomerGroups (
-    CustomerGroupName nvarchar(50) NOT NULL,
-    CustomerGroupTree nvarchar(100) NULL
-)
-GO
+
 CREATE TABLE tdSupplierGroups (
     SupplierGroupName nvarchar(50) NOT NULL,
     SupplierGroupTree nvarchar(100) NULL
 )
 GO
-CREATE TABLE tdSalesOrders (
-    OrderID int NOT NULL PRIMARY KEY,
-    OrderNumber nvarchar(50) NULL,
-    CustomerID int NULL,
-    BookingDate datetime NULL,
-    OrderSum decimal(18,2) NULL,
-    CurrUnit nvarchar(10) NULL,
-    ProjectID int NULL,
-    AddressID int NULL
-)
+ALTER TABLE tdSalesOrders ADD ProjectID int
 GO
+ALTER TABLE tdSalesOrders ADD AddressID int
+GO
+
 CREATE TABLE tdPurchaseOrders (
     OrderID int NOT NULL PRIMARY KEY,
     OrderNumber nvarchar(50) NULL,

@@ -43,6 +43,18 @@ Namespace Global.dorrador.BusinessTasks.Base.ProductUnits
         End Function
 
         ''' <summary>
+        ''' Converts cQuantity given in sFromUnit into sToUnit (over the base unit; an empty target
+        ''' means the base unit). The base unit is handed back in sBaseUnit.
+        ''' </summary>
+        Public Function gbConvertUnitToUnit(ByVal oClientInfo As ClientInfo, ByVal cQuantity As Decimal, ByVal sFromUnit As String, ByVal lProductID As Integer, ByRef cResult As Decimal,
+                                            Optional ByRef sBaseUnit As String = "", Optional ByVal sToUnit As String = "") As Boolean
+            Dim cBaseQuantity As Decimal
+            Dim bFrom As Boolean = gbConvertToBaseUnit(oClientInfo, cQuantity, sFromUnit, lProductID, cBaseQuantity, sBaseUnit)
+            Dim bTo As Boolean = gbConvertToTargetUnit(oClientInfo, cBaseQuantity, sToUnit, lProductID, cResult, sBaseUnit)
+            Return bFrom And bTo
+        End Function
+
+        ''' <summary>
         ''' The quantity with the decimals of the unit, followed by the unit, e.g. "12,50 kg".
         ''' </summary>
         Public Function gsFormatUnit(ByVal oClientInfo As ClientInfo, ByVal lProductID As Integer, ByVal sUnit As String, ByVal cQuantity As Decimal,

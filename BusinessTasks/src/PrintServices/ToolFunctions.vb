@@ -40,6 +40,16 @@ Namespace Global.dorrador.BusinessTasks.PrintServices
             Return lBatchDataID
         End Function
 
+
+        ''' <summary>
+        ''' The print forms (";"-separated form IDs) of a record of the given kind: for "Sales" the forms of
+        ''' the sales order's order type (tdSalesOrderTypes.PrintForms); "" when none are set.
+        ''' </summary>
+        Public Shared Function gsGetFormsToPrint(ByVal oClientInfo As ClientInfo, ByVal sRecordID As String, ByVal sType As String) As String
+            If String.Compare(sType, "Sales", True) <> 0 Then Return ""
+            Return Sys.Tools.DataTypeFunctions.gsCStr(DataParams.gvntGetParamValue(oClientInfo, "SELECT t.PrintForms FROM tdSalesOrders s INNER JOIN tdSalesOrderTypes t ON s.OrderType = t.OrderType WHERE s.OrderID=@p0", glDataSourceCustomer, "", Sys.Tools.DataTypeFunctions.glCInt(sRecordID)))
+        End Function
+
     End Class
 
 End Namespace

@@ -1,0 +1,190 @@
+Imports dorrador.Sys.Data
+Imports dorrador.Web
+Imports Xunit
+
+' Parts 002 and 010: the stock reports from the standard report page (report.aspx), on the stock
+' data of tests/data/stock.sql (ST-100 plain, ST-200 with serial numbers, ST-300 with batches;
+' warehouses ST Hauptlager, ST Nebenlager and the rack ST Regal A; inventory 9001; session 9001).
+<Collection("Core")>
+Public Class StockReportTests
+    Private Const msProducts As String = "<txtProductFromExt>ST-100</txtProductFromExt><txtProductToExt>ST-399</txtProductToExt>"
+    Private ReadOnly moCore As CoreFixture
+
+    Public Sub New(ByVal oCore As CoreFixture)
+        moCore = oCore
+        TestData.gLoadOnce(oCore.oClientInfo, "stock.sql")
+    End Sub
+
+    ''' <summary>Page lPage of the report registered as sReport, as the report page shows it: one line per table row, cells joined by " | ".</summary>
+    Private Function msReport(ByVal sReport As String, ByVal sParams As String, Optional ByVal oClientInfo As ClientInfo = Nothing, Optional ByVal lPage As Integer = 1) As String
+        If oClientInfo Is Nothing Then oClientInfo = moCore.oClientInfo
+        Dim sHtml As String = ReportPage.gsRenderReport(oClientInfo, ReportPage.goCreateReport(oClientInfo, sReport), sReport, "<DlgParams>" & sParams & "</DlgParams>", lPage)
+        sHtml = Text.RegularExpressions.Regex.Replace(sHtml, "<tr[^>]*>", vbLf)
+        sHtml = Text.RegularExpressions.Regex.Replace(sHtml, "</t[dh]><t[dh][^>]*>", " | ")
+        Return Text.RegularExpressions.Regex.Replace(sHtml, "<(?!img)[^>]+>", "")
+    End Function
+
+    <Fact>
+    Public Sub CountingListShowsPositionsPerWarehouseWithSignatureFooter()
+        Dim sReport As String = msReport("CountingList", "<txtInventory>9001</txtInventory><chkShowBalanceSystem>-1</chkShowBalanceSystem>")
+        Assert.Contains("Inventur:ST Inventur", sReport)
+        Assert.Contains(vbLf & "Lager: ST Hauptlager" & vbLf & "9001 | ST-100 | Schraube | 10 |  | Stk" & vbLf & "9003 | ST-200 | Messgeraet | 1 |  | Stk" & vbLf & "Lager: ST Nebenlager" & vbLf & "9002 | ST-100 | Schraube | 5 |  | Stk", sReport)
+        Assert.Contains(" | Unterschrift | ", sReport)
+    End Sub
+
+    <Fact>
+    Public Sub CountingProtocolShowsBookAndCountedStock()
+        Dim sReport As String = msReport("CountingProtocol", "<txtInventory>9001</txtInventory><cboUnitType>SystemUnit</cboUnitType><chkShowBalanceSystem>-1</chkShowBalanceSystem>")
+        Assert.Contains("Lager: ST Hauptlager" & vbLf & "ST-100 | Schraube | 10 | 9 | Stk" & vbLf & "ST-200 | Messgeraet | 1 | 1 | Stk", sReport)
+    End Sub
+
+    <Fact>
+    Public Sub DifferencyListShowsDifferences()
+        Dim sReport As String = msReport("DifferencyList", "<txtInventory>9001</txtInventory><cboUnitType>SystemUnit</cboUnitType><chkShowOnlyDifferences>-1</chkShowOnlyDifferences>")
+        Assert.Contains("Lager: ST Hauptlager" & vbLf & "ST-100 | Schraube | 9 | -1 | Stk", sReport)
+        Assert.DoesNotContain("Messgeraet", sReport)
+    End Sub
+
+    <Fact>
+    Public Sub ValuationListValuesBookAndCountedStockWithTotals()
+        Dim sReport As String = msReport("ValuationList", "<cboInventory>9001</cboInventory>")
+        Assert.Contains("ST-100 | Schraube | Stk | 10 Stk | 2.5000 | 25.0000 | 9 Stk | 2.5000 | 22.5000 | -2.5000", sReport)
+        Assert.Contains(vbLf & "Summe: |  |  |  |  | 125.0000 |  |  | 122.5000 | -2.5000" & vbLf & "Lager: ST Nebenlager", sReport)
+        Assert.Contains(vbLf & "Summe: |  |  |  |  | 137.5000 |  |  | 135.0000 | -2.5000", sReport)
+    End Sub
+
+    <Fact>
+    Public Sub MovementListShowsBookedMovementsPerSession()
+        Dim sReport As String = msReport("MovementList", "<chkAllDivisions>-1</chkAllDivisions><cboUnitType>BME</cboUnitType>" & msProducts)
+        Assert.Contains("Sitzungsname: ST Wareneingang; Erfassungsdatum: ", sReport)
+        Assert.Contains("Benutzer: Administrator" & vbLf & "Zugang | ST-100 | Schraube |  |  | ST Hauptlager | 10 | Stk" & vbLf & "Zugang | ST-200 | Messgeraet |  |  | ST Hauptlager | 2 | Stk" & vbLf & "Abgang | ST-200 | Messgeraet |  | ST Hauptlager |  | 1 | Stk" & vbLf & "Zugang | ST-300 | Farbe | Charge C1 |  | ST Hauptlager | 20 | l" & vbLf & " |  |  | Charge C2 |  | ST Hauptlager | 10 | l", sReport)
+    End Sub
+
+    <Fact>
+    Public Sub StockSerialNumberIndexAllShowsEverySerialWithState()
+        Dim sReport As String = msReport("StockSerialNumberIndexAll", msProducts)
+        Assert.Contains("ST-200 | Messgeraet | &nbsp;SN-001 | Auf Lager | ST Hauptlager", sReport)
+        Assert.Contains("ST-200 | Messgeraet | &nbsp;SN-002 | Entnommen", sReport)
+        Assert.Contains("ST-200 | Messgeraet | &nbsp;SN-003 | Unbenutzt", sReport)
+    End Sub
+
+    <Fact>
+    Public Sub StockSerialNumberTraceShowsMovementsPerSerial()
+        Dim sReport As String = msReport("StockSerialNumberTrace", "<txtProductNumber>9002</txtProductNumber><txtProductNumberExt>ST-200</txtProductNumberExt>")
+        Assert.Contains("Seriennummer: &nbsp;SN-002; Status: Entnommen" & vbLf & "Zugang | 9002 | ", sReport)
+        Assert.Contains(vbLf & "Abgang | 9003 | ", sReport)
+    End Sub
+
+    <Fact>
+    Public Sub SessionPosListShowsPositionsWithValueAndState()
+        Dim sReport As String = msReport("SessionPosList", "<chkAllDivisions>-1</chkAllDivisions><cboUnitType>BME</cboUnitType>" & msProducts)
+        Assert.Contains("Sitzungsname: ST Wareneingang; Bewegungsdatum: ", sReport)
+        Assert.Contains(" | ST-100 | Schraube |  |  | ST Hauptlager | 10 | Stk | 2.50 | <img SRC=""../../images/Stock/Position_Processed.gif"">", sReport)
+    End Sub
+
+    <Fact>
+    Public Sub StockChargeIndexShowsBatchesOfProduct()
+        Dim sReport As String = msReport("StockChargeIndex", "<txtProductNumber>9003</txtProductNumber><txtProductNumberExt>ST-300</txtProductNumberExt>")
+        Assert.Contains("Artikelnummer: ST-300; Matchcode: Farbe" & vbLf & "Auf Lager | Charge C1 | ST Hauptlager | 20 | l" & vbLf & "Auf Lager | Charge C2 | ST Hauptlager | 10 | l", sReport)
+    End Sub
+
+    <Fact>
+    Public Sub StockChargeIndexAllGroupsBatchesByProduct()
+        Dim sReport As String = msReport("StockChargeIndexAll", msProducts)
+        Assert.Contains("ST-300 Farbe" & vbLf & "Charge C1 | ST Hauptlager | 20 | l" & vbLf & "Charge C2 | ST Hauptlager | 10 | l", sReport)
+    End Sub
+
+    <Fact>
+    Public Sub StockSerialNumberIndexShowsOneColumnPerSerialDimension()
+        Dim sReport As String = msReport("StockSerialNumberIndex", "<txtProductNumber>9002</txtProductNumber><txtProductNumberExt>ST-200</txtProductNumberExt>")
+        Assert.Contains("Status | Seriennummer | Lager | Variante", sReport)
+        Assert.Contains("Auf Lager | &nbsp;SN-001 | ST Hauptlager", sReport)
+    End Sub
+
+    <Fact>
+    Public Sub StockSerialNumberTraceAllShowsMovementsOfAllSerials()
+        Dim sReport As String = msReport("StockSerialNumberTraceAll", msProducts)
+        Assert.Contains("Artikelnummer: ST-200; Seriennummer: SN-002" & vbLf & "Zugang | ", sReport)
+        Assert.Contains(" | ST Hauptlager | " & vbLf & "Abgang | ", sReport)
+    End Sub
+
+    <Fact>
+    Public Sub StockWarehouseListShowsStockPerWarehouse()
+        Dim sReport As String = msReport("StockWarehouseList", msProducts)
+        Assert.Contains("Lagerort: ST Hauptlager" & vbLf & "ST-100 | Schraube | 10 Stk | Stk" & vbLf & "ST-200 | Messgeraet | 1 Stk | Stk" & vbLf & "ST-300 | Farbe | 30 l | l" & vbLf & "Lagerort: ST Nebenlager", sReport)
+    End Sub
+
+    <Fact>
+    Public Sub WarehouseDevicesListsDevicesOrTheirStock()
+        Assert.Contains("ST Regal A | Regal | ST Hauptlager | ST Hauptlager", msReport("WarehouseDevices", "<txtWarehouseDeviceFromExt>ST</txtWarehouseDeviceFromExt><txtWarehouseDeviceToExt>SU</txtWarehouseDeviceToExt>"))
+        Assert.Contains("ST-100 | Schraube | 4 Stk | Stk", msReport("WarehouseDevices", "<chkShowProducts>-1</chkShowProducts><txtWarehouseDeviceFromExt>ST</txtWarehouseDeviceFromExt><txtWarehouseDeviceToExt>SU</txtWarehouseDeviceToExt>" & msProducts))
+    End Sub
+
+    <Fact>
+    Public Sub WarehouseValuationValuesStockOfTheDivisionsWarehouses()
+        Dim sReport As String = msReport("WarehouseValuation", "<chkAllDivisions>-1</chkAllDivisions><cboValuationType>0</cboValuationType>" & msProducts)
+        Assert.Contains("Lagerort: ST Hauptlager" & vbLf & "ST-100 | Schraube | 10 Stk | Stk | 2.5000 | 25.0000" & vbLf & "ST-200 | Messgeraet | 1 Stk | Stk | 100.0000 | 100.0000" & vbLf & " | Summe |  |  |  | 125.0000", sReport)
+        Assert.DoesNotContain("ST Nebenlager", sReport)
+        Assert.Contains(" | Gesamtsumme |  |  |  | 135.0000", sReport)
+    End Sub
+
+    <Fact>
+    Public Sub StockProductListShowsStockPerProductWithTotal()
+        Dim sReport As String = msReport("StockProductList", msProducts)
+        Assert.Contains("Artikelnummer: ST-100; Matchcode: Schraube" & vbLf & "ST Hauptlager | 10 Stk | Stk" & vbLf & "ST Nebenlager | 5 Stk | Stk" & vbLf & "ST Regal A | 4 Stk | Stk" & vbLf & "Gesamt | 19 Stk | Stk", sReport)
+    End Sub
+
+    <Fact>
+    Public Sub StockChargeTraceShowsMovementsPerBatch()
+        Dim sReport As String = msReport("StockChargeTrace", "<txtProductNumber>9003</txtProductNumber><txtProductNumberExt>ST-300</txtProductNumberExt><cboSerialState>0</cboSerialState>")
+        Assert.Contains("Charge: Charge C1; Status: Auf Lager" & vbLf & "Zugang | ", sReport)
+        Assert.Contains(" | 20 | 0 | l | ST Hauptlager", sReport)
+    End Sub
+
+    ' A selection without rows shows the report's own message instead of a table.
+    <Theory>
+    <InlineData("StockChargeIndex", "<txtProductNumber>9001</txtProductNumber>", "Sie müssen einen Artikel angeben")>
+    <InlineData("StockSerialNumberIndex", "", "Sie müssen eine gültige Artikelnummer angeben.")>
+    <InlineData("StockSerialNumberTrace", "<txtProductNumber>9001</txtProductNumber>", "Seriennummer")>
+    <InlineData("CountingProtocol", "<txtInventory>9999</txtInventory>", "Keine Daten vorhanden.")>
+    Public Sub EmptySelectionShowsMessage(ByVal sReport As String, ByVal sParams As String, ByVal sMessage As String)
+        Dim sHtml As String = msReport(sReport, sParams)
+        Assert.Contains(sMessage, sHtml)
+        Assert.DoesNotContain("<table", sHtml)
+    End Sub
+
+    ' Page counts count the rows the bodies show (grouped rows, not joined rows): five movement rows at
+    ' two per page are three pages, the third holding the last row.
+    <Fact>
+    Public Sub PageCountMatchesGroupedBodyRows()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        ClientValues.gbSetClientValue(oClientInfo, "PageSize" & CInt(Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReport), 2)
+        Dim sReport As String = msReport("MovementList", "<chkAllDivisions>-1</chkAllDivisions><cboUnitType>BME</cboUnitType>" & msProducts, oClientInfo, 3)
+        Assert.Contains("Seite 3 / 3", sReport)
+        Assert.Contains("Charge C2", sReport)
+        Assert.DoesNotContain("Zugang | ST-100", sReport)
+    End Sub
+
+    ' Records withheld from the user (tsEntityPermissions) leave the report.
+    <Fact>
+    Public Sub DeniedMovementTypeIsLeftOut()
+        Dim oClientInfo As ClientInfo = moCore.oClientInfo
+        DataParams.glParamExecute(oClientInfo, "INSERT INTO tsEntityPermissions (EntityName, UserName, RecordID) VALUES ('StockMovementTypes', @p0, 9002)", glDataSourceSystem, oClientInfo.oClientProperties.sCurrentUser)
+        Try
+            Dim sReport As String = msReport("MovementList", "<chkAllDivisions>-1</chkAllDivisions><cboUnitType>BME</cboUnitType>" & msProducts)
+            Assert.Contains("Zugang | ST-100", sReport)
+            Assert.DoesNotContain("Abgang", sReport)
+        Finally
+            DataParams.glParamExecute(oClientInfo, "DELETE FROM tsEntityPermissions WHERE EntityName='StockMovementTypes' AND RecordID=9002", glDataSourceSystem)
+        End Try
+    End Sub
+
+    <Theory>
+    <InlineData("WWS4", True)>
+    <InlineData("WWS8191", True)>
+    <InlineData("CRM512", False)>
+    <InlineData("XYZ1", False)>
+    Public Sub EditionsOfTheUser(ByVal sEdition As String, ByVal bGranted As Boolean)
+        Assert.Equal(bGranted, Sys.Permissions.Editions.gbCheckUserEditions(moCore.oClientInfo, sEdition))
+    End Sub
+End Class
