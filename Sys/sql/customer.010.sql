@@ -1,5 +1,4 @@
 -- Tables and columns of parts 002/010/003 (stock reports, sales contracts) and their seed rows.
-CREATE TABLE tdProductGroups (ProductGroupName nvarchar(50), ProductGroupTree nvarchar(255));
 ALTER TABLE tdSuppliers ADD AddressID int;
 ALTER TABLE tdAddresses ADD Matchcode nvarchar(100);
 CREATE TABLE tdWarehouses (WarehouseID int, WarehouseDesc nvarchar(100), ParentID int, MainParentID int, WarehouseDeviceType int);

@@ -1,7 +1,6 @@
 -- Stock data of the stock report tests (parts 002 and 010): two warehouses and a storage rack,
 -- a plain product, a serial-number product and a batch product, a stock session with its journal,
 -- stock per warehouse and an inventory.
-INSERT INTO tdProductGroups (ProductGroupName, ProductGroupTree) VALUES ('ST Teile', '9001.');
 INSERT INTO tdWarehouses (WarehouseID, WarehouseDesc, ParentID, MainParentID, WarehouseDeviceType) VALUES (9001, 'ST Hauptlager', 0, 9001, 0);
 INSERT INTO tdWarehouses (WarehouseID, WarehouseDesc, ParentID, MainParentID, WarehouseDeviceType) VALUES (9002, 'ST Nebenlager', 0, 9002, 0);
 INSERT INTO tdWarehouses (WarehouseID, WarehouseDesc, ParentID, MainParentID, WarehouseDeviceType) VALUES (9003, 'ST Regal A', 9001, 9001, 9001);
