@@ -192,4 +192,16 @@ Public Class BaseGeneralLibraryTests
         Assert.True(TaskTools.glNewTasksAvail(oCI) >= 1)
     End Sub
 
+    <Fact>
+    Public Sub DoubleAddressAnalysisFromTheServerProcessPage()
+        mExec("INSERT INTO tdAddresses (AddressID, AddressNumber, Matchcode, Name1, PostalCode, Email) VALUES (801001, 'DA-1', 'SCHMIDT', 'Schmidt KG', '10115', 'a@schmidt.example')")
+        mExec("INSERT INTO tdAddresses (AddressID, AddressNumber, Matchcode, Name1, PostalCode, Email) VALUES (801002, 'DA-2', 'SCHMIDT2', 'Schmidt KG', '10115', '')")
+        mExec("INSERT INTO tdAddresses (AddressID, AddressNumber, Matchcode, Name1, PostalCode, Email) VALUES (801003, 'DA-3', 'WEBER', 'Weber AG', '20095', 'info@weber.example')")
+        Dim sPage As String = dorrador.Web.ServerProcessPage.gsRunProcess(oCI, New DoubleAddressAnalysis(), "dorrador.BusinessTasks.Base.General.DoubleAddressAnalysis",
+                                                                           msXml("txtNumberFromExt", "DA-1", "txtNumberToExt", "DA-9"), 2)
+        Assert.Contains("data-ok=""1""", sPage)
+        Assert.Equal(2, CInt(mvValue("SELECT COUNT(*) FROM tdDoubleAddressAnalysis")))
+        Assert.Equal(801002, CInt(mvValue("SELECT SubAddressID FROM tdDoubleAddressAnalysis WHERE MainAddressID=801001")))
+    End Sub
+
 End Class
