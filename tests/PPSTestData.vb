@@ -44,6 +44,17 @@ Public Module PPSTestData
         Return lComponentPosID
     End Function
 
+    ''' <summary>Production warehouses of a product (division 0): parts go out of lOut, products come into lIn.</summary>
+    Public Sub gSetWarehouses(ByVal oClientInfo As ClientInfo, ByVal lProductID As Integer, ByVal lIn As Integer, ByVal lOut As Integer)
+        mlExec(oClientInfo, "INSERT INTO tdProductStockInfo (ProductID, VariantID, DivisionNr, ManufacturingWarehouseIn, ManufacturingWarehouseOut, ValuationPrice) VALUES (@p0, 0, 0, @p1, @p2, 2)",
+               lProductID, lIn, lOut)
+    End Sub
+
+    ''' <summary>Stock of a product in a warehouse (base unit).</summary>
+    Public Function gcStock(ByVal oClientInfo As ClientInfo, ByVal lProductID As Integer, ByVal lWarehouseID As Integer) As Decimal
+        Return dorrador.BusinessTasks.Stock.StockMain.StockProductInfo.gcGetWarehouseStock(oClientInfo, lProductID, 0, lWarehouseID, 0)
+    End Function
+
     ''' <summary>A value of the customer database.</summary>
     Public Function gvPPSValue(ByVal oClientInfo As ClientInfo, ByVal sSql As String, ByVal ParamArray avValues() As Object) As Object
         Return DataParams.gvntGetParamValue(oClientInfo, sSql, PublicEnums.glDataSourceCustomer, Nothing, avValues)

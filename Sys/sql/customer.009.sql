@@ -90,7 +90,13 @@ CREATE TABLE tdPPSJournalStocks (
     Price decimal(19,6) DEFAULT 0,
     ProductID int DEFAULT 0,
     Quantity decimal(19,6) DEFAULT 0,
-    StockPosID int DEFAULT 0
+    StockPosID int DEFAULT 0,
+    PPSJournalStockPosID int DEFAULT 0,
+    BaseQuantity decimal(19,6) DEFAULT 0,
+    Unit nvarchar(20),
+    WarehouseID int DEFAULT 0,
+    VariantInfo nvarchar(4000),
+    ReservationPosID int DEFAULT 0
 );
 CREATE TABLE tdPPSJournalTimes (
     CostTypeID int DEFAULT 0,
@@ -138,7 +144,6 @@ CREATE TABLE tdPPSOrderPosCosts (
     WorkProcessResourceCostID int DEFAULT 0
 );
 CREATE TABLE tdPPSOrderPosStates (
-    PPSOrderID int DEFAULT 0,
     PPSOrderPosID int DEFAULT 0,
     State1 decimal(19,6) DEFAULT 0,
     State2 decimal(19,6) DEFAULT 0,
@@ -182,8 +187,6 @@ CREATE TABLE tdPPSOrderPositions (
     ExternalProductID int DEFAULT 0,
     ExternalProduction int DEFAULT 0,
     ExternalSupplierID int DEFAULT 0,
-    IsExternalProduction int DEFAULT 0,
-    IsInformation int DEFAULT 0,
     IsPrintable int DEFAULT 0,
     KeepTogether int DEFAULT 0,
     NoScheduling int DEFAULT 0,

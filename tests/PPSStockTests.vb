@@ -1,0 +1,72 @@
+Imports dorrador.Sys.Data
+Imports dorrador.BusinessTasks.PPS.PPSOrders
+Imports Xunit
+
+''' <summary>Part 009: confirmations, their submit into stock and journals, and the stock-in of finished products.</summary>
+<Collection("Core")>
+Public Class PPSStockTests
+    Private ReadOnly moCore As CoreFixture
+
+    Public Sub New(ByVal oCore As CoreFixture)
+        moCore = oCore
+    End Sub
+
+    ''' <summary>An order of 2 of a product (into warehouse 2) made of 3 parts each (out of warehouse 1).</summary>
+    Private Function mlNewOrder(ByVal oClientInfo As ClientInfo, ByRef lProductID As Integer, ByRef lPartID As Integer) As Integer
+        lProductID = glNewProduct(oClientInfo, 8)
+        lPartID = glNewProduct(oClientInfo, 1)
+        gSetWarehouses(oClientInfo, lProductID, 2, 1)
+        gSetWarehouses(oClientInfo, lPartID, 2, 1)
+        Return PPSOrderFunctions.glCreatePPSOrder(oClientInfo, glNewBOM(oClientInfo, lProductID, lPartID, 3D), 2D, "Stk")
+    End Function
+
+    <Fact>
+    Public Sub ConfirmationBooksPartsOutOfStock()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lProductID, lPartID As Integer
+        Dim lPPSOrderID As Integer = mlNewOrder(oClientInfo, lProductID, lPartID)
+        Dim lPPSOrderPosID As Integer = CInt(gcPPSValue(oClientInfo, "SELECT PPSOrderPosID FROM tdPPSOrderPositions WHERE PPSOrderID=@p0", lPPSOrderID))
+
+        Assert.True(PPSOrderConfirmFunctions.gbCreatePPSOrderConfirmEntries(oClientInfo, lPPSOrderID, 0, 2D), oClientInfo.oErrors.sErrText)
+        Assert.Equal(6D, gcPPSValue(oClientInfo, "SELECT Quantity FROM tsTempPPSConfirmStock WHERE PPSOrderPosID=@p0", lPPSOrderPosID))
+        Assert.True(PPSOrderConfirmFunctions.gbSubmitPPSOrderConfirmEntries(oClientInfo, lPPSOrderID, lPPSOrderPosID), oClientInfo.oErrors.sErrText)
+
+        Assert.Equal(-6D, gcStock(oClientInfo, lPartID, 1))
+        Assert.Equal(6D, gcPPSValue(oClientInfo, "SELECT Quantity FROM tdPPSJournalStocks WHERE PPSOrderPosID=@p0", lPPSOrderPosID))
+        Assert.Equal(CDec(lPPSOrderPosID), gcPPSValue(oClientInfo, "SELECT ReferenceInfo FROM tdStockSessionPos WHERE ReferenceEntity='PPSOrderPositions' AND ProductID=@p0", lPartID))
+    End Sub
+
+    <Fact>
+    Public Sub StockInEntriesOfFinishedProduct()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lProductID, lPartID As Integer
+        Dim lPPSOrderID As Integer = mlNewOrder(oClientInfo, lProductID, lPartID)
+
+        Assert.True(PPSOrderStockFunctions.gbCreateStockInEntries(oClientInfo, lPPSOrderID, 2D), oClientInfo.oErrors.sErrText)
+
+        Assert.Equal(2D, gcPPSValue(oClientInfo, "SELECT Quantity FROM tsTempPPSFinalStock WHERE PPSOrderID=@p0 AND ProductID=@p1", lPPSOrderID, lProductID))
+        Assert.Equal(2D, gcPPSValue(oClientInfo, "SELECT WarehouseID FROM tsTempPPSFinalStock WHERE PPSOrderID=@p0 AND ProductID=@p1", lPPSOrderID, lProductID))
+    End Sub
+
+    ''' <summary>
+    ''' Finishing a released order (state type 7: State5 with the confirmation flag) books the parts out,
+    ''' the product in (AutoStockIn), ends the planning and closes the order (PPSOrderAutoClose).
+    ''' </summary>
+    <Fact>
+    Public Sub FinishingOrderBooksStockAndCloses()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lProductID, lPartID As Integer
+        Dim lPPSOrderID As Integer = mlNewOrder(oClientInfo, lProductID, lPartID)
+        PPSOrderFunctions.gbCachePPSProperty(oClientInfo, "AutoStockIn", "-1")
+        Assert.True(PPSOrderStateFunctions.gbSetOrderState(oClientInfo, lPPSOrderID, 2, 2D, True), oClientInfo.oErrors.sErrText)
+        Assert.True(PPSOrderStateFunctions.gbSetOrderState(oClientInfo, lPPSOrderID, 3, 2D, True), oClientInfo.oErrors.sErrText)
+
+        Assert.True(PPSOrderStateFunctions.gbSetOrderState(oClientInfo, lPPSOrderID, 7, 2D, True), oClientInfo.oErrors.sErrText)
+
+        Assert.Equal(2D, gcPPSValue(oClientInfo, "SELECT State5 FROM tdPPSOrderStates WHERE PPSOrderID=@p0", lPPSOrderID))
+        Assert.Equal(-6D, gcStock(oClientInfo, lPartID, 1))
+        Assert.Equal(2D, gcStock(oClientInfo, lProductID, 2))
+        Assert.Equal(-1D, gcPPSValue(oClientInfo, "SELECT IsClosed FROM tdPPSOrders WHERE PPSOrderID=@p0", lPPSOrderID))
+    End Sub
+
+End Class
