@@ -54,6 +54,7 @@ Public Class CustomReporting
             If oXMLNode Is Nothing Then GoTo Exit_Function
 
             sReportID = gsSqlNumber(oXMLNode.selectSingleNode("//txtCurrReportID").text)
+            If sReportID = "" Then sReportID = "0"
 
             sWhere = "ReportID=" & sReportID
             ' Without a form nothing is written and 0 is returned.

@@ -65,13 +65,13 @@ Partial Public Class DataFunctions
                             Catch ex As Exception
                                 sReportcode = "-1"
                             End Try
-                            sName = Left(sName, InStr(1, sName, "=", True) - 1)
+                            sName = Left(sName, Tools.InStr(1, sName, "=", True) - 1)
                         Else
                             sReportcode = "-1"
                         End If
                         ' The comparison ignores case, and a break is flagged only when
                         ' AbsolutePosition is above 0.
-                        If UCase(rs(sName).sValue) = Replace(UCase(sReportcode), """", "", True) And rs.AbsolutePosition > 0 Then
+                        If UCase(rs(sName).sValue) = Tools.Replace(UCase(sReportcode), """", "", True) And rs.AbsolutePosition > 0 Then
                             mbReportDataCodePB = True
                         End If
 
@@ -157,8 +157,8 @@ Partial Public Class DataFunctions
                     vntFldValue = Right(Tools.gsCStr(vntFldValue), 2)
                 Case 9
                     ' "1'234,50" becomes "1234.50".
-                    vntFldValue = Replace(Tools.gsCStr(vntFldValue), ",", ".", True)
-                    vntFldValue = Replace(Tools.gsCStr(vntFldValue), "'", "", True)
+                    vntFldValue = Tools.Replace(Tools.gsCStr(vntFldValue), ",", ".", True)
+                    vntFldValue = Tools.Replace(Tools.gsCStr(vntFldValue), "'", "", True)
                 Case Else
                     vntFldValue = Tools.gsCStr(vntFldValue)
             End Select
@@ -243,7 +243,7 @@ eofError:
             ' Skip past "$entity" to the entity name. Only the first marker's name is read, but
             ' Replace removes every copy of that exact marker.
             lStartPos = lStartPos + 7
-            lEndPos = InStr(lStartPos, sText, "$", True)
+            lEndPos = Tools.InStr(lStartPos, sText, "$", True)
             sEntity = Mid(sText, lStartPos, lEndPos - lStartPos)
             sText = Replace(sText, "$entity" & sEntity & "$", "")
         End If
@@ -385,8 +385,8 @@ ExitHandler:
         sPttAccount = gsGetGeneralPropertyDefault(moClientInfo, "PTT_account", "", moClientInfo.oClientProperties.lDivisionNr)
         sMember = gsGetGeneralPropertyDefault(moClientInfo, "BESR_member", "", moClientInfo.oClientProperties.lDivisionNr)
         lLenMember = Tools.glCInt(gsGetGeneralPropertyDefault(moClientInfo, "RefNumberSize", "", moClientInfo.oClientProperties.lDivisionNr))
-        lHyphen1 = InStr(1, sMember, "-", True)
-        lHyphen2 = InStr(lHyphen1 + 1, sMember, "-", True)
+        lHyphen1 = Tools.InStr(1, sMember, "-", True)
+        lHyphen2 = Tools.InStr(lHyphen1 + 1, sMember, "-", True)
         'Links Kode 01 zuweisen
         If lHyphen2 > 0 And lHyphen1 > 0 Then
             s2Code = Left(sMember, 2)
@@ -403,13 +403,13 @@ ExitHandler:
         sAmount = msAddNodeProp("ORDERSUMGROSS", oDynOrderMember, 2)
         ' Stripping separators turns the two-decimal amount into cents: 1'234.50 becomes 123450,
         ' padded to 0000123450.
-        sAmount = Replace(sAmount, ",", "", True)
-        sAmount = Replace(sAmount, ".", "", True)
-        sAmount = Replace(sAmount, "'", "", True)
+        sAmount = Tools.Replace(sAmount, ",", "", True)
+        sAmount = Tools.Replace(sAmount, ".", "", True)
+        sAmount = Tools.Replace(sAmount, "'", "", True)
         sRefNumber = msGetRefNumber(False, False, True)
 
-        sBESR = Replace(sBESR, ",", "", True)
-        sBESR = Replace(sBESR, ".", "", True)
+        sBESR = Tools.Replace(sBESR, ",", "", True)
+        sBESR = Tools.Replace(sBESR, ".", "", True)
         msBuildBESRCode = ""
         msBuildBESRCode = msBuildBESRCode & "01"
         msBuildBESRCode = msBuildBESRCode & gsCharToString("0", 10 - Len(sAmount)) & sAmount

@@ -366,7 +366,8 @@ Partial Public Class DataFunctions
 
                 Case wfEnumFormMemberTypes.eMTFormDetails
 
-                    oFastString.bAppend(msGetHtmlRow(oClientInfo, nMemberId, 1) & StringFunctions.vbCrLf)
+                    sHTMLBody = msGetHtmlRow(oClientInfo, nMemberId, 1)
+                    oFastString.bAppend(sHTMLBody & StringFunctions.vbCrLf)
 
                     msPosTableHeader = sHTMLBody
 
@@ -573,7 +574,7 @@ Partial Public Class DataFunctions
             sGetValueRow = ""
 
             If lMemberType = wfEnumFormMemberTypes.eMTFormHeader Then
-                msPageHeader = sHTMLBody
+                msPageHeader = oFastString.sString
             End If
 
             gsGetSectionHTMLRs = oFastString.sString

@@ -270,7 +270,7 @@ Partial Public Class ToolFunctions
             ' name plus the added extension.
             sSQL = "INSERT tdDocuments (DocumentID, UserName,CreationDate,DocumentType,DocumentTypeDesc,DocumentDesc,DivisionNR,DocumentPath,PrivateDocID,DocumentGroup)" & _
                             " VALUES( " & lRecID & "," & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & "," _
-                            & gsDate2Sql(oClientInfo.oClientProperties.dtBookingDate) & "," & IIf(bAsPDF, "4", "1") & "," & gsStr2Sql("application/pdf") & "," & gsStr2Sql(sDocumentDesc) & ",0," & gsStr2Sql(Replace(sFileName, " ", "") & sExt) & "," & lDocID & "," & gsStr2Sql(sDocumentGroup) & ")"
+                            & gsDate2Sql(oClientInfo.oClientProperties.dtBookingDate) & "," & IIf(bAsPDF, "4", "1") & "," & gsStr2Sql(IIf(bAsPDF, "application/pdf", "text/html")) & "," & gsStr2Sql(sDocumentDesc) & ",0," & gsStr2Sql(Replace(sFileName, " ", "") & sExt) & "," & lDocID & "," & gsStr2Sql(sDocumentGroup) & ")"
 
             glDBExecute(oClientInfo, sSQL)
 
@@ -368,7 +368,7 @@ Partial Public Class ToolFunctions
             ' rows.
             lRecID = RecordID.glGetNextRecordID(oClientInfo, "tdDocuments")
             sSQL = "INSERT tdDocuments (DocumentID, UserName,CreationDate,DocumentType,DocumentTypeDesc,DocumentDesc,DivisionNR,DocumentPath,DocumentGroup)" & _
-                        " VALUES( " & lRecID & "," & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & "," & gsDate2Sql(oClientInfo.oClientProperties.dtBookingDate) & "," & IIf(bAsPDF, "4", "1") & "," & gsStr2Sql("application/pdf") & "," & gsStr2Sql(sDocumentDesc) & ",0," & gsStr2Sql(Replace(sFileName, " ", "") & sExt) & "," & gsStr2Sql(sDocumentGroup) & ")"
+                        " VALUES( " & lRecID & "," & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & "," & gsDate2Sql(oClientInfo.oClientProperties.dtBookingDate) & "," & IIf(bAsPDF, "4", "1") & "," & gsStr2Sql(IIf(bAsPDF, "application/pdf", "text/html")) & "," & gsStr2Sql(sDocumentDesc) & ",0," & gsStr2Sql(Replace(sFileName, " ", "") & sExt) & "," & gsStr2Sql(sDocumentGroup) & ")"
             glDBExecute(oClientInfo, sSQL)
 
         End If

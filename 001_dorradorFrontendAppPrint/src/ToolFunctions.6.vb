@@ -223,7 +223,7 @@ Partial Public Class ToolFunctions
 
                 sSql = "UPDATE tdPrintFormsMemberContent " & _
                         " SET Params=" & gsStr2Sql(sParams) & _
-                        " WHERE " & sWhere
+                        " WHERE MemberID=" & lMemberID & " AND Row=" & rsData.Item("Row").lValue & " AND Col=" & rsData.Item("Col").lValue
 
                 glDBExecute(oClientInfo, sSql)
                 rsData.MoveNext()

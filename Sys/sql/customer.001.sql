@@ -15,15 +15,26 @@ CREATE TABLE tdCustomReports (ReportID int, ReportDesc nvarchar(100), DataSource
 CREATE TABLE tdCustomReportsSub (ReportID int, SubReportID int);
 CREATE TABLE tdCustomReportGroups (CustomReportGroupID int, CustomReportGroupDesc nvarchar(100));
 CREATE TABLE tdReminderBatches (BatchID int, ProcessDate datetime, UserName nvarchar(50), IncomingPaymentsDate datetime);
-CREATE TABLE tdReminderResults (ReminderID int, BatchID int, CustomerID int, LevelID int, CurrUnit nvarchar(10), SumInvoiced decimal(18,2), SumPayed decimal(18,2), SumInterest decimal(18,2), ReminderFee decimal(18,2));
+CREATE TABLE tdReminderResults (ReminderID int, BatchID int, CustomerID int, LevelID int, CurrUnit nvarchar(10), SumInvoiced decimal(18,2), SumPayed decimal(18,2), SumInterest decimal(18,2), ReminderFee decimal(18,2), Language nvarchar(10));
 CREATE TABLE tdReminderResultsPos (ReminderID int, ReminderLevel int, DueDate datetime, InterestDays int, Invoiced decimal(18,2), Payed decimal(18,2), OpenItemNr nvarchar(50), DocumentDate datetime, Interest decimal(18,2), DocumentNr nvarchar(50));
 CREATE TABLE tdReminderTexts (LevelID int, Language nvarchar(10), GeneralFormOfAddress nvarchar(255), Title nvarchar(255), Prolog nvarchar(4000), Epilog nvarchar(4000));
 CREATE TABLE tdReminderLevels (LevelID int, PaymentPeriod int, ReminderCondition int);
 CREATE TABLE tdReminderConditions (ConditionID int, InterestRate decimal(18,4));
 CREATE TABLE tdDocumentStorage (StorageID int, BinaryData varbinary(max));
 CREATE TABLE tdMails (MailID int, MailFrom nvarchar(255), MailTo nvarchar(1000), MailCC nvarchar(1000), MailBCC nvarchar(1000), Subject nvarchar(255), Body nvarchar(max), Priority int, IsHTML int, MailState nvarchar(50), DocumentIDs nvarchar(255), AddressID int, UserName nvarchar(50), CreationDate datetime);
+CREATE TABLE tdSalesContactTypes (TypeID int, TypeDesc nvarchar(100));
+CREATE TABLE tsServerPrintWeb (FileID int, FileName nvarchar(255), DocumentID int, Submitted int DEFAULT 0);
+CREATE TABLE tdTaxGroups (TaxGroup int, TaxGroupDesc nvarchar(100));
+CREATE TABLE tdTaxMethods (TaxMethodID int, TaxGroup int, Taxation int);
+CREATE TABLE tdTaxKeys (TaxKey int, TaxMethodID int, ValidFrom datetime, TaxRate decimal(9,4), TaxCalculation int);
+CREATE TABLE tsPrintBatchTypes (BatchTypeID int, BatchTypeDesc nvarchar(100), BatchCommitPage nvarchar(255));
+CREATE TABLE tdPrintVariantsConfig (JobID int, EntityName nvarchar(50), JobDesc nvarchar(100), PrintType nvarchar(20), FormID int, BatchID int, Preview int, CustomerFrom nvarchar(50), CustomerTo nvarchar(50),
+    CustomerGroup nvarchar(50), DivisionID int, EmailTo nvarchar(255), EmailSubject nvarchar(255), UserInitials nvarchar(20), PrintInfoText nvarchar(200), IsNegativ int);
 CREATE TABLE tsTaskPermissions (TaskName nvarchar(100), UserName nvarchar(50), UserType int);
 CREATE TABLE tdSalesContacts (ContactID int, AddressID int, TypeID int, ContactDesc nvarchar(255), Subject nvarchar(255), MailID int, UserName nvarchar(50), ContactDate datetime);
+
+-- The contact type of mails sent from the program (contact journal).
+INSERT INTO tdSalesContactTypes (TypeID, TypeDesc) VALUES (1, 'Email');
 
 INSERT INTO tdPrintFormsMemberTypes (MemberTypeID, MemberTypeDesc, DesignType) VALUES (4, 'Kopf', 0);
 INSERT INTO tdPrintFormsMemberTypes (MemberTypeID, MemberTypeDesc, DesignType) VALUES (5, 'Fuss', 0);

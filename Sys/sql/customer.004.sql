@@ -33,7 +33,7 @@ CREATE TABLE tdProductUnits (ProductID int NOT NULL, Unit nvarchar(20) NOT NULL,
 CREATE TABLE tdProductLockTypes (LockID int NOT NULL PRIMARY KEY, LockDesc nvarchar(50) NULL, MovementExclusion nvarchar(50) NULL);
 CREATE TABLE tdStockLocks (StockLockID int NOT NULL PRIMARY KEY, EntityName nvarchar(50) NULL, RecordID int NULL, MovementExclusion nvarchar(50) NULL,
     WarehouseID int NULL, FromNumber nvarchar(50) NULL, ToNumber nvarchar(50) NULL, VariantMask nvarchar(50) NULL, CreationDate datetime NULL, CreationUser nvarchar(50) NULL);
-CREATE TABLE tdSuppliers (SupplierID int NOT NULL PRIMARY KEY, CurrencyUnit nvarchar(10) NULL);
+CREATE TABLE tdSuppliers (SupplierID int NOT NULL PRIMARY KEY, CurrencyUnit nvarchar(10) NULL, PrintVariants int NULL);
 CREATE TABLE tdProductSuppliers (ProductID int NOT NULL, SupplierID int NOT NULL, CurrUnit nvarchar(10) NULL,
     Price decimal(19,4) NULL, Discount decimal(19,4) NULL, PriceUnit decimal(19,4) NULL);
 CREATE TABLE tdProductSupplierPrices (PriceID int NOT NULL PRIMARY KEY, ProductID int NOT NULL, SupplierID int NULL, Quantity decimal(19,4) NULL, Price decimal(19,4) NULL, VariantID int NULL);

@@ -50,7 +50,9 @@ CREATE TABLE tdPurchaseOrders (
     OrderDate datetime NULL,
     DivisionNr int NULL,
     CreationUser nvarchar(50) NULL,
-    CreationDate datetime NULL
+    CreationDate datetime NULL,
+    ContactID int NULL,
+    Language nvarchar(10) NULL
 )
 GO
 CREATE TABLE tdPaymentConditions (

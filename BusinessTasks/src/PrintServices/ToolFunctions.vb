@@ -50,6 +50,21 @@ Namespace Global.dorrador.BusinessTasks.PrintServices
             Return Sys.Tools.DataTypeFunctions.gsCStr(DataParams.gvntGetParamValue(oClientInfo, "SELECT t.PrintForms FROM tdSalesOrders s INNER JOIN tdSalesOrderTypes t ON s.OrderType = t.OrderType WHERE s.OrderID=@p0", glDataSourceCustomer, "", Sys.Tools.DataTypeFunctions.glCInt(sRecordID)))
         End Function
 
+        ''' <summary>
+        ''' Tells the batch type's commit task (tsPrintBatchTypes.BatchCommitPage) that something happened
+        ''' to a print job (sCommand, e.g. "BatchDataPrinted"): the after-event sCommand of that task is
+        ''' raised with the job's BatchDataID and BatchTypeID, and the handlers registered for it do the
+        ''' work. False when the type has no commit task.
+        ''' </summary>
+        Public Shared Function gbCallBatchCommitTask(ByVal oClientInfo As ClientInfo, ByVal sBatchDataID As String, ByVal sBatchTypeID As String, ByVal sCommand As String) As Boolean
+            Dim sTask As String = Sys.Tools.DataTypeFunctions.gsCStr(DataParams.gvntGetParamValue(oClientInfo, "SELECT BatchCommitPage FROM tsPrintBatchTypes WHERE BatchTypeID=@p0", Global.dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDefault, "", Sys.Tools.DataTypeFunctions.glCInt(sBatchTypeID)))
+            If sTask = "" Then Return False
+            Dim oParam As New Sys.Tools.DynamicObject
+            oParam.Prop("BatchDataID") = Sys.Tools.DataTypeFunctions.glCInt(sBatchDataID)
+            oParam.Prop("BatchTypeID") = Sys.Tools.DataTypeFunctions.glCInt(sBatchTypeID)
+            Return Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, sTask, sCommand, sBatchDataID, oParam)
+        End Function
+
     End Class
 
 End Namespace

@@ -32,6 +32,13 @@ Namespace Global.dorrador.BusinessTasks.Purchase.Orders
 
         Public oMember As New DynamicObject
         Public Positions As New PurchaseOrderPositions
+        ''' <summary>The order's taxes, one line per tax key of its positions (made when the order is loaded).</summary>
+        Public Taxes As New PurchaseOrderTaxes
+
+        ''' <summary>Loads the order lOrderID with positions and variant lines (see PurchaseOrderTools.gbLoadOrder).</summary>
+        Public Function gbLoad(ByVal oClientInfo As ClientInfo, ByVal lOrderID As Integer, Optional ByVal bLock As Boolean = False) As Boolean
+            Return PurchaseOrderTools.gbLoadOrder(oClientInfo, Me, lOrderID)
+        End Function
 
         ''' <summary>
         ''' Starts a new, empty order of the current user and division dated today.
@@ -83,6 +90,23 @@ Namespace Global.dorrador.BusinessTasks.Purchase.Orders
         End Function
 
         Public ReadOnly Property Count As Integer
+            Get
+                Return mcolItems.Count
+            End Get
+        End Property
+
+        ''' <summary>The position at the 0-based lIndex.</summary>
+        Default Public ReadOnly Property Item(ByVal lIndex As Integer) As PurchaseOrderPos
+            Get
+                Return mcolItems(lIndex)
+            End Get
+        End Property
+
+        Public Function oItem(ByVal lIndex As Integer) As PurchaseOrderPos
+            Return mcolItems(lIndex)
+        End Function
+
+        Public ReadOnly Property lCount As Integer
             Get
                 Return mcolItems.Count
             End Get

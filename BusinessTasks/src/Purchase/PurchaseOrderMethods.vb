@@ -3,7 +3,7 @@ Imports dorrador.Sys.Tools
 
 Namespace Global.dorrador.BusinessTasks.Purchase.Orders
 
-    Public Class PurchaseOrderMethods
+    Partial Public Class PurchaseOrderMethods
 
         ''' <summary>
         ''' Makes lSupplierID the order's supplier, with the supplier's address and currency.
@@ -41,7 +41,7 @@ Namespace Global.dorrador.BusinessTasks.Purchase.Orders
 
     End Class
 
-    Public Class PurchaseOrderTools
+    Partial Public Class PurchaseOrderTools
 
         ''' <summary>
         ''' The position number after sLast: "" gives "1", "4" gives "5"; a non-numeric number

@@ -28,6 +28,16 @@ Namespace Global.dorrador.Sys.Main
             Return Global.dorrador.Sys.Tools.DataTypeFunctions.glCInt(DataParams.gvntGetParamValue(oClientInfo, "SELECT TaxKey FROM tdTaxKeys WHERE TaxMethodID=@p0 AND (ValidFrom IS NULL OR ValidFrom <= @p1) ORDER BY ValidFrom DESC", Data.PublicEnums.glDataSourceCustomer, 0, lTaxMethodID, dtDate))
         End Function
 
+        ''' <summary>How tax key lTaxKey is calculated (tdTaxKeys.TaxCalculation; 2 = no tax is charged, e.g. export), 0 if unknown.</summary>
+        Public Shared Function glGetTaxCalculation(ByVal oClientInfo As ClientInfo, ByVal lTaxKey As Integer) As Integer
+            Return Global.dorrador.Sys.Tools.DataTypeFunctions.glCInt(DataParams.gvntGetParamValue(oClientInfo, "SELECT TaxCalculation FROM tdTaxKeys WHERE TaxKey=@p0", Data.PublicEnums.glDataSourceCustomer, 0, lTaxKey))
+        End Function
+
+        ''' <summary>The description of the tax group of tax key lTaxKey (tdTaxKeys → tdTaxMethods → tdTaxGroups), "" if unknown.</summary>
+        Public Shared Function gsGetTaxGroupDesc(ByVal oClientInfo As ClientInfo, ByVal lTaxKey As Integer) As String
+            Return Global.dorrador.Sys.Tools.DataTypeFunctions.gsCStr(DataParams.gvntGetParamValue(oClientInfo, "SELECT g.TaxGroupDesc FROM tdTaxKeys k INNER JOIN tdTaxMethods m ON m.TaxMethodID=k.TaxMethodID INNER JOIN tdTaxGroups g ON g.TaxGroup=m.TaxGroup WHERE k.TaxKey=@p0", Data.PublicEnums.glDataSourceCustomer, "", lTaxKey))
+        End Function
+
     End Class
 
 End Namespace

@@ -1,0 +1,94 @@
+Imports System.Collections.Specialized
+Imports System.Web
+Imports System.Web.SessionState
+Imports dorrador.Sys.Data
+Imports dorrador.FrontendApp.Print
+
+''' <summary>
+''' ie50/system/printvariants/print.aspx: a sales order, purchase order, reminder or custom report as one HTML
+''' page of its print form (001's DataFunctions.gfsGetOrderHTML). Parameters: Type (Sales, Purchase, Reminder,
+''' Report), ID (order, reminder or custom report), FormID (0 = the form the data names), Preview (-1/1),
+''' Zoom (10..100), DlgParams (report parameters). The handlers registered for the "PrintForm" event of
+''' "Print" may add a script to the page (printer selection).
+''' </summary>
+Public Class PrintPage
+    Implements IHttpHandler, IRequiresSessionState
+
+    Public Const gsEventPublisher As String = "Print"
+    Public Const gsEventPrintForm As String = "PrintForm"
+
+    Public ReadOnly Property IsReusable As Boolean Implements IHttpHandler.IsReusable
+        Get
+            Return True
+        End Get
+    End Property
+
+    Public Sub ProcessRequest(ByVal oContext As HttpContext) Implements IHttpHandler.ProcessRequest
+        Dim oClientInfo As ClientInfo = Nothing
+        If oContext.Session IsNot Nothing Then oClientInfo = TryCast(oContext.Session("ClientInfo"), ClientInfo)
+        oContext.Response.ContentType = "text/html"
+        If oClientInfo Is Nothing Then
+            oContext.Response.StatusCode = 401
+            oContext.Response.Write("<html><body><a href=""../../login.aspx"">Login</a></body></html>")
+            Return
+        End If
+        oContext.Response.Write(gsRender(oClientInfo, oContext.Request.Params))
+    End Sub
+
+    ''' <summary>The page for the request parameters oParams.</summary>
+    Public Shared Function gsRender(ByVal oClientInfo As ClientInfo, ByVal oParams As NameValueCollection) As String
+        Dim sType As String = If(oParams("Type"), "")
+        Dim lID As Integer = Sys.Tools.DataTypeFunctions.glCInt(oParams("ID"))
+        Dim lFormID As Integer = Sys.Tools.DataTypeFunctions.glCInt(oParams("FormID"))
+        Dim bPreview As Boolean = Sys.Tools.DataTypeFunctions.gbCBool(oParams("Preview"))
+        Dim lZoom As Integer = Sys.Tools.DataTypeFunctions.glCInt(oParams("Zoom"))
+        Dim sMsg As String = ""
+        If lZoom = 0 Then lZoom = 100
+        If If(oParams("DlgParams"), "") <> "" Then ClientValues.gbSetClientValue(oClientInfo, "ReportParams", oParams("DlgParams"))
+
+        Dim fsHTML As Sys.Tools.FastString = DataFunctions.gfsGetOrderHTML(oClientInfo, lID, lFormID, sType, bPreview, lZoom)
+        If fsHTML Is Nothing Then
+            Return "<html><body><p id=""error"">" & HttpUtility.HtmlEncode(Sys.Main.Dictionary.gsTranslate(oClientInfo, "Der Beleg konnte nicht gedruckt werden.")) & "</p></body></html>"
+        End If
+        Dim sHTML As String = fsHTML.sString
+        Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, gsEventPublisher, gsEventPrintForm, ClientValues.gsGetClientValue(oClientInfo, "CurrentPrintForm"), Nothing, sMsg)
+        If sMsg <> "" Then sHTML = sHTML.Replace("</html>", "<script type=""text/javascript"">" & sMsg & "</script></html>")
+        Return sHTML
+    End Function
+End Class
+
+''' <summary>
+''' System/CustomReporting/reportprintchoice.aspx?ReportID=: a custom report with its sub-reports as one HTML
+''' page (001's PrintOutput and DataFunctions.gfsGetMasterReportHTML). DlgParams are the report parameters.
+''' </summary>
+Public Class ReportPrintChoicePage
+    Implements IHttpHandler, IRequiresSessionState
+
+    Public ReadOnly Property IsReusable As Boolean Implements IHttpHandler.IsReusable
+        Get
+            Return True
+        End Get
+    End Property
+
+    Public Sub ProcessRequest(ByVal oContext As HttpContext) Implements IHttpHandler.ProcessRequest
+        Dim oClientInfo As ClientInfo = Nothing
+        If oContext.Session IsNot Nothing Then oClientInfo = TryCast(oContext.Session("ClientInfo"), ClientInfo)
+        oContext.Response.ContentType = "text/html"
+        If oClientInfo Is Nothing Then
+            oContext.Response.StatusCode = 401
+            oContext.Response.Write("<html><body><a href=""../../ie50/login.aspx"">Login</a></body></html>")
+            Return
+        End If
+        oContext.Response.Write(gsRender(oClientInfo, oContext.Request.Params))
+    End Sub
+
+    ''' <summary>The page for the request parameters oParams (ReportID, DlgParams).</summary>
+    Public Shared Function gsRender(ByVal oClientInfo As ClientInfo, ByVal oParams As NameValueCollection) As String
+        Dim oOutput As New PrintOutput
+        oOutput.bLoadReport(oClientInfo, Sys.Tools.DataTypeFunctions.glCInt(oParams("ReportID")))
+        For Each oPrint As Print In oOutput
+            oPrint.sReportParamsXML = If(oParams("DlgParams"), "")
+        Next
+        Return oOutput.fsHTML(oClientInfo).sString
+    End Function
+End Class

@@ -1,0 +1,161 @@
+Imports dorrador.Sys.Data
+Imports dorrador.FrontendApp.Print
+Imports Xunit
+
+''' <summary>Part 001, second half: custom report maintenance, the print designer and the text helpers.</summary>
+<Collection("Core")>
+Public Class PrintDesignTests
+    Private ReadOnly moCore As CoreFixture
+
+    Public Sub New(ByVal oCore As CoreFixture)
+        moCore = oCore
+    End Sub
+
+    Private ReadOnly Property oClientInfo As ClientInfo
+        Get
+            Return moCore.oClientInfo
+        End Get
+    End Property
+
+    Private Function mvntValue(ByVal sSQL As String, ByVal ParamArray avValues() As Object) As Object
+        Return DataParams.gvntGetParamValue(oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceDefault, Nothing, avValues)
+    End Function
+
+    ''' <summary>The cells of a section as "row:col" in order.</summary>
+    Private Function msCells(ByVal lMemberID As Integer) As String
+        Dim rs As Recordset = DataParams.grsGetParamRecordset(oClientInfo, "SELECT Row, Col FROM tdPrintFormsMemberContent WHERE MemberID=@p0 ORDER BY Row, Col", PublicEnums.wfEnumDataSources.wfDataSourceDefault, lMemberID)
+        Dim colCells As New List(Of String)
+        Do While Not rs.EOF
+            colCells.Add(rs("Row").sValue & ":" & rs("Col").sValue)
+            rs.MoveNext()
+        Loop
+        Return String.Join(",", colCells)
+    End Function
+
+    Private Function moDialog(ByVal sXml As String) As dorrador.Sys.Xml.XmlDocument
+        Dim oXml As New dorrador.Sys.Xml.XmlDocument
+        oXml.loadXML(sXml)
+        Return oXml
+    End Function
+
+    <Fact>
+    Public Sub CustomReportIsSavedCopiedAndDeleted()
+        Dim lReportID As Integer = CustomReporting.glReportSave(oClientInfo, moDialog("<DlgParams><txtCurrReportID></txtCurrReportID><txtReportDesc>Lagerliste</txtReportDesc><txtDataSourceType>1</txtDataSourceType><cboBusinessData>CountingList</cboBusinessData><cboDataView></cboDataView><cboForm>3</cboForm></DlgParams>"))
+        Assert.True(lReportID > 0)
+        Assert.Equal("CountingList", mvntValue("SELECT ReportingPage FROM tdCustomReports WHERE ReportID=@p0", lReportID))
+        Assert.Equal(lReportID, CustomReporting.glReportSave(oClientInfo, moDialog("<DlgParams><txtCurrReportID>" & lReportID & "</txtCurrReportID><txtReportDesc>Lagerliste 2</txtReportDesc><txtDataSourceType>1</txtDataSourceType><cboBusinessData>CountingList</cboBusinessData><cboDataView></cboDataView><cboForm>3</cboForm></DlgParams>")))
+        Assert.Equal("Lagerliste 2", mvntValue("SELECT ReportDesc FROM tdCustomReports WHERE ReportID=@p0", lReportID))
+
+        ' The copy with design gets its own form (with copied sections); the original keeps form 3.
+        Dim lCopyID As Integer = CustomReporting.glReportCopy(oClientInfo, CStr(lReportID), "Meine Lagerliste", True)
+        Dim lCopyFormID As Integer = CInt(mvntValue("SELECT FormID FROM tdCustomReports WHERE ReportID=@p0", lCopyID))
+        Assert.NotEqual(3, lCopyFormID)
+        Assert.Equal("ADMIN", mvntValue("SELECT Owner FROM tdCustomReports WHERE ReportID=@p0", lCopyID))
+        Assert.Equal(3, CInt(mvntValue("SELECT COUNT(*) FROM tdPrintFormsSettings WHERE FormID=@p0", lCopyFormID)))
+
+        ' Deleting with design removes the copy's own form; the original shares form 3 with nobody else
+        ' but a copy without design shares it, so its deletion with design is refused.
+        Assert.True(CustomReporting.gbReportDelete(oClientInfo, CStr(lCopyID), True))
+        Assert.Equal(0, CInt(mvntValue("SELECT COUNT(*) FROM tdPrintForms WHERE FormID=@p0", lCopyFormID)))
+        Dim lSharedID As Integer = CustomReporting.glReportCopy(oClientInfo, CStr(lReportID), "", False)
+        Assert.Equal("Kopie von_Lagerliste 2", mvntValue("SELECT ReportDesc FROM tdCustomReports WHERE ReportID=@p0", lSharedID))
+        Assert.False(CustomReporting.gbReportDelete(oClientInfo, CStr(lSharedID), True))
+        Assert.Equal(1, CInt(mvntValue("SELECT COUNT(*) FROM tdCustomReports WHERE ReportID=@p0", lSharedID)))
+        Assert.True(CustomReporting.gbReportDelete(oClientInfo, CStr(lSharedID)))
+        Assert.True(CustomReporting.gbReportDelete(oClientInfo, CStr(lReportID)))
+        Assert.Equal(1, CInt(mvntValue("SELECT COUNT(*) FROM tdPrintForms WHERE FormID=3")))
+    End Sub
+
+    <Theory>
+    <InlineData("ColWidth:20;RowHeight:0.5;", "ColWidth", "20")>
+    <InlineData("ColWidth:20;RowHeight:0.5;", "RowHeight", "0.5")>
+    <InlineData("ColWidth:20;RowHeight:0.5;", "Border", "")>
+    Public Sub TagValues(ByVal sTags As String, ByVal sName As String, ByVal sExpected As String)
+        Assert.Equal(sExpected, ToolFunctions.gsGetTagValue(sTags, sName))
+        Assert.Equal(sExpected, CustomReporting.gsGetTagValue(sTags, sName))
+        Assert.Equal("x9", ToolFunctions.gsGetTagValue(ToolFunctions.gsSetTagValue(sTags, sName, "x9"), sName))
+    End Sub
+
+    <Fact>
+    Public Sub SectionGridRowsAndColumnsAreEdited()
+        Dim lMemberID As Integer = ToolFunctions.gnCreateNewMember(oClientInfo, "Rasterprobe", "4")
+        Assert.Equal("1:1", msCells(lMemberID))
+        Assert.True(ToolFunctions.gbInsertSectionCol(oClientInfo, CStr(lMemberID), "1", "1"))
+        Assert.True(ToolFunctions.gbInsertSectionRow(oClientInfo, CStr(lMemberID), "1", "1"))
+        Assert.Equal("1:1,1:2,2:1,2:2", msCells(lMemberID))
+        Assert.True(ToolFunctions.gbCopySectionRow(oClientInfo, CStr(lMemberID), "2", "1"))
+        Assert.Equal("1:1,1:2,2:1,2:2,3:1,3:2", msCells(lMemberID))
+        Assert.True(ToolFunctions.gbDeleteSectionCol(oClientInfo, CStr(lMemberID), "1", "2"))
+        Assert.True(ToolFunctions.gbDeleteSectionRow(oClientInfo, CStr(lMemberID), "2", "1"))
+        Assert.Equal("1:1,2:1", msCells(lMemberID))
+    End Sub
+
+    ''' <summary>Setting a parameter on all cells of a section keeps each cell's other parameters.</summary>
+    <Fact>
+    Public Sub SetParamsKeepsEachCellsOwnParams()
+        Dim lMemberID As Integer = ToolFunctions.gnCreateNewMember(oClientInfo, "Parameterprobe", "4")
+        ToolFunctions.gbInsertSectionCol(oClientInfo, CStr(lMemberID), "1", "1")
+        ToolFunctions.gbSetParams(oClientInfo, lMemberID, "ColWidth", "30", 1, 1)
+        ToolFunctions.gbSetParams(oClientInfo, lMemberID, "ColWidth", "70", 1, 2)
+        ToolFunctions.gbSetParams(oClientInfo, lMemberID, "BGColor", "red")
+        Dim sParams1 As String = CStr(mvntValue("SELECT Params FROM tdPrintFormsMemberContent WHERE MemberID=@p0 AND Col=1", lMemberID))
+        Dim sParams2 As String = CStr(mvntValue("SELECT Params FROM tdPrintFormsMemberContent WHERE MemberID=@p0 AND Col=2", lMemberID))
+        Assert.Equal("30", ToolFunctions.gsGetTagValue(sParams1, "ColWidth"))
+        Assert.Equal("70", ToolFunctions.gsGetTagValue(sParams2, "ColWidth"))
+        Assert.Equal("red", ToolFunctions.gsGetTagValue(sParams2, "BGColor"))
+    End Sub
+
+    ''' <summary>Swiss ESR check digit (modulo 10, recursive).</summary>
+    <Theory>
+    <InlineData("21000000000313947143000901", "7")>
+    <InlineData("00000000000000000000000000", "0")>
+    Public Sub CheckSum(ByVal sValue As String, ByVal sExpected As String)
+        Assert.Equal(sExpected, ToolFunctions.gsGetCheckSum(sValue))
+    End Sub
+    <Theory>
+    <InlineData(False, "text/html")>
+    <InlineData(True, "application/pdf")>
+    Public Sub PrivateDocumentIsStoredWithPermission(ByVal bAsPDF As Boolean, ByVal sTypeDesc As String)
+        Dim lDocID As Integer = ToolFunctions.glString2Document(oClientInfo, "<html><body>Lieferschein 4711</body></html>", True, "Lieferschein", "LS 4711", "", "Verkauf", "", bAsPDF)
+        Assert.Equal(sTypeDesc, mvntValue("SELECT DocumentTypeDesc FROM tdDocuments WHERE DocumentID=@p0", lDocID))
+        Assert.Equal(If(bAsPDF, "LS4711.pdf", "LS4711.htm"), mvntValue("SELECT DocumentPath FROM tdDocuments WHERE DocumentID=@p0", lDocID))
+        Assert.Equal(2, CInt(mvntValue("SELECT COUNT(*) FROM tsSecItemApprovals WHERE EntityID=6000 AND ItemID=@p0", lDocID)))
+        Dim abyData As Byte() = dorrador.Sys.Document.DocStorage.galGetBinaryData(oClientInfo, lDocID)
+        If bAsPDF Then
+            Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(abyData, 0, 4))
+        Else
+            Assert.Contains("Lieferschein 4711", Text.Encoding.UTF8.GetString(abyData))
+        End If
+    End Sub
+
+    <Fact>
+    Public Sub FileDocumentIsWrittenBelowTheDocumentPath()
+        Dim oClient As ClientInfo = moCore.goNewClientInfo()
+        oClient.sDocPath = IO.Path.Combine(moCore.sDataFolder, "docs")
+        IO.Directory.CreateDirectory(IO.Path.Combine(oClient.sDocPath, oClient.oClientProperties.sCurrentDatabase(True)))
+        Dim lDocID As Integer = ToolFunctions.glString2Document(oClient, "<html><body>Offerte 12</body></html>", False, "Offerte", "OF 12")
+        Dim sFile As String = IO.Path.Combine(oClient.sDocPath, oClient.oClientProperties.sCurrentDatabase(True), "OF12.htm")
+        Assert.Contains("Offerte 12", IO.File.ReadAllText(sFile))
+        Assert.Equal("OF12.htm", mvntValue("SELECT DocumentPath FROM tdDocuments WHERE DocumentID=@p0", lDocID))
+    End Sub
+    ''' <summary>The cell macros of the print forms: conditions, formats, translations, barcodes and text images.</summary>
+    <Theory>
+    <InlineData("A|IF|5>3|THEN|gross|ELSE|klein|END|B", "AgrossB")>
+    <InlineData("A|IF|2>3|THEN|gross|ELSE|klein|END|B", "AkleinB")>
+    <InlineData("|IF|CH=CH|THEN|Schweiz|END|", "Schweiz")>
+    <InlineData("|IF|CH<>CH|THEN|Ausland|END|!", "!")>
+    <InlineData("Summe |FORMAT,0.00|1234.5|FORMATEND|", "Summe 1234.50")>
+    <InlineData("$TRA$Rechnung$TRE$ 12", "Rechnung 12")>
+    Public Sub CellMacros(ByVal sText As String, ByVal sExpected As String)
+        Dim sResult As String = ToolFunctions.gsTranslateActionText(oClientInfo, ToolFunctions.gsCheckFormats(oClientInfo, ToolFunctions.gsCheckConditions(oClientInfo, sText)))
+        Assert.Equal(sExpected, sResult)
+    End Sub
+
+    <Fact>
+    Public Sub BarcodesAndTextImagesBecomeImageLinks()
+        Dim sBarcode As String = ToolFunctions.gsFillBarcodes(oClientInfo, "X$BARCODES$4711,2,1$BARCODEE$Y")
+        Assert.Matches("^X<IMG\s+SRC='[^']*/ie50/system/printvariants/getBarcode.aspx\?ClientID=[^&]*&Barcode=4711[^']*'[^>]*>Y$", sBarcode)
+        Dim sImage As String = ToolFunctions.gsFillTextImages(oClientInfo, "$TEXTIMAGES$Hallo Welt;red;Arial;12;0;1;5$TEXTIMAGEE$")
+        Assert.Matches("^<IMG SRC='[^']*/getTextImage.aspx\?ClientID=[^&]*&Text=Hallo\+Welt&Color=red&Font=Arial&FontSize=12&Flip=0&Heigth=1&Width=5'>$", sImage)
+    End Sub
+End Class

@@ -1,0 +1,160 @@
+Imports System.Collections.Specialized
+Imports dorrador.Sys.Data
+Imports Xunit
+
+''' <summary>Part 001: orders, reminders and custom reports printed as HTML (print.aspx, reportprintchoice.aspx).</summary>
+<Collection("Core")>
+Public Class PrintTests
+    Private ReadOnly moCore As CoreFixture
+
+    Public Sub New(ByVal oCore As CoreFixture)
+        moCore = oCore
+    End Sub
+
+    Private Sub mExec(ByVal sSQL As String, ByVal ParamArray avValues() As Object)
+        DataParams.glParamExecute(moCore.oClientInfo, sSQL, PublicEnums.wfEnumDataSources.wfDataSourceDefault, avValues)
+    End Sub
+
+    ''' <summary>A reminder for customer K-9001 with two open invoices (ReminderID 9001).</summary>
+    Private Sub mMakeReminder()
+        mExec("DELETE FROM tdReminderResults WHERE ReminderID=9001")
+        mExec("DELETE FROM tdReminderResultsPos WHERE ReminderID=9001")
+        mExec("DELETE FROM tdAddresses WHERE AddressID=9001")
+        mExec("DELETE FROM tdCustomers WHERE CustomerID=9001")
+        mExec("INSERT INTO tdAddresses (AddressID, Name1, Street, PostalCode, City, Country, Language, Email) VALUES (9001, @p0, @p1, '8000', @p2, 'CH', 'D', 'buchhaltung@muster.example')", "Muster AG", "Bahnhofstrasse 1", "Zürich")
+        mExec("INSERT INTO tdCustomers (CustomerID, CustomerNumber, AddressID) VALUES (9001, 'K-9001', 9001)")
+        mExec("INSERT INTO tdReminderBatches (BatchID, ProcessDate, UserName, IncomingPaymentsDate) VALUES (9001, @p0, 'ADMIN', @p0)", New Date(2026, 3, 2))
+        mExec("INSERT INTO tdReminderLevels (LevelID, PaymentPeriod, ReminderCondition) VALUES (9001, 10, 9001)")
+        mExec("INSERT INTO tdReminderConditions (ConditionID, InterestRate) VALUES (9001, 5)")
+        mExec("INSERT INTO tdReminderTexts (LevelID, Language, GeneralFormOfAddress, Title, Prolog, Epilog) VALUES (9001, 'D', 'Sehr geehrte Damen und Herren', '1. Mahnung', @p0, @p1)", "Folgende Rechnungen sind offen:", "Freundliche Grüsse")
+        mExec("INSERT INTO tdReminderResults (ReminderID, BatchID, CustomerID, LevelID, CurrUnit, SumInvoiced, SumPayed, SumInterest, ReminderFee, Language) VALUES (9001, 9001, 9001, 9001, 'CHF', 1000, 400, 12, 5, 'D')")
+        mExec("INSERT INTO tdReminderResultsPos (ReminderID, ReminderLevel, DueDate, InterestDays, Invoiced, Payed, OpenItemNr, DocumentDate, Interest, DocumentNr) VALUES (9001, 9001, @p0, 30, 700, 400, 'OP-1', @p1, 8, 'RE-1001')", New Date(2026, 1, 31), New Date(2026, 1, 1))
+        mExec("INSERT INTO tdReminderResultsPos (ReminderID, ReminderLevel, DueDate, InterestDays, Invoiced, Payed, OpenItemNr, DocumentDate, Interest, DocumentNr) VALUES (9001, 9001, @p0, 10, 300, 0, 'OP-2', @p1, 4, 'RE-1002')", New Date(2026, 2, 20), New Date(2026, 2, 1))
+    End Sub
+
+    <Fact>
+    Public Sub PrintPageRendersReminder()
+        mMakeReminder()
+        Dim sHTML As String = dorrador.Web.PrintPage.gsRender(moCore.oClientInfo, New NameValueCollection From {{"Type", "Reminder"}, {"ID", "9001"}, {"FormID", "2"}})
+        IO.File.WriteAllText("/tmp/p001/reminder.htm", sHTML)
+        Assert.Contains("Muster AG", sHTML)
+        Assert.Contains("RE-1001", sHTML)
+        Assert.Contains("RE-1002", sHTML)
+        Assert.Contains("1. Mahnung", sHTML)
+        Assert.Contains("617", sHTML)
+        Assert.Contains("Seite 1 von 1", sHTML)
+    End Sub
+    ''' <summary>Custom reports 9101 (no group) and 9102 (group 9100) in the menu; 9103 is granted to another user only.</summary>
+    Private Sub mMakeMenuReports()
+        mExec("DELETE FROM tdCustomReports WHERE ReportID BETWEEN 9100 AND 9199")
+        mExec("DELETE FROM tdCustomReportGroups WHERE CustomReportGroupID=9100")
+        mExec("DELETE FROM tsSecItemApprovals WHERE EntityID=1001 AND ItemID BETWEEN 9100 AND 9199")
+        mExec("INSERT INTO tdCustomReportGroups (CustomReportGroupID, CustomReportGroupDesc) VALUES (9100, 'Lagerberichte')")
+        mExec("INSERT INTO tdCustomReports (ReportID, ReportDesc, DataSourceType, FormID, CreateMenu, CustomReportGroup) VALUES (9101, 'Umsatzliste', 1, 3, -1, 0)")
+        mExec("INSERT INTO tdCustomReports (ReportID, ReportDesc, DataSourceType, FormID, CreateMenu, CustomReportGroup) VALUES (9102, 'Inventurliste', 1, 3, -1, 9100)")
+        mExec("INSERT INTO tdCustomReports (ReportID, ReportDesc, DataSourceType, FormID, CreateMenu, CustomReportGroup) VALUES (9103, 'Geheimliste', 1, 3, -1, 9100)")
+        mExec("INSERT INTO tsSecItemApprovals (EntityID, ItemID, UserName, UserType, Permission) VALUES (1001, 9103, 'OTHER', 0, 1)")
+    End Sub
+
+    Private Function mcolMenuNodes(ByVal sParentNodeID As String) As List(Of String)
+        Dim oParam As New dorrador.Sys.Tools.DynamicObject
+        Dim colNodes As New dorrador.Sys.Tools.Collection
+        oParam.Prop("ParentNodeID") = sParentNodeID
+        oParam.Prop("Nodes") = colNodes
+        dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(moCore.oClientInfo, "Menu", "GetNodes", "", oParam)
+        Dim colIDs As New List(Of String)
+        For Each oNode As dorrador.FrontendSystem.AspTools.AspTreeViewNode In colNodes
+            colIDs.Add(oNode.sID & "|" & oNode.sText & "|" & oNode.sData)
+        Next
+        Return colIDs
+    End Function
+
+    <Fact>
+    Public Sub MenuTreeListsPermittedCustomReports()
+        mMakeMenuReports()
+        Assert.Contains("MIS_CustomReports|Eigene Berichte|", mcolMenuNodes(""))
+        Dim colLevel1 As List(Of String) = mcolMenuNodes("MIS_CustomReports")
+        Assert.Contains("MIS_CustomReportGroup_9100|Lagerberichte|", colLevel1)
+        Assert.Contains("MIS_CustomReport_9101|Umsatzliste|System/CustomReporting/reportprintchoice.aspx?ReportID=9101$;$CustomReportPrintChoice_9101$;$0", colLevel1)
+        Assert.Equal(New List(Of String) From {"MIS_CustomReport_9102|Inventurliste|System/CustomReporting/reportprintchoice.aspx?ReportID=9102$;$CustomReportPrintChoice_9102$;$0"},
+                     mcolMenuNodes("MIS_CustomReportGroup_9100"))
+    End Sub
+
+    <Fact>
+    Public Sub PrintPageSelectsThePrinter()
+        mMakeReminder()
+        mExec("DELETE FROM tdPrintFormPrinters")
+        mExec("INSERT INTO tdPrintFormPrinters (FormID, UserName, UserGroups, PrinterPath) VALUES (0, 'ADMIN', '', @p0)", "\\srv\laser1")
+        Dim sHTML As String = dorrador.Web.PrintPage.gsRender(moCore.oClientInfo, New NameValueCollection From {{"Type", "Reminder"}, {"ID", "9001"}, {"FormID", "2"}})
+        Assert.Contains("SetDefaultPrinter('\\\\srv\\laser1')", sHTML)
+    End Sub
+
+    ''' <summary>Printer lookup order: user row, group row, '*' row of the form, then the same rows of form 0.</summary>
+    <Theory>
+    <InlineData("2:ADMIN:,2::PRN,2:*:,0:ADMIN:,0:*:", "2:ADMIN:")>
+    <InlineData("2::PRN,2:*:,0:ADMIN:,0:*:", "2::PRN")>
+    <InlineData("2:*:,0:ADMIN:,0:*:", "2:*:")>
+    <InlineData("0:ADMIN:,0::PRN,0:*:", "0:ADMIN:")>
+    <InlineData("0::PRN,0:*:", "0::PRN")>
+    <InlineData("0:*:,3:ADMIN:", "0:*:")>
+    <InlineData("3:ADMIN:", "")>
+    Public Sub PrinterPathLookupOrder(ByVal sRows As String, ByVal sExpected As String)
+        mExec("DELETE FROM tdPrintFormPrinters")
+        mExec("DELETE FROM tsUserGroupMembers WHERE UserGroup='PRN'")
+        mExec("INSERT INTO tsUserGroupMembers (UserGroup, MemberName, MemberType) VALUES ('PRN', 'ADMIN', 0)")
+        For Each sRow As String In sRows.Split(","c)
+            Dim asParts As String() = sRow.Split(":"c)
+            mExec("INSERT INTO tdPrintFormPrinters (FormID, UserName, UserGroups, PrinterPath) VALUES (@p0, @p1, @p2, @p3)", CInt(asParts(0)), asParts(1), asParts(2), sRow)
+        Next
+        Assert.Equal(sExpected, dorrador.FrontendApp.Print.PrintFormPrinter.msGetPrinterPath(moCore.oClientInfo, 2, "ADMIN"))
+    End Sub
+    <Fact>
+    Public Sub ReminderIsFiledAsDocument()
+        mMakeReminder()
+        Dim lDocID As Integer = dorrador.FrontendApp.Print.ToolFunctions.glCreateOrderDocument(moCore.oClientInfo, 9001, 2, dorrador.FrontendApp.Print.ToolFunctions.wfEnumOrderType.Reminder)
+        Assert.Equal("1. Mahnung", DataParams.gvntGetParamValue(moCore.oClientInfo, "SELECT DocumentDesc FROM tdDocuments WHERE DocumentID=@p0", 0, "", lDocID))
+        Dim sHTML As String = Text.Encoding.UTF8.GetString(dorrador.Sys.Document.DocStorage.galGetBinaryData(moCore.oClientInfo, lDocID))
+        Assert.Contains("RE-1002", sHTML)
+    End Sub
+
+    <Fact>
+    Public Sub ReminderIsSavedAsMailToTheCustomer()
+        mMakeReminder()
+        Dim lMailID As Integer = dorrador.FrontendApp.Print.ToolFunctions.glSendOrderMail(moCore.oClientInfo, 9001, 2, dorrador.FrontendApp.Print.ToolFunctions.wfEnumOrderType.ofrmReminder, True, "Mahnung")
+        Assert.True(lMailID > 0)
+        Dim rs As Recordset = DataParams.grsGetParamRecordset(moCore.oClientInfo, "SELECT MailTo, MailFrom, Subject, Body, MailState FROM tdMails WHERE MailID=@p0", 0, lMailID)
+        Assert.Equal("buchhaltung@muster.example", rs("MailTo").sValue)
+        Assert.Equal("admin@company.example", rs("MailFrom").sValue)
+        Assert.Equal("Offen", rs("MailState").sValue)
+        Assert.Contains("RE-1001", rs("Body").sValue)
+    End Sub
+
+    <Fact>
+    Public Sub ServerPrintGoesThroughTheWebTransfer()
+        Dim oContent As New dorrador.Sys.Tools.FastString
+        oContent.bAppend("<html><body>Druckauftrag</body></html>")
+        Dim sName As String = dorrador.FrontendApp.Print.ToolFunctions.gsCreateServerPrintFile(moCore.oClientInfo, oContent, "ServerPrintX.htm", "web")
+        Dim sFileName As String = ""
+        Dim abyContent As Byte() = Nothing
+        Dim lFileID As Integer
+        Assert.True(dorrador.FrontendApp.Print.ToolFunctions.gbGetNewPrintFile(moCore.oClientInfo, sFileName, abyContent, lFileID))
+        Assert.Equal(sName, sFileName)
+        Assert.Contains("Druckauftrag", Text.Encoding.UTF8.GetString(abyContent))
+        ' While a file of the user is in transfer, no other one is handed out.
+        Assert.False(dorrador.FrontendApp.Print.ToolFunctions.gbGetNewPrintFile(moCore.oClientInfo, sFileName, abyContent, lFileID))
+        dorrador.FrontendApp.Print.ToolFunctions.gSetFileSubmitted(moCore.oClientInfo, lFileID)
+        Assert.Equal(1, CInt(DataParams.gvntGetParamValue(moCore.oClientInfo, "SELECT Submitted FROM tsServerPrintWeb WHERE FileID=@p0", 0, 0, lFileID)))
+        Assert.False(dorrador.FrontendApp.Print.ToolFunctions.gbGetNewPrintFile(moCore.oClientInfo, sFileName, abyContent, lFileID))
+    End Sub
+
+    <Fact>
+    Public Sub ServerPrintFileAndInfoFileAreWritten()
+        Dim sFolder As String = IO.Path.Combine(moCore.sDataFolder, "serverprint")
+        Dim oContent As New dorrador.Sys.Tools.FastString
+        oContent.bAppend("<html><body>Etikett</body></html>")
+        Dim sFile As String = dorrador.FrontendApp.Print.ToolFunctions.gsCreateServerPrintFile(moCore.oClientInfo, oContent, "Label.htm", sFolder, False)
+        Assert.Contains("Etikett", IO.File.ReadAllText(sFile))
+        Dim sInfo As String = dorrador.FrontendApp.Print.ToolFunctions.gsCreateServerPrintInfoFile(moCore.oClientInfo, sFile, "\\srv\etiketten", "<Copies>2</Copies>")
+        Assert.Equal("<ServerPrint><PrinterPath>\\srv\etiketten</PrinterPath><Params><Copies>2</Copies></Params></ServerPrint>", IO.File.ReadAllText(sInfo))
+    End Sub
+End Class
