@@ -707,6 +707,7 @@ ALTER TABLE tdPurchaseOrderPos ADD PPSOrderPosID int;
 ALTER TABLE tdPurchaseOrderPos ADD PPSOrderID int;
 ALTER TABLE tdPurchaseOrderPos ADD ExternalProduction int;
 -- Columns of the sales order positions that production planning reads and writes.
+ALTER TABLE tdSalesOrderTypes ADD IsOffer int;
 ALTER TABLE tdSalesOrderPos ADD ProductType int;
 ALTER TABLE tdSalesOrderPos ADD PPSOrderCreated int;
 ALTER TABLE tdSalesOrderPos ADD PPSProposalCreated int;
