@@ -174,4 +174,31 @@ Public Class AccountingToolsTests
         Assert.Null(gvValue(moCI, "SELECT SplitPosID FROM tdPeriodicBookingPosSplit WHERE SessionPosID=@p0", lCopyID))
         Assert.NotNull(gvValue(moCI, "SELECT SplitPosID FROM tdPeriodicBookingPosSplit WHERE SessionPosID=@p0", oTemplate.oMember.lProp("PosID")))
     End Sub
+
+    <Fact>
+    Public Sub CashBookPeriodIsTransferredIntoOneSession()
+        gAddCashBook(moCI, 5501, 0)
+        glExec(moCI, "INSERT INTO tdGeneralProperties (PropertyName, PropertyValue, DivisionNr, FiscalYear) VALUES ('BookingJournalIDCashBooks', '6', 0, 0)")
+        glExec(moCI, "INSERT INTO tdCashBookTemplates (TemplateID, TaxKey, ContraAccountID, BookingDirection, BookingText, CostCenter, CostObjective, BookingTemplateID) VALUES (5501, 3, 5502, 1, 'Tanken', 7, 0, 0)")
+        For Each avLine As Object() In {New Object() {5501, 5502, "Tanken"}, New Object() {5502, 5599, "Unbekannt"}}
+            glExec(moCI, "INSERT INTO tdCashBookPos (PosID, CashBookID, BookingPeriod, PosNumber, UserName, BookingDate, BookingAmount, TaxAmount, TaxKey, TemplateID, ContraAccountID, BookingDirection, BookingText) " &
+                   "VALUES (@p0, 5501, 2001006, @p0, 'ADMIN', '2001-06-05', 119, 19, 3, 5501, @p1, 1, @p2)", avLine)
+        Next
+        Dim sClass As String = "dorrador.BusinessTasks.Accounting.Tools.CashBookTransfer"
+
+        Dim sHtml As String = dorrador.Web.ServerProcessPage.gsRunProcess(moCI, CType(BasicFunctions.CreateObject("", sClass), IServerProcess), sClass, "5501;2001006", 0)
+        dorrador.Web.ServerProcessPage.gsRunProcess(moCI, CType(BasicFunctions.CreateObject("", sClass), IServerProcess), sClass, "5501;2001006", 0)
+
+        Assert.Contains("data-ok=""1""", sHtml)
+        Dim lPosID As Integer = CInt(gvValue(moCI, "SELECT BookingPosID FROM tdCashBookPos WHERE PosID=5501"))
+        Assert.Equal(100D, CDec(gvValue(moCI, "SELECT DebitAmount FROM tdBookingJournalPos WHERE SessionPosID=@p0 AND AccountID=5501", lPosID)))
+        Assert.Equal(100D, CDec(gvValue(moCI, "SELECT CreditAmount FROM tdBookingSessionPosCostAcc WHERE SessionPosID=@p0 AND CostCenter=7", lPosID)))
+        ' The transferred line is not mirrored back into the cash book; the failed one waits with its reason.
+        Assert.Equal(2, CInt(gvValue(moCI, "SELECT COUNT(*) FROM tdCashBookPos WHERE CashBookID=5501")))
+        Assert.Null(gvValue(moCI, "SELECT BookingPosID FROM tdCashBookPos WHERE PosID=5502"))
+        Assert.Equal("Das Habenkonto ist ungültig.", CStr(gvValue(moCI, "SELECT ErrorText FROM tdCashBookPos WHERE PosID=5502")))
+        ' Both runs booked into the one session of this cash book, journal and period.
+        Assert.Equal(1, CInt(gvValue(moCI, "SELECT COUNT(*) FROM tdBookingSessions WHERE SessionType=6 AND ReferenceID=5501 AND BookingPeriod=2001006 AND BookingJournalID=6")))
+        Assert.Contains("0 Buchungen übertragen", ClientValues.gsGetClientValue(moCI, "CashBookTransferInfo"))
+    End Sub
 End Class

@@ -152,6 +152,17 @@ Public Class TransferAccountingTests
         Assert.Equal(1776, CInt(mvValue("SELECT TaxAccount FROM tdTaxAccounts WHERE SalesTax=-1 AND TaxKey=91")))
     End Sub
 
+    ' Runs a server process as ie50/system/serverprocess.aspx does.
+    Private Function msRunProcess(ByVal sClass As String, ByVal sParams As String) As String
+        Dim sFullName As String = "dorrador.BusinessTasks.OpenItems.TransferAccounting." & sClass
+        Return dorrador.Web.ServerProcessPage.gsRunProcess(moCI, CType(dorrador.Sys.Tools.BasicFunctions.CreateObject("", sFullName), IServerProcess), sFullName, sParams, 0)
+    End Function
+
+    ' One page of a report as ie50/system/reporting/report.aspx shows it.
+    Private Function msReport(ByVal sReport As String, ByVal sParams As String) As String
+        Return dorrador.Web.ReportPage.gsRenderReport(moCI, dorrador.Web.ReportPage.goCreateReport(moCI, sReport), sReport, "<DlgParams>" & sParams & "</DlgParams>", 1)
+    End Function
+
     <Fact>
     Public Sub ItemIsNotTransferredWhileAnotherSessionHoldsItsLock()
         mAddPartner("Customer", 1351, "")
@@ -167,4 +178,74 @@ Public Class TransferAccountingTests
         SysLocks.gReleaseSysLock(oOther, "TransferAccounting", "1351")
     End Sub
 
+    <Fact>
+    Public Sub BatchProcessTransfersOpenRowsOfThePeriod()
+        mAddPartner("Customer", 1401, "")
+        BaseTransfer.gsTransferCustomers(moCI, "1401")
+        mlAddOrderTransfer(1401, 1401, New Date(2032, 6, 3))
+        mlAddOrderTransfer(1402, 1401, New Date(2032, 6, 4))
+
+        Dim sHtml As String = msRunProcess("BatchTransferProcess", "<Params><cboItemType>1</cboItemType><txtDateFrom>01.06.2032</txtDateFrom><txtDateTo>30.06.2032</txtDateTo><txtBatchDesc>Juni 2032</txtBatchDesc></Params>")
+
+        Assert.Contains("data-ok=""1""", sHtml)
+        Dim lBatchID As Integer = CInt(mvValue("SELECT BatchID FROM tdTransferAccountingBatches WHERE BatchDesc='Juni 2032'"))
+        Assert.Equal(2, CInt(mvValue("SELECT COUNT(*) FROM tdTransferAccountingBatchItems WHERE BatchID=@p0 AND TransferStatus=1", lBatchID)))
+        Assert.Equal(1, mlStatus(1402))
+    End Sub
+
+    <Theory>
+    <InlineData("Customer", "ReadOpenItemsCust", 1411, "tdOpenItemsDebt")>
+    <InlineData("Supplier", "ReadOpenItemsSupp", 1415, "tdOpenItemsCred")>
+    Public Sub OpenItemsAreReadFromTheProgram(ByVal sPartner As String, ByVal sProcess As String, ByVal lID As Integer, ByVal sTable As String)
+        mAddPartner(sPartner, lID, "")
+        If sPartner = "Customer" Then
+            BaseTransfer.gsTransferCustomers(moCI, CStr(lID))
+            mlAddOrderTransfer(lID, lID, New Date(2030, 5, 2))
+        Else
+            BaseTransfer.gsTransferSuppliers(moCI, CStr(lID))
+            mExec("INSERT INTO tdPurchaseOrders (OrderID, OrderNumber, SupplierID, BookingDate, OrderSum, CurrUnit) VALUES (@p0, @p1, @p0, @p2, 119.5, 'EUR')", lID, "A" & lID, New Date(2030, 5, 2))
+            mExec("INSERT INTO tdTransferAccounting (TransferID, ItemType, ItemID, DivisionNr, TransferStatus, LogDate) VALUES (@p0, 2, @p0, 1, 0, @p1)", lID, New Date(2030, 5, 2))
+        End If
+        BatchTransfer.gbTransferItem(moCI, lID, 0)
+
+        Dim sHtml As String = msRunProcess(sProcess, "<Params><txt" & sPartner & "FromExt>N" & lID & "</txt" & sPartner & "FromExt><txt" & sPartner & "ToExt>N" & lID & "</txt" & sPartner & "ToExt></Params>")
+
+        Assert.Contains("data-ok=""1""", sHtml)
+        Dim rs As Recordset = DataParams.grsGetParamRecordset(moCI, "SELECT m.SumInvoiced, m.InitialDate, s.Invoiced, s.DocumentNr FROM " & sTable & "Main m INNER JOIN " & sTable & "Sub s ON m.OpenItemID=s.OpenItemID WHERE m.OpenItemNr=@p0 AND m." & sPartner & "ID=@p1", PublicEnums.glDataSourceCustomer, "A" & lID, lID)
+        Assert.Equal(119.5D, rs("SumInvoiced").cValue)
+        Assert.Equal(New Date(2030, 5, 2), rs("InitialDate").dtValue)
+        Assert.Equal(119.5D, rs("Invoiced").cValue)
+        Assert.Equal("A" & lID, rs("DocumentNr").sValue)
+    End Sub
+
+    <Fact>
+    Public Sub HandOverReportListsTheBatch()
+        mAddPartner("Customer", 1421, "")
+        BaseTransfer.gsTransferCustomers(moCI, "1421")
+        mlAddOrderTransfer(1421, 1421, New Date(2034, 2, 1))
+        mlAddOrderTransfer(1422, 1499, New Date(2034, 2, 2))
+        Dim lBatchID As Integer = BatchTransfer.glTransferBatch(moCI, 1, New Date(2034, 2, 1), New Date(2034, 2, 28), 1, "Februar 2034")
+
+        Dim sHtml As String = msReport("TransferAccountingBatch", "<txtBatchID>" & lBatchID & "</txtBatchID>")
+
+        For Each sPart As String In {"Übergabeprotokoll", "Belegnummer", "A1421", "Verarbeitet", "A1422", "Fehlerhaft", "Debitor 1499 ist nicht angelegt", "Übergabestapel: Februar 2034"}
+            Assert.Contains(sPart, sHtml)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub OpenReportListsRowsNotYetPosted()
+        mAddPartner("Customer", 1431, "")
+        BaseTransfer.gsTransferCustomers(moCI, "1431")
+        mlAddOrderTransfer(1431, 1431, New Date(2035, 1, 10))
+        mlAddOrderTransfer(1432, 1431, New Date(2035, 1, 11))
+        BatchTransfer.gbTransferItem(moCI, 1432, 0)
+
+        Dim sHtml As String = msReport("TransferAccountingOpen", "<txtDateFrom>01.01.2035</txtDateFrom><txtDateTo>31.01.2035</txtDateTo><cboDivisionID>1</cboDivisionID><cboOrder>OrderNumber DESC</cboOrder>")
+
+        Assert.Contains("Nicht verbuchte Belege", sHtml)
+        Assert.Contains("A1431", sHtml)
+        Assert.Contains("Hauptbetrieb", sHtml)
+        Assert.DoesNotContain("A1432", sHtml)
+    End Sub
 End Class
