@@ -114,7 +114,7 @@ Public Class AccountingToolsTests
     Public Sub RecurringBookingsArePostedOncePerPeriod()
         gAddAccount(moCI, 5801)
         gAddAccount(moCI, 5802)
-        glExec(moCI, "INSERT INTO tdTransferAccountingSettings (Setting, DivisionNr, SettingValue) VALUES ('BookingJournalIDPeriodicBooking', 1, '4')")
+        glExec(moCI, "INSERT INTO tdTransferAccountingSettings (Setting, DivisionNr, SettingValue) SELECT 'BookingJournalIDPeriodicBooking', 1, '4' WHERE NOT EXISTS (SELECT * FROM tdTransferAccountingSettings WHERE Setting='BookingJournalIDPeriodicBooking')")
         Dim oTemplate As New PeriodicBookingPos
         oTemplate.bInitBaseValues(moCI)
         With oTemplate.oMember
@@ -200,5 +200,45 @@ Public Class AccountingToolsTests
         ' Both runs booked into the one session of this cash book, journal and period.
         Assert.Equal(1, CInt(gvValue(moCI, "SELECT COUNT(*) FROM tdBookingSessions WHERE SessionType=6 AND ReferenceID=5501 AND BookingPeriod=2001006 AND BookingJournalID=6")))
         Assert.Contains("0 Buchungen übertragen", ClientValues.gsGetClientValue(moCI, "CashBookTransferInfo"))
+    End Sub
+
+    ' A recurring booking template of group "OP" on customer 5851.
+    Private Function mlAddOpenItemTemplate(ByVal lOpenItemType As Integer, ByVal sNumber As String, ByVal lPaymentCondition As Integer) As Integer
+        Dim oTemplate As New PeriodicBookingPos
+        oTemplate.bInitBaseValues(moCI)
+        With oTemplate.oMember
+            .Prop("StartPeriod") = 2002001
+            .Prop("IntervalType") = 0
+            .Prop("PeriodicBookingGroup") = "OP"
+            .Prop("DocumentNumber") = "R"
+            .Prop("DebitAccountType") = 2
+            .Prop("DebitAccount") = 5851
+            .Prop("CreditAccount") = 5852
+            .Prop("BookingAmount") = 50D
+            .Prop("OpenItemType") = lOpenItemType
+            .Prop("OpenItemNumber") = sNumber
+            .Prop("PaymentCondition") = lPaymentCondition
+        End With
+        oTemplate.bSave(moCI, False, True)
+        Return oTemplate.oMember.lProp("PosID")
+    End Function
+
+    <Fact>
+    Public Sub RecurringBookingOpensAndPaysDebtorOpenItem()
+        gAddAccount(moCI, 5852)
+        glExec(moCI, "INSERT INTO tdCustomers (CustomerID, CustomerNumber, AddressID) VALUES (5851, 'K5851', 0)")
+        glExec(moCI, "INSERT INTO tdPaymentConditions (PaymentConditionID, PaymentConditionDesc, DueDays) VALUES (5851, '14 Tage', 14)")
+        glExec(moCI, "INSERT INTO tdTransferAccountingSettings (Setting, DivisionNr, SettingValue) SELECT 'BookingJournalIDPeriodicBooking', 1, '4' WHERE NOT EXISTS (SELECT * FROM tdTransferAccountingSettings WHERE Setting='BookingJournalIDPeriodicBooking')")
+        mlAddOpenItemTemplate(1, "R", 5851)
+        mlAddOpenItemTemplate(2, "R.1", 0)
+
+        Assert.True(PeriodicBooking.bProcess(moCI, New PeriodicBookingParams With {.lBookingPeriod = 2002006, .dtBookingDate = New Date(2002, 6, 15), .sBookingGroup = "OP"}))
+
+        Dim rs As Recordset = DataParams.grsGetParamRecordset(moCI, "SELECT SumInvoiced, SumPayed, Completed, DueDate, BookingSource FROM tdOpenItemsDebtMain WHERE OpenItemNr='R.1' AND CustomerID=5851", PublicEnums.glDataSourceCustomer)
+        Assert.Equal(50D, rs("SumInvoiced").cValue)
+        Assert.Equal(50D, rs("SumPayed").cValue)
+        Assert.Equal(-1, rs("Completed").lValue)
+        Assert.Equal(New Date(2002, 6, 29), rs("DueDate").dtValue)
+        Assert.Equal(1, rs("BookingSource").lValue)
     End Sub
 End Class
