@@ -29,10 +29,10 @@ Public Class ReportPage
             Return
         End If
 
-        Dim sReport As String = If(oContext.Request("Report"), "")
-        Dim sParams As String = If(oContext.Request("DlgParams"), "")
+        Dim sReport As String = If(PageParams.gsParam(oContext, "Report"), "")
+        Dim sParams As String = If(PageParams.gsParam(oContext, "DlgParams"), "")
         If sParams = "" Then sParams = "<DlgParams></DlgParams>"
-        Dim lPage As Integer = DataTypeFunctions.glCInt(oContext.Request("Page"))
+        Dim lPage As Integer = DataTypeFunctions.glCInt(PageParams.gsParam(oContext, "Page"))
         If lPage < 1 Then lPage = 1
 
         Dim oReport As IRptInterface = goCreateReport(oClientInfo, sReport)

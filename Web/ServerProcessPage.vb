@@ -28,15 +28,15 @@ Public Class ServerProcessPage
             Return
         End If
 
-        Dim sClass As String = If(oContext.Request("Process"), "")
-        Dim oProcess As IServerProcess = TryCast(BasicFunctions.CreateObject(If(oContext.Request("Assembly"), ""), sClass), IServerProcess)
+        Dim sClass As String = If(PageParams.gsParam(oContext, "Process"), "")
+        Dim oProcess As IServerProcess = TryCast(BasicFunctions.CreateObject(If(PageParams.gsParam(oContext, "Assembly"), ""), sClass), IServerProcess)
         If oProcess Is Nothing Then
             oContext.Response.StatusCode = 404
             oContext.Response.Write("<html><body>" & HttpUtility.HtmlEncode(Dictionary.gsTranslate(oClientInfo, "Prozess nicht gefunden")) & ": " & HttpUtility.HtmlEncode(sClass) & "</body></html>")
             Return
         End If
-        Dim lBatchSize As Integer = DataTypeFunctions.glCInt(oContext.Request("BatchSize"))
-        oContext.Response.Write(gsRunProcess(oClientInfo, oProcess, sClass, If(oContext.Request("Params"), ""), lBatchSize))
+        Dim lBatchSize As Integer = DataTypeFunctions.glCInt(PageParams.gsParam(oContext, "BatchSize"))
+        oContext.Response.Write(gsRunProcess(oClientInfo, oProcess, sClass, If(PageParams.gsParam(oContext, "Params"), ""), lBatchSize))
     End Sub
 
     ''' <summary>Runs the process and returns the result page.</summary>

@@ -73,7 +73,7 @@ Public Class ContractTests
     <Fact>
     Public Sub NextCancelDatesFromServerProcessPage()
         Dim oClientInfo As ClientInfo = moCore.oClientInfo
-        Dim sPage As String = ServerProcessPage.gsRunProcess(oClientInfo, CType(Sys.Tools.BasicFunctions.CreateObject("dorrador.BusinessTasks.Sales.Contracts", "dorrador.BusinessTasks.Sales.Contracts.NextCancelDates"), Sys.Main.IServerProcess), "NextCancelDates", "", 10)
+        Dim sPage As String = LoginPageTests.gsRunPage(New ServerProcessPage, "serverprocess.aspx", "Process=dorrador.BusinessTasks.Sales.Contracts.NextCancelDates&BatchSize=2", StockReportTests.goLoggedInSession())
         Assert.Contains("data-ok=""1""", sPage)
         Dim dtExpected As Date = New Date(2026, 9, 30)
         If dtExpected < Date.Today Then dtExpected = dtExpected.AddYears(1)
@@ -84,9 +84,10 @@ Public Class ContractTests
     ' the calculation year and notes the calculation date.
     <Fact>
     Public Sub SalesValuesFromServerProcessPage()
-        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim oSession As System.Web.SessionState.HttpSessionStateContainer = StockReportTests.goLoggedInSession()
+        Dim oClientInfo As ClientInfo = CType(LoginPageTests.gvntSessionValue(oSession, "ClientInfo"), ClientInfo)
         ClientValues.gbSetClientValue(oClientInfo, "SalesContractValuesCalcYear", 2026)
-        Dim sPage As String = ServerProcessPage.gsRunProcess(oClientInfo, New SalesValues, "SalesValues", "", 10)
+        Dim sPage As String = LoginPageTests.gsRunPage(New ServerProcessPage, "serverprocess.aspx", "Process=dorrador.BusinessTasks.Sales.Contracts.SalesValues", oSession)
         Assert.Contains("data-ok=""1""", sPage)
         Assert.Equal(12, mlCount("tsTempSalesContractValues", "ContractID=9301 AND SalesValue=100"))
         Assert.NotEqual("", Sys.Main.GeneralProperties.gsGetGeneralProperty(oClientInfo, "SalesContractValuesCalcDate2026"))

@@ -1,3 +1,5 @@
+Imports System.Web
+Imports System.Web.SessionState
 Imports dorrador.Sys.Data
 Imports dorrador.Web
 Imports Xunit
@@ -15,10 +17,21 @@ Public Class StockReportTests
         TestData.gLoadOnce(oCore.oClientInfo, "stock.sql")
     End Sub
 
-    ''' <summary>Page lPage of the report registered as sReport, as the report page shows it: one line per table row, cells joined by " | ".</summary>
-    Private Function msReport(ByVal sReport As String, ByVal sParams As String, Optional ByVal oClientInfo As ClientInfo = Nothing, Optional ByVal lPage As Integer = 1) As String
-        If oClientInfo Is Nothing Then oClientInfo = moCore.oClientInfo
-        Dim sHtml As String = ReportPage.gsRenderReport(oClientInfo, ReportPage.goCreateReport(oClientInfo, sReport), sReport, "<DlgParams>" & sParams & "</DlgParams>", lPage)
+    ''' <summary>A session of the administrator, logged in through the login page.</summary>
+    Friend Shared Function goLoggedInSession() As HttpSessionStateContainer
+        Dim oSession As HttpSessionStateContainer = LoginPageTests.goNewSession()
+        LoginPageTests.gsRunPage(New LoginPage, "login.aspx", "UserName=Admin&Password=admin&Database=wfUser_Demo", oSession)
+        Return oSession
+    End Function
+
+    ''' <summary>
+    ''' Page lPage of the report registered as sReport, from report.aspx: one line per table row, cells
+    ''' joined by " | ".
+    ''' </summary>
+    Private Function msReport(ByVal sReport As String, ByVal sParams As String, Optional ByVal oSession As HttpSessionStateContainer = Nothing, Optional ByVal lPage As Integer = 1) As String
+        If oSession Is Nothing Then oSession = goLoggedInSession()
+        Dim sHtml As String = LoginPageTests.gsRunPage(New ReportPage, "report.aspx", "Report=" & HttpUtility.UrlEncode(sReport) & "&Page=" & lPage &
+                                                       "&DlgParams=" & HttpUtility.UrlEncode("<DlgParams>" & sParams & "</DlgParams>"), oSession)
         sHtml = Text.RegularExpressions.Regex.Replace(sHtml, "<tr[^>]*>", vbLf)
         sHtml = Text.RegularExpressions.Regex.Replace(sHtml, "</t[dh]><t[dh][^>]*>", " | ")
         Return Text.RegularExpressions.Regex.Replace(sHtml, "<(?!img)[^>]+>", "")
@@ -157,9 +170,9 @@ Public Class StockReportTests
     ' two per page are three pages, the third holding the last row.
     <Fact>
     Public Sub PageCountMatchesGroupedBodyRows()
-        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
-        ClientValues.gbSetClientValue(oClientInfo, "PageSize" & CInt(Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReport), 2)
-        Dim sReport As String = msReport("MovementList", "<chkAllDivisions>-1</chkAllDivisions><cboUnitType>BME</cboUnitType>" & msProducts, oClientInfo, 3)
+        Dim oSession As HttpSessionStateContainer = goLoggedInSession()
+        ClientValues.gbSetClientValue(CType(LoginPageTests.gvntSessionValue(oSession, "ClientInfo"), ClientInfo), "PageSize" & CInt(Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReport), 2)
+        Dim sReport As String = msReport("MovementList", "<chkAllDivisions>-1</chkAllDivisions><cboUnitType>BME</cboUnitType>" & msProducts, oSession, 3)
         Assert.Contains("Seite 3 / 3", sReport)
         Assert.Contains("Charge C2", sReport)
         Assert.DoesNotContain("Zugang | ST-100", sReport)
@@ -177,6 +190,13 @@ Public Class StockReportTests
         Finally
             DataParams.glParamExecute(oClientInfo, "DELETE FROM tsEntityPermissions WHERE EntityName='StockMovementTypes' AND RecordID=9002", glDataSourceSystem)
         End Try
+    End Sub
+
+    ' Without a login the page refuses; an unregistered report is not found.
+    <Fact>
+    Public Sub ReportPageNeedsLoginAndRegisteredReport()
+        Assert.Contains("login.aspx", LoginPageTests.gsRunPage(New ReportPage, "report.aspx", "Report=CountingList", LoginPageTests.goNewSession()))
+        Assert.Contains("Bericht nicht gefunden: NoSuchReport", LoginPageTests.gsRunPage(New ReportPage, "report.aspx", "Report=NoSuchReport", goLoggedInSession()))
     End Sub
 
     <Theory>
