@@ -54,9 +54,10 @@ Public Class ContractTests
         Try
             Assert.Equal(-1, Contracts.glCheckContractOrdersBatchPrint(oClientInfo, sFilter, "CT Wartung"))
             Dim lBefore As Integer = mlCount("tsPrintBatch", "")
-            Contracts.glCreateContracts(oClientInfo, sFilter.Replace("</DlgParams>", "<BatchprintID>77</BatchprintID></DlgParams>"), "CT Wartung")
+            Contracts.glCreateContracts(oClientInfo, sFilter.Replace("</DlgParams>", "<BatchprintID>77</BatchprintID><txtBatchDataDesc>April &amp; Mai</txtBatchDataDesc></DlgParams>"), "CT Wartung")
             Assert.Equal(lBefore + 2, mlCount("tsPrintBatch", ""))
             Assert.Equal(1, mlCount("tsPrintBatch", "BatchID=77 AND Parameter LIKE '%<FormID>932</FormID>%'"))
+            Assert.Equal(2, mlCount("tsPrintBatch", "BatchID=77 AND Parameter LIKE '%<BatchDataDesc>April &amp; Mai</BatchDataDesc>%'"))
         Finally
             DataMethods2.glDBExecute(oClientInfo, "UPDATE tdSalesOrderContractOrders SET BatchPrint=0 WHERE ContractOrderID=9301")
         End Try

@@ -154,6 +154,24 @@ Public Class StockReportTests
         Assert.Contains(" | 20 | 0 | l | ST Hauptlager", sReport)
     End Sub
 
+    ' Sub-warehouses: a warehouse range with chkSubWarehouses takes in the warehouses below it (the rack of
+    ' ST Hauptlager), a range without warehouses shows no rows.
+    <Theory>
+    <InlineData("-1", "ST Hauptlager", "Lagerort: ST Regal A")>
+    <InlineData("", "ST Hauptlager", "Lagerort: ST Hauptlager")>
+    <InlineData("-1", "ST Keines", "Keine Daten vorhanden.")>
+    Public Sub StockWarehouseListWithSubWarehouses(ByVal sSub As String, ByVal sWarehouse As String, ByVal sShown As String)
+        Dim sReport As String = msReport("StockWarehouseList", "<chkSubWarehouses>" & sSub & "</chkSubWarehouses><txtWarehouseFromExt>" & sWarehouse & "</txtWarehouseFromExt><txtWarehouseToExt>" & sWarehouse & "</txtWarehouseToExt>" & msProducts)
+        Assert.Contains(sShown, sReport)
+        If sSub = "" Then Assert.DoesNotContain("ST Regal A", sReport)
+    End Sub
+
+    ' The batch trace without a stock state shows every batch.
+    <Fact>
+    Public Sub StockChargeTraceWithoutStateShowsAllBatches()
+        Assert.Contains("Charge: Charge C2", msReport("StockChargeTrace", "<txtProductNumber>9003</txtProductNumber><txtProductNumberExt>ST-300</txtProductNumberExt>"))
+    End Sub
+
     ' A selection without rows shows the report's own message instead of a table.
     <Theory>
     <InlineData("StockChargeIndex", "<txtProductNumber>9001</txtProductNumber>", "Sie müssen einen Artikel angeben")>

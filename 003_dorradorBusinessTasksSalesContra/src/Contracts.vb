@@ -49,7 +49,7 @@ Public Class Contracts
 		
 		' Unparsable input is logged and 0 is returned, so no batch and no orders are created.
 		If oXmlDoc.loadXML(sXmlOrder) = False Then
-			Call oClientInfo.LogSysEvent(vbCrLf & "Contracts::gbCreateContracts " & oXmlDoc.parseError.reason & vbCrLf)
+			Call oClientInfo.LogSysEvent(vbCrLf & "Contracts::glCreateContracts " & oXmlDoc.parseError.reason & vbCrLf)
 			Exit Function
 		End If
 		' Inner joins drop contracts whose customer, customer group or template order is
@@ -193,7 +193,7 @@ Public Class Contracts
 		Dim lCountValue, lPos As Integer
 		
 		If oXmlDoc.loadXML(sXmlOrder) = False Then
-			Call oClientInfo.LogSysEvent(vbCrLf & "Contracts::gbCreateContracts " & oXmlDoc.parseError.reason & vbCrLf)
+			Call oClientInfo.LogSysEvent(vbCrLf & "Contracts::glCheckContractOrdersBatchPrint " & oXmlDoc.parseError.reason & vbCrLf)
 			Exit Function
 		End If
 		' The join yields one row per contract order. Only whether any row exists is used.
@@ -465,7 +465,7 @@ Public Class Contracts
 			sXml = sXml & "<OrderType>" & "Sales" & "</OrderType>"
 			sXml = sXml & "<RecordID>" & sOrderID & "</RecordID>"
 			sXml = sXml & "<BatchID>" & sBatdataID & "</BatchID>"
-			sXml = sXml & "<BatchDataDesc>" & sBatData & "</BatchDataDesc>"
+			sXml = sXml & "<BatchDataDesc>" & gsXMLEncode(sBatData) & "</BatchDataDesc>"
 			sXml = sXml & "<FormID>" & sForms(lCount) & "</FormID>"
 			sXml = sXml & "</Params></Call>"
 			Call oXmlDoc.loadXML(sXml)

@@ -306,7 +306,7 @@ Public Class StockWarehouseList
                 oRsWh.MoveNext()
             Loop
 
-            sClause = gsClauseAnd(sClause, "w.WarehouseID in (" & sMainWarehouse & ")")
+            sClause = gsClauseAnd(sClause, "w.WarehouseID in (" & IIf(sMainWarehouse = "", "NULL", sMainWarehouse) & ")")
 
         Else
             sFilter = "txtWarehouseFromExt:w.WarehouseDesc>='$1';txtWarehouseToExt:w.WarehouseDesc<='$1'"

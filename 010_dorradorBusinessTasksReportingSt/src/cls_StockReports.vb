@@ -568,7 +568,7 @@ Public Class StockChargeTrace
         sSerialState = gsGetXMLText(sParams, "cboSerialState")
         ' "0" drops the stock filter. "1", "2" and "3" keep variants whose total warehouse
         ' quantity is positive, zero or negative.
-        If sSerialState = "0" Then
+        If sSerialState = "0" Or sSerialState = "" Then
             sClause = ""
         ElseIf sSerialState = "1" Then
             sClause = sClause & " > 0"
