@@ -43,24 +43,20 @@ Public Class ContractTests
         Assert.Equal(3, mlCount("tdSalesOrderContractResults", "ContractID=9301"))
     End Sub
 
-    ' The pre-check finds contract orders that ask for batch printing; creating the contracts then
-    ' queues one print job per form of the invoice type.
+    ' The pre-check finds contract orders that ask for batch printing (contract 9302); creating its
+    ' contracts queues one print job per form of the invoice type, with the batch description escaped.
     <Fact>
     Public Sub BatchPrintContractOrdersQueuePrintJobs()
         Dim oClientInfo As ClientInfo = moCore.oClientInfo
-        Dim sFilter As String = msFilter.Replace("2026-03-31", "2026-04-30")
+        Dim sFilter As String = msFilter.Replace("2026-03-31", "2026-01-31")
         Assert.Equal(0, Contracts.glCheckContractOrdersBatchPrint(oClientInfo, sFilter, "CT Wartung"))
-        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdSalesOrderContractOrders SET BatchPrint=-1 WHERE ContractOrderID=9301")
-        Try
-            Assert.Equal(-1, Contracts.glCheckContractOrdersBatchPrint(oClientInfo, sFilter, "CT Wartung"))
-            Dim lBefore As Integer = mlCount("tsPrintBatch", "")
-            Contracts.glCreateContracts(oClientInfo, sFilter.Replace("</DlgParams>", "<BatchprintID>77</BatchprintID><txtBatchDataDesc>April &amp; Mai</txtBatchDataDesc></DlgParams>"), "CT Wartung")
-            Assert.Equal(lBefore + 2, mlCount("tsPrintBatch", ""))
-            Assert.Equal(1, mlCount("tsPrintBatch", "BatchID=77 AND Parameter LIKE '%<FormID>932</FormID>%'"))
-            Assert.Equal(2, mlCount("tsPrintBatch", "BatchID=77 AND Parameter LIKE '%<BatchDataDesc>April &amp; Mai</BatchDataDesc>%'"))
-        Finally
-            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdSalesOrderContractOrders SET BatchPrint=0 WHERE ContractOrderID=9301")
-        End Try
+        Assert.Equal(-1, Contracts.glCheckContractOrdersBatchPrint(oClientInfo, sFilter, "CT Wartung;CT Druck"))
+        Dim lBefore As Integer = mlCount("tsPrintBatch", "")
+        Contracts.glCreateContracts(oClientInfo, sFilter.Replace("</DlgParams>", "<BatchprintID>77</BatchprintID><txtBatchDataDesc>April &amp; Mai</txtBatchDataDesc></DlgParams>"), "CT Druck")
+        Assert.Equal(1, mlCount("tdSalesOrderContractResults", "ContractID=9302"))
+        Assert.Equal(lBefore + 2, mlCount("tsPrintBatch", ""))
+        Assert.Equal(1, mlCount("tsPrintBatch", "BatchID=77 AND Parameter LIKE '%<FormID>932</FormID>%'"))
+        Assert.Equal(2, mlCount("tsPrintBatch", "BatchID=77 AND Parameter LIKE '%<BatchDataDesc>April &amp; Mai</BatchDataDesc>%'"))
     End Sub
 
     <Fact>

@@ -14,3 +14,6 @@ INSERT INTO tdSalesOrderContracts (ContractID, CustomerID, OrderID, ContractType
 INSERT INTO tdSalesOrderContractTerms (TermID, IntervallValue, IntervallType, StandardIntervall, SplitOrders) VALUES (9301, 1, 2, -1, 0);
 INSERT INTO tdSalesOrderContractOrders (ContractOrderID, ContractID, ContractTermID, OrderType, DueDateFirst, BatchPrint, PrintQuantity) VALUES (9301, 9301, 9301, 94, 0, 0, 1);
 INSERT INTO tdSalesOrderContractCancel (CancelID, CancelType, CancelIntervalls, CancelRangeTyp) VALUES (9301, 1, 3, 2);
+-- A second contract of the same template whose invoices are printed in a batch.
+INSERT INTO tdSalesOrderContracts (ContractID, CustomerID, OrderID, ContractTypeName, StartDate, EndDate, PositionType, Active, PreserveCustomer, AddHeadText, IsCanceled, CancelID) VALUES (9302, 9301, 9300, 'CT Druck', '2026-01-01', '2026-12-31', 2, -1, 0, '', 0, 0);
+INSERT INTO tdSalesOrderContractOrders (ContractOrderID, ContractID, ContractTermID, OrderType, DueDateFirst, BatchPrint, PrintQuantity) VALUES (9302, 9302, 9301, 94, 0, -1, 1);
