@@ -184,6 +184,16 @@ Public Class ReportPage
             End While
         End If
 
+        If lPage < lPages AndAlso bHasGroup Then
+            ' The group ends on this page when the next page starts with another group
+            Dim rsNext As Recordset = oReport.grsGetRptBody(oClientInfo, sParams, lPage + 1)
+            If rsNext IsNot Nothing AndAlso (Not rsNext.EOF OrElse rsNext.RecordCount > 0) Then
+                rsNext.MoveFirst()
+                If Not rsNext.EOF AndAlso DataTypeFunctions.gsCStr(rsNext.Fields(lGroupField).Value) <> sGroupValue Then
+                    mFooterRow(oHtml, oReport.goGetRptGroupFooter(oClientInfo, sParams, vntGroupValue), "groupfooter")
+                End If
+            End If
+        End If
         If lPage = lPages Then
             If bHasGroup Then mFooterRow(oHtml, oReport.goGetRptGroupFooter(oClientInfo, sParams, vntGroupValue), "groupfooter")
             Dim sRepeatParam As String = ""

@@ -196,6 +196,17 @@ Public Class StockReportTests
         Assert.DoesNotContain("Zugang | ST-100", sReport)
     End Sub
 
+    ' A group that ends with a page gets its footer on that page: ST-100's three warehouses fill page 1
+    ' of three rows, its total closes it.
+    <Fact>
+    Public Sub GroupFooterClosesGroupEndingWithThePage()
+        Dim oSession As HttpSessionStateContainer = goLoggedInSession()
+        ClientValues.gbSetClientValue(CType(LoginPageTests.gvntSessionValue(oSession, "ClientInfo"), ClientInfo), "PageSize" & CInt(Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReport), 3)
+        Dim sReport As String = msReport("StockProductList", msProducts, oSession, 1)
+        Assert.Contains("ST Regal A | 4 Stk | Stk" & vbLf & "Gesamt | 19 Stk | Stk", sReport)
+        Assert.Contains("Seite 1 / 2", sReport)
+    End Sub
+
     ' Records withheld from the user (tsEntityPermissions) leave the report.
     <Fact>
     Public Sub DeniedMovementTypeIsLeftOut()
