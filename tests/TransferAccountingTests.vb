@@ -62,6 +62,15 @@ Public Class TransferAccountingTests
         Assert.NotNull(mvValue("SELECT SettingValue FROM tdTransferAccountingSettings WHERE Setting='LastCustDate' AND DivisionNr=1"))
     End Sub
 
+    <Fact>
+    Public Sub SupplierListIsTransferredToTheProgram()
+        mAddPartner("Supplier", 1211, "TAList")
+        mAddPartner("Supplier", 1212, "TAOther")
+
+        Assert.Equal("OK2;1", BaseTransfer.gsGetSupplierList(moCI, "<Params><txtSupplierFromExt>N1211</txtSupplierFromExt><txtSupplierToExt>N1212</txtSupplierToExt><cboSupplierGroup>TAList</cboSupplierGroup></Params>"))
+        Assert.Contains("<Supplier ID=""1211"" Number=""N1211"" Account=""KN1211"" />", File.ReadAllText(Path.Combine(moCore.sDataFolder, "ledger", "ledger1.xml")))
+    End Sub
+
     <Theory>
     <InlineData("1201", "OK")>
     <InlineData("1202,1299", "Fehler beim Übertragen des Lieferanten 1299")>
@@ -122,11 +131,14 @@ Public Class TransferAccountingTests
     <Fact>
     Public Sub OpenItemsOfCustomerComeFromTheProgram()
         mAddPartner("Customer", 1341, "")
-        BaseTransfer.gsTransferCustomers(moCI, "1341")
+        Assert.Equal("OK", BaseTransfer.gsTransferCustomers(moCI, "1341"))
         mlAddOrderTransfer(1341, 1341, New Date(2030, 3, 1))
         BatchTransfer.gbTransferItem(moCI, 1341, 0)
 
         Dim sXml As String = BatchTransfer.gsXmlGetCustomerOpenItems(moCI, 1341)
+        Dim oBatch As dorrador.Sys.Tools.DynamicObject = BatchTransfer.goStartOpenItemsBatch(moCI)
+        Assert.Equal(sXml, BatchTransfer.gsXmlGetCustomerOpenItemsBatch(moCI, oBatch, 1341))
+        Assert.True(BatchTransfer.gbCloseOpenItemsBatch(moCI, oBatch))
 
         Assert.Contains("<OpenItem><Number>A1341</Number><InitialDate>2030-03-01</InitialDate>", sXml)
         Assert.Matches("<SumInvoiced>119\.50?</SumInvoiced>", sXml)
