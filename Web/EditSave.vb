@@ -30,12 +30,13 @@ Public Class EditSave
         End If
         Dim oRequest As HttpRequest = oContext.Request
         Dim oUpdate As New BaseUpdateInfo
-        oUpdate.sEditName = If(oRequest("EditName"), "")
-        oUpdate.sRecordID = If(oRequest("RecordID"), "")
-        oUpdate.sXmlNewValues = If(oRequest("XmlNewValues"), "")
-        oUpdate.sXmlOrigValues = If(oRequest("XmlOrigValues"), "")
+        ' The posted values are XML, which request validation would refuse.
+        oUpdate.sEditName = If(oRequest.Unvalidated("EditName"), "")
+        oUpdate.sRecordID = If(oRequest.Unvalidated("RecordID"), "")
+        oUpdate.sXmlNewValues = If(oRequest.Unvalidated("XmlNewValues"), "")
+        oUpdate.sXmlOrigValues = If(oRequest.Unvalidated("XmlOrigValues"), "")
         If oUpdate.sXmlOrigValues = "" Then oUpdate.sXmlOrigValues = "<DlgParams/>"
-        oUpdate.sAppPath = oRequest.PhysicalApplicationPath.TrimEnd("/"c, "\"c)
+        oUpdate.sAppPath = oClientInfo.sAppPath
 
         Dim bResult As Boolean = gbRunBaseUpdates(oClientInfo, oUpdate)
         Dim oOut As New System.Text.StringBuilder

@@ -172,4 +172,21 @@ Public Class ProductSaveTests
         Assert.Equal(1, CInt(mvValue("SELECT COUNT(*) FROM tdStockLocks WHERE EntityName='Products' AND RecordID=@p0", lID)))
     End Sub
 
+    <Fact>
+    Public Sub EditSavePageSavesNewProductAndShowsReload()
+        Dim oSession As Global.System.Web.SessionState.HttpSessionStateContainer = LoginPageTests.goNewSession()
+        LoginPageTests.gsRunPage(New dorrador.Web.LoginPage, "login.aspx", "UserName=Admin&Password=admin&Database=wfUser_Demo", oSession)
+        CType(LoginPageTests.gvntSessionValue(oSession, "ClientInfo"), ClientInfo).sAppPath = gsWebPath()
+        Dim sXml As String = gsXml("txtProductNumber", "P004-PAGE", "txtName1", "Seite", "cboBaseUnit", "Stk", "cboProductType", "1")
+        Dim sHtml As String = LoginPageTests.gsRunPage(New dorrador.Web.EditSave, "editsave.aspx", "EditName=products&RecordID=&XmlNewValues=" & Global.System.Web.HttpUtility.UrlEncode(sXml), oSession)
+        Assert.Contains("<div id=""Result"">OK</div>", sHtml)
+        Assert.Contains("<div id=""Reload"">-1</div>", sHtml)
+        Dim lID As Integer = CInt(mvValue("SELECT ProductID FROM tdProducts WHERE ProductNumber='P004-PAGE'"))
+        Assert.Contains("<div id=""RecordID"">" & lID & "</div>", sHtml)
+        ' The same number again is refused, and the page shows why.
+        sHtml = LoginPageTests.gsRunPage(New dorrador.Web.EditSave, "editsave.aspx", "EditName=products&RecordID=&XmlNewValues=" & Global.System.Web.HttpUtility.UrlEncode(sXml), oSession)
+        Assert.Contains("<div id=""Result"">ERROR</div>", sHtml)
+        Assert.Contains("P004-PAGE (ProductNumber)", sHtml)
+    End Sub
+
 End Class
