@@ -59,6 +59,25 @@ Public Class ContractTests
         Assert.Equal(2, mlCount("tsPrintBatch", "BatchID=77 AND Parameter LIKE '%<BatchDataDesc>April &amp; Mai</BatchDataDesc>%'"))
     End Sub
 
+    ' Registered handlers of the contract events decide: GetFactor's Factor scales the quantities, a
+    ' CreateOrder handler setting RejectOrder keeps the order from being saved.
+    <Fact>
+    Public Sub EventHandlersSetFactorAndRejectOrders()
+        Dim oClientInfo As ClientInfo = moCore.oClientInfo
+        Dim sRegister As String = "INSERT INTO tsSysEvents (EventID, Publisher, EventName, AssemblyName, ClassName, SortOrder, Active) VALUES (@p0, 'Contracts', @p1, 'dorrador.Tests', 'dorrador.Tests.ContractEventHandler', 1, -1)"
+        DataParams.glParamExecute(oClientInfo, sRegister, glDataSourceSystem, 90301, "GetFactor")
+        DataParams.glParamExecute(oClientInfo, sRegister, glDataSourceSystem, 90302, "CreateOrder")
+        Try
+            Contracts.glCreateContracts(oClientInfo, msFilter.Replace("2026-03-31", "2026-02-28"), "CT Ereignis")
+        Finally
+            DataParams.glParamExecute(oClientInfo, "DELETE FROM tsSysEvents WHERE EventID IN (90301, 90302)", glDataSourceSystem)
+        End Try
+        ' January is created with three times the quantity, February is rejected.
+        Assert.Equal(1, mlCount("tdSalesOrderContractResults", "ContractID=9303"))
+        Dim lOrderID As Integer = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOrderContractResults", "ContractID=9303")
+        Assert.Equal(6D, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdSalesOrderPos", "OrderID=" & lOrderID & " AND ProductID=9311"))
+    End Sub
+
     <Fact>
     Public Sub InvalidFilterCreatesNothing()
         Assert.Equal(0, Contracts.glCreateContracts(moCore.oClientInfo, "<DlgParams>", "CT Wartung"))
@@ -109,5 +128,23 @@ Public Class ContractTests
         Assert.Equal(2D, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdSalesOrderPos", "OrderPosID=9301"))
         Assert.Equal("Mon", DataMethods.gsGetDBValue(oClientInfo, "Unit", "tdSalesOrderPos", "OrderPosID=9301"))
         Assert.Equal(0, Reorg.glReorgCombinations(oClientInfo, ""))
+    End Sub
+End Class
+
+''' <summary>A handler of the contract events of contract 9303: factor 3, orders of intervals after January rejected.</summary>
+Public Class ContractEventHandler
+    Implements Sys.Main.ISysEvents2
+
+    Public Sub OnBefore(ByVal oClientInfo As ClientInfo, ByVal sPublisher As String, ByVal sEventName As String, ByVal sParams As String, ByVal oParam As Object, ByRef bCancel As Boolean, ByRef sMsg As String) Implements Sys.Main.ISysEvents2.OnBefore
+        Dim oDyn As Sys.Tools.DynamicObject = CType(oParam, Sys.Tools.DynamicObject)
+        If oDyn.lProp("ContractID") <> 9303 Then Return
+        If sEventName = "GetFactor" Then oDyn.Prop("Factor") = 3
+        If sEventName = "CreateOrder" AndAlso oDyn.dtProp("StartDate").Month > 1 Then oDyn.Prop("RejectOrder") = True
+    End Sub
+
+    Public Sub OnAfter(ByVal oClientInfo As ClientInfo, ByVal sPublisher As String, ByVal sEventName As String, ByVal sParams As String, ByVal oParam As Object, ByRef bError As Boolean, ByRef sMsg As String) Implements Sys.Main.ISysEvents2.OnAfter
+    End Sub
+
+    Public Sub OnInfo(ByVal oClientInfo As ClientInfo, ByVal sPublisher As String, ByVal sEventName As String, ByVal sParams As String, ByVal oParam As Object, ByRef sMsg As String) Implements Sys.Main.ISysEvents2.OnInfo
     End Sub
 End Class

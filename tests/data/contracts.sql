@@ -17,3 +17,6 @@ INSERT INTO tdSalesOrderContractCancel (CancelID, CancelType, CancelIntervalls, 
 -- A second contract of the same template whose invoices are printed in a batch.
 INSERT INTO tdSalesOrderContracts (ContractID, CustomerID, OrderID, ContractTypeName, StartDate, EndDate, PositionType, Active, PreserveCustomer, AddHeadText, IsCanceled, CancelID) VALUES (9302, 9301, 9300, 'CT Druck', '2026-01-01', '2026-12-31', 2, -1, 0, '', 0, 0);
 INSERT INTO tdSalesOrderContractOrders (ContractOrderID, ContractID, ContractTermID, OrderType, DueDateFirst, BatchPrint, PrintQuantity) VALUES (9302, 9302, 9301, 94, 0, -1, 1);
+-- A third contract whose interval factor and order rejection come from event handlers.
+INSERT INTO tdSalesOrderContracts (ContractID, CustomerID, OrderID, ContractTypeName, StartDate, EndDate, PositionType, Active, PreserveCustomer, AddHeadText, IsCanceled, CancelID) VALUES (9303, 9301, 9300, 'CT Ereignis', '2026-01-01', '2026-12-31', 2, -1, 0, '', 0, 0);
+INSERT INTO tdSalesOrderContractOrders (ContractOrderID, ContractID, ContractTermID, OrderType, DueDateFirst, BatchPrint, PrintQuantity) VALUES (9303, 9303, 9301, 94, 0, 0, 1);
