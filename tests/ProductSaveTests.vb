@@ -148,25 +148,32 @@ Public Class ProductSaveTests
         Assert.Equal(0, CInt(mvValue("SELECT COUNT(*) FROM tdDiscountListProducts WHERE ProductID=@p0", lID)))
     End Sub
 
-    ' Revenue base 5 values the stock at the calculated purchase price, 9 at the main supplier's net price.
+    ' Revenue base 5 values each stock row at its calculated purchase price, 9 at the main supplier's net
+    ' price; the client's division gets the page's prices, division 0 the "Div" ones.
     <Theory>
-    <InlineData("5", 20.0)>
-    <InlineData("9", 45.0)>
-    Public Sub ProductValuationWritesStockInfoSettingsUnitAndLock(ByVal sRevenueBase As String, ByVal dValuation As Double)
+    <InlineData("5", 2, 20.0, 25.0)>
+    <InlineData("9", 0, 45.0, 45.0)>
+    Public Sub ProductValuationWritesStockInfoSettingsUnitAndLock(ByVal sRevenueBase As String, ByVal lDivision As Integer, ByVal dValuation As Double, ByVal dValuationDiv As Double)
         mExec("DELETE FROM tdSuppliers WHERE SupplierID=400102")
         mExec("INSERT INTO tdSuppliers (SupplierID, CurrencyUnit) VALUES (400102, 'EUR')")
         Dim lID As Integer = mlNewProduct("P004-VAL" & sRevenueBase, "cboMainSupplier", "400102")
         mExec("UPDATE tdProductSuppliers SET Price=100, Discount=10, PriceUnit=2 WHERE ProductID=@p0", lID)
         Dim asPage() As String = {"txtXmlMasterPageRecordID7", CStr(lID), "txtCombValuation", "", "cboAllowNegative", "-1", "cboStockUnit", "Kart",
             "cboStockWithDrawalType", "1", "cboStockWithDrawalProcedure", "2", "chkDivisionDependency", "0", "cboLockTypes", "1",
-            "cboRevenueBase", sRevenueBase, "cboReplaceMeanPurchasePrice", "0", "txtCalcPurchasePrice", "20", "txtCalcPurchasePriceDiv", "20",
+            "cboRevenueBase", sRevenueBase, "cboReplaceMeanPurchasePrice", "0", "txtCalcPurchasePrice", "20", "txtCalcPurchasePriceDiv", "25",
             "txtCalcPurchasePrice2", "30", "txtCalcPurchasePrice2Div", "30", "txtMainWarehouse", "7", "txtMainWarehouseDiv", "7"}
         Dim sOrig As String = gsXml("cboAllowNegative", "0", "cboStockUnit", "", "cboStockWithDrawalType", "1", "cboStockWithDrawalProcedure", "2",
             "chkDivisionDependency", "0", "cboLockTypes", "", "cboRevenueBase", "0", "cboReplaceMeanPurchasePrice", "0", "txtCalcPurchasePrice", "",
             "txtCalcPurchasePriceDiv", "", "txtCalcPurchasePrice2", "", "txtCalcPurchasePrice2Div", "", "txtMainWarehouse", "", "txtMainWarehouseDiv", "")
         Dim oUpdate As BaseUpdateInfo = Nothing
-        Assert.True(mbSave(CStr(lID), gsXml(asPage), sOrig, oUpdate), moCore.oClientInfo.oErrors.sErrText)
-        Assert.Equal(CDec(dValuation), CDec(mvValue("SELECT ValuationPrice FROM tdProductStockInfo WHERE ProductID=@p0 AND DivisionNr=0 AND VariantID=0 AND CalcPurchasePrice=20 AND CalcPurchasePrice2=30 AND MainWarehouse=7", lID)))
+        moCore.oClientInfo.oClientProperties.lDivisionNr = lDivision
+        Try
+            Assert.True(mbSave(CStr(lID), gsXml(asPage), sOrig, oUpdate), moCore.oClientInfo.oErrors.sErrText)
+        Finally
+            moCore.oClientInfo.oClientProperties.lDivisionNr = 0
+        End Try
+        Assert.Equal(CDec(dValuation), CDec(mvValue("SELECT ValuationPrice FROM tdProductStockInfo WHERE ProductID=@p0 AND DivisionNr=@p1 AND VariantID=0 AND CalcPurchasePrice2=30 AND MainWarehouse=7", lID, lDivision)))
+        Assert.Equal(CDec(dValuationDiv), CDec(mvValue("SELECT ValuationPrice FROM tdProductStockInfo WHERE ProductID=@p0 AND DivisionNr=0 AND VariantID=0 AND CalcPurchasePrice=25", lID)))
         Assert.Equal("Kart", mvValue("SELECT StockUnit FROM tdProducts WHERE ProductID=@p0 AND AllowNegative=-1 AND LockTypes=1 AND StockWithDrawalProcedure=2", lID))
         Assert.Equal("Kart", mvValue("SELECT Unit FROM tdProductUnits WHERE ProductID=@p0 AND Unit='Kart'", lID))
         Assert.Equal(1, CInt(mvValue("SELECT COUNT(*) FROM tdStockLocks WHERE EntityName='Products' AND RecordID=@p0", lID)))
