@@ -207,6 +207,20 @@ Public Class StockReportTests
         Assert.Contains("Seite 1 / 2", sReport)
     End Sub
 
+    ' A ReportClause handler registered for the report may narrow its selection.
+    <Fact>
+    Public Sub WarehouseValuationClauseFromEventHandler()
+        Dim oClientInfo As ClientInfo = moCore.oClientInfo
+        DataParams.glParamExecute(oClientInfo, "INSERT INTO tsSysEvents (EventID, Publisher, EventName, AssemblyName, ClassName, SortOrder, Active) VALUES (90201, 'ReportClause', 'WarehouseValuation', 'dorrador.Tests', 'dorrador.Tests.ReportClauseHandler', 1, -1)", glDataSourceSystem)
+        Try
+            Dim sReport As String = msReport("WarehouseValuation", "<Report>WarehouseValuation</Report><chkAllDivisions>-1</chkAllDivisions><cboValuationType>0</cboValuationType>" & msProducts)
+            Assert.Contains("ST-200 | Messgeraet", sReport)
+            Assert.DoesNotContain("ST-100 | Schraube", sReport)
+        Finally
+            DataParams.glParamExecute(oClientInfo, "DELETE FROM tsSysEvents WHERE EventID=90201", glDataSourceSystem)
+        End Try
+    End Sub
+
     ' Records withheld from the user (tsEntityPermissions) leave the report.
     <Fact>
     Public Sub DeniedMovementTypeIsLeftOut()
@@ -235,5 +249,21 @@ Public Class StockReportTests
     <InlineData("XYZ1", False)>
     Public Sub EditionsOfTheUser(ByVal sEdition As String, ByVal bGranted As Boolean)
         Assert.Equal(bGranted, Sys.Permissions.Editions.gbCheckUserEditions(moCore.oClientInfo, sEdition))
+    End Sub
+End Class
+
+''' <summary>Narrows a report's clause to product ST-200 (event ReportClause).</summary>
+Public Class ReportClauseHandler
+    Implements Sys.Main.ISysEvents2
+
+    Public Sub OnAfter(ByVal oClientInfo As ClientInfo, ByVal sPublisher As String, ByVal sEventName As String, ByVal sParams As String, ByVal oParam As Object, ByRef bError As Boolean, ByRef sMsg As String) Implements Sys.Main.ISysEvents2.OnAfter
+        Dim oDyn As Sys.Tools.DynamicObject = CType(oParam, Sys.Tools.DynamicObject)
+        oDyn.Prop("Clause") = DataTools.gsClauseAnd(oDyn.sProp("Clause"), "p.ProductNumber='ST-200'")
+    End Sub
+
+    Public Sub OnBefore(ByVal oClientInfo As ClientInfo, ByVal sPublisher As String, ByVal sEventName As String, ByVal sParams As String, ByVal oParam As Object, ByRef bCancel As Boolean, ByRef sMsg As String) Implements Sys.Main.ISysEvents2.OnBefore
+    End Sub
+
+    Public Sub OnInfo(ByVal oClientInfo As ClientInfo, ByVal sPublisher As String, ByVal sEventName As String, ByVal sParams As String, ByVal oParam As Object, ByRef sMsg As String) Implements Sys.Main.ISysEvents2.OnInfo
     End Sub
 End Class
