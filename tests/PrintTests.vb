@@ -157,4 +157,36 @@ Public Class PrintTests
         Dim sInfo As String = dorrador.FrontendApp.Print.ToolFunctions.gsCreateServerPrintInfoFile(moCore.oClientInfo, sFile, "\\srv\etiketten", "<Copies>2</Copies>")
         Assert.Equal("<ServerPrint><PrinterPath>\\srv\etiketten</PrinterPath><Params><Copies>2</Copies></Params></ServerPrint>", IO.File.ReadAllText(sInfo))
     End Sub
+    ''' <summary>Sales order 9201 (type 9201 "Rechnung") of customer 9001 with two positions; purchase order 9301 of supplier 9301.</summary>
+    Private Sub mMakeOrders()
+        mMakeReminder()
+        mExec("DELETE FROM tdSalesOrders WHERE OrderID=9201")
+        mExec("DELETE FROM tdSalesOrderPos WHERE OrderID=9201")
+        mExec("DELETE FROM tdSalesOrderTypes WHERE OrderType=9201")
+        mExec("DELETE FROM tdCurrencies WHERE CurrUnit='CHF'")
+        mExec("INSERT INTO tdCurrencies (CurrUnit, CurrDesc, CurrSign) VALUES ('CHF', 'Franken', 'Fr.')")
+        mExec("INSERT INTO tdSalesOrderTypes (OrderType, OrderTypeDesc, StateOutput) VALUES (9201, 'Rechnung', 0)")
+        mExec("INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, OrderState, CustomerID, CustomerNumber, CurrUnit, HeaderText, OrderSum, BookingDate) VALUES (9201, 'R-9201', 9201, 1, 9001, 'K-9001', 'CHF', @p0, 250, @p1)", "Vielen Dank für Ihren Auftrag.", New Date(2026, 3, 5))
+        mExec("INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, PosNumber, PosType, ProductNumber, Name1, Quantity, Unit, Price, TaxKey, TaxRate) VALUES (9211, 9201, 1, 1, 'A-100', 'Schraube M8', 100, 'Stk', 1.5, 1, 8.1)")
+        mExec("INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, PosNumber, PosType, ProductNumber, Name1, Quantity, Unit, Price, TaxKey, TaxRate) VALUES (9212, 9201, 2, 1, 'A-200', 'Mutter M8', 50, 'Stk', 2, 1, 8.1)")
+        mExec("DELETE FROM tdPurchaseOrders WHERE OrderID=9301")
+        mExec("DELETE FROM tdPurchaseOrderPos WHERE OrderID=9301")
+        mExec("DELETE FROM tdSuppliers WHERE SupplierID=9301")
+        mExec("DELETE FROM tdAddresses WHERE AddressID=9301")
+        mExec("INSERT INTO tdAddresses (AddressID, Name1, Street, PostalCode, City, Country, Language) VALUES (9301, 'Lieferant GmbH', 'Hafenweg 3', '4000', 'Basel', 'CH', 'D')")
+        mExec("INSERT INTO tdSuppliers (SupplierID, SupplierNumber, AddressID) VALUES (9301, 'L-9301', 9301)")
+        mExec("INSERT INTO tdPurchaseOrders (OrderID, OrderNumber, OrderType, OrderState, SupplierID, CurrUnit, OrderSum, OrderDate, BookingDate) VALUES (9301, 'B-9301', 2, 1, 9301, 'CHF', 80, @p0, @p0)", New Date(2026, 3, 6))
+        mExec("INSERT INTO tdPurchaseOrderPos (OrderPosID, OrderID, PosNumber, PosType, ProductID, Quantity, Unit, Price, PosText) VALUES (9311, 9301, '1', 1, 0, 20, 'Stk', 4, 'Blech 2mm')")
+    End Sub
+
+    <Theory>
+    <InlineData("Sales", 9201, New String() {"Muster AG", "Bahnhofstrasse 1", "Rechnung R-9201", "Vielen Dank", "A-100", "Schraube M8", "Mutter M8", "150.00", "100.00", "Total Fr. 250.00", "Seite 1 von 1"})>
+    <InlineData("Purchase", 9301, New String() {"Lieferant GmbH", "Hafenweg 3", "Bestellung B-9301", "Blech 2mm", "80.00", "Total Fr. 80.00", "Seite 1 von 1"})>
+    Public Sub PrintPageRendersOrder(ByVal sType As String, ByVal lOrderID As Integer, ByVal asExpected As String())
+        mMakeOrders()
+        Dim sHTML As String = dorrador.Web.PrintPage.gsRender(moCore.oClientInfo, New NameValueCollection From {{"Type", sType}, {"ID", CStr(lOrderID)}, {"FormID", "1"}})
+        For Each sExpected As String In asExpected
+            Assert.Contains(sExpected, sHTML)
+        Next
+    End Sub
 End Class

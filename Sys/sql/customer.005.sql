@@ -15,6 +15,7 @@ GO
 CREATE TABLE tdCurrencies (
     CurrUnit nvarchar(10) NOT NULL PRIMARY KEY,
     CurrDesc nvarchar(50) NULL,
+    CurrSign nvarchar(10) NULL,
     InternalFromPeriod int NULL
 )
 GO

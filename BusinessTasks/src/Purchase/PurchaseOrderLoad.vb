@@ -31,7 +31,8 @@ Namespace Global.dorrador.BusinessTasks.Purchase.Orders
         ''' <summary>
         ''' Loads order lOrderID: the columns of its tdPurchaseOrders row as oMember, its positions
         ''' (tdPurchaseOrderPos by PosNumber) with their variant lines (tdPurchaseOrderPosVar). For the
-        ''' printout: the address of the order (AddressID, else the supplier's), each position's total
+        ''' printout: the address of the order (AddressID, else the supplier's), the order type's description
+        ''' (OrderTypeDesc), each position's total
         ''' PriceS (quantity × price) and the taxes per tax key (TaxKey, TaxRate of the positions).
         ''' </summary>
         Public Shared Function gbLoadOrder(ByVal oClientInfo As ClientInfo, ByVal oOrder As PurchaseOrder, ByVal lOrderID As Integer) As Boolean
@@ -68,6 +69,7 @@ Namespace Global.dorrador.BusinessTasks.Purchase.Orders
                     Next
                 End If
             End If
+            If o.sProp("OrderTypeDesc") = "" Then o.Prop("OrderTypeDesc") = DataTypeFunctions.gsCStr(DataParams.gvntGetParamValue(oClientInfo, "SELECT OrderTypeDesc FROM tdPurchaseOrderTypes WHERE OrderType=@p0", lDS, "", o.lProp("OrderType")))
             oOrder.Taxes = New PurchaseOrderTaxes
             For Each oPos As PurchaseOrderPos In oOrder.Positions
                 Dim p As DynamicObject = oPos.oMember

@@ -43,7 +43,8 @@ Namespace Global.dorrador.BusinessTasks.Sales.Orders
 
         ''' <summary>
         ''' Values the order's printout shows beside its columns: the address of the order (AddressID, else
-        ''' the customer's) as Name1, Name2, Street, PostalCode, City, Country, Language; each position's total
+        ''' the customer's) as Name1, Name2, Street, PostalCode, City, Country, Language; the description of
+        ''' the order type (OrderTypeDesc); each position's total
         ''' PriceS (quantity × price); the taxes per tax key (TaxKey, TaxRate of the positions, rounded to 2).
         ''' </summary>
         Friend Shared Sub gLoadPrintValues(ByVal oClientInfo As ClientInfo, ByVal oOrder As SalesOrder)
@@ -58,6 +59,7 @@ Namespace Global.dorrador.BusinessTasks.Sales.Orders
                     Next
                 End If
             End If
+            If o.sProp("OrderTypeDesc") = "" Then o.Prop("OrderTypeDesc") = DataTypeFunctions.gsCStr(DataParams.gvntGetParamValue(oClientInfo, "SELECT OrderTypeDesc FROM tdSalesOrderTypes WHERE OrderType=@p0", PublicEnums.wfEnumDataSources.wfDataSourceDefault, "", o.lProp("OrderType")))
             oOrder.Taxes = New SalesOrderItems(Of SalesOrderTax)
             For Each oPos As SalesOrderPos In oOrder.Positions
                 Dim p As DynamicObject = oPos.oMember
