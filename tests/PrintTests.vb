@@ -189,4 +189,47 @@ Public Class PrintTests
             Assert.Contains(sExpected, sHTML)
         Next
     End Sub
+    ''' <summary>Custom report 9401 (the stock counting list of part 002) with the difference list 9402 as its sub-report.</summary>
+    Private Const msInventoryParams As String = "<DlgParams><REPORT>CountingList</REPORT><txtInventory>9001</txtInventory><chkShowBalanceSystem>-1</chkShowBalanceSystem><cboUnitType>SystemUnit</cboUnitType></DlgParams>"
+
+    Private Sub mMakeCustomReports()
+        TestData.gLoadOnce(moCore.oClientInfo, "stock.sql")
+        mExec("DELETE FROM tdCustomReports WHERE ReportID IN (9401, 9402)")
+        mExec("DELETE FROM tdCustomReportsSub WHERE ReportID=9401")
+        mExec("INSERT INTO tdCustomReports (ReportID, ReportDesc, DataSourceType, ReportingPage, FormID, CreateMenu) VALUES (9401, 'Zählliste', 1, 'CountingList', 3, 0)")
+        mExec("INSERT INTO tdCustomReports (ReportID, ReportDesc, DataSourceType, ReportingPage, FormID, CreateMenu) VALUES (9402, 'Differenzen', 1, 'DifferencyList', 3, 0)")
+        mExec("INSERT INTO tdCustomReportsSub (ReportID, SubReportID) VALUES (9401, 9402)")
+    End Sub
+
+    <Fact>
+    Public Sub PrintPageRendersCustomReport()
+        mMakeCustomReports()
+        Dim sHTML As String = dorrador.Web.PrintPage.gsRender(moCore.oClientInfo, New NameValueCollection From {{"Type", "Report"}, {"ID", "9401"}, {"DlgParams", msInventoryParams}})
+        Assert.Contains("Zählliste", sHTML)
+        Assert.Contains("Inventory: 9001; ShowBalanceSystem: ja", sHTML)
+        Assert.Matches("ST-200(.|\n)*Messgeraet", sHTML)
+        Assert.Contains("Seite 1 von 1", sHTML)
+    End Sub
+
+    <Fact>
+    Public Sub ReportPrintChoiceRendersReportWithSubReport()
+        mMakeCustomReports()
+        Dim sHTML As String = dorrador.Web.ReportPrintChoicePage.gsRender(moCore.oClientInfo, New NameValueCollection From {{"ReportID", "9401"}, {"DlgParams", msInventoryParams}})
+        Assert.Matches("Zählliste(.|\n)*ST-100(.|\n)*Inventurdifferenzen(.|\n)*ST-100", sHTML)
+    End Sub
+    ''' <summary>Custom report 9501 on user data view 9501 (customer number, name and city of the customers).</summary>
+    <Fact>
+    Public Sub PrintPageRendersDataViewReport()
+        mMakeReminder()
+        mExec("DELETE FROM tdUserDataViews WHERE UserDataViewID=9501")
+        mExec("DELETE FROM tdUserDataViewFields WHERE UserDataViewID=9501")
+        mExec("DELETE FROM tdCustomReports WHERE ReportID=9501")
+        mExec("INSERT INTO tdUserDataViews (UserDataViewID, DataViewName, UserDataViewDesc, Owner) VALUES (9501, 'Customers', 'Kundenliste', 'ADMIN')")
+        mExec("INSERT INTO tdUserDataViewFields (UserDataViewID, FieldName, FieldIndex) VALUES (9501, 'Customers.CustomerNumber', 1)")
+        mExec("INSERT INTO tdUserDataViewFields (UserDataViewID, FieldName, FieldIndex) VALUES (9501, 'CustomerAddresses.Name1', 2)")
+        mExec("INSERT INTO tdUserDataViewFields (UserDataViewID, FieldName, FieldIndex) VALUES (9501, 'CustomerAddresses.City', 3)")
+        mExec("INSERT INTO tdCustomReports (ReportID, ReportDesc, DataSourceType, UserDataViewID, FormID, CreateMenu) VALUES (9501, 'Kundenliste', 2, 9501, 3, 0)")
+        Dim sHTML As String = dorrador.Web.PrintPage.gsRender(moCore.oClientInfo, New NameValueCollection From {{"Type", "Report"}, {"ID", "9501"}})
+        Assert.Matches("K-9001(.|\n)*Muster AG(.|\n)*Zürich", sHTML)
+    End Sub
 End Class

@@ -30,8 +30,17 @@ CREATE TABLE tdTaxKeys (TaxKey int, TaxMethodID int, ValidFrom datetime, TaxRate
 CREATE TABLE tsPrintBatchTypes (BatchTypeID int, BatchTypeDesc nvarchar(100), BatchCommitPage nvarchar(255));
 CREATE TABLE tdPrintVariantsConfig (JobID int, EntityName nvarchar(50), JobDesc nvarchar(100), PrintType nvarchar(20), FormID int, BatchID int, Preview int, CustomerFrom nvarchar(50), CustomerTo nvarchar(50),
     CustomerGroup nvarchar(50), DivisionID int, EmailTo nvarchar(255), EmailSubject nvarchar(255), UserInitials nvarchar(20), PrintInfoText nvarchar(200), IsNegativ int);
+CREATE TABLE tsDataViewTables (DataViewName nvarchar(100), JoinViewName nvarchar(100), TableName nvarchar(100), PKField nvarchar(100), EntityID int, CMSPermissions int, JoinClause nvarchar(1000));
+CREATE TABLE tsDataViewFields (DataViewName nvarchar(100), FieldName nvarchar(100), FieldDesc nvarchar(255), FieldType int, ResetValue nvarchar(255));
 CREATE TABLE tsTaskPermissions (TaskName nvarchar(100), UserName nvarchar(50), UserType int);
 CREATE TABLE tdSalesContacts (ContactID int, AddressID int, TypeID int, ContactDesc nvarchar(255), Subject nvarchar(255), MailID int, UserName nvarchar(50), ContactDate datetime);
+
+-- The data view of the customers with their addresses (user data views and data view reports build on it).
+INSERT INTO tsDataViewTables (DataViewName, JoinViewName, TableName, PKField, EntityID, CMSPermissions, JoinClause) VALUES ('Customers', '', 'tdCustomers', 'CustomerID', 0, 0, '');
+INSERT INTO tsDataViewTables (DataViewName, JoinViewName, TableName, PKField, EntityID, CMSPermissions, JoinClause) VALUES ('CustomerAddresses', 'Customers', 'tdAddresses', 'AddressID', 0, 0, 'tdAddresses.AddressID=tdCustomers.AddressID');
+INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, ResetValue) VALUES ('Customers', 'CustomerNumber', 'Kundennummer', 0, '');
+INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, ResetValue) VALUES ('CustomerAddresses', 'Name1', 'Name', 0, '');
+INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, ResetValue) VALUES ('CustomerAddresses', 'City', 'Ort', 0, '');
 
 -- The contact type of mails sent from the program (contact journal).
 INSERT INTO tdSalesContactTypes (TypeID, TypeDesc) VALUES (1, 'Email');
@@ -74,8 +83,8 @@ INSERT INTO tdPrintFormsMemberContent (MemberID, Row, Col, Content, ActionID, Ac
 INSERT INTO tdPrintFormsMemberContent (MemberID, Row, Col, Content, ActionID, ActionText, Align, Params, CustomFieldParams) VALUES (102, 2, 1, '', 101, N'$PosNumber$', '0;0', 'ColWidth:8;RowHeight:0.5;FontHeight:;PosTypeToShow:;ShowDate:;DateON:;BGColor:;ColSpan:;RowSpan:;Nobreak:;Border:;', '');
 INSERT INTO tdPrintFormsMemberContent (MemberID, Row, Col, Content, ActionID, ActionText, Align, Params, CustomFieldParams) VALUES (102, 2, 2, '', 101, N'$ProductNumber$', '0;0', 'ColWidth:17;RowHeight:0.5;FontHeight:;PosTypeToShow:;ShowDate:;DateON:;BGColor:;ColSpan:;RowSpan:;Nobreak:;Border:;', '');
 INSERT INTO tdPrintFormsMemberContent (MemberID, Row, Col, Content, ActionID, ActionText, Align, Params, CustomFieldParams) VALUES (102, 2, 3, '', 101, N'$Name1$$PosText$', '0;0', 'ColWidth:35;RowHeight:0.5;FontHeight:;PosTypeToShow:;ShowDate:;DateON:;BGColor:;ColSpan:;RowSpan:;Nobreak:;Border:;', '');
-INSERT INTO tdPrintFormsMemberContent (MemberID, Row, Col, Content, ActionID, ActionText, Align, Params, CustomFieldParams) VALUES (102, 2, 4, '', 101, N'$QUANTITY$ $UNIT$', '0;0', 'ColWidth:10;RowHeight:0.5;FontHeight:;PosTypeToShow:;ShowDate:;DateON:;BGColor:;ColSpan:;RowSpan:;Nobreak:;Border:;', '');
-INSERT INTO tdPrintFormsMemberContent (MemberID, Row, Col, Content, ActionID, ActionText, Align, Params, CustomFieldParams) VALUES (102, 2, 5, '', 101, N'$PRICE$', '0;0', 'ColWidth:15;RowHeight:0.5;FontHeight:;PosTypeToShow:;ShowDate:;DateON:;BGColor:;ColSpan:;RowSpan:;Nobreak:;Border:;', '');
+INSERT INTO tdPrintFormsMemberContent (MemberID, Row, Col, Content, ActionID, ActionText, Align, Params, CustomFieldParams) VALUES (102, 2, 4, '', 101, N'$QUANTITY,6$ $UNIT$', '0;0', 'ColWidth:10;RowHeight:0.5;FontHeight:;PosTypeToShow:;ShowDate:;DateON:;BGColor:;ColSpan:;RowSpan:;Nobreak:;Border:;', '');
+INSERT INTO tdPrintFormsMemberContent (MemberID, Row, Col, Content, ActionID, ActionText, Align, Params, CustomFieldParams) VALUES (102, 2, 5, '', 101, N'$PRICE,2$', '0;0', 'ColWidth:15;RowHeight:0.5;FontHeight:;PosTypeToShow:;ShowDate:;DateON:;BGColor:;ColSpan:;RowSpan:;Nobreak:;Border:;', '');
 INSERT INTO tdPrintFormsMemberContent (MemberID, Row, Col, Content, ActionID, ActionText, Align, Params, CustomFieldParams) VALUES (102, 2, 6, '', 101, N'$PriceS,2$', '0;0', 'ColWidth:15;RowHeight:0.5;FontHeight:;PosTypeToShow:;ShowDate:;DateON:;BGColor:;ColSpan:;RowSpan:;Nobreak:;Border:;', '');
 INSERT INTO tdPrintFormsMemberContent (MemberID, Row, Col, Content, ActionID, ActionText, Align, Params, CustomFieldParams) VALUES (103, 1, 1, '', 101, N'$FOOTERTEXT$', '0;0', 'ColWidth:70;RowHeight:1;FontHeight:;PosTypeToShow:;ShowDate:;DateON:;BGColor:;ColSpan:;RowSpan:;Nobreak:;Border:;', '');
 INSERT INTO tdPrintFormsMemberContent (MemberID, Row, Col, Content, ActionID, ActionText, Align, Params, CustomFieldParams) VALUES (103, 1, 2, '', 101, N'Total $CURRENCYSIGN$ $OrderSum,2$', '0;0', 'ColWidth:30;RowHeight:1;FontHeight:;PosTypeToShow:;ShowDate:;DateON:;BGColor:;ColSpan:;RowSpan:;Nobreak:;Border:;', '');

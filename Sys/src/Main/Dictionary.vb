@@ -37,7 +37,7 @@ Namespace Global.dorrador.Sys.Main
         ''' <summary>The description of a database field (tsDataViewFields.FieldDesc), translated; the field name if it has none.</summary>
         Public Function gsGetDBFieldDescription(ByVal oClientInfo As ClientInfo, ByVal sFieldName As String) As String
             Dim vValue As Object = DataParams.gvntGetParamValue(oClientInfo, "SELECT TOP 1 FieldDesc FROM tsDataViewFields WHERE FieldName=@p0 AND FieldDesc<>''",
-                wfEnumDataSources.wfDataSourceSystem, Nothing, sFieldName)
+                wfEnumDataSources.wfDataSourceDB, Nothing, sFieldName)
             If vValue Is Nothing OrElse IsDBNull(vValue) Then Return sFieldName
             Return gsTranslate(oClientInfo, CStr(vValue))
         End Function
