@@ -285,8 +285,8 @@ Public Class WarehouseDevices
             sGroupBy = "p.ProductID,w.WarehouseID" & _
                        IIf(bShowVariants, ",PV.VariantID", "")
 
-            ' GROUP BY is appended to the clause so that grouped rows are counted, not raw stock
-            ' rows.
+            ' The grouped rows are counted over a derived table, so the count is the number of
+            ' groups, not of raw stock rows.
             lRecordCount = glGetDBCount(oClientInfo, "(SELECT p.ProductID FROM " & sTables & IIf(sClause <> "", " WHERE " & sClause, "") & " GROUP BY " & sGroupBy & ") AS temp")
         End If
 
