@@ -100,9 +100,12 @@ Public Class AccountingToolsTests
         oLine.oMember.Prop("BookingAmount") = 4.5D
         Assert.True(oLine.bSave(moCI))
 
+        glExec(moCI, "INSERT INTO tdCashBookPos (PosID, CashBookID, BookingPeriod, PosNumber) VALUES (5409, 5401, 2001005, ' 9')")
+        glExec(moCI, "INSERT INTO tdCashBookPos (PosID, CashBookID, BookingPeriod, PosNumber) VALUES (5410, 5401, 2001005, ' 10')")
         Dim oNext As New CashBookPos
+        ' Numbers count on numerically past 9 (" 9" and " 10" as bInit writes them).
         oNext.bInit(moCI, 5401, 2001005)
-        Assert.Equal(" 2", oNext.oMember.sProp("PosNumber"))
+        Assert.Equal(" 11", oNext.oMember.sProp("PosNumber"))
         Assert.True(oNext.bLoad(moCI, oLine.oMember.lProp("PosID")))
         Assert.Equal("Porto", oNext.oMember.sProp("BookingText"))
         oNext.oMember.Prop("BookingText") = "Briefmarken"

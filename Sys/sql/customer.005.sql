@@ -212,7 +212,7 @@ CREATE TABLE tdCashBookPos (
     PosID int NOT NULL PRIMARY KEY,
     CashBookID int NOT NULL,
     BookingPeriod int NULL,
-    PosNumber nvarchar(10) NULL,
+    PosNumber int NULL,
     UserName nvarchar(50) NULL,
     BookingDate datetime NULL,
     BookingAmount decimal(18,2) NULL,
