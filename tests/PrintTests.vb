@@ -232,4 +232,42 @@ Public Class PrintTests
         Dim sHTML As String = dorrador.Web.PrintPage.gsRender(moCore.oClientInfo, New NameValueCollection From {{"Type", "Report"}, {"ID", "9501"}})
         Assert.Matches("K-9001(.|\n)*Muster AG(.|\n)*Zürich", sHTML)
     End Sub
+    ''' <summary>A print batch with the sales order 9201 (batch type 2) goes to files for the print service.</summary>
+    <Fact>
+    Public Sub BatchIsConvertedToServerPrintFiles()
+        mMakeOrders()
+        Dim sFolder As String = IO.Path.Combine(moCore.sDataFolder, "batchprint")
+        IO.Directory.CreateDirectory(sFolder)
+        mExec("DELETE FROM tdGeneralProperties WHERE PropertyName='ServerPrintPath'")
+        mExec("INSERT INTO tdGeneralProperties (PropertyName, PropertyValue, DivisionNr, FiscalYear) VALUES ('ServerPrintPath', @p0, 0, 0)", sFolder)
+        mExec("DELETE FROM tsPrintBatch WHERE BatchID=9601")
+        mExec("DELETE FROM tsPrintBatches WHERE BatchID=9601")
+        mExec("INSERT INTO tsPrintBatches (BatchID, BatchDesc, BatchTypeID) VALUES (9601, 'Rechnungen', 2)")
+        mExec("INSERT INTO tsPrintBatch (BatchDataID, BatchID, BatchTypeID, Parameter, PrinterPath) VALUES (9601, 9601, 2, @p0, 'PRN-RECHNUNG')",
+              "<Call><Params><OrderType>Sales</OrderType><RecordID>9201</RecordID><BatchID>9601</BatchID><FormID>1</FormID></Params></Call>")
+        Try
+            Assert.Equal(1, dorrador.FrontendApp.Print.ToolFunctions.glConvertBatchToServerprint(moCore.oClientInfo, 9601))
+        Finally
+            mExec("DELETE FROM tdGeneralProperties WHERE PropertyName='ServerPrintPath'")
+        End Try
+        Dim asFiles As String() = IO.Directory.GetFiles(sFolder, "ServerPrint*.htm")
+        Assert.Single(asFiles)
+        Assert.Contains("Schraube M8", IO.File.ReadAllText(asFiles(0)))
+        Assert.Contains("<PrinterPath>PRN-RECHNUNG</PrinterPath>", IO.File.ReadAllText(IO.Path.ChangeExtension(asFiles(0), ".xml")))
+        Assert.Equal(3, CInt(DataParams.gvntGetParamValue(moCore.oClientInfo, "SELECT OrderState FROM tdSalesOrders WHERE OrderID=9201", 0, 0)))
+        ' A printed job is not converted again.
+        Assert.Equal(0, dorrador.FrontendApp.Print.ToolFunctions.glConvertBatchToServerprint(moCore.oClientInfo, 9601))
+    End Sub
+
+    <Fact>
+    Public Sub InsertScriptAndFileAreMadeFromData()
+        mMakeReminder()
+        Dim sScript As String = dorrador.FrontendApp.Print.DataFunctions.gsCreateInsertFromDB(moCore.oClientInfo, "tdReminderResultsPos", "ReminderID=9001 AND DocumentNr='RE-1002'", False, False)
+        Assert.StartsWith("INSERT tdReminderResultsPos (ReminderID,ReminderLevel,DueDate,InterestDays,Invoiced,Payed,OpenItemNr,DocumentDate,Interest,DocumentNr) VALUES ( 9001,9001,'", sScript)
+        Assert.Matches(",300(\.0+)?,0(\.0+)?,'OP-2','[^']+',4(\.0+)?,'RE-1002' \)\r\n$", sScript)
+        Dim oContent As New dorrador.Sys.Tools.FastString
+        oContent.bAppend(sScript)
+        Dim sFile As String = dorrador.FrontendApp.Print.ToolFunctions.gsCreateFile(moCore.oClientInfo, oContent, "Export.sql", moCore.sDataFolder, False)
+        Assert.Equal(sScript, IO.File.ReadAllText(sFile))
+    End Sub
 End Class

@@ -194,10 +194,10 @@ Namespace Global.dorrador.Sys.Tools
             wfDateTime = 6
             wfDataTypeString = 1
             wfDataTypeDateTime = 6
-            ' Field type names of the print engine (text and date columns).
+            ' Field type names of the print engine (text and date columns; the tables' dates are datetime).
             wfText = 1
             eDTText = 1
-            eDTDate = 4
+            eDTDate = 6
         End Enum
 
         Public Function glGetDataType(ByVal vntValue As Object) As wfEnumDataTypes
