@@ -21,6 +21,10 @@ if [ -f stubs/SqlServer/bin/SqlServer.exe ]; then
     mono stubs/SqlServer/bin/SqlServer.exe "$SQL_PORT" "$RUN/data" > "$RUN/sqlserver.log" 2>&1 &
     echo $! >> "$RUN/pids"
 fi
+if [ -f stubs/PartnerSystem/bin/PartnerSystem.exe ]; then
+    mono stubs/PartnerSystem/bin/PartnerSystem.exe "$PARTNER_PORT" "$RUN/partner" > "$RUN/partner.log" 2>&1 &
+    echo $! >> "$RUN/pids"
+fi
 fastcgi-mono-server4 /applications=/:"$ROOT/Web" /socket=tcp:127.0.0.1:"$FASTCGI_PORT" > "$RUN/fastcgi.log" 2>&1 &
 echo $! >> "$RUN/pids"
 cat > "$RUN/nginx.conf" <<CONF

@@ -274,7 +274,7 @@ Public Class AdminInfo
             mcolDictionary = New Collection
 
             Try
-                msAdminExecutablePath = oSettings.Item("AdminExecutablePath")
+                msAdminExecutablePath = oSettings("AdminExecutablePath")
                 ' A missing entry is logged, but loading still goes on with the path derived from
                 ' the empty value.
                 If msAdminExecutablePath = "" Then

@@ -58,7 +58,7 @@ Public Class Database
 			Dim oServer As Database
 			' The existence check runs on the server's own entry, not on this database, so it
 			' works before the database exists. Returns False if that connection fails.
-			oServer = moAdminInfo.Server(sServer)
+			oServer = moAdminInfo.oMasterDB(sServer)
 			
 			If oServer.bConnect() Then
 				Dim rs As Recordset
@@ -122,7 +122,7 @@ Public Class Database
 		End Get
 	End Property
 	
-	Public ReadOnly Property oAppInstance() As AppInstance Implements ICommandInterface.oAppInstance
+	Public ReadOnly Property oAppInstance() As AppInstance
 		Get
 			oAppInstance = moAppInstance
 		End Get

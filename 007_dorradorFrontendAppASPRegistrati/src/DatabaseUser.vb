@@ -587,7 +587,7 @@ Public Class DatabaseUser
             sCustomerNumber = Sys.Main.BaseNumberFormat.gsFormatBaseNumberNew(oClientInfo, "*", "Customers")
             lCustomerID = Sys.Data.RecordID.glGetNextRecordID(oClientInfo, "tdCustomers")
 
-            sFields = "CustomerID,AddressID,CustomerNumber,CustomerGroup,MatchcodeAdd,CurrencyUnit,PaymentConditions,PriceListID,CreationDate,CreationUser,ReminderCondition,Taxation,GroupAccount,RevenueCode,CostCenter"
+            sFields = "CustomerID,AddressID,CustomerNumber,CustomerGroup,MatchcodeAdd,CurrencyUnit,PaymentConditions,PriceListID,CreationDate,CreationUser,ReminderCondition,Taxation,CancelID,GroupAccount,RevenueCode"
             Dim lReminderCondition = "2"
             Dim lTaxation = "1"
             Dim lCancelID = "0"
@@ -2086,7 +2086,7 @@ Public Class DatabaseUser
 
             lCustomerID = Sys.Data.RecordID.glGetNextRecordID(oClientInfo, "tdCustomers")
 
-            sFields = "CustomerID,AddressID,CustomerNumber,CustomerGroup,MatchcodeAdd,CurrencyUnit,PaymentConditions,PriceListID,CreationDate,CreationUser,ReminderCondition,Taxation,GroupAccount,RevenueCode,CostCenter"
+            sFields = "CustomerID,AddressID,CustomerNumber,CustomerGroup,MatchcodeAdd,CurrencyUnit,PaymentConditions,PriceListID,CreationDate,CreationUser,ReminderCondition,Taxation,CancelID,GroupAccount,RevenueCode"
             Dim lReminderCondition = "2"
             Dim lTaxation = "1"
             Dim lCancelID = "0"

@@ -67,7 +67,7 @@ Public Class Databases
 	End Property
 	
 	'   Schnittstellen von ICommandInterface
-	Public ReadOnly Property oAppInstance() As AppInstance Implements ICommandInterface.oAppInstance
+	Public ReadOnly Property oAppInstance() As AppInstance
 		Get
 			oAppInstance = moAppInstance
 		End Get

@@ -364,7 +364,7 @@ Public Class DemoUser
                     sSalutation = msHtmlText(sSalutation) & ",<BR>"
                 End If
                 sBody = gsCreateBody(oClientInfo, sSalutation, Me.msUserID, Me.msPWD, lUserType, 0, mbNewsHTMLFormat, "dorrador")
-                gSendMail(oClientInfo, Me.msEmail, sSubject, sBody, mbNewsHTMLFormat, 0)
+                If bSendConfirmationEmail Then gSendMail(oClientInfo, Me.msEmail, sSubject, sBody, mbNewsHTMLFormat, 0)
                 If gbDBExists(oClientInfo, "UserName", "tsUserEditions", "UserName=" & gsStr2Sql(msUserInitials), PublicEnums.wfEnumDataSources.wfSysData) = False Then
                     If lUserType = 1 Then
                         sInsertFields = "UserName,UserType,Edition"

@@ -148,7 +148,7 @@ Public Class Hosting
 		sDB_Init &= "</tsUsers>" & vbCrLf
 
 		sDB_Init &= "<DlgParams>" & vbCrLf & "<tsUserDatabases>" & vbCrLf
-		rs = grsGetDBRecordset(oClientInfo, "*", "tsUserDatabases", "UserName=" & gsStr2Sql(sInitials), "", "", wfEnumDataSources.eBusiness)
+		rs = grsGetDBRecordset(oClientInfo, "*", "tsUserDatabases", "UserID=" & gsStr2Sql(sInitials), "", "", wfEnumDataSources.eBusiness)
 		sDB_Init &= gsRecord2Xml(rs, True)
 		rs.Close()
 		sDB_Init &= "</tsUserDatabases>" & vbCrLf

@@ -406,7 +406,7 @@ Public Class HostingDemoUser
         sUserDatabase = sDBName
         sUserEditions = gsDetermineEdition(0)
 
-        sUserLanguage = "DE"
+        sUserLanguage = "D"
 
         bCreateUserData = bCreateUser(oClientInfo, sResult)
 

@@ -40,15 +40,15 @@ Public Shared bDebugMode As Boolean = False
         End If
     End Function
 
-    Public Shared Function gbRestoreDatabase(ByVal oAdminInfo As dorrador.Sys.Main.AdminInfo, ByVal sDatabaseName As String, ByVal sSrcFilePath As String, Optional ByVal sDestPathData As String = "", Optional ByVal sDestPathLog As String = "", Optional ByVal bForce As Boolean = False, Optional ByVal lFileID As Integer = 1) As Boolean
-        Dim oDatabase As dorrador.Sys.Main.Database
+    Public Shared Function gbRestoreDatabase(ByVal oAdminInfo As AdminInfo, ByVal sDatabaseName As String, ByVal sSrcFilePath As String, Optional ByVal sDestPathData As String = "", Optional ByVal sDestPathLog As String = "", Optional ByVal bForce As Boolean = False, Optional ByVal lFileID As Integer = 1) As Boolean
+        Dim oDatabase As Database
         Dim sSql As String
         Try
             If lFileID = 0 Then
                 Return False
             End If
 
-            oDatabase = oAdminInfo.Item(sServer)
+            oDatabase = oAdminInfo.oMasterDB(sServer)
             If Not oDatabase.bConnect() Then
                 oAdminInfo.LogSysEvent("Es konnte keine Verbindung zum Server hergestellt werden:" & sServer)
                 Return False
@@ -78,20 +78,20 @@ Public Shared bDebugMode As Boolean = False
 
     End Function
 
-    Public Shared Function gsGetLogicalDBName(ByVal oAdminInfo As dorrador.Sys.Main.AdminInfo, ByVal sSrcFilePath As String, Optional ByVal sNameType As String = "D", Optional ByVal lFileID As Integer = 1) As String
+    Public Shared Function gsGetLogicalDBName(ByVal oAdminInfo As AdminInfo, ByVal sSrcFilePath As String, Optional ByVal sNameType As String = "D", Optional ByVal lFileID As Integer = 1) As String
         Dim rsTemp As dorrador.Sys.Data.Recordset
         Dim sSql As String
         Dim sTemp As String = ""
 
         Try
-            Dim oDatabase As dorrador.Sys.Main.Database
-            oDatabase = oAdminInfo.Item(sServer)
+            Dim oDatabase As Database
+            oDatabase = oAdminInfo.oMasterDB(sServer)
             If Not oDatabase.bConnect() Then
                 oAdminInfo.LogSysEvent("Es konnte keine Verbindung zum Server hergestellt werden:" & sServer)
                 Return ""
             End If
             sSql = "RESTORE FileListOnly  FROM DISK ='" & sSrcFilePath & "'  WITH File=" & lFileID
-            rsTemp = oAdminInfo.Item(sServer).rsOpenRecordset(sSql)
+            rsTemp = oAdminInfo.oMasterDB(sServer).rsOpenRecordset(sSql)
             Do While Not rsTemp.EOF
                 If UCase(rsTemp.Item("Type").sValue) = sNameType Then
                     sTemp = rsTemp.Item("LogicalName").sValue
@@ -105,15 +105,15 @@ Public Shared bDebugMode As Boolean = False
         Return sTemp
     End Function
 
-    Public Shared Function gbBackupDatabase(ByVal oAdminInfo As dorrador.Sys.Main.AdminInfo, ByVal sDatabaseName As String, ByVal sDestFilePath As String, Optional ByVal bAppendToMedium As Boolean = False) As Boolean
-        Dim oDatabase As dorrador.Sys.Main.Database
+    Public Shared Function gbBackupDatabase(ByVal oAdminInfo As AdminInfo, ByVal sDatabaseName As String, ByVal sDestFilePath As String, Optional ByVal bAppendToMedium As Boolean = False) As Boolean
+        Dim oDatabase As Database
         Dim sSql As String
         Try
 
             If dorrador.Sys.FileObjects.FileSystem.FileExists(sDestFilePath) And Not bAppendToMedium Then
                 dorrador.Sys.FileObjects.FileSystem.DeleteFile(sDestFilePath, True)
             End If
-            oDatabase = oAdminInfo.Item(sServer)
+            oDatabase = oAdminInfo.oMasterDB(sServer)
             If Not oDatabase.bConnect() Then
                 oAdminInfo.LogSysEvent("Es konnte keine Verbindung zum Server hergestellt werden:" & sServer)
                 Return False
@@ -145,7 +145,7 @@ Public Shared bDebugMode As Boolean = False
     End Function
 
 
-    Public Shared Function gsGetScriptBackupInfo(ByVal oAdminInfo As dorrador.Sys.Main.AdminInfo, ByVal sPath As String) As String
+    Public Shared Function gsGetScriptBackupInfo(ByVal oAdminInfo As AdminInfo, ByVal sPath As String) As String
         Dim sTemp As String = ""
         Try
             Dim lIndex As Integer
@@ -174,7 +174,7 @@ Public Shared bDebugMode As Boolean = False
         Return sTemp
     End Function
 
-    Public Shared Function gfsReadFromFile(ByVal oAdminInfo As dorrador.Sys.Main.AdminInfo, ByVal sPath As String, Optional ByVal lRows As Integer = -1) As dorrador.Sys.Tools.FastString
+    Public Shared Function gfsReadFromFile(ByVal oAdminInfo As AdminInfo, ByVal sPath As String, Optional ByVal lRows As Integer = -1) As dorrador.Sys.Tools.FastString
         Dim fsTemp As New dorrador.Sys.Tools.FastString
         Try
             Dim oFile As dorrador.Sys.FileObjects.FileReader
@@ -197,7 +197,7 @@ Public Shared bDebugMode As Boolean = False
         End Try
     End Function
 
-    Public Shared Function gbWriteToFile(ByVal oAdminInfo As dorrador.Sys.Main.AdminInfo, ByVal sPath As String, ByRef ofsData As dorrador.Sys.Tools.FastString) As Boolean
+    Public Shared Function gbWriteToFile(ByVal oAdminInfo As AdminInfo, ByVal sPath As String, ByRef ofsData As dorrador.Sys.Tools.FastString) As Boolean
         Try
             Dim oFile As dorrador.Sys.FileObjects.FileWriter
             oFile = dorrador.Sys.FileObjects.FileSystem.CreateTextFile(sPath, True)
@@ -232,7 +232,7 @@ Public Shared bDebugMode As Boolean = False
         Dim fsTemp As New FastString
         Dim StrTableName As String
 
-        oDatabase = oAdminInfo.Item(sServer)
+        oDatabase = oAdminInfo.oMasterDB(sServer)
         oDatabase.bConnect()
 
         mbGetTables(oDatabase, sDataBaseName, "", colTables)
@@ -270,7 +270,7 @@ Public Shared bDebugMode As Boolean = False
     ''' <param name="chkWithDBName">Gibt an ob der Datenbankname in den Namen der Tabelle einbezogen werden soll</param>
     ''' <param name="bWithDeleteStmt">Gibt an ob DELETE-Statements erzeugt werden sollen</param>
     ''' <returns></returns>
-    Public Shared Function gsGetInsertFromTable(ByVal oAdminInfo As dorrador.Sys.Main.AdminInfo, ByVal sDataBaseName As String, ByVal sTableName As String, ByVal chkNullToString As Boolean, ByVal chkWithDBName As Boolean, Optional ByVal bWithDeleteStmt As Boolean = True, Optional ByVal sClause As String = "", Optional ByVal bSplitStatements As Boolean = True) As String
+    Public Shared Function gsGetInsertFromTable(ByVal oAdminInfo As AdminInfo, ByVal sDataBaseName As String, ByVal sTableName As String, ByVal chkNullToString As Boolean, ByVal chkWithDBName As Boolean, Optional ByVal bWithDeleteStmt As Boolean = True, Optional ByVal sClause As String = "", Optional ByVal bSplitStatements As Boolean = True) As String
         Dim sField As String = ""
         Dim sValue As String
         Dim sInsert As String
@@ -284,7 +284,7 @@ Public Shared bDebugMode As Boolean = False
 
         Try
             fsTemp = New FastString
-            oDatabase = oAdminInfo.Item(sServer)
+            oDatabase = oAdminInfo.oMasterDB(sServer)
             oDatabase.bConnect()
             ' Select Database
             sSql = "USE " & msQuoteName(sDataBaseName)
@@ -361,7 +361,7 @@ Public Shared bDebugMode As Boolean = False
 
     End Function
 
-    Public Shared Function gbExecuteDBScript(ByVal oAdminInfo As dorrador.Sys.Main.AdminInfo, ByVal sDataBaseName As String, ByRef ofsScript As dorrador.Sys.Tools.FastString, Optional ByVal bIgnoreErrors As Boolean = True) As Boolean
+    Public Shared Function gbExecuteDBScript(ByVal oAdminInfo As AdminInfo, ByVal sDataBaseName As String, ByRef ofsScript As dorrador.Sys.Tools.FastString, Optional ByVal bIgnoreErrors As Boolean = True) As Boolean
         Dim bError As Boolean
         Dim colSqls As Collection
         Dim sCommand As String
@@ -376,7 +376,7 @@ Public Shared bDebugMode As Boolean = False
             Return False
         End If
 
-        oDatabase = oAdminInfo.Item(sServer)
+        oDatabase = oAdminInfo.oMasterDB(sServer)
         If Not oDatabase.bConnect() Then
             Return False
         End If
@@ -435,7 +435,7 @@ Public Shared bDebugMode As Boolean = False
 
     End Function
 
-    Public Shared Function gbApplyTemplate(ByVal oAppInstance As dorrador.Sys.Main.AppInstance, ByVal sDataBaseName As String, ByVal sTemplateName As String, Optional ByVal sTemplateServer As String = "") As Boolean
+    Public Shared Function gbApplyTemplate(ByVal oAppInstance As AppInstance, ByVal sDataBaseName As String, ByVal sTemplateName As String, Optional ByVal sTemplateServer As String = "") As Boolean
 
         If sTemplateServer = "" Then
             gbApplyTemplate = gbCopyDatabase(sServer, sDataBaseName, sServer, sTemplateName, oAppInstance.sName)
@@ -445,9 +445,9 @@ Public Shared bDebugMode As Boolean = False
 
     End Function
 
-    Public Shared Function gbCreateDatabase(ByVal oAppInstance As dorrador.Sys.Main.AppInstance, ByVal sDataBaseName As String, ByVal sDatabaseDesc As String, Optional ByRef ofsScriptCreate As dorrador.Sys.Tools.FastString = Nothing, Optional ByRef ofsScriptData As dorrador.Sys.Tools.FastString = Nothing, Optional ByVal AdminDatabaseType As wfEnumAdminDatabaseTypes = wfEnumAdminDatabaseTypes.wfDatabaseTypeNone, Optional ByVal sSqlServerPath As String = "", Optional ByVal bOverwrite As Boolean = False, Optional ByVal nMaxUserCount As Integer = 0, Optional ByVal nUserCount1 As Integer = 0, Optional ByVal nUserCount3 As Integer = 0, Optional ByVal nUserCount5 As Integer = 0, Optional ByVal nUserCount10 As Integer = 0, Optional ByVal nPackageID As Integer = 0) As Boolean
+    Public Shared Function gbCreateDatabase(ByVal oAppInstance As AppInstance, ByVal sDataBaseName As String, ByVal sDatabaseDesc As String, Optional ByRef ofsScriptCreate As dorrador.Sys.Tools.FastString = Nothing, Optional ByRef ofsScriptData As dorrador.Sys.Tools.FastString = Nothing, Optional ByVal AdminDatabaseType As wfEnumAdminDatabaseTypes = wfEnumAdminDatabaseTypes.wfDatabaseTypeNone, Optional ByVal sSqlServerPath As String = "", Optional ByVal bOverwrite As Boolean = False, Optional ByVal nMaxUserCount As Integer = 0, Optional ByVal nUserCount1 As Integer = 0, Optional ByVal nUserCount3 As Integer = 0, Optional ByVal nUserCount5 As Integer = 0, Optional ByVal nUserCount10 As Integer = 0, Optional ByVal nPackageID As Integer = 0) As Boolean
         Dim bOK As Boolean
-        Dim oAdminInfo As dorrador.Sys.Main.AdminInfo = Nothing
+        Dim oAdminInfo As AdminInfo = Nothing
         Dim oDatabase As Database
         Dim rsRecordset As Recordset
         Dim sSqlCreate As String
@@ -463,7 +463,7 @@ Public Shared bDebugMode As Boolean = False
             End If
 
             oAdminInfo = oAppInstance.oAdminInfo
-            oDatabase = oAdminInfo.Item(sServer)
+            oDatabase = oAdminInfo.oMasterDB(sServer)
             If Not oDatabase.bConnect() Then
                 Return False
             End If
@@ -616,8 +616,8 @@ Public Shared bDebugMode As Boolean = False
     End Function
 
 
-    Public Shared Function gbCheckDBExists(ByVal oAdminInfo As dorrador.Sys.Main.AdminInfo, ByVal sDataBaseName As String) As Boolean
-        Dim oDatabase As Database = oAdminInfo.Item(sServer)
+    Public Shared Function gbCheckDBExists(ByVal oAdminInfo As AdminInfo, ByVal sDataBaseName As String) As Boolean
+        Dim oDatabase As Database = oAdminInfo.oMasterDB(sServer)
         Dim rsRecordset As Recordset
         Dim sSql As String
 
@@ -638,12 +638,12 @@ Public Shared bDebugMode As Boolean = False
         End If
     End Function
 
-    Public Shared Function gbRegDatabase(ByVal oAppInstance As dorrador.Sys.Main.AppInstance, ByVal sDataBaseName As String, Optional ByVal sDatabaseDesc As String = "", Optional ByVal sUserInitials As String = "", Optional ByVal nMaxUserCount As Integer = 0, Optional ByVal nUserCount1 As Integer = 0, Optional ByVal nUserCount3 As Integer = 0, Optional ByVal nUserCount5 As Integer = 0, Optional ByVal nUserCount10 As Integer = 0, Optional ByVal nPackageID As Integer = 0) As Boolean
+    Public Shared Function gbRegDatabase(ByVal oAppInstance As AppInstance, ByVal sDataBaseName As String, Optional ByVal sDatabaseDesc As String = "", Optional ByVal sUserInitials As String = "", Optional ByVal nMaxUserCount As Integer = 0, Optional ByVal nUserCount1 As Integer = 0, Optional ByVal nUserCount3 As Integer = 0, Optional ByVal nUserCount5 As Integer = 0, Optional ByVal nUserCount10 As Integer = 0, Optional ByVal nPackageID As Integer = 0) As Boolean
         Dim oDatabase As Database
-        Dim oAdminInfo As dorrador.Sys.Main.AdminInfo = oAppInstance.oAdminInfo
+        Dim oAdminInfo As AdminInfo = oAppInstance.oAdminInfo
         Dim sSql As String
         Try
-            oDatabase = oAdminInfo.Item(sServer)
+            oDatabase = oAdminInfo.oMasterDB(sServer)
             If Not oDatabase.bConnect() Then
                 Return False
             End If
@@ -675,8 +675,8 @@ Public Shared bDebugMode As Boolean = False
         End Try
     End Function
 
-    Public Shared Function gbDeRegDatabase(ByVal oAppInstance As dorrador.Sys.Main.AppInstance, ByVal sDataBaseName As String) As Boolean
-        Dim oAdminInfo As dorrador.Sys.Main.AdminInfo = oAppInstance.oAdminInfo
+    Public Shared Function gbDeRegDatabase(ByVal oAppInstance As AppInstance, ByVal sDataBaseName As String) As Boolean
+        Dim oAdminInfo As AdminInfo = oAppInstance.oAdminInfo
         Try
 
             If Not oAppInstance.oGlobalDB.bConnect() Then
@@ -699,12 +699,12 @@ Public Shared bDebugMode As Boolean = False
         End Try
     End Function
 
-    Public Shared Function gbRegDatabaseUser(ByVal oAppInstance As dorrador.Sys.Main.AppInstance, ByVal sDataBaseName As String, Optional ByVal sUserInitials As String = "SY001") As Boolean
+    Public Shared Function gbRegDatabaseUser(ByVal oAppInstance As AppInstance, ByVal sDataBaseName As String, Optional ByVal sUserInitials As String = "SY001") As Boolean
         Dim oDatabase As Database
-        Dim oAdminInfo As dorrador.Sys.Main.AdminInfo = oAppInstance.oAdminInfo
+        Dim oAdminInfo As AdminInfo = oAppInstance.oAdminInfo
         Dim sSql As String
         Try
-            oDatabase = oAdminInfo.Item(sServer)
+            oDatabase = oAdminInfo.oMasterDB(sServer)
             If Not oDatabase.bConnect() Then
                 Return False
             End If
@@ -730,13 +730,13 @@ Public Shared bDebugMode As Boolean = False
         End Try
     End Function
 
-    Public Shared Function gbDeRegDatabaseUser(ByVal oAppInstance As dorrador.Sys.Main.AppInstance, ByVal sDataBaseName As String, Optional ByVal sUserInitials As String = "") As Boolean
+    Public Shared Function gbDeRegDatabaseUser(ByVal oAppInstance As AppInstance, ByVal sDataBaseName As String, Optional ByVal sUserInitials As String = "") As Boolean
         Dim oDatabase As Database
-        Dim oAdminInfo As dorrador.Sys.Main.AdminInfo = oAppInstance.oAdminInfo
+        Dim oAdminInfo As AdminInfo = oAppInstance.oAdminInfo
         Dim sSql As String
 
         Try
-            oDatabase = oAdminInfo.Item(sServer)
+            oDatabase = oAdminInfo.oMasterDB(sServer)
             If Not oDatabase.bConnect() Then
                 Return False
             End If
@@ -766,7 +766,7 @@ Public Shared bDebugMode As Boolean = False
 
 
     Public Shared Function gbExecuteUpdates(ByVal oDataBase As Database, Optional ByVal bExecAllUpdates As Boolean = False, Optional ByVal sVersionIDList As String = "", Optional ByVal bIgnoreErrors As Boolean = True) As Boolean
-        Dim oAdminInfo As dorrador.Sys.Main.AdminInfo = oDataBase.oAppInstance.oAdminInfo
+        Dim oAdminInfo As AdminInfo = oDataBase.oAppInstance.oAdminInfo
         Dim oDatabaseConn As Database
         Dim rsVersions As Recordset
         Dim sSql As String
@@ -860,11 +860,11 @@ Public Shared bDebugMode As Boolean = False
         End Try
     End Function
 
-    Public Shared Function gbDropDatabase(ByVal oAdminInfo As dorrador.Sys.Main.AdminInfo, ByVal sDataBaseName As String) As Boolean
+    Public Shared Function gbDropDatabase(ByVal oAdminInfo As AdminInfo, ByVal sDataBaseName As String) As Boolean
         Dim oDatabase As Database
         Dim sSql As String
         Try
-            oDatabase = oAdminInfo.Item(sServer)
+            oDatabase = oAdminInfo.oMasterDB(sServer)
             If Not oDatabase.bConnect() Then
                 Return False
             End If
@@ -1163,9 +1163,9 @@ Public Shared bDebugMode As Boolean = False
 
 #Region "####################### DatabaseUser  ###########################"
 
-    Public Shared Function gbSetProperties(ByVal oAppInstance As AppInstance, ByVal sDatabaseName As String, ByVal oUser As dorrador.Sys.Main.DatabaseUser) As Boolean
+    Public Shared Function gbSetProperties(ByVal oAppInstance As AppInstance, ByVal sDatabaseName As String, ByVal oUser As DatabaseUser) As Boolean
         Dim oDatabase As Database
-        Dim oAdminInfo As dorrador.Sys.Main.AdminInfo = oAppInstance.oAdminInfo
+        Dim oAdminInfo As AdminInfo = oAppInstance.oAdminInfo
         Try
 
             ' Create Database Object

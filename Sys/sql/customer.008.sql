@@ -104,3 +104,33 @@ CREATE TABLE tdResourceAllocation (AllocationID int, CalendarID int, AllocationP
     AllocDesc nvarchar(255), AllocationReminderDate datetime);
 CREATE TABLE tdResourcePlanningLog (LogID int, PlanningID int, PlanningAllocationID int, LogDate datetime, UserName nvarchar(50), LogText nvarchar(255));
 INSERT INTO tdResourceTypes (ResourceTypeID, ResourceTypeDesc, AutoAgree) VALUES (99, 'Mitarbeiter', 0);
+
+-- Columns part 007 (registration) needs
+ALTER TABLE tdEmployees ADD AddressID int;
+ALTER TABLE tdEmployees ADD EmployeeNumber nvarchar(30);
+ALTER TABLE tdEmployees ADD EmployeeGroup nvarchar(50);
+ALTER TABLE tdEmployees ADD Sex int;
+ALTER TABLE tdEmployees ADD CreationDate datetime;
+ALTER TABLE tdEmployees ADD CreationUser nvarchar(50);
+ALTER TABLE tdContacts ADD ContactNumber nvarchar(30);
+ALTER TABLE tdContacts ADD Matchcode nvarchar(100);
+ALTER TABLE tdContacts ADD FirstName nvarchar(50);
+ALTER TABLE tdContacts ADD LastName nvarchar(50);
+ALTER TABLE tdContacts ADD PhoneNr nvarchar(50);
+ALTER TABLE tdContacts ADD MobilePhone nvarchar(50);
+ALTER TABLE tdContacts ADD FaxNr nvarchar(50);
+ALTER TABLE tdContacts ADD EMail nvarchar(100);
+ALTER TABLE tdContacts ADD Homepage nvarchar(255);
+ALTER TABLE tdContacts ADD Street nvarchar(100);
+ALTER TABLE tdContacts ADD PostalCode nvarchar(20);
+ALTER TABLE tdContacts ADD City nvarchar(50);
+ALTER TABLE tdContacts ADD Country nvarchar(10);
+ALTER TABLE tdContacts ADD AddrTitle nvarchar(50);
+ALTER TABLE tdContacts ADD FormOfAddress nvarchar(100);
+ALTER TABLE tdContacts ADD ContactTitle nvarchar(50);
+ALTER TABLE tdContacts ADD ContactGroup nvarchar(50);
+ALTER TABLE tdContacts ADD Position nvarchar(50);
+ALTER TABLE tdContacts ADD Department nvarchar(50);
+ALTER TABLE tdContacts ADD Profession nvarchar(50);
+ALTER TABLE tdContacts ADD CreationDate datetime;
+ALTER TABLE tdContacts ADD CreationUser nvarchar(50);

@@ -58,7 +58,9 @@ GO
 CREATE TABLE tdPaymentConditions (
     PaymentConditionID int NOT NULL PRIMARY KEY,
     PaymentConditionDesc nvarchar(100) NULL,
-    DueDays int NULL
+    DueDays int NULL,
+    ConditionID int NULL,
+    ConditionDesc nvarchar(100) NULL
 )
 GO
 INSERT INTO tdDivisions (DivisionID, DivisionDesc) VALUES (1, 'Hauptbetrieb')

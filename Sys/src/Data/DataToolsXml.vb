@@ -4,28 +4,31 @@ Namespace Global.dorrador.Sys.Data
 
         ''' <summary>
         ''' The current row of a recordset as &lt;RECORD&gt;&lt;Column&gt;value&lt;/Column&gt;...&lt;/RECORD&gt;
-        ''' (values XML-encoded, NULL as empty element); with bAllRecords every row from the current one on.
+        ''' (values XML-encoded, NULL as empty element; without the RECORD element when bRecordTag is False);
+        ''' "" at EOF. The position stays where it is.
         ''' </summary>
-        Public Function gsRecord2Xml(ByVal rs As Recordset, Optional ByVal bAllRecords As Boolean = False) As String
+        Public Function gsRecord2Xml(ByVal rs As Recordset, Optional ByVal bRecordTag As Boolean = True) As String
             Dim oXml As New Global.System.Text.StringBuilder
-            If rs Is Nothing Then Return ""
-            Do While Not rs.EOF
-                oXml.Append("<RECORD>")
-                For Each oField As Field In rs.Fields
-                    oXml.Append("<" & oField.Name & ">" & Sys.Xml.XmlFunctions.gsXMLEncode(msXmlValue(oField)) & "</" & oField.Name & ">")
-                Next
-                oXml.Append("</RECORD>" & vbCrLf)
-                If Not bAllRecords Then Exit Do
-                rs.MoveNext()
-            Loop
+            If rs Is Nothing OrElse rs.EOF Then Return ""
+            If bRecordTag Then oXml.Append("<RECORD>")
+            For Each oField As Field In rs.Fields
+                oXml.Append("<" & oField.Name & ">" & Sys.Xml.XmlFunctions.gsXMLEncode(msXmlValue(oField)) & "</" & oField.Name & ">")
+            Next
+            If bRecordTag Then oXml.Append("</RECORD>")
+            oXml.Append(vbCrLf)
             Return oXml.ToString()
         End Function
 
-        ''' <summary>All rows of a recordset (from the first) as &lt;RECORD&gt; elements.</summary>
-        Public Function gsRecordset2Xml(ByVal rs As Recordset, Optional ByVal bFromFirst As Boolean = True) As String
+        ''' <summary>All rows of a recordset (from the first) as &lt;RECORD&gt; elements; afterwards the recordset is at EOF.</summary>
+        Public Function gsRecordset2Xml(ByVal rs As Recordset, Optional ByVal bRecordTag As Boolean = True) As String
+            Dim oXml As New Global.System.Text.StringBuilder
             If rs Is Nothing Then Return ""
-            If bFromFirst AndAlso rs.RecordCount > 0 Then rs.MoveFirst()
-            Return gsRecord2Xml(rs, True)
+            If rs.RecordCount > 0 Then rs.MoveFirst()
+            Do While Not rs.EOF
+                oXml.Append(gsRecord2Xml(rs, bRecordTag))
+                rs.MoveNext()
+            Loop
+            Return oXml.ToString()
         End Function
 
         Private Function msXmlValue(ByVal oField As Field) As String
