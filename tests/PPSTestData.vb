@@ -1,3 +1,4 @@
+Imports Xunit
 Imports dorrador.Sys.Data
 
 ''' <summary>
@@ -53,6 +54,26 @@ Public Module PPSTestData
     ''' <summary>Stock of a product in a warehouse (base unit).</summary>
     Public Function gcStock(ByVal oClientInfo As ClientInfo, ByVal lProductID As Integer, ByVal lWarehouseID As Integer) As Decimal
         Return dorrador.BusinessTasks.Stock.StockMain.StockProductInfo.gcGetWarehouseStock(oClientInfo, lProductID, 0, lWarehouseID, 0)
+    End Function
+
+    ''' <summary>Books cQuantity of a product into a warehouse (a stock session of its own).</summary>
+    Public Sub gAddStock(ByVal oClientInfo As ClientInfo, ByVal lProductID As Integer, ByVal lWarehouseID As Integer, ByVal cQuantity As Decimal)
+        Dim oSession As New dorrador.BusinessTasks.Stock.StockMain.StockSession
+        Dim oPos As New dorrador.BusinessTasks.Stock.StockMain.StockSessionPos
+        oSession.bInit(oClientInfo)
+        Assert.True(oSession.bCreateSessionDirect(oClientInfo))
+        oPos.oProperties.Prop("ProductID") = lProductID
+        oPos.oProperties.Prop("TargetWarehouseID") = lWarehouseID
+        oPos.oProperties.Prop("Quantity") = cQuantity
+        oPos.oProperties.Prop("Unit") = "Stk"
+        Assert.True(oPos.bSavePositionDirect(oClientInfo, oSession.oProperties.lProp("SessionID"), dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockProcessModes.wfProcessModeNormal), oClientInfo.oErrors.sErrText)
+    End Sub
+
+    ''' <summary>A supplier (the main supplier of products that are bought).</summary>
+    Public Function glNewSupplier(ByVal oClientInfo As ClientInfo) As Integer
+        Dim lSupplierID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdSuppliers")
+        mlExec(oClientInfo, "INSERT INTO tdSuppliers (SupplierID, CurrUnit) VALUES (@p0, 'EUR')", lSupplierID)
+        Return lSupplierID
     End Function
 
     ''' <summary>A value of the customer database.</summary>
