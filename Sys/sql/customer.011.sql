@@ -214,10 +214,13 @@ CREATE TABLE tdOpenItemsCredSub (
 GO
 
 -- The accounting program stand-in (stubs/TransferAccounting, assembly wfTransferAccountingStub)
--- is the application of division 1.
+-- is the application of divisions 1 and 0.
 INSERT INTO tdTransferAccountingApps (AppID, AppDesc, AppComponent) VALUES (1, 'Buchhaltung (Stand-in)', 'Stub')
 GO
 INSERT INTO tdTransferAccountingSettings (Setting, DivisionNr, SettingValue) VALUES ('Application', 1, '1')
+GO
+-- Division 0 is the one the web login opens.
+INSERT INTO tdTransferAccountingSettings (Setting, DivisionNr, SettingValue) VALUES ('Application', 0, '1')
 GO
 INSERT INTO tdTransferAccountingTypes (TypeID, TypeDesc) VALUES (1, 'Ausgangsrechnung')
 GO
