@@ -842,7 +842,7 @@ Public Class ASPCMSDesign
 
         ' Site type 0 and a real site type select different action rows.
         If lSiteTypeID = 0 Then
-            rsClassActions = oinfo.rsCacheActionTextUseSiteType(lDesignID, -1)
+            rsClassActions = oinfo.rsCacheActionTextUseSiteType(lDesignID, -1, 0)
         Else
             rsClassActions = oinfo.rsCacheActionTextUseSiteType(lDesignID, 0, -1)
         End If
@@ -950,7 +950,7 @@ Public Class ASPCMSDesign
 
                 Else
                     ' The full pass inserts the data view's content into the HTML.
-                    sReplaceClassActions = oinfo.oDataView.sReplaceContent(oinfo, sReplaceClassActions, oDataView, , , sDirectEntity, sDirectEntityField)
+                    sReplaceClassActions = oinfo.oDataView.sReplaceContent(oinfo, sReplaceClassActions, oDataView, 0, 0, sDirectEntity, sDirectEntityField)
 
                 End If
             End If

@@ -74,6 +74,8 @@ Public Class ASPCMSInfo
         wfTranslationSiteGroup = 2
         wfTranslationSite = 3
         wfTranslationSiteType = 4
+        wfTranslationItem = 5
+        wfTranslationFieldCaption = 6
     End Enum
 
     Friend Const wfKeyPassword As String = "Kennwortverschluesselung"

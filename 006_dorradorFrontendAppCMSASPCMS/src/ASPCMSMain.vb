@@ -1253,7 +1253,7 @@ Public Class ASPCMSMain
         sHTML = StringFunctions.Replace(sHTML, oInfo.wfCacheLanguage, oInfo.sLanguage, )
         sHTML = StringFunctions.Replace(sHTML, oInfo.wfCachePageCallID, oInfo.lCurrentPageCallID, )
         sHTML = ASPCMSFunctions.gsReplaceRefreshKey(oInfo, sHTML)
-        sHTML = StringFunctions.Replace(sHTML, oInfo.sPageShop, oInfo(True), )
+        sHTML = StringFunctions.Replace(sHTML, oInfo.sPageShop, oInfo.wfShopFile(True), )
         sHTML = StringFunctions.Replace(sHTML, oInfo.sPagePortal, oInfo.wfPortalFile(True), )
         sHTML = StringFunctions.Replace(sHTML, oInfo.sReplacePathApp, oInfo.sWebPageRoot & "/", )
         sHTML = StringFunctions.Replace(sHTML, oInfo.sReplacePathDoc, ASPCMSFunctions.gsGetPathPrefix(oInfo), )

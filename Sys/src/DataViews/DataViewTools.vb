@@ -97,6 +97,30 @@ Namespace Global.dorrador.Sys.DataViews
             Return oDataView.bAddDataFields(oClientInfo, String.Join(";", colNames))
         End Function
 
+
+        ''' <summary>The select list of the data view (DataViewMethods builds it).</summary>
+        Public Shared Function gsGetDataViewDBFields(ByVal oClientInfo As ClientInfo, ByVal oDataView As DataView) As String
+            Return DataViewMethods.gsGetDBFields(oDataView)
+        End Function
+
+        Public Shared Function gsGetDataViewDBTables(ByVal oClientInfo As ClientInfo, ByVal oDataView As DataView) As String
+            Return DataViewMethods.gsGetDBTables(oDataView)
+        End Function
+
+        ''' <summary>The WHERE clause with the compare values written as literals (for the log of the CMS data view mode).</summary>
+        Public Shared Function gsGetDataViewDBClause(ByVal oClientInfo As ClientInfo, ByVal oDataView As DataView) As String
+            Dim colValues As New List(Of Object)
+            Dim sClause As String = DataViewMethods.gsGetDBClause(oDataView, colValues)
+            For lIndex As Integer = colValues.Count - 1 To 0 Step -1
+                sClause = sClause.Replace("@p" & lIndex, DataTools.gsStr2Sql(colValues(lIndex)))
+            Next
+            Return sClause
+        End Function
+
+        Public Shared Function gsGetDataViewDBOrder(ByVal oClientInfo As ClientInfo, ByVal oDataView As DataView) As String
+            Return DataViewMethods.gsGetDBOrder(oDataView)
+        End Function
+
     End Class
 
 End Namespace

@@ -21,7 +21,13 @@ Namespace Global.dorrador.Sys.Main
         End Function
 
         ''' <summary>sText in the language sLanguage (e.g. an order's language); "" means the user's language.</summary>
-        Public Function gsTranslateUserLanguage(ByVal oClientInfo As ClientInfo, ByVal sText As String, Optional ByVal sLanguage As String = "") As String
+        Public Function gsTranslateUserLanguage(ByVal oClientInfo As ClientInfo, ByVal sText As String, Optional ByVal sLanguage As String = "", Optional ByVal sContext As String = "") As String
+            ' a text with a context (e.g. "S:12" a CMS site) may have its own translation under "context|text"
+            If sContext <> "" Then
+                Dim sKey As String = sContext & "|" & sText
+                Dim sContextText As String = gsTranslate(oClientInfo, sKey, sLanguage)
+                If sContextText <> sKey Then Return sContextText
+            End If
             Return gsTranslate(oClientInfo, sText, sLanguage)
         End Function
 

@@ -61,6 +61,26 @@ Namespace Main
             Return (lPeriod Mod 1000).ToString("00") & "/" & (lPeriod \ 1000).ToString()
         End Function
 
+
+        ''' <summary>The name of the date's weekday (bLong: full, else abbreviated) in the language ("" = the client's).</summary>
+        Public Function gsGetDayDesc(ByVal oClientInfo As ClientInfo, ByVal bLong As Boolean, ByVal lDay As Integer, ByVal dtDate As Date, Optional ByVal sLanguage As String = "") As String
+            Return dtDate.ToString(If(bLong, "dddd", "ddd"), moCulture(oClientInfo, sLanguage))
+        End Function
+
+        ''' <summary>The name of the date's month (bLong: full, else abbreviated) in the language ("" = the client's).</summary>
+        Public Function gsGetMonthDesc(ByVal oClientInfo As ClientInfo, ByVal bLong As Boolean, ByVal lMonth As Integer, ByVal dtDate As Date, Optional ByVal sLanguage As String = "") As String
+            Return dtDate.ToString(If(bLong, "MMMM", "MMM"), moCulture(oClientInfo, sLanguage))
+        End Function
+
+        Private Function moCulture(ByVal oClientInfo As ClientInfo, ByVal sLanguage As String) As Globalization.CultureInfo
+            If sLanguage = "" AndAlso oClientInfo IsNot Nothing Then sLanguage = oClientInfo.oClientProperties.sCurrentLanguage
+            Select Case UCase(sLanguage)
+                Case "E", "EN" : Return Globalization.CultureInfo.GetCultureInfo("en-GB")
+                Case "F", "FR" : Return Globalization.CultureInfo.GetCultureInfo("fr-FR")
+                Case Else : Return Globalization.CultureInfo.GetCultureInfo("de-DE")
+            End Select
+        End Function
+
     End Module
 
 End Namespace

@@ -162,6 +162,41 @@ Namespace Global.dorrador.Sys.Tools
             Return vntValue Is Nothing OrElse TypeOf vntValue Is DBNull
         End Function
 
+
+        Private Function moCipher(ByVal sKey As String) As Global.System.Security.Cryptography.Aes
+            Dim oAes As Global.System.Security.Cryptography.Aes = Global.System.Security.Cryptography.Aes.Create()
+            Using oSha As Global.System.Security.Cryptography.SHA256 = Global.System.Security.Cryptography.SHA256.Create()
+                Dim abHash As Byte() = oSha.ComputeHash(Global.System.Text.Encoding.UTF8.GetBytes(If(sKey, "")))
+                oAes.Key = abHash
+                oAes.IV = abHash.Take(16).ToArray()
+            End Using
+            Return oAes
+        End Function
+
+        ''' <summary>Encrypts a text with a key (AES); the result is URL-safe base64 (-, _ and no padding).</summary>
+        Public Function gsEncrypt(ByVal sText As String, ByVal sKey As String) As String
+            Using oAes As Global.System.Security.Cryptography.Aes = moCipher(sKey)
+                Dim abPlain As Byte() = Global.System.Text.Encoding.UTF8.GetBytes(If(sText, ""))
+                Dim abCipher As Byte() = oAes.CreateEncryptor().TransformFinalBlock(abPlain, 0, abPlain.Length)
+                Return Convert.ToBase64String(abCipher).TrimEnd("="c).Replace("+"c, "-"c).Replace("/"c, "_"c)
+            End Using
+        End Function
+
+        ''' <summary>The text of gsEncrypt with the same key; "" when the cipher is not one.</summary>
+        Public Function gsDecrypt(ByVal sCipher As String, ByVal sKey As String) As String
+            Try
+                Dim sBase64 As String = If(sCipher, "").Replace("-"c, "+"c).Replace("_"c, "/"c)
+                If sBase64 = "" Then Return ""
+                sBase64 &= New String("="c, (4 - sBase64.Length Mod 4) Mod 4)
+                Dim abCipher As Byte() = Convert.FromBase64String(sBase64)
+                Using oAes As Global.System.Security.Cryptography.Aes = moCipher(sKey)
+                    Return Global.System.Text.Encoding.UTF8.GetString(oAes.CreateDecryptor().TransformFinalBlock(abCipher, 0, abCipher.Length))
+                End Using
+            Catch
+                Return ""
+            End Try
+        End Function
+
     End Module
 
 End Namespace

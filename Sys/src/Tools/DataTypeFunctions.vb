@@ -237,6 +237,58 @@ Namespace Global.dorrador.Sys.Tools
             Return (dtThursday.DayOfYear - 1) \ 7 + 1
         End Function
 
+
+        ''' <summary>Date formats of gsFormatDate (the numbers stand in CMS contents: $CMSFormatDateStart$value;format;..).</summary>
+        Public Enum wfEnumDateFormats
+            wfDateStandard = 0
+            wfShortTimeFormat = 1
+            wfDateAbbreviatedDayDesc = 2
+            wfDateDayDesc = 3
+            wfDateAbbreviatedMonthDesc = 4
+            wfDateMonthDesc = 5
+            wfDateYear = 6
+            wfDateLong = 7
+            wfDateTime = 8
+        End Enum
+
+        ''' <summary>The date in one of the formats (standard = short date of the current culture).</summary>
+        Public Function gsFormatDate(ByVal dtValue As Date, ByVal nFormat As wfEnumDateFormats) As String
+            Select Case nFormat
+                Case wfEnumDateFormats.wfShortTimeFormat
+                    Return dtValue.ToString("HH:mm")
+                Case wfEnumDateFormats.wfDateAbbreviatedDayDesc
+                    Return dtValue.ToString("ddd")
+                Case wfEnumDateFormats.wfDateDayDesc
+                    Return dtValue.ToString("dddd")
+                Case wfEnumDateFormats.wfDateAbbreviatedMonthDesc
+                    Return dtValue.ToString("MMM")
+                Case wfEnumDateFormats.wfDateMonthDesc
+                    Return dtValue.ToString("MMMM")
+                Case wfEnumDateFormats.wfDateYear
+                    Return dtValue.Year.ToString()
+                Case wfEnumDateFormats.wfDateLong
+                    Return Strings.FormatDateTime(dtValue, DateFormat.LongDate)
+                Case wfEnumDateFormats.wfDateTime
+                    Return Strings.FormatDateTime(dtValue, DateFormat.GeneralDate)
+                Case Else
+                    Return gsFormatDate(dtValue)
+            End Select
+        End Function
+
+        ''' <summary>A text as date; today when it is no date.</summary>
+        Public Function gdtCDateToday(ByVal vntValue As Object) As Date
+            If gbDate(vntValue) Then Return gdtCDate(vntValue)
+            Return Date.Today
+        End Function
+
+        ''' <summary>How a background image of a CMS format repeats (tdCMSFormats.Repeat).</summary>
+        Public Enum wfEnumBackgroundImageRepeat
+            wfBackgroundImageRepeat = 0
+            wfBackgroundImageNoRepeat = 1
+            wfBackgroundImageRepeatX = 2
+            wfBackgroundImageRepeatY = 3
+        End Enum
+
     End Module
 
 End Namespace

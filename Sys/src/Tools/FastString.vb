@@ -25,6 +25,14 @@ Namespace Global.dorrador.Sys.Tools
         Public Overrides Function ToString() As String
             Return moBuilder.ToString()
         End Function
+
+        ''' <summary>Replaces a text in the string built so far.</summary>
+        Public Function bReplace(ByVal sFind As String, ByVal sReplacement As String) As Boolean
+            If String.IsNullOrEmpty(sFind) Then Return False
+            moBuilder.Replace(sFind, If(sReplacement, ""))
+            Return True
+        End Function
+
     End Class
 
 End Namespace

@@ -38,7 +38,7 @@ Namespace Global.dorrador.Sys.Tools
             Return Replace(sExpression, sFind, DataTypeFunctions.gsCStr(vntReplacement))
         End Function
 
-        Public Function Replace(ByVal sExpression As String, ByVal sFind As String, ByVal vntReplacement As Object, ByVal bTextCompare As Boolean) As String
+        Public Function Replace(ByVal sExpression As String, ByVal sFind As String, ByVal vntReplacement As Object, Optional ByVal bTextCompare As Boolean = False) As String
             Return Replace(sExpression, sFind, DataTypeFunctions.gsCStr(vntReplacement), bTextCompare)
         End Function
 

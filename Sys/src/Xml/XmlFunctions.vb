@@ -79,6 +79,22 @@ Namespace Global.dorrador.Sys.Xml
             Return oChild.text
         End Function
 
+
+        ''' <summary>
+        ''' Encrypts a text with a key (AES, the key's SHA-256 as key) as &lt;wfXML&gt;cipher&lt;/wfXML&gt;; the cipher
+        ''' is URL-safe base64, so it can travel in links.
+        ''' </summary>
+        Public Function gsXMLEncrypt(ByVal sText As String, ByVal sKey As String) As String
+            Return "<wfXML>" & Sys.Tools.BasicFunctions.gsEncrypt(sText, sKey) & "</wfXML>"
+        End Function
+
+        ''' <summary>The text of gsXMLEncrypt (with or without the wfXML element); "" when it cannot be decrypted.</summary>
+        Public Function gsXMLDecrypt(ByVal sCipher As String, ByVal sKey As String) As String
+            sCipher = If(sCipher, "")
+            If sCipher.StartsWith("<wfXML>") AndAlso sCipher.EndsWith("</wfXML>") Then sCipher = sCipher.Substring(7, sCipher.Length - 15)
+            Return Sys.Tools.BasicFunctions.gsDecrypt(sCipher, sKey)
+        End Function
+
     End Module
 
 End Namespace
