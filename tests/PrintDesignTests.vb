@@ -158,4 +158,53 @@ Public Class PrintDesignTests
         Dim sImage As String = ToolFunctions.gsFillTextImages(oClientInfo, "$TEXTIMAGES$Hallo Welt;red;Arial;12;0;1;5$TEXTIMAGEE$")
         Assert.Matches("^<IMG SRC='[^']*/getTextImage.aspx\?ClientID=[^&]*&Text=Hallo\+Welt&Color=red&Font=Arial&FontSize=12&Flip=0&Heigth=1&Width=5'>$", sImage)
     End Sub
+    <Fact>
+    Public Sub SectionFieldsAreMergedSplitInsertedAndDeleted()
+        Dim lMemberID As Integer = ToolFunctions.gnCreateNewMember(oClientInfo, "Feldprobe", "4")
+        ToolFunctions.gbInsertSectionCol(oClientInfo, CStr(lMemberID), "1", "1")
+        ToolFunctions.gbInsertSectionRow(oClientInfo, CStr(lMemberID), "1", "1")
+        DataParams.glParamExecute(oClientInfo, "UPDATE tdPrintFormsMemberContent SET ActionText='Col' + CONVERT(VARCHAR, Col) WHERE MemberID=@p0 AND Row=1", 0, lMemberID)
+        Assert.True(ToolFunctions.gbMergeField(oClientInfo, CStr(lMemberID), "1", "1"))
+        Assert.Equal("1:1,2:1,2:2", msCells(lMemberID))
+        Assert.Equal("Col1Col2", mvntValue("SELECT ActionText FROM tdPrintFormsMemberContent WHERE MemberID=@p0 AND Row=1", lMemberID))
+        Assert.Equal("2", ToolFunctions.gsGetTagValue(CStr(mvntValue("SELECT Params FROM tdPrintFormsMemberContent WHERE MemberID=@p0 AND Row=1", lMemberID)), "ColSpan"))
+        Assert.True(ToolFunctions.gbSplitField(oClientInfo, CStr(lMemberID), "1", "1"))
+        Assert.Equal("1:1,1:2,2:1,2:2", msCells(lMemberID))
+        Assert.True(ToolFunctions.gbInsertSectionField(oClientInfo, CStr(lMemberID), "2", "1"))
+        Assert.Equal("1:1,1:2,2:1,2:2,2:3", msCells(lMemberID))
+        Assert.True(ToolFunctions.gbDelSectionField(oClientInfo, CStr(lMemberID), "2", "3"))
+        Assert.Equal("1:1,1:2,2:1,2:2", msCells(lMemberID))
+    End Sub
+
+    ''' <summary>Sections are placed on a form and removed; a section or form still in use is kept.</summary>
+    <Fact>
+    Public Sub FormMembershipAndDeletion()
+        Dim lFormID As Integer = ToolFunctions.gnCreateNewForm(oClientInfo, "Lieferschein")
+        Dim lHeadID As Integer = ToolFunctions.gnCreateNewMember(oClientInfo, "Kopf", "4")
+        Dim lFootID As Integer = ToolFunctions.gnCreateNewMember(oClientInfo, "Fuss", "5")
+        Assert.True(ToolFunctions.gbSetFormMember(oClientInfo, CStr(lFormID), CStr(lHeadID), "1"))
+        Assert.True(ToolFunctions.gbSetFormMember(oClientInfo, CStr(lFormID), CStr(lFootID), "2"))
+        Assert.True(ToolFunctions.gbInsertSectionAfter(oClientInfo, CStr(lFormID), CStr(lHeadID), "1"))
+        Dim rs As Recordset = DataParams.grsGetParamRecordset(oClientInfo, "SELECT MemberID FROM tdPrintFormsSettings WHERE FormID=@p0 ORDER BY Sequence", 0, lFormID)
+        Dim colMembers As New List(Of Integer)
+        Do While Not rs.EOF
+            colMembers.Add(rs("MemberID").lValue)
+            rs.MoveNext()
+        Loop
+        Assert.Equal(New List(Of Integer) From {lHeadID, lHeadID, lFootID}, colMembers)
+        Assert.True(ToolFunctions.gbDelSectionRef(oClientInfo, CStr(lFormID), CStr(lHeadID), "2"))
+        Assert.False(ToolFunctions.gbDeleteSection(oClientInfo, CStr(lFootID)))
+
+        Assert.False(ToolFunctions.gbCheckFormIsUsed(oClientInfo, CStr(lFormID)))
+        DataParams.glParamExecute(oClientInfo, "INSERT INTO tdCustomers (CustomerID, CustomerNumber, PrintVariants) VALUES (9801, 'K-9801', @p0)", 0, lFormID)
+        oClientInfo.oErrors.bClear()
+        Assert.True(ToolFunctions.gbCheckFormIsUsed(oClientInfo, CStr(lFormID)))
+        Assert.Contains("bei Kunden verwendet", oClientInfo.oErrors.sErrText)
+        oClientInfo.oErrors.bClear()
+        DataParams.glParamExecute(oClientInfo, "DELETE FROM tdCustomers WHERE CustomerID=9801", 0)
+
+        Assert.True(ToolFunctions.gbDeleteForm(oClientInfo, CStr(lFormID)))
+        Assert.True(ToolFunctions.gbDeleteSection(oClientInfo, CStr(lFootID)))
+        Assert.Equal("", msCells(lFootID))
+    End Sub
 End Class
