@@ -44,7 +44,13 @@ CREATE TABLE tdPPSGeneralProperties (
 CREATE TABLE tdPPSJournalCosts (
     PPSJournalCostPosID int DEFAULT 0,
     PPSOrderPosCostID int DEFAULT 0,
-    PPSOrderPosID int DEFAULT 0
+    PPSOrderPosID int DEFAULT 0,
+    PPSJournalID int DEFAULT 0,
+    PPSOrderID int DEFAULT 0,
+    CostTypeID int DEFAULT 0,
+    CostValue decimal(19,6) DEFAULT 0,
+    CostFactor decimal(19,6) DEFAULT 0,
+    ResourceID int DEFAULT 0
 );
 CREATE TABLE tdPPSJournalOrderPosStates (
     PPSJournalID int DEFAULT 0,
@@ -102,7 +108,18 @@ CREATE TABLE tdPPSJournalTimes (
     CostTypeID int DEFAULT 0,
     PPSJournalTimePosID int DEFAULT 0,
     PPSOrderPosID int DEFAULT 0,
-    PPSOrderPosTimeID int DEFAULT 0
+    PPSOrderPosTimeID int DEFAULT 0,
+    PPSJournalID int DEFAULT 0,
+    PPSOrderID int DEFAULT 0,
+    BaseTimeUnit nvarchar(20),
+    BaseTimeValue decimal(19,6) DEFAULT 0,
+    ResourceID int DEFAULT 0,
+    TimeFactor decimal(19,6) DEFAULT 0,
+    TimeTypeID int DEFAULT 0,
+    TimeUnit nvarchar(20),
+    TimeValue decimal(19,6) DEFAULT 0,
+    WagePerTime decimal(19,6) DEFAULT 0,
+    WageTimeUnit nvarchar(20)
 );
 CREATE TABLE tdPPSOrderCalculation (
     CostTypeID int DEFAULT 0,
@@ -132,9 +149,6 @@ CREATE TABLE tdPPSOrderPosCosts (
     BaseTimeValue decimal(19,6) DEFAULT 0,
     CostTypeID int DEFAULT 0,
     CostValue decimal(19,6) DEFAULT 0,
-    IsCostPerUnit int DEFAULT 0,
-    IsFixedAll int DEFAULT 0,
-    IsFixedPerProcess int DEFAULT 0,
     PPSOrderPosCostID int DEFAULT 0,
     PPSOrderPosID int DEFAULT 0,
     ResourceGroupID int DEFAULT 0,
@@ -156,9 +170,6 @@ CREATE TABLE tdPPSOrderPosTimes (
     BaseTimeUnit nvarchar(255),
     BaseTimeValue decimal(19,6) DEFAULT 0,
     CostTypeID int DEFAULT 0,
-    IsFixedAll int DEFAULT 0,
-    IsFixedPerProcess int DEFAULT 0,
-    IsTimePerUnit int DEFAULT 0,
     PPSOrderPosID int DEFAULT 0,
     PPSOrderPosTimeID int DEFAULT 0,
     ResourceGroupID int DEFAULT 0,
@@ -304,7 +315,16 @@ CREATE TABLE tdPPSPreConfirmTimes (
     PPSOrderPosID int DEFAULT 0,
     PPSOrderPosTimeID int DEFAULT 0,
     ResourceID int DEFAULT 0,
-    TimeTypeID int DEFAULT 0
+    TimeTypeID int DEFAULT 0,
+    PPSOrderPosTimePreConfirmID int DEFAULT 0,
+    PreConfirmUser nvarchar(50),
+    PreConfirmDate datetime,
+    BaseTimeValue decimal(19,6) DEFAULT 0,
+    BaseTimeUnit nvarchar(20),
+    TimeValue decimal(19,6) DEFAULT 0,
+    TimeUnit nvarchar(20),
+    TempPPSPreConfirmTimeID int DEFAULT 0,
+    UserInitials nvarchar(50)
 );
 CREATE TABLE tdPPSPrintJobPositions (
     BaseQuantity decimal(19,6) DEFAULT 0,
