@@ -35,10 +35,12 @@ Public Class AccountingToolsTests
     End Function
 
     <Theory>
-    <InlineData(5201, 0, True)>
-    <InlineData(5211, 1, False)>
-    Public Sub CashPostingIsMirroredIntoCashBook(ByVal lCashBookID As Integer, ByVal lMode As Integer, ByVal bSaved As Boolean)
+    <InlineData(5201, 0, False, True, "")>
+    <InlineData(5211, 1, False, False, "Das Konto kann nicht direkt bebucht werden, da es als Kassenbuch geführt wird.")>
+    <InlineData(5221, 0, True, False, "Die Buchung wurde abgelehnt.")>
+    Public Sub CashPostingIsMirroredIntoCashBook(ByVal lCashBookID As Integer, ByVal lMode As Integer, ByVal bClosed As Boolean, ByVal bSaved As Boolean, ByVal sState As String)
         gAddCashBook(moCI, lCashBookID, lMode)
+        If bClosed Then CashBookFunctions.gbCloseCashBook(moCI, lCashBookID, 2001004)
         Dim lSessionID As Integer = glAddSession(moCI, 2001004)
         Dim oPos As SessionPos = moNewPos(lSessionID, lCashBookID, lCashBookID + 1, 119D, 19D)
 
@@ -54,7 +56,8 @@ Public Class AccountingToolsTests
             Assert.True(SessionPos.bDelete(moCI, lPosID))
             Assert.Null(gvValue(moCI, "SELECT PosID FROM tdCashBookPos WHERE BookingPosID=@p0", lPosID))
         Else
-            Assert.Equal("Das Konto kann nicht direkt bebucht werden, da es als Kassenbuch geführt wird.", oPos.oMember.sProp("PosStateText"))
+            Assert.Equal(sState, oPos.oMember.sProp("PosStateText"))
+            Assert.Equal(bClosed, moCI.oErrors.sErrText.Contains("Das Kassenbuch für diese Periode wurde bereits abgeschlossen"))
             Assert.Null(gvValue(moCI, "SELECT PosID FROM tdBookingSessionPos WHERE SessionID=@p0", lSessionID))
         End If
     End Sub
