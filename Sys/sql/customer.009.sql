@@ -28,7 +28,9 @@ CREATE TABLE tdComponentTimeTypes (
     IsFixedAll int DEFAULT 0,
     IsFixedPerProcess int DEFAULT 0,
     IsTimePerUnit int DEFAULT 0,
-    TimeDesc nvarchar(255)
+    TimeDesc nvarchar(255),
+    AtBegin int DEFAULT 0,
+    AtEnd int DEFAULT 0
 );
 CREATE TABLE tdCostTypes (
     CostTypeID int DEFAULT 0,
@@ -530,7 +532,16 @@ CREATE TABLE tdWorkProcessResourceTimes (
     WorkProcessID int DEFAULT 0
 );
 CREATE TABLE tdWorkProcessTimes (
-    WorkProcessID int DEFAULT 0
+    WorkProcessID int DEFAULT 0,
+    WorkProcessTimeID int DEFAULT 0,
+    TimeTypeID int DEFAULT 0,
+    TimeValue decimal(19,6) DEFAULT 0,
+    TimeUnit nvarchar(20),
+    ResourceID int DEFAULT 0,
+    ResourceGroupID int DEFAULT 0,
+    WagePerTime decimal(19,6) DEFAULT 0,
+    WageTimeUnit nvarchar(20),
+    CostTypeID int DEFAULT 0
 );
 CREATE TABLE tdWorkProcesses (
     Name1 nvarchar(255),
@@ -668,7 +679,8 @@ CREATE TABLE tsTempPPSScheduling (
     TempPPSSchedulingID int DEFAULT 0,
     TimeTypeID int DEFAULT 0,
     UserInitials nvarchar(50),
-    WorkProcessID int DEFAULT 0
+    WorkProcessID int DEFAULT 0,
+    IsCalculated int DEFAULT 0
 );
 
 
@@ -726,6 +738,8 @@ ALTER TABLE tdPurchaseOrderPos ADD PosText nvarchar(255);
 ALTER TABLE tdPurchaseOrderPos ADD PPSOrderPosID int;
 ALTER TABLE tdPurchaseOrderPos ADD PPSOrderID int;
 ALTER TABLE tdPurchaseOrderPos ADD ExternalProduction int;
+ALTER TABLE tdResources ADD TimeModelID int;
+
 -- Columns of the sales order positions that production planning reads and writes.
 ALTER TABLE tdSalesOrderTypes ADD IsOffer int;
 ALTER TABLE tdSalesOrderPos ADD ProductType int;

@@ -1,0 +1,55 @@
+Imports dorrador.Sys.Data
+Imports dorrador.BusinessTasks.PPS.PPSOrders
+Imports Xunit
+
+''' <summary>Part 009: scheduling of production orders on resources with time models, and their workplans.</summary>
+<Collection("Core")>
+Public Class PPSSchedulingTests
+    Private ReadOnly moCore As CoreFixture
+
+    Public Sub New(ByVal oCore As CoreFixture)
+        moCore = oCore
+    End Sub
+
+    Private Sub mExec(ByVal oClientInfo As ClientInfo, ByVal sSql As String, ByVal ParamArray avValues() As Object)
+        DataParams.glParamExecute(oClientInfo, sSql, PublicEnums.glDataSourceCustomer, avValues)
+    End Sub
+
+    ''' <summary>
+    ''' With automatic scheduling an order of 2 of a product made in one work process (30 minutes
+    ''' per piece on a machine), due in ten days, is scheduled back from its end on the machine's
+    ''' time model, and its workplan books the machine.
+    ''' </summary>
+    <Fact>
+    Public Sub ScheduledOrderBooksResourceInWorkplan()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lResourceID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdResources")
+        Dim lWorkCenterID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdWorkcenters")
+        Dim lWorkProcessID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdWorkProcesses")
+        Dim lTimeTypeID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdComponentTimeTypes")
+        mExec(oClientInfo, "INSERT INTO tdResources (ResourceID, ResourceDesc, ResourceGroupID, InActive) VALUES (@p0, 'Fraese', 0, 0)", lResourceID)
+        mExec(oClientInfo, "INSERT INTO tdWorkcenters (WorkCenterID, ResourceID) VALUES (@p0, @p1)", lWorkCenterID, lResourceID)
+        mExec(oClientInfo, "INSERT INTO tdWorkProcesses (WorkProcessID, Name1, WorkCenterID) VALUES (@p0, 'Fraesen', @p1)", lWorkProcessID, lWorkCenterID)
+        mExec(oClientInfo, "INSERT INTO tdComponentTimeTypes (ComponentTimeTypeID, TimeDesc, IsTimePerUnit) VALUES (@p0, 'Bearbeiten', -1)", lTimeTypeID)
+        mExec(oClientInfo, "INSERT INTO tdWorkProcessTimes (WorkProcessTimeID, WorkProcessID, TimeTypeID, TimeValue, TimeUnit) VALUES (@p0, @p1, @p2, 30, 'min')", lWorkProcessID, lWorkProcessID, lTimeTypeID)
+        Dim lProductID As Integer = glNewProduct(oClientInfo, 8)
+        Dim lComponentID As Integer = glNewBOM(oClientInfo, lProductID)
+        mExec(oClientInfo, "INSERT INTO tdComponentPos (ComponentPosID, ComponentID, ParentID, PosIndex, ComponentPosTypeID, ReferenceKeyID, Quantity, ComponentPosUnit, ReferenceIsFixed) VALUES (@p0, @p1, 0, 1, 3, @p2, 1, 'Stk', 0)",
+              RecordID.glGetNextRecordID(oClientInfo, "tdComponentPos"), lComponentID, lWorkProcessID)
+        PPSOrderFunctions.gbCachePPSProperty(oClientInfo, "AutoScheduling", "-1")
+        PPSOrderFunctions.gbCachePPSProperty(oClientInfo, "DefaultScheduling", "")
+
+        Dim oParams As New dorrador.Sys.Tools.DynamicObject
+        oParams.Prop("NextEnddate") = Date.Today.AddDays(10)
+        oParams.Prop("PlanningType") = 1
+
+        Dim lPPSOrderID As Integer = PPSOrderFunctions.glCreatePPSOrder(oClientInfo, lComponentID, 2D, "Stk", 0, False, oParams)
+
+        Assert.True(lPPSOrderID > 0, oClientInfo.oErrors.sErrText)
+        Dim lPPSOrderPosID As Integer = CInt(gcPPSValue(oClientInfo, "SELECT PPSOrderPosID FROM tdPPSOrderPositions WHERE PPSOrderID=@p0", lPPSOrderID))
+        Assert.Equal(CDec(lResourceID), gcPPSValue(oClientInfo, "SELECT ResourceID FROM tdPPSOrderWorkplanPositions WHERE PPSOrderPosID=@p0", lPPSOrderPosID))
+        Assert.Equal(3600D, gcPPSValue(oClientInfo, "SELECT Duration FROM tdPPSOrderWorkplanPositions WHERE PPSOrderPosID=@p0", lPPSOrderPosID))
+        Assert.Equal(1D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdResourceAllocation WHERE ResourceID=@p0", lResourceID))
+    End Sub
+
+End Class
