@@ -35,7 +35,8 @@ Namespace Global.dorrador.Sys.Tools
         Default Public ReadOnly Property Item(ByVal sKey As String) As Object
             Get
                 Dim lIndex As Integer = mlIndexOf(sKey)
-                If lIndex < 0 Then Return Nothing
+                ' as VB's Collection: a missing key is an error (callers catch it to fill their caches)
+                If lIndex < 0 Then Throw New ArgumentException("No item with the key " & sKey)
                 Return maItems(lIndex)
             End Get
         End Property
