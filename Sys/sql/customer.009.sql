@@ -718,6 +718,7 @@ ALTER TABLE tdComponentPos ADD ReferenceKeyVariantID int;
 ALTER TABLE tdComponentPos ADD ReferenceKeyVersionID int;
 ALTER TABLE tdComponentPos ADD DescriptionText nvarchar(255);
 ALTER TABLE tdComponentPos ADD IsPrintable int;
+ALTER TABLE tdComponentPos ADD ExternalProduction int;
 ALTER TABLE tdComponents ADD ScrapPercentage decimal(19,6);
 ALTER TABLE tdComponents ADD Status int;
 ALTER TABLE tdComponents ADD VariantID int;
@@ -809,3 +810,7 @@ INSERT INTO tdBaseNumberFormats (EntityName, EntityDesc, NumberFormat, LastNumbe
 
 INSERT INTO tdPurchaseOrderTypes (OrderType, OrderTypeDesc) VALUES (1, 'Anfrage');
 INSERT INTO tdPurchaseOrderTypes (OrderType, OrderTypeDesc) VALUES (2, 'Bestellung');
+
+-- Kinds of production of a bill-of-materials position: 3 hands the work to a supplier.
+INSERT INTO tdComponentPosExternalProductionTypes (ExternalProductionTypeID, ComponentPosTypeID, IsDefault, IsExternalProduction, IsInformation) VALUES (1, 3, -1, 0, 0);
+INSERT INTO tdComponentPosExternalProductionTypes (ExternalProductionTypeID, ComponentPosTypeID, IsDefault, IsExternalProduction, IsInformation) VALUES (3, 3, 0, -1, 0);
