@@ -270,4 +270,33 @@ Public Class PrintTests
         Dim sFile As String = dorrador.FrontendApp.Print.ToolFunctions.gsCreateFile(moCore.oClientInfo, oContent, "Export.sql", moCore.sDataFolder, False)
         Assert.Equal(sScript, IO.File.ReadAllText(sFile))
     End Sub
+    Private Function msRows(ByVal rs As Recordset, ByVal ParamArray asFields() As String) As String
+        Dim colRows As New List(Of String)
+        If rs Is Nothing Then Return "(Nothing)"
+        If rs.RecordCount > 0 Then rs.MoveFirst()
+        Do While Not rs.EOF
+            colRows.Add(String.Join("|", asFields.Select(Function(sField) rs(sField).sValue)))
+            rs.MoveNext()
+        Loop
+        Return String.Join(";", colRows)
+    End Function
+
+    ''' <summary>What the print designer offers for the custom reports: data codes, field groups and insertable fields.</summary>
+    <Fact>
+    Public Sub DesignerListsDataCodesGroupsAndFields()
+        mMakeCustomReports()
+        PrintPageRendersDataViewReport()
+        Dim ci As ClientInfo = moCore.oClientInfo
+        Assert.Equal("DocumentNr;DocumentDate;DueDate;Invoiced;Balance", dorrador.FrontendApp.Print.ToolFunctions.gsGetMemberDataCodes(ci, 202))
+        Assert.Equal("0|Alle;1|Customers;2|CustomerAddresses", msRows(dorrador.FrontendApp.Print.ToolFunctions.grsGetDataSourceGroupNames(ci, "9501"), "GroupID", "GroupDesc"))
+        Dim sDataViewFields As String = "151|Kundennummer|$Customers_CustomerNumber,0$;152|Name|$CustomerAddresses_Name1,0$;153|Ort|$CustomerAddresses_City,0$"
+        Assert.Equal(sDataViewFields, msRows(dorrador.FrontendApp.Print.ToolFunctions.grsGetDataSourceFieldNames(ci, "9501"), "ActionID", "ActionDesc", "ActionText"))
+        Assert.Equal(sDataViewFields, msRows(dorrador.FrontendApp.Print.CustomReporting.grsGetDataSourceFieldNames(ci, "9501"), "ActionID", "ActionDesc", "ActionText"))
+        Dim sReportFields As String = msRows(dorrador.FrontendApp.Print.ToolFunctions.grsGetDataSourceFieldNames(ci, "9401", 0, msInventoryParams), "ActionID", "ActionDesc", "ActionText")
+        Assert.Contains("153|Artikel|$ProductNumber,0$;154|Kurzbezeichnung|$Matchcode,0$", sReportFields)
+        Assert.Contains("997|Berichtskopf|$REPORTCAPTION,0$;998|Auswahl|$REPORTSELECTION,0$", sReportFields)
+        Assert.Contains("153|Artikel|$ProductNumber,0$", msRows(dorrador.FrontendApp.Print.CustomReporting.grsGetDataSourceFieldNames(ci, "9401", 0, msInventoryParams), "ActionID", "ActionDesc", "ActionText"))
+        Assert.Contains("K-9001|Zürich", msRows(dorrador.FrontendApp.Print.ToolFunctions.grsGetDataViewData(ci, 9501), "Customers_CustomerNumber", "CustomerAddresses_City"))
+        Assert.Equal("benutzerdef. DataCode(DocumentNr)", dorrador.FrontendApp.Print.ToolFunctions.gsGetContentDesc(ci, 202, 2, 1))
+    End Sub
 End Class
