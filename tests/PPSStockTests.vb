@@ -48,6 +48,21 @@ Public Class PPSStockTests
         Assert.Equal(2D, gcPPSValue(oClientInfo, "SELECT WarehouseID FROM tsTempPPSFinalStock WHERE PPSOrderID=@p0 AND ProductID=@p1", lPPSOrderID, lProductID))
     End Sub
 
+    ''' <summary>A stock-in entry added by hand is changed in the grid and deleted again.</summary>
+    <Fact>
+    Public Sub EditsStockInEntry()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lProductID, lPartID As Integer
+        Dim lPPSOrderID As Integer = mlNewOrder(oClientInfo, lProductID, lPartID)
+
+        Dim lEntryID As Integer = PPSOrderStockFunctions.glAddNewStockInEntry(oClientInfo, lPPSOrderID, lProductID, "")
+        Assert.True(lEntryID > 0, oClientInfo.oErrors.sErrText)
+        Assert.True(PPSOrderStockFunctions.gbUpdateStockInEntry(oClientInfo, lPPSOrderID, lEntryID, "Quantity", "1.5"), oClientInfo.oErrors.sErrText)
+        Assert.Equal(1.5D, gcPPSValue(oClientInfo, "SELECT Quantity FROM tsTempPPSFinalStock WHERE TempPPSFinalStockID=@p0", lEntryID))
+        Assert.True(PPSOrderStockFunctions.gbDeleteStockInEntry(oClientInfo, lPPSOrderID, lEntryID), oClientInfo.oErrors.sErrText)
+        Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tsTempPPSFinalStock WHERE TempPPSFinalStockID=@p0", lEntryID))
+    End Sub
+
     ''' <summary>
     ''' Finishing a released order (state type 7: State5 with the confirmation flag) books the parts out,
     ''' the product in (AutoStockIn), ends the planning and closes the order (PPSOrderAutoClose).
