@@ -38,6 +38,39 @@ Public Class PPSOrderFunctionTests
         Assert.Equal("PPSOrderID in (" & lPPSOrderID & "," & lSubOrderID & ")", PPSOrderFunctions.gsGetPPSSubClause(oClientInfo, lPPSOrderID, True))
     End Sub
 
+    ''' <summary>A new end date saved on the order goes on to its sub-orders that are kept together with it.</summary>
+    <Fact>
+    Public Sub SavedEndDateReachesSubOrder()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lComponentPosID, lPartID As Integer
+        PPSOrderFunctions.gbCachePPSProperty(oClientInfo, "DefaultKeepTogetherStandardComponents", "-1")
+        Dim lPPSOrderID As Integer = mlNewOrderWithSubOrder(oClientInfo, lComponentPosID, lPartID)
+        Dim lSubOrderID As Integer = CInt(gcPPSValue(oClientInfo, "SELECT PPSSubOrderID FROM tdPPSOrderPositions WHERE PPSOrderID=@p0 AND ComponentPosID=@p1", lPPSOrderID, lComponentPosID))
+        Dim oOrder As New PPSOrder
+        Assert.True(oOrder.bLoad(oClientInfo, lPPSOrderID, False, True))
+
+        oOrder.oMember.Prop("NextEnddate") = New Date(2027, 5, 20)
+        Assert.True(oOrder.bSave(oClientInfo), oClientInfo.oErrors.sErrText)
+
+        Assert.Equal(New Date(2027, 5, 20), CDate(gvPPSValue(oClientInfo, "SELECT NextEnddate FROM tdPPSOrders WHERE PPSOrderID=@p0", lSubOrderID)))
+    End Sub
+
+    ''' <summary>The start state follows a new quantity: State1 (created) and, for the planning target, State2.</summary>
+    <Theory>
+    <InlineData(1, 5, 0)>
+    <InlineData(2, 5, 5)>
+    Public Sub ChangesStartState(ByVal lTargetStateTypeID As Integer, ByVal lState1 As Integer, ByVal lState2 As Integer)
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lProductID As Integer = glNewProduct(oClientInfo, 8)
+        Dim lPPSOrderID As Integer = PPSOrderFunctions.glCreatePPSOrder(oClientInfo, glNewBOM(oClientInfo, lProductID, glNewProduct(oClientInfo, 1), 3D), 4D, "Stk")
+        Assert.True(PPSOrderFunctions.gbChangePPSOrderQuantity(oClientInfo, lPPSOrderID, 5D, False), oClientInfo.oErrors.sErrText)
+
+        Assert.True(PPSOrderFunctions.gbChangePPSOrderStartState(oClientInfo, lPPSOrderID, 5D, lTargetStateTypeID), oClientInfo.oErrors.sErrText)
+
+        Assert.Equal(CDec(lState1), gcPPSValue(oClientInfo, "SELECT State1 FROM tdPPSOrderStates WHERE PPSOrderID=@p0", lPPSOrderID))
+        Assert.Equal(CDec(lState2), gcPPSValue(oClientInfo, "SELECT State2 FROM tdPPSOrderStates WHERE PPSOrderID=@p0", lPPSOrderID))
+    End Sub
+
     <Fact>
     Public Sub CreatesSpecialSubOrderFromBOMPosition()
         Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()

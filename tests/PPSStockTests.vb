@@ -48,6 +48,23 @@ Public Class PPSStockTests
         Assert.Equal(2D, gcPPSValue(oClientInfo, "SELECT WarehouseID FROM tsTempPPSFinalStock WHERE PPSOrderID=@p0 AND ProductID=@p1", lPPSOrderID, lProductID))
     End Sub
 
+    ''' <summary>Deleting an order books its confirmed parts back into stock (ResetStockOnDelete).</summary>
+    <Fact>
+    Public Sub DeletingOrderResetsStock()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lProductID, lPartID As Integer
+        Dim lPPSOrderID As Integer = mlNewOrder(oClientInfo, lProductID, lPartID)
+        Dim lPPSOrderPosID As Integer = CInt(gcPPSValue(oClientInfo, "SELECT PPSOrderPosID FROM tdPPSOrderPositions WHERE PPSOrderID=@p0", lPPSOrderID))
+        Assert.True(PPSOrderConfirmFunctions.gbCreatePPSOrderConfirmEntries(oClientInfo, lPPSOrderID, 0, 2D), oClientInfo.oErrors.sErrText)
+        Assert.True(PPSOrderConfirmFunctions.gbSubmitPPSOrderConfirmEntries(oClientInfo, lPPSOrderID, lPPSOrderPosID), oClientInfo.oErrors.sErrText)
+        Assert.Equal(-6D, gcStock(oClientInfo, lPartID, 1))
+
+        Assert.True(PPSOrderFunctions.gbDeletePPSOrder(oClientInfo, lPPSOrderID), oClientInfo.oErrors.sErrText)
+
+        Assert.Equal(0D, gcStock(oClientInfo, lPartID, 1))
+        Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdPPSJournalStocks WHERE PPSOrderPosID=@p0", lPPSOrderPosID))
+    End Sub
+
     ''' <summary>A stock-in entry added by hand is changed in the grid and deleted again.</summary>
     <Fact>
     Public Sub EditsStockInEntry()
