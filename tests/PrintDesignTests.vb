@@ -207,4 +207,57 @@ Public Class PrintDesignTests
         Assert.True(ToolFunctions.gbDeleteSection(oClientInfo, CStr(lFootID)))
         Assert.Equal("", msCells(lFootID))
     End Sub
+    ''' <summary>Forms and sections through the PrintServices wrappers: create, save, copy, export and import.</summary>
+    <Fact>
+    Public Sub FormsAndSectionsAreExportedImportedAndCopied()
+        Dim lFormID As Integer = ToolFunctions.gnCreateNewForm(oClientInfo, "Etikett", "0")
+        Assert.True(ToolFunctions.gbFormSave(oClientInfo, CStr(lFormID), moDialog("<DlgParams><FormDesc>Etikett gross</FormDesc><PageSize>0;10;5</PageSize></DlgParams>")))
+        Dim lMemberID As Integer = ToolFunctions.gnCreateNewMember(oClientInfo, "Etikett Kopf", "4")
+        Assert.True(ToolFunctions.gbCheckSectionContent(oClientInfo, CStr(lMemberID), "0"))
+        ToolFunctions.gbInsertSectionCol(oClientInfo, CStr(lMemberID), "1", "1")
+        ToolFunctions.gbSetFormMember(oClientInfo, CStr(lFormID), CStr(lMemberID), "1")
+        Assert.True(ToolFunctions.gbSectionSave(oClientInfo, CStr(lFormID), CStr(lMemberID), moDialog("<DlgParams><MemberDesc>Adresse</MemberDesc><PageDisplayParams>1</PageDisplayParams></DlgParams>")))
+        Dim sSectionOnForm As String = ToolFunctions.gsGetSectionXML(oClientInfo, CStr(lFormID), CStr(lMemberID))
+        Assert.Contains("MemberDesc=""Adresse""", sSectionOnForm)
+        Assert.Contains("PageDisplayParams=""1""", sSectionOnForm)
+
+        ' A section's cells go into another section; a copy has cells of its own.
+        Dim sSection As String = ToolFunctions.gsSectionExport(oClientInfo, lMemberID)
+        Dim lOtherID As Integer = ToolFunctions.gnCreateNewMember(oClientInfo, "Leer", "4")
+        Assert.True(ToolFunctions.gbSectionImport(oClientInfo, CStr(lOtherID), moDialog(sSection)))
+        Assert.Equal("1:1,1:2", msCells(lOtherID))
+        Dim lCopyID As Integer = ToolFunctions.gnCopySection(oClientInfo, CStr(lMemberID), "Adresse Kopie")
+        Assert.Equal("1:1,1:2", msCells(lCopyID))
+
+        ' An exported form comes back as a new form with its sections in their order.
+        Dim sForm As String = ToolFunctions.gsFormExport(oClientInfo, lFormID)
+        Assert.Contains("FormDesc=""Etikett gross""", sForm)
+        Assert.True(ToolFunctions.gbFormImport(oClientInfo, moDialog(sForm), 0, False, "Etikett Import"))
+        Dim lImportID As Integer = CInt(mvntValue("SELECT MAX(FormID) FROM tdPrintForms WHERE FormDesc='Etikett Import'"))
+        Assert.Equal("0;10;5", mvntValue("SELECT PageSize FROM tdPrintForms WHERE FormID=@p0", lImportID))
+        Assert.Equal(1, CInt(mvntValue("SELECT COUNT(*) FROM tdPrintFormsSettings WHERE FormID=@p0", lImportID)))
+
+        ' A copy with sections gets new sections; without, it shares them.
+        Dim lShared As Integer = ToolFunctions.gnCopyForm(oClientInfo, CStr(lFormID), "Etikett 2")
+        Assert.Equal(lMemberID, CInt(mvntValue("SELECT MemberID FROM tdPrintFormsSettings WHERE FormID=@p0", lShared)))
+        Dim lOwn As Integer = ToolFunctions.gnCopyForm(oClientInfo, CStr(lFormID), "Etikett 3", True)
+        Assert.NotEqual(lMemberID, CInt(mvntValue("SELECT MemberID FROM tdPrintFormsSettings WHERE FormID=@p0", lOwn)))
+    End Sub
+
+    ''' <summary>The print variant settings of a job are saved from the posted dialog.</summary>
+    <Fact>
+    Public Sub PrintVariantConfigIsSaved()
+        DataParams.glParamExecute(oClientInfo, "DELETE FROM tdPrintVariantsConfig WHERE JobID IN (9701, 9702)", 0)
+        DataParams.glParamExecute(oClientInfo, "INSERT INTO tdPrintVariantsConfig (JobID, EntityName, JobDesc, PrintType, FormID) VALUES (9701, 'SalesOrders9', 'Rechnung', 'Direct', 1)", 0)
+        DataParams.glParamExecute(oClientInfo, "INSERT INTO tdPrintVariantsConfig (JobID, EntityName, JobDesc, PrintType, FormID) VALUES (9702, 'SalesOrders9', 'Lieferschein', 'Direct', 1)", 0)
+        Dim sJob As String = "<radioMode_9701>optBatch</radioMode_9701><chkServer_9701>0</chkServer_9701><cboForm_9701>2</cboForm_9701><cboReport_9701></cboReport_9701>" &
+            "<cboBatches_9701>7</cboBatches_9701><chkPreview_9701>-1</chkPreview_9701><txtCustomerIDFrom_9701>K-1</txtCustomerIDFrom_9701><txtCustomerIDTo_9701>K-9</txtCustomerIDTo_9701>" &
+            "<cboCustomerGroups_9701></cboCustomerGroups_9701><cboDivisions_9701></cboDivisions_9701><txtEmailTo_9701></txtEmailTo_9701><txtEmailSubject_9701></txtEmailSubject_9701>" &
+            "<txtPrintInfoText_9701>Kopie</txtPrintInfoText_9701><chkIsNegativ_9701>0</chkIsNegativ_9701>"
+        Assert.True(ToolFunctions.gbConfigSave(oClientInfo, moDialog("<Call><Params><DlgParams><txtEntityName>SalesOrders9</txtEntityName>" & sJob & "</DlgParams></Params></Call>")))
+        Dim rs As Recordset = DataParams.grsGetParamRecordset(oClientInfo, "SELECT PrintType, FormID, BatchID, Preview, CustomerFrom, PrintInfoText FROM tdPrintVariantsConfig WHERE JobID=9701", 0)
+        Assert.Equal("Batch|2|7|-1|K-1|Kopie", String.Join("|", {rs("PrintType").sValue, rs("FormID").sValue, rs("BatchID").sValue, rs("Preview").sValue, rs("CustomerFrom").sValue, rs("PrintInfoText").sValue}))
+        ' A job without posted values keeps its settings.
+        Assert.Equal("Direct", mvntValue("SELECT PrintType FROM tdPrintVariantsConfig WHERE JobID=9702"))
+    End Sub
 End Class
