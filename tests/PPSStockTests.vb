@@ -48,6 +48,29 @@ Public Class PPSStockTests
         Assert.Equal(2D, gcPPSValue(oClientInfo, "SELECT WarehouseID FROM tsTempPPSFinalStock WHERE PPSOrderID=@p0 AND ProductID=@p1", lPPSOrderID, lProductID))
     End Sub
 
+    ''' <summary>The journal costs of confirmed parts are valued with the cost-type default (here the valuation price 2).</summary>
+    <Fact>
+    Public Sub JournalCostsOfConfirmedParts()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lProductID, lPartID As Integer
+        Dim lPPSOrderID As Integer = mlNewOrder(oClientInfo, lProductID, lPartID)
+        Dim lPPSOrderPosID As Integer = CInt(gcPPSValue(oClientInfo, "SELECT PPSOrderPosID FROM tdPPSOrderPositions WHERE PPSOrderID=@p0", lPPSOrderID))
+        Dim lCostTypeID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdCostTypes")
+        DataParams.glParamExecute(oClientInfo, "INSERT INTO tdCostTypes (CostTypeID, CostTypeDesc, IsCostPerUnit) VALUES (@p0, 'Material', -1)", PublicEnums.glDataSourceCustomer, lCostTypeID)
+        DataParams.glParamExecute(oClientInfo, "INSERT INTO tdCalculationCostTypeDefaults (CostTypeID, ValuationID, UseProductionPos) VALUES (@p0, -1, 0)", PublicEnums.glDataSourceCustomer, lCostTypeID)
+        Try
+            Assert.True(PPSOrderConfirmFunctions.gbCreatePPSOrderConfirmEntries(oClientInfo, lPPSOrderID, 0, 2D), oClientInfo.oErrors.sErrText)
+            Assert.True(PPSOrderConfirmFunctions.gbSubmitPPSOrderConfirmEntries(oClientInfo, lPPSOrderID, lPPSOrderPosID), oClientInfo.oErrors.sErrText)
+
+            Assert.True(PPSOrderCalculationFunctions.gbSetJournalCostInfo(oClientInfo, lPPSOrderID), oClientInfo.oErrors.sErrText)
+
+            Assert.Equal(2D, gcPPSValue(oClientInfo, "SELECT CostValue FROM tdPPSOrderCalculation WHERE PPSOrderID=@p0 AND CostTypeID=@p1 AND PPSJournalID>0", lPPSOrderID, lCostTypeID))
+            Assert.Equal(6D, gcPPSValue(oClientInfo, "SELECT Quantity FROM tdPPSOrderCalculation WHERE PPSOrderID=@p0 AND CostTypeID=@p1 AND PPSJournalID>0", lPPSOrderID, lCostTypeID))
+        Finally
+            DataParams.glParamExecute(oClientInfo, "DELETE FROM tdCalculationCostTypeDefaults WHERE CostTypeID=@p0", PublicEnums.glDataSourceCustomer, lCostTypeID)
+        End Try
+    End Sub
+
     ''' <summary>Deleting an order books its confirmed parts back into stock (ResetStockOnDelete).</summary>
     <Fact>
     Public Sub DeletingOrderResetsStock()
