@@ -22,10 +22,11 @@ Namespace Global.dorrador.Sys.Data
             moFields = New Fields(Me)
         End Sub
 
-        ''' <summary>Reads every row of a data reader.</summary>
+        ''' <summary>Reads every row of a data reader and closes it (the recordset holds the rows).</summary>
         Public Sub New(ByVal oReader As IDataReader)
             Me.New()
             gLoad(oReader, 0, -1)
+            oReader.Close()
         End Sub
 
         ''' <summary>Reads the columns and, after skipping lSkip rows, at most lTake rows (-1 = all).</summary>

@@ -1,0 +1,105 @@
+Imports System.IO
+Imports dorrador.Sys.Data
+Imports dorrador.Sys.Tools
+Imports dorrador.FrontendApp.ASPRegistration
+Imports Xunit
+
+' Part 007: the administration of an installation through the SQL Server stand-in (databases,
+' scripts, backup and restore, registration) and its admin object model (settings file, instances).
+<Collection("Core")>
+Public Class AdminTests
+    Private ReadOnly moCore As CoreFixture
+    Private Const msApp As String = "dorradorAdminTest"
+
+    Public Sub New(ByVal oCore As CoreFixture)
+        moCore = oCore
+    End Sub
+
+    ''' <summary>The admin login as the administrator keeps it in the registry options of the application.</summary>
+    Private Function moAdmin() As AdminInfo
+        RegistryFunctions.gbSetRegistryValueString(msApp & "\Options", "SysDBServer", "127.0.0.1," & moCore.lPort, True)
+        RegistryFunctions.gbSetRegistryValueString(msApp & "\Options", "SysUser", StringFunctions.gsEncryptString("sa"), True)
+        RegistryFunctions.gbSetRegistryValueString(msApp & "\Options", "SysPWD", StringFunctions.gsEncryptString("sa"), True)
+        Assert.True(ToolFunctions.gbInitfromRegistry(msApp))
+        Dim oAdmin As New AdminInfo
+        oAdmin.InitFromRegistry(msApp)
+        Return oAdmin
+    End Function
+
+    Private Function moInstance(ByVal oAdmin As AdminInfo) As AppInstance
+        oAdmin.oSettings.CreateInstance(msApp)
+        oAdmin.oSettings.SetInstanceSetting(msApp, "GlobalDBName", "wfSystem")
+        oAdmin.oSettings.SetInstanceSetting(msApp, "GlobalDBServer", "127.0.0.1," & moCore.lPort)
+        oAdmin.oSettings.SetInstanceSetting(msApp, "SysDBName", "wfSystem")
+        oAdmin.oSettings.SetInstanceSetting(msApp, "SysDBServer", "127.0.0.1," & moCore.lPort)
+        oAdmin.Refresh()
+        Return oAdmin.oAppInstances(msApp)
+    End Function
+
+    Private Shared Function mfsScript(ByVal sText As String) As FastString
+        Dim fsScript As New FastString
+        fsScript.bAppend(sText.Replace(vbLf, vbCrLf))
+        Return fsScript
+    End Function
+
+    <Fact>
+    Public Sub CreateScriptBackupDropRestoreDatabase()
+        Dim oAdmin As AdminInfo = moAdmin()
+        Dim oInstance As AppInstance = moInstance(oAdmin)
+        Dim sBackup As String = Path.Combine(Path.GetTempPath(), "p006_" & Guid.NewGuid().ToString("N") & ".bak")
+        ToolFunctions.gbDropDatabase(oAdmin, "wfAdminTest")
+        ' create with a script of two batches (GO), then a data script
+        Assert.True(ToolFunctions.gbCreateDatabase(oInstance, "wfAdminTest", "Test", mfsScript("CREATE TABLE tdNotes (NoteID int, NoteText nvarchar(100))" & vbLf & "GO" & vbLf & "CREATE TABLE tdMore (ID int)" & vbLf & "GO" & vbLf)))
+        Assert.True(ToolFunctions.gbCheckDBExists(oAdmin, "wfAdminTest"))
+        Assert.True(ToolFunctions.gbExecuteDBScript(oAdmin, "wfAdminTest", mfsScript("INSERT INTO tdNotes (NoteID, NoteText) VALUES (1, 'eins')" & vbLf & "GO" & vbLf & "INSERT INTO tdNotes (NoteID, NoteText) VALUES (2, 'zwei')" & vbLf & "GO" & vbLf)))
+        Dim sInsert As String = ToolFunctions.gsGetInsertFromTable(oAdmin, "wfAdminTest", "tdNotes", False, False, True)
+        Assert.Contains("DELETE tdNotes", sInsert)
+        Assert.Contains("'zwei'", sInsert)
+        ' backup, drop, restore
+        Assert.True(ToolFunctions.gbBackupDatabase(oAdmin, "wfAdminTest", sBackup))
+        Assert.NotEqual("", ToolFunctions.gsGetLogicalDBName(oAdmin, sBackup, "D"))
+        Assert.True(ToolFunctions.gbDropDatabase(oAdmin, "wfAdminTest"))
+        Assert.False(ToolFunctions.gbCheckDBExists(oAdmin, "wfAdminTest"))
+        Assert.False(ToolFunctions.gbDropDatabase(oAdmin, "wfAdminTest"))
+        Assert.True(ToolFunctions.gbRestoreDatabase(oAdmin, "wfAdminTest", sBackup))
+        Assert.True(ToolFunctions.gbCheckDBExists(oAdmin, "wfAdminTest"))
+        Assert.Contains("'eins'", ToolFunctions.gsGetInsertFromTable(oAdmin, "wfAdminTest", "tdNotes", False, False))
+        ToolFunctions.gbDropDatabase(oAdmin, "wfAdminTest")
+        File.Delete(sBackup)
+    End Sub
+
+    <Fact>
+    Public Sub RegisterAndDeregisterDatabaseAndUser()
+        Dim oAdmin As AdminInfo = moAdmin()
+        Dim oInstance As AppInstance = moInstance(oAdmin)
+        Dim oCI As ClientInfo = moCore.oClientInfo
+        Assert.True(ToolFunctions.gbRegDatabase(oInstance, "wfUser_Demo", "Demo", "RG001", 10, 1, 0, 0, 0, 1))
+        Assert.Equal("CRM503,BAS511", CStr(DataParams.gvntGetParamValue(oCI, "SELECT Edition FROM tsDatabases WHERE DatabaseName='wfUser_Demo'", 3, "")))
+        Assert.Equal(1, CInt(DataParams.gvntGetParamValue(oCI, "SELECT COUNT(*) FROM tsUserDatabases WHERE UserID='RG001'", 3, 0)))
+        Assert.True(ToolFunctions.gbDeRegDatabaseUser(oInstance, "wfUser_Demo", "RG001"))
+        Assert.Equal(0, CInt(DataParams.gvntGetParamValue(oCI, "SELECT COUNT(*) FROM tsUserDatabases WHERE UserID='RG001'", 3, 0)))
+        Assert.False(ToolFunctions.gbRegDatabaseUser(oInstance, "wfGibtEsNicht", "RG001"))
+        ' the registered user databases of the instance
+        Assert.NotNull(oInstance.oUserDBs("wfUser_Demo"))
+    End Sub
+
+    <Fact>
+    Public Sub SettingsFileKeepsInstancesTemplatesAndAddIns()
+        Dim oAdmin As AdminInfo = moAdmin()
+        moInstance(oAdmin)
+        oAdmin.oSettings.CreateTemplate(msApp, "Leer")
+        oAdmin.oSettings.SetTemplateSetting(msApp, "Leer", "DBName", "wfTemplate")
+        oAdmin.oSettings.CreateAddInModule(msApp, "AB_Inv")
+        oAdmin.oSettings.SetAddInModuleSetting(msApp, "AB_Inv", "PartnerID", "AB")
+        ' a new AdminInfo reads the file again
+        Dim oAdmin2 As AdminInfo = moAdmin()
+        Dim oInstance As AppInstance = oAdmin2.oAppInstances(msApp)
+        Assert.Equal("wfSystem", oInstance.oGlobalDB.sDBName)
+        Assert.Equal("wfTemplate", oInstance.oTemplateDBs("Leer").sDBName)
+        Assert.Equal("AB", oInstance.oAddInModules("AB_Inv").sPartnerID)
+        Assert.Equal(msApp & " (2.x)", oInstance.sDesc)
+        oAdmin2.oSettings.DeleteInstance(msApp)
+        Assert.Equal("", oAdmin2.oSettings.sGetInstanceSetting(msApp, "GlobalDBName"))
+    End Sub
+
+End Class
