@@ -260,4 +260,34 @@ Public Class PrintDesignTests
         ' A job without posted values keeps its settings.
         Assert.Equal("Direct", mvntValue("SELECT PrintType FROM tdPrintVariantsConfig WHERE JobID=9702"))
     End Sub
+    ''' <summary>User attributes of orders and positions become insertable data codes of the designer.</summary>
+    <Fact>
+    Public Sub UserFieldsBecomeDesignerActions()
+        DataParams.glParamExecute(oClientInfo, "DELETE FROM tdAttributes WHERE AttributeName IN ('Dringend', 'Farbe9')", 0)
+        DataParams.glParamExecute(oClientInfo, "DELETE FROM tdAttributeTargets WHERE AttributeName IN ('Dringend', 'Farbe9')", 0)
+        DataParams.glParamExecute(oClientInfo, "INSERT INTO tdAttributes (AttributeName, AttributeDesc, AttributeType) VALUES ('Dringend', 'Eilauftrag', 8)", 0)
+        DataParams.glParamExecute(oClientInfo, "INSERT INTO tdAttributes (AttributeName, AttributeDesc, AttributeType) VALUES ('Farbe9', 'Farbe', 1)", 0)
+        DataParams.glParamExecute(oClientInfo, "INSERT INTO tdAttributeTargets (AttributeName, AttributeEntity) VALUES ('Dringend', 3000)", 0)
+        DataParams.glParamExecute(oClientInfo, "INSERT INTO tdAttributeTargets (AttributeName, AttributeEntity) VALUES ('Farbe9', 4100)", 0)
+        Assert.True(ToolFunctions.gbAddUserFields(oClientInfo, "101", "0"))
+        Assert.Equal("1|993|Eilauftrag", String.Join("|", {CStr(mvntValue("SELECT MemberTypeID FROM tdPrintFormsActions WHERE ActionText='$Attribute_Dringend,1$'")), CStr(mvntValue("SELECT GroupID FROM tdPrintFormsActions WHERE ActionText='$Attribute_Dringend,1$'")), CStr(mvntValue("SELECT ActionDesc FROM tdPrintFormsActions WHERE ActionText='$Attribute_Dringend,1$'"))}))
+        Assert.Equal(990, CInt(mvntValue("SELECT GroupID FROM tdPrintFormsActions WHERE ActionText='$Attribute_Farbe9,0$'")))
+        Assert.Equal(4, CInt(mvntValue("SELECT COUNT(*) FROM tdPrintFormsActionGroups WHERE GroupID BETWEEN 990 AND 993")))
+    End Sub
+
+    ''' <summary>A data view report copied with its design gets its own copy of the user data view.</summary>
+    <Fact>
+    Public Sub DataViewReportIsCopiedWithItsDataView()
+        DataParams.glParamExecute(oClientInfo, "DELETE FROM tdUserDataViews WHERE UserDataViewID=9851", 0)
+        DataParams.glParamExecute(oClientInfo, "DELETE FROM tdUserDataViewFields WHERE UserDataViewID=9851", 0)
+        DataParams.glParamExecute(oClientInfo, "DELETE FROM tdCustomReports WHERE ReportID=9851", 0)
+        DataParams.glParamExecute(oClientInfo, "INSERT INTO tdUserDataViews (UserDataViewID, DataViewName, UserDataViewDesc, Owner) VALUES (9851, 'Customers', 'Orte', 'ADMIN')", 0)
+        DataParams.glParamExecute(oClientInfo, "INSERT INTO tdUserDataViewFields (UserDataViewID, FieldName, FieldIndex) VALUES (9851, 'CustomerAddresses.City', 1)", 0)
+        DataParams.glParamExecute(oClientInfo, "INSERT INTO tdCustomReports (ReportID, ReportDesc, DataSourceType, UserDataViewID, FormID, CreateMenu) VALUES (9851, 'Orte', 2, 9851, 3, 0)", 0)
+        Dim lCopyID As Integer = CustomReporting.glReportCopy(oClientInfo, "9851", "Orte 2", True)
+        Dim lViewID As Integer = CInt(mvntValue("SELECT UserDataViewID FROM tdCustomReports WHERE ReportID=@p0", lCopyID))
+        Assert.NotEqual(9851, lViewID)
+        Assert.Equal("Orte 2", mvntValue("SELECT UserDataViewDesc FROM tdUserDataViews WHERE UserDataViewID=@p0", lViewID))
+        Assert.Equal("CustomerAddresses.City", mvntValue("SELECT FieldName FROM tdUserDataViewFields WHERE UserDataViewID=@p0", lViewID))
+    End Sub
 End Class
