@@ -378,7 +378,7 @@ Public Class PPSOrderStateFunctions
             If Not PPSOrderPosStateFunctions.gbClearState(oclientinfo, oPPSOrder.oPositions, sStateField) Then Return False
 
             'All Orderstates to Actualstate
-            If Not mbSetStateQuantity(oclientinfo, oPPSOrder.oMember.lProp("PPSOrderID"), sStateField, 0, oPPSOrder.oMember.lProp(sStateField)) Then
+            If Not mbSetStateQuantity(oclientinfo, oPPSOrder.oMember.lProp("PPSOrderID"), sStateField, 0, oPPSOrder.oStates.cProp(sStateField)) Then
                 Return False
             End If
             Return True

@@ -367,7 +367,7 @@ Public Class PPSOrderWorkPlanFunctions
                             dtStart = rs("Startdate").dtValue
                         End If
 
-                        If dtEnd < rs("EndDate").dtValue Or dtStart = Nothing Then
+                        If dtEnd < rs("EndDate").dtValue Or dtEnd = Nothing Then
                             dtEnd = rs("EndDate").dtValue
                         End If
 

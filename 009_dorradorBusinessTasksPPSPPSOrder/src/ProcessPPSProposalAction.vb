@@ -68,7 +68,7 @@ Public Class ProcessPPSProposalAction
 		sProcessType = oParams.get_sProp("Type", "")
 
 		'Retrieve Edit values
-		decQuantity = CDec(glGetDBValue(oClientInfo, "Quantity", "tsTempPPSProposalEdit", "UserInitials=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & " and PPSProposalID=" & CStr(glCInt(sItemID)), 0))
+		decQuantity = gcGetDBValue(oClientInfo, "Quantity", "tsTempPPSProposalEdit", "UserInitials=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & " and PPSProposalID=" & CStr(glCInt(sItemID)), 0D)
 
 		' If Type matches neither value, lReturnValue stays 0 and the item is reported as
 		' failed.

@@ -51,6 +51,10 @@ Public Class ProcessPPSSetState
 		If Not oNode Is Nothing Then
 			oParams.set_Prop("NextStartdate", oNode.text)
 		End If
+		oNode = oXML.selectSingleNode("//*/ChangeAction")
+		If Not oNode Is Nothing Then
+			oParams.set_Prop("ChangeAction", oNode.text)
+		End If
 
 		' oParams is passed ByVal, so only the set_Prop calls above reach the caller's object.
 		' NextStartdate is set only there.
@@ -79,7 +83,7 @@ Public Class ProcessPPSSetState
 		lChangeAction = oParams.get_lProp("ChangeAction", 0)
 
 		'Retrieve the Edit values
-		decNewState = CDec(glGetDBValue(oClientInfo, "OpenState" & CStr(lState), "tsTempPPSOrderEdit", "UserInitials=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & " and PPSOrderID=" & CStr(glCInt(sItemID)), 0))
+		decNewState = gcGetDBValue(oClientInfo, "OpenState" & CStr(lState), "tsTempPPSOrderEdit", "UserInitials=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & " and PPSOrderID=" & CStr(glCInt(sItemID)), 0D)
 
 		'Deactivate Autoscheduling or Automatic stockin
 		oClientInfo.oSessionCache.gbSetValue("PPSGeneralProperties", "PropertyValue", "AutoScheduling", "-1")
