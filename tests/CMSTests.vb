@@ -25,4 +25,36 @@ Public Class CMSTests
         Assert.Contains("CMS.aspx?SiteID=2"">Produkte</a>", sHtml)
     End Sub
 
+    <Fact>
+    Public Sub PostedCommandRunsAddinAndStateRoundTrips()
+        Dim oCI As ClientInfo = moCore.oClientInfo
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteTypeClasses (SiteTypeClassID, ActionClass, BusinessTaskFullName, InitSiteType) VALUES (61, 'dorrador.Tests', 'dorrador.Tests.RecordingCMSAddin', 0)", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteTypeFields (SiteTypeFieldID, SiteTypeClassID, InternalName) VALUES (61, 61, 'cmdSave')", 2)
+        Dim oSession As System.Web.SessionState.HttpSessionStateContainer = LoginPageTests.goNewSession()
+        SyncLock RecordingCMSAddin.gcolCalls
+            RecordingCMSAddin.gcolCalls.Clear()
+            Assert.Contains("Willkommen im Portal", gsRunPage(New dorrador.Web.CMSPage, "/CMS/CMS.aspx", "SiteID=1", "cmdSave=eins&FormSiteTypeClass61=1", oSession))
+            gsRunPage(New dorrador.Web.CMSPage, "/CMS/CMS.aspx", "SiteID=1", "cmdSave=zwei&FormSiteTypeClass61=1", oSession)
+            Assert.Equal({"before 1 eins", "after 1 eins", "before 2 zwei", "after 2 zwei"}, RecordingCMSAddin.gcolCalls.ToArray())
+        End SyncLock
+        Dim oPortal As ClientInfo = CType(LoginPageTests.gvntSessionValue(oSession, dorrador.Web.CMSPage.gsSessionKey), ClientInfo)
+        Assert.Contains("<Test_Count>2</Test_Count>", ClientValues.gsGetClientValue(oPortal, "CMSConfig"))
+    End Sub
+
+End Class
+
+' The add-in of the CMS tests: counts its calls in the CMS state (which travels in the client values)
+' and records them.
+Public Class RecordingCMSAddin
+    Implements dorrador.BusinessTasks.CMS.CMSAddIn.wfICMSAddin.ICMSAddin
+
+    Public Shared gcolCalls As New List(Of String)
+
+    Public Function gbRunAction(ByVal oInfo As ASPCMSInfo, ByVal bAfter As Boolean) As Boolean Implements dorrador.BusinessTasks.CMS.CMSAddIn.wfICMSAddin.ICMSAddin.gbRunAction
+        If Not bAfter Then oInfo.oCMSInfos.Prop("Test_Count") = oInfo.oCMSInfos.lProp("Test_Count") + 1
+        SyncLock gcolCalls
+            gcolCalls.Add(If(bAfter, "after", "before") & " " & oInfo.oCMSInfos.lProp("Test_Count") & " " & CType(oInfo.colFormParameter.Item("cmdSave"), ASPCMSParameter).sFirstValue)
+        End SyncLock
+        Return True
+    End Function
 End Class

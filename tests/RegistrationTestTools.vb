@@ -62,9 +62,10 @@ Public Module RegistrationTestTools
     End Function
 
     ''' <summary>Runs a page handler with a posted form (or a GET with the query when sForm is Nothing); returns the HTML.</summary>
-    Public Function gsRunPage(ByVal oHandler As IHttpHandler, ByVal sPath As String, ByVal sQuery As String, ByVal sForm As String) As String
+    Public Function gsRunPage(ByVal oHandler As IHttpHandler, ByVal sPath As String, ByVal sQuery As String, ByVal sForm As String, Optional ByVal oSession As SessionState.HttpSessionStateContainer = Nothing) As String
         Dim oWriter As New StringWriter
         Dim oContext As New HttpContext(New PostWorkerRequest(sPath, sQuery, sForm, oWriter))
+        If oSession IsNot Nothing Then SessionState.SessionStateUtility.AddHttpSessionStateToContext(oContext, oSession)
         oHandler.ProcessRequest(oContext)
         oContext.Response.Flush()
         Return oWriter.ToString()
