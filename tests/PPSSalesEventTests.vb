@@ -67,4 +67,15 @@ Public Class PPSSalesEventTests
         If Not bDeleted Then Assert.Contains("weiterverarbeiteten Produktionsauftrag", oOrder.oMember.sProp("Message"))
     End Sub
 
+    <Fact>
+    Public Sub DeletingSalesPositionDeletesProductionOrder()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lOrderPosID, lProductID As Integer
+        Dim oOrder As SalesOrder = moSaveSalesOrder(oClientInfo, lOrderPosID, lProductID)
+
+        Assert.True(SalesOrderPosMethods.gbDeletePosition(oClientInfo, oOrder, oOrder.Positions(0)), oOrder.oMember.sProp("Message"))
+
+        Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdPPSOrders WHERE SalesOrderPosID=@p0", lOrderPosID))
+    End Sub
+
 End Class

@@ -299,6 +299,25 @@ Namespace Global.dorrador.BusinessTasks.Sales.Orders
     ''' <summary>Changing order positions.</summary>
     Public Class SalesOrderPosMethods
 
+        ''' <summary>
+        ''' Marks a position deleted (the next save leaves it out). The before event
+        ''' (SalesOrderPos/Delete, with the position as "SalesOrderPos" of a DynamicObject) may refuse;
+        ''' its message is then in the order's oMember "Message".
+        ''' </summary>
+        Public Shared Function gbDeletePosition(ByVal oClientInfo As ClientInfo, ByVal oOrder As SalesOrder, ByVal oPos As SalesOrderPos) As Boolean
+            Dim sMessage As String = ""
+            Dim oParam As New DynamicObject
+            oParam.Prop("SalesOrderPos") = oPos
+            oParam.Prop("SalesOrder") = oOrder
+            If Not Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesOrderPos", "Delete", "", oParam, sMessage) Then
+                oOrder.oMember.Prop("Message") = sMessage
+                Return False
+            End If
+            oPos.oMember.Prop("PosDeleted") = -1
+            Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesOrderPos", "Delete", "", oParam, sMessage)
+            Return True
+        End Function
+
         ''' <summary>Sets the position's product from tdProducts: number, name, base unit (factor 1), quantity decimals; the price stays.</summary>
         Public Shared Function gbSetProduct(ByVal oClientInfo As ClientInfo, ByVal oOrder As SalesOrder, ByVal oPos As SalesOrderPos, ByVal lProductID As Integer, ByVal bNewPos As Boolean) As Boolean
             Dim rs As Recordset = RowStore.grsSelect(oClientInfo, "tdProducts", "ProductID", lProductID, "")
