@@ -299,4 +299,23 @@ Public Class PrintTests
         Assert.Contains("K-9001|Zürich", msRows(dorrador.FrontendApp.Print.ToolFunctions.grsGetDataViewData(ci, 9501), "Customers_CustomerNumber", "CustomerAddresses_City"))
         Assert.Equal("benutzerdef. DataCode(DocumentNr)", dorrador.FrontendApp.Print.ToolFunctions.gsGetContentDesc(ci, 202, 2, 1))
     End Sub
+    ''' <summary>A sales order filed as a PDF document and mailed as text with the order attached as a file.</summary>
+    <Fact>
+    Public Sub SalesOrderIsFiledAsPdfAndMailedWithAttachment()
+        mMakeOrders()
+        mExec("UPDATE tdAddresses SET Email='einkauf@muster.example' WHERE AddressID=9001")
+        Dim lDocID As Integer = dorrador.FrontendApp.Print.ToolFunctions.glCreateOrderDocument(moCore.oClientInfo, 9201, 1, dorrador.FrontendApp.Print.ToolFunctions.wfEnumOrderType.Sales, True, "", "", "", True)
+        Assert.Equal("application/pdf", DataParams.gvntGetParamValue(moCore.oClientInfo, "SELECT DocumentTypeDesc FROM tdDocuments WHERE DocumentID=@p0", 0, "", lDocID))
+        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(dorrador.Sys.Document.DocStorage.galGetBinaryData(moCore.oClientInfo, lDocID), 0, 4))
+
+        Dim oClient As ClientInfo = moCore.goNewClientInfo()
+        oClient.sDocPath = IO.Path.Combine(moCore.sDataFolder, "maildocs")
+        IO.Directory.CreateDirectory(IO.Path.Combine(oClient.sDocPath, oClient.oClientProperties.sCurrentDatabase))
+        Dim lMailID As Integer = dorrador.FrontendApp.Print.ToolFunctions.glSendOrderMail(oClient, 9201, 1, dorrador.FrontendApp.Print.ToolFunctions.wfEnumOrderType.ofrmSalesOrders4, False, "Ihre Rechnung")
+        Dim rs As Recordset = DataParams.grsGetParamRecordset(moCore.oClientInfo, "SELECT MailTo, Body, DocumentIDs FROM tdMails WHERE MailID=@p0", 0, lMailID)
+        Assert.Equal("einkauf@muster.example", rs("MailTo").sValue)
+        Assert.StartsWith("Sehr geehrter Kunde", rs("Body").sValue)
+        Assert.Equal("R-9201.htm", DataParams.gvntGetParamValue(moCore.oClientInfo, "SELECT DocumentPath FROM tdDocuments WHERE DocumentID=@p0", 0, "", CInt(rs("DocumentIDs").sValue)))
+        Assert.Contains("Schraube M8", IO.File.ReadAllText(IO.Path.Combine(oClient.sDocPath, oClient.oClientProperties.sCurrentDatabase, "R-9201.htm")))
+    End Sub
 End Class
