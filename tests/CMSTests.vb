@@ -41,6 +41,47 @@ Public Class CMSTests
         Assert.Contains("<Test_Count>2</Test_Count>", ClientValues.gsGetClientValue(oPortal, "CMSConfig"))
     End Sub
 
+    Private Function moInfo() As ASPCMSInfo
+        Dim oInfo As New ASPCMSInfo
+        oInfo.oClientInfo = moCore.goNewClientInfo()
+        Return oInfo
+    End Function
+
+    <Fact>
+    Public Sub DirectRenderGivesCompleteDocument()
+        Dim oInfo As ASPCMSInfo = moInfo()
+        Dim sHtml As String = New ASPCMSMain().gsGetCMSDirekt(oInfo, 2, 0, True)
+        Assert.Contains("Unsere Produkte", sHtml)
+        Assert.Contains("<HTML>", sHtml.ToUpperInvariant())
+        Assert.Equal(2, oInfo.lGroupID)
+    End Sub
+
+    <Fact>
+    Public Sub RedirectLookupsFollowTheGroupTree()
+        Dim oCI As ClientInfo = moCore.oClientInfo
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteGroups (SiteGroupID, SiteGroupTree, Title, UseRedirect, RedirectDB, RedirectDBSiteGroupID, RedirectURL) VALUES (60, '1.60.', 'Umleitung', -1, 'wfUser_Andere', 7, 'http://andere.example/')", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteGroups (SiteGroupID, SiteGroupTree, Title) VALUES (61, '1.60.61.', 'Unten')", 2)
+        Dim oInfo As ASPCMSInfo = moInfo()
+        Dim lRedirectGroup As Integer
+        oInfo.lGroupID = 61
+        Assert.Equal("wfUser_Andere", New ASPCMSMain().gsGetRedirectDB(oInfo, lRedirectGroup))
+        Assert.Equal(7, lRedirectGroup)
+        Assert.Equal("http://andere.example/", New ASPCMSMain().gsGetRedirectURL(oInfo))
+        oInfo.lGroupID = 2
+        Assert.Equal("", New ASPCMSMain().gsGetRedirectURL(oInfo))
+    End Sub
+
+    <Fact>
+    Public Sub FormatFileAndStyle()
+        Dim oCI As ClientInfo = moCore.goNewClientInfo()
+        oCI.sDocPath = IO.Path.Combine(IO.Path.GetTempPath(), "p006_doc_" & Guid.NewGuid().ToString("N"))
+        Dim sStyle As String = New ASPCMSFormat().sGetFormatStyle(oCI, 1)
+        Assert.Contains("Arial", sStyle)
+        Assert.True(New ASPCMSFormat().bSaveFormatFile(oCI))
+        Dim sFile As String = IO.Path.Combine(oCI.sDocPath, dorrador.Sys.Tools.StringFunctions.gsEncryptString("wfUser_Demo"), "Webshop", "CMSStype.css")
+        Assert.Contains("Arial", IO.File.ReadAllText(sFile))
+    End Sub
+
 End Class
 
 ' The add-in of the CMS tests: counts its calls in the CMS state (which travels in the client values)
