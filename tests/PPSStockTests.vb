@@ -71,6 +71,30 @@ Public Class PPSStockTests
         End Try
     End Sub
 
+    ''' <summary>A part kept in variants is booked out in the variant of its position, and the journal keeps the variant.</summary>
+    <Fact>
+    Public Sub ConfirmationBooksVariantOfPart()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lProductID As Integer = glNewProduct(oClientInfo, 8)
+        Dim lPartID As Integer = glNewProduct(oClientInfo, 1)
+        gSetWarehouses(oClientInfo, lPartID, 2, 1)
+        Dim lDimensionID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdDimensions")
+        Dim lVariantID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdProductVariants")
+        DataParams.glParamExecute(oClientInfo, "INSERT INTO tdDimensions (DimensionID, DimensionName) VALUES (@p0, 'Farbe')", PublicEnums.glDataSourceCustomer, lDimensionID)
+        DataParams.glParamExecute(oClientInfo, "INSERT INTO tdProductDimensions (ProductID, DimensionID, Mandetory) VALUES (@p0, @p1, -1)", PublicEnums.glDataSourceCustomer, lPartID, lDimensionID)
+        DataParams.glParamExecute(oClientInfo, "INSERT INTO tdProductVariants (VariantID, ProductID, VariantDesc) VALUES (@p0, @p1, 'rot')", PublicEnums.glDataSourceCustomer, lVariantID, lPartID)
+        Dim lComponentID As Integer = glNewBOM(oClientInfo, lProductID, lPartID, 3D)
+        DataParams.glParamExecute(oClientInfo, "UPDATE tdComponentPos SET ReferenceKeyVariantID=@p0 WHERE ComponentID=@p1", PublicEnums.glDataSourceCustomer, lVariantID, lComponentID)
+        Dim lPPSOrderID As Integer = PPSOrderFunctions.glCreatePPSOrder(oClientInfo, lComponentID, 2D, "Stk")
+        Dim lPPSOrderPosID As Integer = CInt(gcPPSValue(oClientInfo, "SELECT PPSOrderPosID FROM tdPPSOrderPositions WHERE PPSOrderID=@p0", lPPSOrderID))
+
+        Assert.True(PPSOrderConfirmFunctions.gbCreatePPSOrderConfirmEntries(oClientInfo, lPPSOrderID, 0, 2D), oClientInfo.oErrors.sErrText)
+        Assert.True(PPSOrderConfirmFunctions.gbSubmitPPSOrderConfirmEntries(oClientInfo, lPPSOrderID, lPPSOrderPosID), oClientInfo.oErrors.sErrText)
+
+        Assert.Equal(-6D, dorrador.BusinessTasks.Stock.StockMain.StockProductInfo.gcGetWarehouseStock(oClientInfo, lPartID, lVariantID, 1, 0))
+        Assert.Equal(6D, gcPPSValue(oClientInfo, "SELECT v.Quantity FROM tdPPSJournalStockVariants v INNER JOIN tdPPSJournalStocks s ON s.PPSJournalStockPosID = v.PPSJournalStockPosID WHERE s.PPSOrderPosID=@p0 AND v.VariantID=@p1", lPPSOrderPosID, lVariantID))
+    End Sub
+
     ''' <summary>Deleting an order books its confirmed parts back into stock (ResetStockOnDelete).</summary>
     <Fact>
     Public Sub DeletingOrderResetsStock()
