@@ -82,6 +82,30 @@ Public Class CMSTests
         Assert.Contains("Arial", IO.File.ReadAllText(sFile))
     End Sub
 
+    <Fact>
+    Public Sub RobotIndexingWritesPortalFolder()
+        Dim oCI As ClientInfo = moCore.goNewClientInfo()
+        ' without a registered portal folder nothing is written
+        Assert.False(ASPCMSFunctions.gbCreateRobotIndexing(oCI))
+        Assert.Contains("Portalverzeichnis darf nicht leer sein", oCI.oErrors.sErrText)
+        Assert.True(ASPCMSFunctions.gbAddDirectPageDatabase(oCI, "Portal", "CMS"))
+        ' the name is taken by no other database
+        Assert.False(ASPCMSFunctions.gbDirectPageDatabaseExists(oCI, "Portal", "CMS"))
+        dorrador.Sys.Tools.RegistryFunctions.gbSetRegistryValueString(oCI.sAppName & "\Options", "Inhouse", "true", True)
+        Try
+            DataParams.glParamExecute(oCI, "INSERT INTO tdCMSGeneralProperties (CMSID, PropertyName, PropertyValue) VALUES (1, 'UrlRewriting_CMSTexts', '-1')", 2)
+            DataParams.glParamExecute(oCI, "INSERT INTO tdCMSGeneralProperties (CMSID, PropertyName, PropertyValue) VALUES (1, 'UrlRewriting_CMSTextSiteID', '1')", 2)
+            DataParams.glParamExecute(oCI, "INSERT INTO tdCMSTexts (TextID, TextDesc, DirectCallName, TextGroup) VALUES (1, 'Impressum', 'impressum', 0)", 2)
+            Assert.True(ASPCMSFunctions.gbCreateRobotIndexing(oCI))
+            Dim sFolder As String = IO.Path.Combine(oCI.sAppPath, "CMS", "Portal")
+            Assert.True(IO.File.Exists(IO.Path.Combine(sFolder, "Index.html")))
+            Assert.True(IO.File.Exists(IO.Path.Combine(oCI.sAppPath, "robots.txt")))
+            Assert.NotEqual(0, CInt(DataParams.gvntGetParamValue(oCI, "SELECT COUNT(*) FROM tdCMSDirectPage WHERE DatabaseName='wfUser_Demo'", 3, 0)))
+        Finally
+            dorrador.Sys.Tools.RegistryFunctions.gbSetRegistryValueString(oCI.sAppName & "\Options", "Inhouse", "", True)
+        End Try
+    End Sub
+
 End Class
 
 ' The add-in of the CMS tests: counts its calls in the CMS state (which travels in the client values)

@@ -38,10 +38,6 @@ CREATE TABLE tdCMSPageLog (LogDate datetime, SiteID int, SiteGroupID int, Langua
 CREATE TABLE tdCMSPermissions (EntityName nvarchar(50), RecordID int, PermissionGroup nvarchar(50), Rights int);
 CREATE TABLE tdCMSTexts (TextID int, TextDesc nvarchar(255), DirectCallName nvarchar(100), TextGroup int);
 CREATE TABLE tdCMSTextGroups (TextGroupID int, TextGroupDesc nvarchar(255));
-CREATE TABLE tdCMSDirectPage (DatabaseName nvarchar(100), PageName nvarchar(255), CategoryPath nvarchar(255), DirectCategoryName nvarchar(100), SiteID int, SiteGroupID int, CategoryType int);
-CREATE TABLE tdCMSDirectCategories (DirectCategoryName nvarchar(100), StatusID int, TableName nvarchar(100), PageNameField nvarchar(100), StatusValueType int, ClauseField nvarchar(100), ClauseFieldType int, AddClause nvarchar(1000));
-CREATE TABLE tdCMSDirectPageInfoValues (PageName nvarchar(255), InfoName nvarchar(100), InfoValue nvarchar(1000), DatabaseName nvarchar(100));
-CREATE TABLE tdCMSDirectPageDatabases (Name nvarchar(100), DatabaseName nvarchar(100), Type nvarchar(20));
 
 -- One portal: two sites in a group tree, a layout with menu, content and CMS-info places, a menu,
 -- two contents, a format and a status. Texts are rendered by the part's text content type.
