@@ -89,6 +89,12 @@ Public Class ReportPrintChoicePage
         For Each oPrint As Print In oOutput
             oPrint.sReportParamsXML = If(oParams("DlgParams"), "")
         Next
-        Return oOutput.fsHTML(oClientInfo).sString
+        Try
+            Return oOutput.fsHTML(oClientInfo).sString
+        Catch ex As Exception
+            ' The print engine fails when a report or its form is missing.
+            oClientInfo.LogSysEvent("reportprintchoice.aspx: " & ex.Message)
+            Return "<html><body><p id=""error"">" & HttpUtility.HtmlEncode(Sys.Main.Dictionary.gsTranslate(oClientInfo, "Der Bericht konnte nicht gedruckt werden.")) & "</p></body></html>"
+        End Try
     End Function
 End Class

@@ -217,6 +217,12 @@ Public Class PrintTests
         Dim sHTML As String = dorrador.Web.ReportPrintChoicePage.gsRender(moCore.oClientInfo, New NameValueCollection From {{"ReportID", "9401"}, {"DlgParams", msInventoryParams}})
         Assert.Matches("Zählliste(.|\n)*ST-100(.|\n)*Inventurdifferenzen(.|\n)*ST-100", sHTML)
     End Sub
+
+    <Fact>
+    Public Sub ReportPrintChoiceTellsOfAMissingReport()
+        Dim sHTML As String = dorrador.Web.ReportPrintChoicePage.gsRender(moCore.oClientInfo, New NameValueCollection From {{"ReportID", "987654"}})
+        Assert.Contains("id=""error""", sHTML)
+    End Sub
     ''' <summary>Custom report 9501 on user data view 9501 (customer number, name and city of the customers).</summary>
     <Fact>
     Public Sub PrintPageRendersDataViewReport()
