@@ -106,6 +106,41 @@ Public Class CMSTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub StatusLinkSwitchesToAlternativeContent()
+        Dim oCI As ClientInfo = moCore.oClientInfo
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSites (SiteID, MainSiteGroupID, LayoutID, FormatID, Title, UseSSL) VALUES (63, 1, 1, 1, 'Status', 0)", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSContents (ContentID, ContentTypeID, CacheMode, CheckRights, ModeStatusID, ContentHTML) VALUES (64, 2, 0, 0, 1, 'Grundinhalt'), (65, 2, 0, 0, 0, 'Statusinhalt')", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSContentModes (ContentID, StatusValue, StatusContentID) VALUES (64, '1', 65)", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteContents (SiteID, ContentTypeID, ContentID) VALUES (63, 2, 64)", 2)
+        Assert.Contains("Grundinhalt", msPage("SiteID=63"))
+        ' the encrypted status link sets status 1 to 1
+        Dim oInfo As ASPCMSInfo = moInfo()
+        ASPCMSFunctions.gStatusLinkSet(oInfo, 1, "1")
+        Dim sLink As String = ASPCMSFunctions.gsGetLink(oInfo, "Status", 63, 0, 0)
+        Dim sStatus As String = Text.RegularExpressions.Regex.Match(sLink, "Status=([^&""']+)").Groups(1).Value
+        Assert.NotEqual("", sStatus)
+        Dim sHtml As String = msPage("SiteID=63&Status=" & sStatus)
+        Assert.True(sHtml.Contains("Statusinhalt"), sHtml)
+        Assert.DoesNotContain("Grundinhalt", sHtml)
+    End Sub
+
+    <Fact>
+    Public Sub ContentWithRightsNeedsPermissionGroup()
+        Dim oCI As ClientInfo = moCore.oClientInfo
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSites (SiteID, MainSiteGroupID, LayoutID, FormatID, Title, UseSSL) VALUES (66, 1, 1, 1, 'Intern', 0)", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSContents (ContentID, ContentTypeID, CacheMode, CheckRights, ModeStatusID, ContentHTML) VALUES (67, 2, 0, -1, 0, 'Nur intern')", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteContents (SiteID, ContentTypeID, ContentID) VALUES (66, 2, 67)", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSPermissions (EntityName, RecordID, PermissionGroup, Rights) VALUES ('CMSContents', 67, 'Partner', 1)", 2)
+        Assert.DoesNotContain("Nur intern", msPage("SiteID=66"))
+        Dim oInfo As ASPCMSInfo = moInfo()
+        oInfo.oCMSInfos.Prop("AccountPermissionGroups") = "Kunde;Partner"
+        Assert.True(ASPCMSFunctions.gbCheckPermission(oInfo, 67, 5000))
+        oInfo.oCMSInfos.Prop("AccountPermissionGroups") = "Kunde"
+        Assert.False(ASPCMSFunctions.gbCheckPermission(oInfo, 67, 5000))
+        Assert.True(ASPCMSFunctions.gbCheckPermission(oInfo, 2, 5000))
+    End Sub
+
 End Class
 
 ' The add-in of the CMS tests: counts its calls in the CMS state (which travels in the client values)

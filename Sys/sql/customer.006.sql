@@ -3,7 +3,7 @@ CREATE TABLE tdCMSGeneralProperties (CMSID int, PropertyName nvarchar(100), Prop
 CREATE TABLE tdGeneralPropertiesMemo (PropertyName nvarchar(100), PropertyMemo nvarchar(4000));
 CREATE TABLE tdCMSShowLanguages (ShowLanguage nvarchar(10));
 CREATE TABLE tdUserLanguages (LanguageID nvarchar(10), CultureName nvarchar(20));
-CREATE TABLE tdCMSStatus (StatusID int, StatusDesc nvarchar(100), DefaultValue nvarchar(100), Formular int, EnableSetStatus int);
+CREATE TABLE tdCMSStatus (StatusID int, StatusDesc nvarchar(100), DefaultValue nvarchar(100), Formular nvarchar(1000), EnableSetStatus int);
 CREATE TABLE tdCMSStatusRandom (StatusID int, RandomValue nvarchar(100));
 CREATE TABLE tdCMSStatusDelete (StatusID int, StatusIDDelete int);
 CREATE TABLE tdCMSStatusResetList (StatusID int, ListID int);
@@ -66,4 +66,4 @@ INSERT INTO tdCMSContents (ContentID, ContentTypeID, ContentDesc, CacheMode, Che
 INSERT INTO tdCMSSiteGroupContents (SiteGroupID, ContentTypeID, ContentID) VALUES (1, 1, 1);
 INSERT INTO tdCMSSiteContents (SiteID, ContentTypeID, ContentID) VALUES (1, 2, 2);
 INSERT INTO tdCMSSiteContents (SiteID, ContentTypeID, ContentID) VALUES (2, 2, 3);
-INSERT INTO tdCMSStatus (StatusID, StatusDesc, DefaultValue, Formular, EnableSetStatus) VALUES (1, 'Ansicht', '0', 0, -1);
+INSERT INTO tdCMSStatus (StatusID, StatusDesc, DefaultValue, EnableSetStatus) VALUES (1, 'Ansicht', '0', -1);
