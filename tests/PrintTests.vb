@@ -89,6 +89,14 @@ Public Class PrintTests
         Assert.Contains("SetDefaultPrinter('\\\\srv\\laser1')", sHTML)
     End Sub
 
+    <Fact>
+    Public Sub DirectPrintAsksTheServerForThePrinter()
+        Dim sMsg As String = ""
+        dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(moCore.oClientInfo, "Print", "PrintFormDirect", "", Nothing, sMsg)
+        Assert.Contains("printformprintersdetailsprocess.aspx?Cmd=GetPrinterPath' + " & vbCrLf & "               '&FormID=' + sFormID", sMsg)
+        Assert.Contains("SetDefaultPrinter(sPrinterPath)", sMsg)
+    End Sub
+
     ''' <summary>Printer lookup order: user row, group row, '*' row of the form, then the same rows of form 0.</summary>
     <Theory>
     <InlineData("2:ADMIN:,2::PRN,2:*:,0:ADMIN:,0:*:", "2:ADMIN:")>
