@@ -102,4 +102,35 @@ Public Class AdminTests
         Assert.Equal("", oAdmin2.oSettings.sGetInstanceSetting(msApp, "GlobalDBName"))
     End Sub
 
+    <Fact>
+    Public Sub NewCustomerDatabaseGetsPropertiesUpdatesAndCopy()
+        Dim oAdmin As AdminInfo = moAdmin()
+        Dim oInstance As AppInstance = moInstance(oAdmin)
+        ToolFunctions.gbDropDatabase(oAdmin, "wfAdminProps")
+        ToolFunctions.gbDropDatabase(oAdmin, "wfAdminCopy")
+        ' a user database from the system's NewDBScript
+        Assert.True(ToolFunctions.gbCreateDatabase(oInstance, "wfAdminProps", "Props", Nothing, Nothing, wfEnumAdminDatabaseTypes.wfDatabaseTypeUser))
+        Dim oUser As New DatabaseUser
+        oUser.sCompany = "Neu AG"
+        oUser.sCity = "Bonn"
+        oUser.lPackageID = 2
+        oUser.sUserInitials = "NA001"
+        Assert.True(ToolFunctions.gbSetProperties(oInstance, "wfAdminProps", oUser))
+        Dim oDatabase As New Database(oInstance, wfEnumAdminDatabaseTypes.wfDatabaseTypeUser, "wfAdminProps", ToolFunctions.sServer)
+        Assert.True(oDatabase.bConnect())
+        Assert.Equal("Neu AG", oDatabase.rsOpenRecordset("SELECT PropertyValue FROM tdGeneralProperties WHERE PropertyName='DatabaseDesc'").Item(0).sValue)
+        Assert.Equal("NA001", oDatabase.rsOpenRecordset("SELECT PropertyValue FROM tsSecBaseData WHERE PropertyName='AdminUser'").Item(0).sValue)
+        ' a released update of the system database runs in it
+        DataParams.glParamExecute(moCore.oClientInfo, "INSERT INTO tsDBversions (VersionIndex, VersionID, VersionDesc, UpDateCommand, DataSource) VALUES (1, 'V-P006', 'Notizen', @p0, 2)", 3, "CREATE TABLE tdUpdateNotes (ID int)" & vbCrLf & "GO" & vbCrLf)
+        Assert.True(ToolFunctions.gbExecuteUpdates(oDatabase, False, "V-P006"))
+        Assert.True(oDatabase.bConnect())
+        Assert.Equal(0, oDatabase.rsOpenRecordset("SELECT COUNT(*) FROM tdUpdateNotes").Item(0).lValue)
+        oDatabase.bCloseConnection()
+        ' a template copied into a new database
+        Assert.True(ToolFunctions.gbApplyTemplate(oInstance, "wfAdminCopy", "wfAdminProps"))
+        Assert.True(ToolFunctions.gbCheckDBExists(oAdmin, "wfAdminCopy"))
+        ToolFunctions.gbDropDatabase(oAdmin, "wfAdminCopy")
+        ToolFunctions.gbDropDatabase(oAdmin, "wfAdminProps")
+    End Sub
+
 End Class

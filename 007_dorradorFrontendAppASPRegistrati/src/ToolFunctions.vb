@@ -1209,6 +1209,7 @@ Public Shared bDebugMode As Boolean = False
             mbSetBaseData(oDatabase, gsCStr(oUser.sUserInitials))
 
             oDatabase.bCloseConnection()
+            Return True
 
         Catch ex As Exception
             oAdminInfo.LogSysEvent("Error in gbSetProperties:" & ex.Message)
