@@ -133,4 +133,29 @@ Public Class AdminTests
         ToolFunctions.gbDropDatabase(oAdmin, "wfAdminProps")
     End Sub
 
+    <Fact>
+    Public Sub DictionaryFileAndRegisteredModulesBesideAdminProgram()
+        Dim oAdmin As AdminInfo = moAdmin()
+        moInstance(oAdmin)
+        Dim sDir As String = Path.Combine(Path.GetTempPath(), "p006_admin_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(sDir, "Install", "Modules", "AB_Inv"))
+        File.WriteAllText(Path.Combine(sDir, "wfAdminDict_E.txt"), """Sichern"",""Save""" & vbCrLf)
+        File.WriteAllText(Path.Combine(sDir, "Install", "Modules", "AB_Inv", "dorrador.xml"), "<Module><PartnerID>AB</PartnerID><ModuleID>Inv</ModuleID><Version>1.2</Version></Module>")
+        ' the administrator names the admin program in the settings file
+        Dim sSettings As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "dorrador", "wfAdminSettings.xml")
+        Dim oXml As New Xml.XmlDocument
+        oXml.Load(sSettings)
+        Dim oNode As Xml.XmlNode = oXml.DocumentElement.SelectSingleNode("AdminExecutablePath")
+        If oNode Is Nothing Then oNode = oXml.DocumentElement.AppendChild(oXml.CreateElement("AdminExecutablePath"))
+        oNode.InnerText = Path.Combine(sDir, "wfAdmin.exe")
+        oXml.Save(sSettings)
+        Dim oAdmin2 As AdminInfo = moAdmin()
+        oAdmin2.sLanguage = "E"
+        Assert.Equal("Save", oAdmin2.sGetTerm("Sichern"))
+        Assert.Equal("Neu", oAdmin2.sGetTerm("Neu"))
+        Assert.Contains("""Neu"",""""", File.ReadAllText(Path.Combine(sDir, "wfAdminDict_E.txt")))
+        Assert.True(oAdmin2.oRegisteredModules.bRefresh())
+        Assert.Equal("1.2", oAdmin2.oRegisteredModules("AB_Inv").sVersion)
+    End Sub
+
 End Class

@@ -157,4 +157,21 @@ Public Class RegistrationLibraryTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub PackageChangeMailsAndUpgradesDatabase()
+        Dim oCI As ClientInfo = goClient(moCore)
+        Dim sMails As String = gsNewMailFolder()
+        DataParams.glParamExecute(oCI, "INSERT INTO tdGeneralProperties (PropertyName, PropertyValue, FiscalYear, DivisionNr) VALUES ('ContactEMail', 'chef@demo.example', 0, 0), ('PackageID', '1', 0, 0)", 2)
+        DataParams.glParamExecute(oCI, "UPDATE tsDatabases SET UserCount1=3 WHERE DatabaseName='wfUser_Demo'", 3)
+        Try
+            Assert.True(ToolFunctions.bChangePackage(oCI, 1, 2))
+            Assert.Contains(gasMails(sMails), Function(sMail) sMail.Contains("chef@demo.example"))
+            Assert.Equal("2|WWS8191,CRM511,MIS511,BAS511|1", msValue(oCI, 3, "SELECT CAST(PackageID AS nvarchar) + '|' + Edition + '|' + CAST(UserCount3 AS nvarchar) FROM tsDatabases WHERE DatabaseName='wfUser_Demo'"))
+            Assert.Equal("2", msValue(oCI, 2, "SELECT PropertyValue FROM tdGeneralProperties WHERE PropertyName='PackageID'"))
+        Finally
+            DataParams.glParamExecute(oCI, "UPDATE tsDatabases SET PackageID=1, Edition='CRM503,BAS511', UserCount1=1, UserCount3=0 WHERE DatabaseName='wfUser_Demo'", 3)
+            DataParams.glParamExecute(oCI, "DELETE FROM tdGeneralProperties WHERE PropertyName IN ('ContactEMail', 'PackageID', 'PackageIDNew')", 2)
+        End Try
+    End Sub
+
 End Class
