@@ -246,6 +246,24 @@ Public Class PrintTests
         Dim sHTML As String = dorrador.Web.PrintPage.gsRender(moCore.oClientInfo, New NameValueCollection From {{"Type", "Report"}, {"ID", "9501"}})
         Assert.Matches("K-9001(.|\n)*Muster AG(.|\n)*Zürich", sHTML)
     End Sub
+
+    ''' <summary>A report longer than a page breaks into pages, each with the table header of the body section.</summary>
+    <Fact>
+    Public Sub LongReportRepeatsTheTableHeaderOnEveryPage()
+        PrintPageRendersDataViewReport()
+        mExec("DELETE FROM tdCustomers WHERE CustomerID BETWEEN 9901 AND 9912")
+        For lCustomer As Integer = 9901 To 9912
+            mExec("INSERT INTO tdCustomers (CustomerID, CustomerNumber, AddressID) VALUES (@p0, @p1, 9001)", lCustomer, "K-" & lCustomer)
+        Next
+        Dim lFormID As Integer = dorrador.FrontendApp.Print.ToolFunctions.gnCopyForm(moCore.oClientInfo, "3", "Bericht klein", True)
+        mExec("UPDATE tdPrintForms SET PageSize='0;21;7' WHERE FormID=@p0", lFormID)
+        Dim lBodyID As Integer = CInt(DataParams.gvntGetParamValue(moCore.oClientInfo, "SELECT s.MemberID FROM tdPrintFormsSettings s INNER JOIN tdPrintFormMembers m ON m.MemberID=s.MemberID WHERE s.FormID=@p0 AND m.MemberTypeID=99", 0, 0, lFormID))
+        mExec("UPDATE tdPrintFormsMemberContent SET ActionText='KOPFZEILE' WHERE MemberID=@p0 AND Row=1 AND Col=1", lBodyID)
+        Dim sHTML As String = dorrador.Web.PrintPage.gsRender(moCore.oClientInfo, New NameValueCollection From {{"Type", "Report"}, {"ID", "9501"}, {"FormID", CStr(lFormID)}})
+        Dim lHeaders As Integer = Text.RegularExpressions.Regex.Matches(sHTML, "KOPFZEILE").Count
+        Assert.True(lHeaders > 2, "header rows: " & lHeaders)
+        Assert.Contains("Seite 2 von " & lHeaders, sHTML)
+    End Sub
     ''' <summary>A print batch with the sales order 9201 (batch type 2) goes to files for the print service.</summary>
     <Fact>
     Public Sub BatchIsConvertedToServerPrintFiles()
