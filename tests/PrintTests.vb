@@ -19,6 +19,10 @@ Public Class PrintTests
     Private Sub mMakeReminder()
         mExec("DELETE FROM tdReminderResults WHERE ReminderID=9001")
         mExec("DELETE FROM tdReminderResultsPos WHERE ReminderID=9001")
+        mExec("DELETE FROM tdReminderBatches WHERE BatchID=9001")
+        mExec("DELETE FROM tdReminderLevels WHERE LevelID=9001")
+        mExec("DELETE FROM tdReminderConditions WHERE ConditionID=9001")
+        mExec("DELETE FROM tdReminderTexts WHERE LevelID=9001")
         mExec("DELETE FROM tdAddresses WHERE AddressID=9001")
         mExec("DELETE FROM tdCustomers WHERE CustomerID=9001")
         mExec("INSERT INTO tdAddresses (AddressID, Name1, Street, PostalCode, City, Country, Language, Email) VALUES (9001, @p0, @p1, '8000', @p2, 'CH', 'D', 'buchhaltung@muster.example')", "Muster AG", "Bahnhofstrasse 1", "Zürich")
@@ -188,7 +192,7 @@ Public Class PrintTests
     End Sub
 
     <Theory>
-    <InlineData("Sales", 9201, New String() {"Muster AG", "Bahnhofstrasse 1", "Rechnung R-9201", "Vielen Dank", "A-100", "Schraube M8", "Mutter M8", "150.00", "100.00", "Total Fr. 250.00", "Seite 1 von 1"})>
+    <InlineData("Sales", 9201, New String() {"Muster AG", "Bahnhofstrasse 1", "Rechnung R-9201", "Datum: 03/05/2026", "Vielen Dank", "A-100", "Schraube M8", "Mutter M8", "150.00", "100.00", "Total Fr. 250.00", "Seite 1 von 1"})>
     <InlineData("Purchase", 9301, New String() {"Lieferant GmbH", "Hafenweg 3", "Bestellung B-9301", "Blech 2mm", "80.00", "Total Fr. 80.00", "Seite 1 von 1"})>
     Public Sub PrintPageRendersOrder(ByVal sType As String, ByVal lOrderID As Integer, ByVal asExpected As String())
         mMakeOrders()
@@ -336,7 +340,9 @@ Public Class PrintTests
     Public Sub SalesOrderIsFiledAsPdfAndMailedWithAttachment()
         mMakeOrders()
         mExec("UPDATE tdAddresses SET Email='einkauf@muster.example' WHERE AddressID=9001")
-        Dim lDocID As Integer = dorrador.FrontendApp.Print.ToolFunctions.glCreateOrderDocument(moCore.oClientInfo, 9201, 1, dorrador.FrontendApp.Print.ToolFunctions.wfEnumOrderType.Sales, True, "", "", "", True)
+        ' A client of its own: the PDF mode stays in the client's session cache.
+        Dim oPdfClient As ClientInfo = moCore.goNewClientInfo()
+        Dim lDocID As Integer = dorrador.FrontendApp.Print.ToolFunctions.glCreateOrderDocument(oPdfClient, 9201, 1, dorrador.FrontendApp.Print.ToolFunctions.wfEnumOrderType.Sales, True, "", "", "", True)
         Assert.Equal("application/pdf", DataParams.gvntGetParamValue(moCore.oClientInfo, "SELECT DocumentTypeDesc FROM tdDocuments WHERE DocumentID=@p0", 0, "", lDocID))
         Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(dorrador.Sys.Document.DocStorage.galGetBinaryData(moCore.oClientInfo, lDocID), 0, 4))
 
