@@ -108,22 +108,29 @@ Public Class PPSOrderRestTests
         Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdPPSJournalStocks WHERE PPSOrderPosID=@p0", lPPSOrderPosID))
     End Sub
 
-    ''' <summary>Aborting takes back pre-confirmed times that a confirmation had taken over (ConfirmedMode -1 to 0).</summary>
+    ''' <summary>
+    ''' Pre-confirmed times are taken over into the confirmation (ConfirmedMode -1, a time row of
+    ''' their sum); aborting gives them back (ConfirmedMode 0).
+    ''' </summary>
     <Fact>
-    Public Sub AbortResetsTakenPreConfirmedTimes()
+    Public Sub TakesOverAndAbortsPreConfirmedTimes()
         Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
         Dim lProductID, lPartID As Integer
         Dim lPPSOrderID As Integer = mlNewOrder(oClientInfo, lProductID, lPartID)
         Dim lPPSOrderPosID As Integer = CInt(gcPPSValue(oClientInfo, "SELECT PPSOrderPosID FROM tdPPSOrderPositions WHERE PPSOrderID=@p0", lPPSOrderID))
         Dim lPreConfirmID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdPPSPreConfirmTimes")
-        mExec(oClientInfo, "INSERT INTO tdPPSPreConfirmTimes (PPSOrderPosTimePreConfirmID, PPSOrderID, PPSOrderPosID, BaseTimeValue, ConfirmedMode) VALUES (@p0, @p1, @p2, 3600, -1)", lPreConfirmID, lPPSOrderID, lPPSOrderPosID)
+        mExec(oClientInfo, "INSERT INTO tdComponentTimeTypes (ComponentTimeTypeID, TimeDesc, IsTimePerUnit) VALUES (@p0, 'Ruesten', -1)", lPreConfirmID)
+        mExec(oClientInfo, "INSERT INTO tdPPSPreConfirmTimes (PPSOrderPosTimePreConfirmID, PPSOrderID, PPSOrderPosID, PPSOrderPosTimeID, ResourceID, TimeTypeID, BaseTimeValue, ConfirmedMode) VALUES (@p0, @p1, @p2, @p0, 0, @p0, 3600, 0)", lPreConfirmID, lPPSOrderID, lPPSOrderPosID)
 
+        Assert.True(PPSOrderConfirmFunctions.gbGetPreConfirmed(oClientInfo, lPPSOrderID, 0), oClientInfo.oErrors.sErrText)
+        Assert.Equal(-1D, gcPPSValue(oClientInfo, "SELECT ConfirmedMode FROM tdPPSPreConfirmTimes WHERE PPSOrderPosTimePreConfirmID=@p0", lPreConfirmID))
+        Assert.Equal(3600D, gcPPSValue(oClientInfo, "SELECT BaseTimeValue FROM tsTempPPSConfirmTimes WHERE PPSOrderPosID=@p0 AND PPSOrderPosTimeID=@p1", lPPSOrderPosID, lPreConfirmID))
         Assert.True(PPSOrderConfirmFunctions.gbAbordPreConfirmed(oClientInfo, lPPSOrderID, 0), oClientInfo.oErrors.sErrText)
 
         Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT ConfirmedMode FROM tdPPSPreConfirmTimes WHERE PPSOrderPosTimePreConfirmID=@p0", lPreConfirmID))
     End Sub
 
-    ''' <summary>The variant dialog of a confirmation row of a part kept in variants gets its product, quantity and warehouse.</summary>
+    ''' <summary>The variant dialog of a confirmation row of a part kept in variants gets its product, quantity and warehouse; its answer sets the row's quantity.</summary>
     <Fact>
     Public Sub VariantDialogOfConfirmationRow()
         Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
@@ -145,6 +152,8 @@ Public Class PPSOrderRestTests
         Assert.Contains("<Quantity>4", sXml)
         Assert.Contains("<HasVariants>-1</HasVariants>", sXml)
         Assert.Contains("<WarehouseID>1</WarehouseID>", sXml)
+        Assert.True(PPSOrderConfirmStockFunctions.gbSetVariantInfo(oClientInfo, lEntryID, "<VariantInfo><Configs><MainVariantID>0</MainVariantID><QuantitySelected>3</QuantitySelected></Configs></VariantInfo>"), oClientInfo.oErrors.sErrText)
+        Assert.Equal(3D, gcPPSValue(oClientInfo, "SELECT Quantity FROM tsTempPPSConfirmStock WHERE TempPPSConfirmStockID=@p0", lEntryID))
     End Sub
 
     ''' <summary>The stock-in check passes while every entry has a warehouse and fails on one without.</summary>
