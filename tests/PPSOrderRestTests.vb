@@ -266,4 +266,21 @@ Public Class PPSOrderRestTests
         Assert.Equal(2D, gcPPSValue(oClientInfo, "SELECT State3 FROM tdPPSOrderStates WHERE PPSOrderID=@p0", lPPSOrderID))
     End Sub
 
+    ''' <summary>Deleting a print job gives its quantity back to the positions' print state.</summary>
+    <Fact>
+    Public Sub DeletesPrintJob()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lProductID, lPartID As Integer
+        Dim lPPSOrderID As Integer = mlNewOrder(oClientInfo, lProductID, lPartID)
+        Dim lPPSOrderPosID As Integer = CInt(gcPPSValue(oClientInfo, "SELECT PPSOrderPosID FROM tdPPSOrderPositions WHERE PPSOrderID=@p0", lPPSOrderID))
+        Dim lPPSPrintJobID As Integer = PPSOrderPrintFunctions.glCreatePrintEntries(oClientInfo, lPPSOrderID, 0, 2D, 0, lPPSOrderID, 1)
+        Assert.True(lPPSPrintJobID > 0, oClientInfo.oErrors.sErrText)
+        Assert.Equal(6D, gcPPSValue(oClientInfo, "SELECT StatePrint FROM tdPPSOrderPosStates WHERE PPSOrderPosID=@p0", lPPSOrderPosID))
+
+        Assert.True(PPSOrderPrintFunctions.gbDeletePrintJob(oClientInfo, lPPSPrintJobID), oClientInfo.oErrors.sErrText)
+
+        Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT StatePrint FROM tdPPSOrderPosStates WHERE PPSOrderPosID=@p0", lPPSOrderPosID))
+        Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdPPSPrintJobPositions WHERE PPSPrintJobID=@p0", lPPSPrintJobID))
+    End Sub
+
 End Class
