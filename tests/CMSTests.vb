@@ -141,6 +141,22 @@ Public Class CMSTests
         Assert.True(ASPCMSFunctions.gbCheckPermission(oInfo, 2, 5000))
     End Sub
 
+    <Fact>
+    Public Sub DataViewSearchesAndPagesIntoLayout()
+        Dim oCI As ClientInfo = moCore.oClientInfo
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCustomers (CustomerID, CustomerNumber, AddressID) VALUES (906001, 'P006-1', 0), (906002, 'P006-2', 0), (906003, 'Q006-3', 0)", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdUserDataViews (UserDataViewID, DataViewName, UserDataViewDesc, Owner) VALUES (61, 'Customers', 'Kunden', '*')", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdUserDataViewFields (UserDataViewID, FieldName, FieldIndex) VALUES (61, 'Customers.CustomerNumber', 1)", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tsUserDataViewClauses (UserDataViewID, UserDataViewClauseID, FieldName, DataViewName, CompareType, FieldType, ClauseType) VALUES (61, 611, 'CustomerNumber', 'Customers', 0, 0, 1)", 2)
+        Dim oInfo As ASPCMSInfo = moInfo()
+        Dim sSearch As String = "<Search><DataView_Customers_CustomerNumber>P006*</DataView_Customers_CustomerNumber></Search>"
+        ' page 2 of the hits, one row a page
+        Dim oDataView As dorrador.Sys.DataViews.DataView = oInfo.oDataView.goDataView(oInfo, "61", "", "", "", "", sSearch, "", "", "", 2, 1, "", 0, "", 0, "", "")
+        Assert.Equal("<td>P006-2</td>", oInfo.oDataView.sReplaceContent(oInfo, "<td>$DataView_Customers_CustomerNumber$</td>", oDataView, 0, 0, "", ""))
+        oDataView = oInfo.oDataView.goDataView(oInfo, "61", "", "", "", "", sSearch, "", "", "", 3, 1, "", 0, "", 0, "", "")
+        Assert.Equal("<td>&nbsp;</td>", oInfo.oDataView.sReplaceContent(oInfo, "<td>$DataView_Customers_CustomerNumber$</td>", oDataView, 0, 0, "", ""))
+    End Sub
+
 End Class
 
 ' The add-in of the CMS tests: counts its calls in the CMS state (which travels in the client values)
