@@ -271,16 +271,7 @@ Public Class PrintTests
     ''' <summary>A print batch with the sales order 9201 (batch type 2) goes to files for the print service.</summary>
     <Fact>
     Public Sub BatchIsConvertedToServerPrintFiles()
-        mMakeOrders()
-        Dim sFolder As String = IO.Path.Combine(moCore.sDataFolder, "batchprint")
-        IO.Directory.CreateDirectory(sFolder)
-        mExec("DELETE FROM tdGeneralProperties WHERE PropertyName='ServerPrintPath'")
-        mExec("INSERT INTO tdGeneralProperties (PropertyName, PropertyValue, DivisionNr, FiscalYear) VALUES ('ServerPrintPath', @p0, 0, 0)", sFolder)
-        mExec("DELETE FROM tsPrintBatch WHERE BatchID=9601")
-        mExec("DELETE FROM tsPrintBatches WHERE BatchID=9601")
-        mExec("INSERT INTO tsPrintBatches (BatchID, BatchDesc, BatchTypeID) VALUES (9601, 'Rechnungen', 2)")
-        mExec("INSERT INTO tsPrintBatch (BatchDataID, BatchID, BatchTypeID, Parameter, PrinterPath) VALUES (9601, 9601, 2, @p0, 'PRN-RECHNUNG')",
-              "<Call><Params><OrderType>Sales</OrderType><RecordID>9201</RecordID><BatchID>9601</BatchID><FormID>1</FormID></Params></Call>")
+        Dim sFolder As String = msMakeServerPrintBatch(9601, 2, "batchprint")
         Try
             Assert.Equal(1, dorrador.FrontendApp.Print.ToolFunctions.glConvertBatchToServerprint(moCore.oClientInfo, 9601))
         Finally
@@ -293,6 +284,42 @@ Public Class PrintTests
         Assert.Equal(3, CInt(DataParams.gvntGetParamValue(moCore.oClientInfo, "SELECT OrderState FROM tdSalesOrders WHERE OrderID=9201", 0, 0)))
         ' A printed job is not converted again.
         Assert.Equal(0, dorrador.FrontendApp.Print.ToolFunctions.glConvertBatchToServerprint(moCore.oClientInfo, 9601))
+    End Sub
+
+    ''' <summary>Batch lBatchID of type lBatchTypeID with one job printing sales order 9201; ServerPrintPath is the data folder's sFolder.</summary>
+    Private Function msMakeServerPrintBatch(ByVal lBatchID As Integer, ByVal lBatchTypeID As Integer, ByVal sFolder As String) As String
+        mMakeOrders()
+        sFolder = IO.Path.Combine(moCore.sDataFolder, sFolder)
+        IO.Directory.CreateDirectory(sFolder)
+        mExec("DELETE FROM tdGeneralProperties WHERE PropertyName='ServerPrintPath'")
+        mExec("INSERT INTO tdGeneralProperties (PropertyName, PropertyValue, DivisionNr, FiscalYear) VALUES ('ServerPrintPath', @p0, 0, 0)", sFolder)
+        mExec("DELETE FROM tsPrintBatch WHERE BatchID=@p0", lBatchID)
+        mExec("DELETE FROM tsPrintBatches WHERE BatchID=@p0", lBatchID)
+        mExec("INSERT INTO tsPrintBatches (BatchID, BatchDesc, BatchTypeID) VALUES (@p0, 'Rechnungen', @p1)", lBatchID, lBatchTypeID)
+        mExec("INSERT INTO tsPrintBatch (BatchDataID, BatchID, BatchTypeID, Parameter, PrinterPath) VALUES (@p0, @p0, @p1, @p2, 'PRN-RECHNUNG')", lBatchID, lBatchTypeID,
+              "<Call><Params><OrderType>Sales</OrderType><RecordID>9201</RecordID><BatchID>" & lBatchID & "</BatchID><FormID>1</FormID></Params></Call>")
+        Return sFolder
+    End Function
+
+    ''' <summary>A printed job goes to the commit task its batch type names (BatchCommitPage not an .aspx page):
+    ''' the handlers registered for that task's BatchDataPrinted event get the job; no task, no call.</summary>
+    <Theory>
+    <InlineData("PrintCommit", "PrintCommit|BatchDataPrinted|9611|9611")>
+    <InlineData("", "")>
+    <InlineData("commit.aspx", "")>
+    Public Sub PrintedBatchJobReachesTheCommitTask(ByVal sCommitTask As String, ByVal sExpected As String)
+        msMakeServerPrintBatch(9611, 9611, "batchcommit")
+        mExec("DELETE FROM tsPrintBatchTypes WHERE BatchTypeID=9611")
+        mExec("INSERT INTO tsPrintBatchTypes (BatchTypeID, BatchTypeDesc, BatchCommitPage) VALUES (9611, 'Commit', @p0)", sCommitTask)
+        DataParams.glParamExecute(moCore.oClientInfo, "INSERT INTO tsSysEvents (EventID, Publisher, EventName, AssemblyName, ClassName, SortOrder, Active) VALUES (90111, 'PrintCommit', 'BatchDataPrinted', 'dorrador.Tests', 'dorrador.Tests.BatchCommitHandler', 1, -1)", PublicEnums.glDataSourceSystem)
+        BatchCommitHandler.mcolCalls.Clear()
+        Try
+            Assert.Equal(1, dorrador.FrontendApp.Print.ToolFunctions.glConvertBatchToServerprint(moCore.oClientInfo, 9611))
+        Finally
+            mExec("DELETE FROM tdGeneralProperties WHERE PropertyName='ServerPrintPath'")
+            DataParams.glParamExecute(moCore.oClientInfo, "DELETE FROM tsSysEvents WHERE EventID=90111", PublicEnums.glDataSourceSystem)
+        End Try
+        Assert.Equal(sExpected, String.Join(";", BatchCommitHandler.mcolCalls))
     End Sub
 
     <Fact>
@@ -355,5 +382,21 @@ Public Class PrintTests
         Assert.StartsWith("Sehr geehrter Kunde", rs("Body").sValue)
         Assert.Equal("R-9201.htm", DataParams.gvntGetParamValue(moCore.oClientInfo, "SELECT DocumentPath FROM tdDocuments WHERE DocumentID=@p0", 0, "", CInt(rs("DocumentIDs").sValue)))
         Assert.Contains("Schraube M8", IO.File.ReadAllText(IO.Path.Combine(oClient.sDocPath, oClient.oClientProperties.sCurrentDatabase, "R-9201.htm")))
+    End Sub
+End Class
+
+''' <summary>A batch commit task's handler: notes publisher, event, params and the job's BatchTypeID of each call.</summary>
+Public Class BatchCommitHandler
+    Implements Sys.Main.ISysEvents2
+    Public Shared mcolCalls As New List(Of String)
+
+    Public Sub OnBefore(ByVal oClientInfo As ClientInfo, ByVal sPublisher As String, ByVal sEventName As String, ByVal sParams As String, ByVal oParam As Object, ByRef bCancel As Boolean, ByRef sMsg As String) Implements Sys.Main.ISysEvents2.OnBefore
+    End Sub
+
+    Public Sub OnAfter(ByVal oClientInfo As ClientInfo, ByVal sPublisher As String, ByVal sEventName As String, ByVal sParams As String, ByVal oParam As Object, ByRef bError As Boolean, ByRef sMsg As String) Implements Sys.Main.ISysEvents2.OnAfter
+        mcolCalls.Add(sPublisher & "|" & sEventName & "|" & sParams & "|" & CType(oParam, Sys.Tools.DynamicObject).lProp("BatchTypeID"))
+    End Sub
+
+    Public Sub OnInfo(ByVal oClientInfo As ClientInfo, ByVal sPublisher As String, ByVal sEventName As String, ByVal sParams As String, ByVal oParam As Object, ByRef sMsg As String) Implements Sys.Main.ISysEvents2.OnInfo
     End Sub
 End Class
