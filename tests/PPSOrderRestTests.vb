@@ -283,4 +283,25 @@ Public Class PPSOrderRestTests
         Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdPPSPrintJobPositions WHERE PPSPrintJobID=@p0", lPPSPrintJobID))
     End Sub
 
+    ''' <summary>
+    ''' A position reported directly as worked on (3 of its 6 parts) keeps that much when the
+    ''' planned and produced states of the order are reduced.
+    ''' </summary>
+    <Fact>
+    Public Sub ReducesPositionStatesToReported()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lProductID, lPartID As Integer
+        Dim lPPSOrderID As Integer = mlNewOrder(oClientInfo, lProductID, lPartID)
+        Dim lPPSOrderPosID As Integer = CInt(gcPPSValue(oClientInfo, "SELECT PPSOrderPosID FROM tdPPSOrderPositions WHERE PPSOrderID=@p0", lPPSOrderID))
+        Assert.True(PPSOrderStateFunctions.gbSetOrderState(oClientInfo, lPPSOrderID, 2, 2D, True), oClientInfo.oErrors.sErrText)
+        Assert.True(PPSOrderStateFunctions.gbSetOrderState(oClientInfo, lPPSOrderID, 3, 2D, True), oClientInfo.oErrors.sErrText)
+
+        Assert.True(PPSOrderPosStateFunctions.gbSetOrderPosStateDirect(oClientInfo, lPPSOrderPosID, 4, 3D, lPPSOrderID), oClientInfo.oErrors.sErrText)
+        Assert.Equal(3D, gcPPSValue(oClientInfo, "SELECT State4 FROM tdPPSOrderPosStates WHERE PPSOrderPosID=@p0", lPPSOrderPosID))
+        Assert.True(PPSOrderPosStateFunctions.gbReducePosState(oClientInfo, lPPSOrderID, 0, 2), oClientInfo.oErrors.sErrText)
+
+        Assert.Equal(3D, gcPPSValue(oClientInfo, "SELECT State3 FROM tdPPSOrderPosStates WHERE PPSOrderPosID=@p0", lPPSOrderPosID))
+        Assert.Equal(3D, gcPPSValue(oClientInfo, "SELECT State2 FROM tdPPSOrderPosStates WHERE PPSOrderPosID=@p0", lPPSOrderPosID))
+    End Sub
+
 End Class
