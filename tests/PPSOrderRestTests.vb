@@ -304,4 +304,23 @@ Public Class PPSOrderRestTests
         Assert.Equal(3D, gcPPSValue(oClientInfo, "SELECT State2 FROM tdPPSOrderPosStates WHERE PPSOrderPosID=@p0", lPPSOrderPosID))
     End Sub
 
+    ''' <summary>
+    ''' A change confirmation of a position with 3 of its 6 parts reported, for the new quantity 4
+    ''' (of the 2 per order unit), enters the 1 part more that the new quantity takes.
+    ''' </summary>
+    <Fact>
+    Public Sub ChangeConfirmationEntersDifference()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lProductID, lPartID As Integer
+        Dim lPPSOrderID As Integer = mlNewOrder(oClientInfo, lProductID, lPartID)
+        Dim lPPSOrderPosID As Integer = CInt(gcPPSValue(oClientInfo, "SELECT PPSOrderPosID FROM tdPPSOrderPositions WHERE PPSOrderID=@p0", lPPSOrderID))
+        Assert.True(PPSOrderStateFunctions.gbSetOrderState(oClientInfo, lPPSOrderID, 2, 2D, True), oClientInfo.oErrors.sErrText)
+        Assert.True(PPSOrderStateFunctions.gbSetOrderState(oClientInfo, lPPSOrderID, 3, 2D, True), oClientInfo.oErrors.sErrText)
+        Assert.True(PPSOrderPosStateFunctions.gbSetOrderPosStateDirect(oClientInfo, lPPSOrderPosID, 4, 3D, lPPSOrderID), oClientInfo.oErrors.sErrText)
+
+        Assert.True(PPSOrderConfirmFunctions.gbCreateChangeConfirmEntries(oClientInfo, lPPSOrderID, lPPSOrderPosID, 4D), oClientInfo.oErrors.sErrText)
+
+        Assert.Equal(1D, gcPPSValue(oClientInfo, "SELECT SUM(Quantity) FROM tsTempPPSConfirmStock WHERE PPSOrderPosID=@p0", lPPSOrderPosID))
+    End Sub
+
 End Class
