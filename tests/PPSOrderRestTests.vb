@@ -323,4 +323,20 @@ Public Class PPSOrderRestTests
         Assert.Equal(1D, gcPPSValue(oClientInfo, "SELECT SUM(Quantity) FROM tsTempPPSConfirmStock WHERE PPSOrderPosID=@p0", lPPSOrderPosID))
     End Sub
 
+    ''' <summary>Deleting the scheduling plans of an order removes the temporary resource plan of its new scheduling.</summary>
+    <Fact>
+    Public Sub DeletesTemporarySchedulingPlans()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lPPSOrderPosID As Integer
+        Dim lPPSOrderID As Integer = mlNewScheduledOrder(oClientInfo, lPPSOrderPosID)
+        Assert.True(PPSOrderScheduleFunctions.gbCreatePPSOrderSchedulingEntries(oClientInfo, lPPSOrderID, 2D), oClientInfo.oErrors.sErrText)
+        Assert.True(PPSOrderScheduleFunctions.gbSetPPSOrderSchedulingValues(oClientInfo, lPPSOrderID), oClientInfo.oErrors.sErrText)
+        Dim lTempPlanningID As Integer = CInt(gcPPSValue(oClientInfo, "SELECT MAX(TempPlanningID) FROM tsTempPPSScheduling WHERE ShowPPSOrderID=@p0", lPPSOrderID))
+        Assert.Equal(1D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdResourcePlannings WHERE PlanningID=@p0", lTempPlanningID))
+
+        Assert.True(PPSOrderScheduleFunctions.gbPPSOrderDeletePlannung(oClientInfo, lPPSOrderID), oClientInfo.oErrors.sErrText)
+
+        Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdResourcePlannings WHERE PlanningID=@p0", lTempPlanningID))
+    End Sub
+
 End Class
