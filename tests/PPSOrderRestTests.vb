@@ -339,4 +339,20 @@ Public Class PPSOrderRestTests
         Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdResourcePlannings WHERE PlanningID=@p0", lTempPlanningID))
     End Sub
 
+    ''' <summary>Clearing a state of an order sets it to 0 on the order and its positions.</summary>
+    <Fact>
+    Public Sub ClearsOrderState()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lProductID, lPartID As Integer
+        Dim lPPSOrderID As Integer = mlNewOrder(oClientInfo, lProductID, lPartID)
+        Assert.True(PPSOrderStateFunctions.gbSetOrderState(oClientInfo, lPPSOrderID, 2, 2D, True), oClientInfo.oErrors.sErrText)
+        Dim oPPSOrder As New PPSOrder
+        Assert.True(oPPSOrder.bLoad(oClientInfo, lPPSOrderID, False, True, True), oClientInfo.oErrors.sErrText)
+
+        Assert.True(PPSOrderStateFunctions.gbClearOrderState(oClientInfo, oPPSOrder, "State2"), oClientInfo.oErrors.sErrText)
+
+        Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT State2 FROM tdPPSOrderStates WHERE PPSOrderID=@p0", lPPSOrderID))
+        Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT SUM(s.State2) FROM tdPPSOrderPosStates s INNER JOIN tdPPSOrderPositions p ON p.PPSOrderPosID = s.PPSOrderPosID WHERE p.PPSOrderID=@p0", lPPSOrderID))
+    End Sub
+
 End Class
