@@ -355,4 +355,23 @@ Public Class PPSOrderRestTests
         Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT SUM(s.State2) FROM tdPPSOrderPosStates s INNER JOIN tdPPSOrderPositions p ON p.PPSOrderPosID = s.PPSOrderPosID WHERE p.PPSOrderID=@p0", lPPSOrderID))
     End Sub
 
+    ''' <summary>A backflush enters only the parts (no times); clearing removes the user's entries of the order.</summary>
+    <Fact>
+    Public Sub BackflushEntersPartsOnlyAndClears()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lProductID, lPartID As Integer
+        Dim lPPSOrderID As Integer = mlNewOrder(oClientInfo, lProductID, lPartID)
+        Dim lPPSOrderPosID As Integer = CInt(gcPPSValue(oClientInfo, "SELECT PPSOrderPosID FROM tdPPSOrderPositions WHERE PPSOrderID=@p0", lPPSOrderID))
+        Dim lTimeTypeID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdComponentTimeTypes")
+        mExec(oClientInfo, "INSERT INTO tdComponentTimeTypes (ComponentTimeTypeID, TimeDesc, IsTimePerUnit) VALUES (@p0, 'Ruesten', -1)", lTimeTypeID)
+        Assert.True(PPSOrderPosFunctions.gbAddPositionTime(oClientInfo, lPPSOrderPosID, lTimeTypeID, 30D, "min"), oClientInfo.oErrors.sErrText)
+
+        Assert.True(PPSOrderConfirmFunctions.gbCreatePPSOrderBackflashStockEntries(oClientInfo, lPPSOrderID, 0, 2D, 0, False), oClientInfo.oErrors.sErrText)
+        Assert.Equal(6D, gcPPSValue(oClientInfo, "SELECT SUM(Quantity) FROM tsTempPPSConfirmStock WHERE PPSOrderPosID=@p0", lPPSOrderPosID))
+        Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tsTempPPSConfirmTimes WHERE PPSOrderPosID=@p0", lPPSOrderPosID))
+        Assert.True(PPSOrderConfirmFunctions.gbClearPPSOrderConfirmEntries(oClientInfo, lPPSOrderID), oClientInfo.oErrors.sErrText)
+
+        Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tsTempPPSConfirmStock WHERE PPSOrderID=@p0", lPPSOrderID))
+    End Sub
+
 End Class
