@@ -174,4 +174,23 @@ Public Class RegistrationLibraryTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub DemoUserBecomesProspectAndLeadAtPartner()
+        Dim oCI As ClientInfo = goClient(moCore)
+        Dim oPartner As PartnerSystem.Server = goPartner(oCI)
+        gsNewMailFolder()
+        DataParams.glParamExecute(oCI, "UPDATE tsSettings SET SettingValue='-1' WHERE Setting='SaaSDemoUserTransferBusinessLink'", 3)
+        Try
+            Dim oUser As New DemoUser
+            Assert.True(oUser.gbInitFromXML(oCI, "<DlgParams><UserLogIn>lead7</UserLogIn><UserFirstName>Lea</UserFirstName><UserLastName>Lead</UserLastName><UserCompany>Lead KG</UserCompany><UserCity>Kiel</UserCity><UserEmail>lea@lead.example</UserEmail><UserLanguage>D</UserLanguage></DlgParams>"))
+            oUser.oClientInfoHosting = oCI
+            Dim lProspects As Integer = oPartner.colReceived("TransferProspects").Count
+            Assert.Equal("OK", oUser.gsAddNewDemoUser(oCI, False))
+            Assert.NotEqual("", CStr(DataParams.gvntGetParamValue(oCI, "SELECT ProspectID FROM tdProspects p INNER JOIN tdAddresses a ON a.AddressID=p.AddressID WHERE a.Name1='Lead KG'", 2, "")))
+            Assert.Contains("Lead KG", oPartner.colReceived("TransferProspects")(lProspects))
+        Finally
+            DataParams.glParamExecute(oCI, "UPDATE tsSettings SET SettingValue='0' WHERE Setting='SaaSDemoUserTransferBusinessLink'", 3)
+        End Try
+    End Sub
+
 End Class

@@ -60,3 +60,6 @@ INSERT INTO tdEmployeeGroups (EmployeeGroupName, EmployeeGroupDesc) VALUES ('SAA
 INSERT INTO tdProspectGroups (ProspectGroupName) VALUES ('WEB');
 INSERT INTO tdProspectSources (ProspectSourceName) VALUES ('DEMO');
 INSERT INTO tdPartners (PartnerID, AddressID, ReferenceNumber) VALUES (1, 1, 'P-1');
+ALTER TABLE tdProspects ADD Representative nvarchar(20);
+ALTER TABLE tdProspects ADD Division int;
+ALTER TABLE tdProspects ADD TemplateCustomer int;
