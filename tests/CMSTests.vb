@@ -26,6 +26,18 @@ Public Class CMSTests
     End Sub
 
     <Fact>
+    Public Sub RenderedPageIsLogged()
+        Dim oCI As ClientInfo = moCore.oClientInfo
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSGeneralProperties (CMSID, PropertyName, PropertyValue) VALUES (1, 'Logging', '-1')", 2)
+        Try
+            msPage("SiteID=2")
+            Assert.NotEqual(0, CInt(DataParams.gvntGetParamValue(oCI, "SELECT COUNT(*) FROM tdCMSPageLog WHERE SiteID=2 AND Language='D'", 2, 0)))
+        Finally
+            DataParams.glParamExecute(oCI, "DELETE FROM tdCMSGeneralProperties WHERE PropertyName='Logging'", 2)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub PostedCommandRunsAddinAndStateRoundTrips()
         Dim oCI As ClientInfo = moCore.oClientInfo
         DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteTypeClasses (SiteTypeClassID, ActionClass, BusinessTaskFullName, InitSiteType) VALUES (61, 'dorrador.Tests', 'dorrador.Tests.RecordingCMSAddin', 0)", 2)
