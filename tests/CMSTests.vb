@@ -38,6 +38,24 @@ Public Class CMSTests
     End Sub
 
     <Fact>
+    Public Sub ModeXmlViewAndDesigner()
+        Dim oCI As ClientInfo = moCore.oClientInfo
+        ' Mode 4 gives the CMS state as XML only where EnableXMLView is on
+        Assert.DoesNotContain("<?xml", msPage("SiteID=1&Mode=4"))
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSGeneralProperties (CMSID, PropertyName, PropertyValue) VALUES (1, 'EnableXMLView', '-1')", 2)
+        Try
+            Assert.Contains("<?xml version", msPage("SiteID=1&Mode=4"))
+        Finally
+            DataParams.glParamExecute(oCI, "DELETE FROM tdCMSGeneralProperties WHERE PropertyName='EnableXMLView'", 2)
+        End Try
+        ' the designer (edit mode) puts the section designer beside a layout for a logged-in client
+        Dim oInfo As ASPCMSInfo = moInfo()
+        oInfo.oCMSInfos.Prop("Login_ClientID") = "C1"
+        oInfo.lMode = 5
+        Assert.Contains("gbCallSectionDesigner(1000,1,", oInfo.oDesign.sGetDesign(oInfo, 1, 1))
+    End Sub
+
+    <Fact>
     Public Sub PostedCommandRunsAddinAndStateRoundTrips()
         Dim oCI As ClientInfo = moCore.oClientInfo
         DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteTypeClasses (SiteTypeClassID, ActionClass, BusinessTaskFullName, InitSiteType) VALUES (61, 'dorrador.Tests', 'dorrador.Tests.RecordingCMSAddin', 0)", 2)
