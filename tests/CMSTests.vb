@@ -56,6 +56,21 @@ Public Class CMSTests
     End Sub
 
     <Fact>
+    Public Sub MaintenancePageReplacesPortal()
+        Dim oCI As ClientInfo = moCore.oClientInfo
+        DataParams.glParamExecute(oCI, "INSERT INTO tdGeneralPropertiesMemo (PropertyName, PropertyMemo) VALUES ('Memo_Maintenance', 'Heute geschlossen')", 2)
+        Assert.True(dorrador.Sys.Main.GeneralProperties.gbSetGeneralProperty(oCI, "Maintenance", -1))
+        Try
+            Dim sHtml As String = msPage("SiteID=1")
+            Assert.True(sHtml.Contains("Heute geschlossen"), sHtml)
+            Assert.DoesNotContain("Willkommen im Portal", sHtml)
+        Finally
+            dorrador.Sys.Main.GeneralProperties.gbSetGeneralProperty(oCI, "Maintenance", 0)
+        End Try
+        Assert.Contains("Willkommen im Portal", msPage("SiteID=1"))
+    End Sub
+
+    <Fact>
     Public Sub PostedCommandRunsAddinAndStateRoundTrips()
         Dim oCI As ClientInfo = moCore.oClientInfo
         DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteTypeClasses (SiteTypeClassID, ActionClass, BusinessTaskFullName, InitSiteType) VALUES (61, 'dorrador.Tests', 'dorrador.Tests.RecordingCMSAddin', 0)", 2)

@@ -21,8 +21,8 @@ CREATE TABLE tsSysConstants (ConstantName nvarchar(100), ConstantValue nvarchar(
 CREATE TABLE tsDBversions (VersionIndex int, VersionID nvarchar(50), VersionDesc nvarchar(255), VersionDate datetime, UpDateCommand nvarchar(4000), DataSource int);
 
 -- The portal's web user (password "web", as gsEncryptString("web")) works in the demo database.
-INSERT INTO tsUsers (UserName, UserPWD, UserDesc, UserInitials, UserEMail, UserLanguage, AspDatabaseName, InActive) VALUES ('WebShop', '2D3F38', 'Portal', 'WEB', 'portal@company.example', 'D', 'wfUser_Demo', 0);
-INSERT INTO tsUserDatabases (UserID, DatabaseName) VALUES ('WEB', 'wfUser_Demo');
+INSERT INTO tsUsers (UserName, UserPWD, UserDesc, UserInitials, UserEMail, UserLanguage, AspDatabaseName, InActive) VALUES ('WebShop', '2D3F38', 'Portal', 'SHOP', 'portal@company.example', 'D', 'wfUser_Demo', 0);
+INSERT INTO tsUserDatabases (UserID, DatabaseName) VALUES ('SHOP', 'wfUser_Demo');
 UPDATE tsDatabases SET MaxUserCount = 10, UserCount1 = 1, UserCount3 = 0, UserCount5 = 0, UserCount10 = 0, PackageID = 1, Edition = 'CRM503,BAS511' WHERE DatabaseName = 'wfUser_Demo';
 
 -- Registration and subscription settings (as the administrator sets them up).
