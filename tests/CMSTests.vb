@@ -141,9 +141,15 @@ Public Class CMSTests
             DataParams.glParamExecute(oCI, "INSERT INTO tdCMSGeneralProperties (CMSID, PropertyName, PropertyValue) VALUES (1, 'UrlRewriting_CMSTexts', '-1')", 2)
             DataParams.glParamExecute(oCI, "INSERT INTO tdCMSGeneralProperties (CMSID, PropertyName, PropertyValue) VALUES (1, 'UrlRewriting_CMSTextSiteID', '1')", 2)
             DataParams.glParamExecute(oCI, "INSERT INTO tdCMSTexts (TextID, TextDesc, DirectCallName, TextGroup) VALUES (1, 'Impressum', 'impressum', 0)", 2)
+            ' product pages: one stub and one direct-page row per web shop product, named by its match code
+            DataParams.glParamExecute(oCI, "INSERT INTO tdCMSGeneralProperties (CMSID, PropertyName, PropertyValue) VALUES (1, 'UrlRewriting_ProductID', '-1'), (1, 'UrlRewriting_SiteID', '2')", 2)
+            DataParams.glParamExecute(oCI, "INSERT INTO tdProducts (ProductID, Matchcode, Name1) VALUES (906101, 'P006 Rad', 'Rad')", 2)
+            DataParams.glParamExecute(oCI, "INSERT INTO tdWebShopProducts (ProductID, WebDescription) VALUES (906101, 'Rad')", 2)
             Assert.True(ASPCMSFunctions.gbCreateRobotIndexing(oCI))
             Dim sFolder As String = IO.Path.Combine(oCI.sAppPath, "CMS", "Portal")
             Assert.True(IO.File.Exists(IO.Path.Combine(sFolder, "Index.html")))
+            Assert.True(IO.File.Exists(IO.Path.Combine(sFolder, "P006Rad.aspx")))
+            Assert.Equal(2, CInt(DataParams.gvntGetParamValue(oCI, "SELECT SiteID FROM tdCMSDirectPage WHERE PageName='P006Rad' AND CategoryType='Products'", 3, 0)))
             Assert.True(IO.File.Exists(IO.Path.Combine(oCI.sAppPath, "robots.txt")))
             Assert.NotEqual(0, CInt(DataParams.gvntGetParamValue(oCI, "SELECT COUNT(*) FROM tdCMSDirectPage WHERE DatabaseName='wfUser_Demo'", 3, 0)))
         Finally

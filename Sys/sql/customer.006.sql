@@ -67,3 +67,4 @@ INSERT INTO tdCMSSiteGroupContents (SiteGroupID, ContentTypeID, ContentID) VALUE
 INSERT INTO tdCMSSiteContents (SiteID, ContentTypeID, ContentID) VALUES (1, 2, 2);
 INSERT INTO tdCMSSiteContents (SiteID, ContentTypeID, ContentID) VALUES (2, 2, 3);
 INSERT INTO tdCMSStatus (StatusID, StatusDesc, DefaultValue, EnableSetStatus) VALUES (1, 'Ansicht', '0', -1);
+CREATE TABLE tdWebShopProducts (ProductID int, WebDescription nvarchar(255), DirectCallName nvarchar(100));
