@@ -19,15 +19,8 @@ Public Class EditSave
     End Property
 
     Public Sub ProcessRequest(ByVal oContext As HttpContext) Implements IHttpHandler.ProcessRequest
-        Dim oClientInfo As ClientInfo = Nothing
-        ' The login page keeps the client in the session under "ClientInfo".
-        If oContext.Session IsNot Nothing Then oClientInfo = TryCast(oContext.Session("ClientInfo"), ClientInfo)
-        oContext.Response.ContentType = "text/html"
-        If oClientInfo Is Nothing Then
-            oContext.Response.StatusCode = 401
-            oContext.Response.Write("<html><body><a href=""../login.aspx"">Login</a></body></html>")
-            Return
-        End If
+        Dim oClientInfo As ClientInfo = PageParams.goGetClientInfo(oContext)
+        If oClientInfo Is Nothing Then Return
         Dim oRequest As HttpRequest = oContext.Request
         Dim oUpdate As New BaseUpdateInfo
         ' The posted values are XML, which request validation would refuse.

@@ -1,4 +1,5 @@
 Imports System.Web
+Imports dorrador.Sys.Data
 
 ''' <summary>Request values of the pages that carry XML (dialog params): read without request validation.</summary>
 Public Module PageParams
@@ -8,6 +9,19 @@ Public Module PageParams
         Dim sValue As String = oContext.Request.Unvalidated.Form(sName)
         If sValue Is Nothing Then sValue = oContext.Request.Unvalidated.QueryString(sName)
         Return If(sValue, "")
+    End Function
+
+    ''' <summary>The client that the login page keeps in the session under "ClientInfo"; when nobody is
+    ''' logged in, Nothing, with a link to the login page written (status 401).</summary>
+    Public Function goGetClientInfo(ByVal oContext As HttpContext) As ClientInfo
+        Dim oClientInfo As ClientInfo = Nothing
+        If oContext.Session IsNot Nothing Then oClientInfo = TryCast(oContext.Session("ClientInfo"), ClientInfo)
+        oContext.Response.ContentType = "text/html"
+        If oClientInfo Is Nothing Then
+            oContext.Response.StatusCode = 401
+            oContext.Response.Write("<html><body><a href=""/ie50/login.aspx"">Login</a></body></html>")
+        End If
+        Return oClientInfo
     End Function
 
 End Module

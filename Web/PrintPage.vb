@@ -24,14 +24,8 @@ Public Class PrintPage
     End Property
 
     Public Sub ProcessRequest(ByVal oContext As HttpContext) Implements IHttpHandler.ProcessRequest
-        Dim oClientInfo As ClientInfo = Nothing
-        If oContext.Session IsNot Nothing Then oClientInfo = TryCast(oContext.Session("ClientInfo"), ClientInfo)
-        oContext.Response.ContentType = "text/html"
-        If oClientInfo Is Nothing Then
-            oContext.Response.StatusCode = 401
-            oContext.Response.Write("<html><body><a href=""../../login.aspx"">Login</a></body></html>")
-            Return
-        End If
+        Dim oClientInfo As ClientInfo = PageParams.goGetClientInfo(oContext)
+        If oClientInfo Is Nothing Then Return
         oContext.Response.Write(gsRender(oClientInfo, oContext.Request.Params))
     End Sub
 
@@ -71,14 +65,8 @@ Public Class ReportPrintChoicePage
     End Property
 
     Public Sub ProcessRequest(ByVal oContext As HttpContext) Implements IHttpHandler.ProcessRequest
-        Dim oClientInfo As ClientInfo = Nothing
-        If oContext.Session IsNot Nothing Then oClientInfo = TryCast(oContext.Session("ClientInfo"), ClientInfo)
-        oContext.Response.ContentType = "text/html"
-        If oClientInfo Is Nothing Then
-            oContext.Response.StatusCode = 401
-            oContext.Response.Write("<html><body><a href=""../../ie50/login.aspx"">Login</a></body></html>")
-            Return
-        End If
+        Dim oClientInfo As ClientInfo = PageParams.goGetClientInfo(oContext)
+        If oClientInfo Is Nothing Then Return
         oContext.Response.Write(gsRender(oClientInfo, oContext.Request.Params))
     End Sub
 

@@ -21,13 +21,8 @@ Public Class ReportPage
     End Property
 
     Public Sub ProcessRequest(ByVal oContext As HttpContext) Implements IHttpHandler.ProcessRequest
-        Dim oClientInfo As ClientInfo = If(oContext.Session Is Nothing, Nothing, TryCast(oContext.Session("ClientInfo"), ClientInfo))
-        oContext.Response.ContentType = "text/html"
-        If oClientInfo Is Nothing Then
-            oContext.Response.StatusCode = 403
-            oContext.Response.Write("<html><body><a href=""../../login.aspx"">Login</a></body></html>")
-            Return
-        End If
+        Dim oClientInfo As ClientInfo = PageParams.goGetClientInfo(oContext)
+        If oClientInfo Is Nothing Then Return
 
         Dim sReport As String = If(PageParams.gsParam(oContext, "Report"), "")
         Dim sParams As String = If(PageParams.gsParam(oContext, "DlgParams"), "")

@@ -20,13 +20,8 @@ Public Class ServerProcessPage
     End Property
 
     Public Sub ProcessRequest(ByVal oContext As HttpContext) Implements IHttpHandler.ProcessRequest
-        Dim oClientInfo As ClientInfo = If(oContext.Session Is Nothing, Nothing, TryCast(oContext.Session("ClientInfo"), ClientInfo))
-        oContext.Response.ContentType = "text/html"
-        If oClientInfo Is Nothing Then
-            oContext.Response.StatusCode = 403
-            oContext.Response.Write("<html><body><a href=""../login.aspx"">Login</a></body></html>")
-            Return
-        End If
+        Dim oClientInfo As ClientInfo = PageParams.goGetClientInfo(oContext)
+        If oClientInfo Is Nothing Then Return
 
         Dim sClass As String = If(PageParams.gsParam(oContext, "Process"), "")
         Dim oProcess As IServerProcess = TryCast(BasicFunctions.CreateObject(If(PageParams.gsParam(oContext, "Assembly"), ""), sClass), IServerProcess)
