@@ -40,7 +40,6 @@ Public Class PrintTests
     Public Sub PrintPageRendersReminder()
         mMakeReminder()
         Dim sHTML As String = dorrador.Web.PrintPage.gsRender(moCore.oClientInfo, New NameValueCollection From {{"Type", "Reminder"}, {"ID", "9001"}, {"FormID", "2"}})
-        IO.File.WriteAllText("/tmp/p001/reminder.htm", sHTML)
         Assert.Contains("Muster AG", sHTML)
         Assert.Contains("RE-1001", sHTML)
         Assert.Contains("RE-1002", sHTML)
