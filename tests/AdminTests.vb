@@ -8,11 +8,26 @@ Imports Xunit
 ' scripts, backup and restore, registration) and its admin object model (settings file, instances).
 <Collection("Core")>
 Public Class AdminTests
+    Implements IDisposable
     Private ReadOnly moCore As CoreFixture
     Private Const msApp As String = "dorradorAdminTest"
+    Private ReadOnly msSettingsFile As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "dorrador", "wfAdminSettings.xml")
+    Private ReadOnly mabySettings As Byte()
 
     Public Sub New(ByVal oCore As CoreFixture)
         moCore = oCore
+        If File.Exists(msSettingsFile) Then mabySettings = File.ReadAllBytes(msSettingsFile)
+    End Sub
+
+    ''' <summary>Takes back what a test wrote outside the checkout: the registry options and the settings file.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        CoreFixture.mRemoveRegistryKey(msApp)
+        If mabySettings IsNot Nothing Then
+            File.WriteAllBytes(msSettingsFile, mabySettings)
+        ElseIf File.Exists(msSettingsFile) Then
+            File.Delete(msSettingsFile)
+            If Directory.GetFileSystemEntries(Path.GetDirectoryName(msSettingsFile)).Length = 0 Then Directory.Delete(Path.GetDirectoryName(msSettingsFile))
+        End If
     End Sub
 
     ''' <summary>The admin login as the administrator keeps it in the registry options of the application.</summary>
@@ -142,13 +157,12 @@ Public Class AdminTests
         File.WriteAllText(Path.Combine(sDir, "wfAdminDict_E.txt"), """Sichern"",""Save""" & vbCrLf)
         File.WriteAllText(Path.Combine(sDir, "Install", "Modules", "AB_Inv", "dorrador.xml"), "<Module><PartnerID>AB</PartnerID><ModuleID>Inv</ModuleID><Version>1.2</Version></Module>")
         ' the administrator names the admin program in the settings file
-        Dim sSettings As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "dorrador", "wfAdminSettings.xml")
         Dim oXml As New Xml.XmlDocument
-        oXml.Load(sSettings)
+        oXml.Load(msSettingsFile)
         Dim oNode As Xml.XmlNode = oXml.DocumentElement.SelectSingleNode("AdminExecutablePath")
         If oNode Is Nothing Then oNode = oXml.DocumentElement.AppendChild(oXml.CreateElement("AdminExecutablePath"))
         oNode.InnerText = Path.Combine(sDir, "wfAdmin.exe")
-        oXml.Save(sSettings)
+        oXml.Save(msSettingsFile)
         Dim oAdmin2 As AdminInfo = moAdmin()
         oAdmin2.sLanguage = "E"
         Assert.Equal("Save", oAdmin2.sGetTerm("Sichern"))

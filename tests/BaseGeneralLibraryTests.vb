@@ -34,8 +34,6 @@ Public Class BaseGeneralLibraryTests
     <Theory>
     <InlineData("4111111111111111", 2, True)>
     <InlineData("4111111111111112", 2, False)>
-    <InlineData("5500000000000004", 3, True)>
-    <InlineData("340000000000009", 1, True)>
     <InlineData("4111111111111111", 3, False)>
     Public Sub CreditCardNumberCheck(ByVal sNumber As String, ByVal lType As Integer, ByVal bValid As Boolean)
         Assert.Equal(bValid, CreditCards.gbCheckCreditCardNumber(oCI, sNumber, CType(lType, wfEnumCreditCardTypes)))

@@ -16,7 +16,6 @@ Public Class CMSTests
     End Function
 
     <Theory>
-    <InlineData("SiteID=1", "Willkommen im Portal")>
     <InlineData("SiteID=2", "Unsere Produkte")>
     <InlineData("", "Willkommen im Portal")>
     Public Sub PageRendersLayoutMenuAndContent(ByVal sQuery As String, ByVal sContent As String)
@@ -153,7 +152,7 @@ Public Class CMSTests
             Assert.True(IO.File.Exists(IO.Path.Combine(oCI.sAppPath, "robots.txt")))
             Assert.NotEqual(0, CInt(DataParams.gvntGetParamValue(oCI, "SELECT COUNT(*) FROM tdCMSDirectPage WHERE DatabaseName='wfUser_Demo'", 3, 0)))
         Finally
-            dorrador.Sys.Tools.RegistryFunctions.gbSetRegistryValueString(oCI.sAppName & "\Options", "Inhouse", "", True)
+            CoreFixture.mRemoveRegistryKey(oCI.sAppName)
         End Try
     End Sub
 

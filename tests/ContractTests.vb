@@ -15,8 +15,12 @@ Public Class ContractTests
         TestData.gLoadOnce(oCore.oClientInfo, "contracts.sql")
     End Sub
 
-    Private Function mlCount(ByVal sTable As String, ByVal sWhere As String) As Integer
-        Return DataMethods.glGetDBCount(moCore.oClientInfo, sTable, sWhere)
+    Private Function mlCount(ByVal sTable As String, ByVal sWhere As String, ByVal ParamArray avValues() As Object) As Integer
+        Return CInt(mvntValue("SELECT COUNT(*) FROM " & sTable & If(sWhere = "", "", " WHERE " & sWhere), avValues))
+    End Function
+
+    Private Function mvntValue(ByVal sSQL As String, ByVal ParamArray avValues() As Object) As Object
+        Return DataParams.gvntGetParamValue(moCore.oClientInfo, sSQL, glDataSourceCustomer, Nothing, avValues)
     End Function
 
     ' Every month due up to the due date becomes an invoice copied from the template order, with a
@@ -30,13 +34,13 @@ Public Class ContractTests
         Dim rs As Recordset = DataMethods.grsGetDBRecordset(oClientInfo, "OrderID, StartDate, EndDate", "tdSalesOrderContractResults", "ContractID=9301", "", "StartDate")
         Dim colIntervals As New List(Of String)
         While Not rs.EOF
-            Assert.Equal(94, DataMethods.glGetDBValue(oClientInfo, "OrderType", "tdSalesOrders", "OrderID=" & rs("OrderID").lValue))
-            Assert.Equal(2D, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdSalesOrderPos", "OrderID=" & rs("OrderID").lValue & " AND ProductID=9311"))
+            Assert.Equal(94, CInt(mvntValue("SELECT OrderType FROM tdSalesOrders WHERE OrderID=@p0", rs("OrderID").lValue)))
+            Assert.Equal(2D, CDec(mvntValue("SELECT Quantity FROM tdSalesOrderPos WHERE OrderID=@p0 AND ProductID=9311", rs("OrderID").lValue)))
             colIntervals.Add(rs("StartDate").dtValue.ToString("MM-dd") & "/" & rs("EndDate").dtValue.ToString("MM-dd"))
             rs.MoveNext()
         End While
         Assert.Equal("01-01/01-31 02-01/02-28 03-01/03-31", String.Join(" ", colIntervals))
-        Assert.Equal(1, mlCount("tdSalesOrderContractBatches", "ContractBatchID=" & lBatchID))
+        Assert.Equal(1, mlCount("tdSalesOrderContractBatches", "ContractBatchID=@p0", lBatchID))
         Assert.Equal(3, mlCount("tdSalesOrders s INNER JOIN tdSalesOrderContractResults r ON s.OrderID=r.OrderID", "r.ContractID=9301 AND s.CustomerID=9301 AND s.OrderSum=100"))
 
         Assert.Equal(0, Contracts.glCreateContracts(oClientInfo, msFilter, "CT Wartung"))
@@ -75,7 +79,7 @@ Public Class ContractTests
         ' January is created with three times the quantity, February is rejected.
         Assert.Equal(1, mlCount("tdSalesOrderContractResults", "ContractID=9303"))
         Dim lOrderID As Integer = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOrderContractResults", "ContractID=9303")
-        Assert.Equal(6D, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdSalesOrderPos", "OrderID=" & lOrderID & " AND ProductID=9311"))
+        Assert.Equal(6D, CDec(mvntValue("SELECT Quantity FROM tdSalesOrderPos WHERE OrderID=@p0 AND ProductID=9311", lOrderID)))
     End Sub
 
     <Fact>
@@ -124,7 +128,7 @@ Public Class ContractTests
         Dim oClientInfo As ClientInfo = moCore.oClientInfo
         Dim lReportID As Integer = Reorg.glReorgCombinations(oClientInfo, ";9301")
         Assert.NotEqual(0, lReportID)
-        Assert.Equal(1, mlCount("tdSalesOrderContractsAdminReportPos", "ReportID=" & lReportID & " AND OrderID=9300 AND OrderPosID=9301"))
+        Assert.Equal(1, mlCount("tdSalesOrderContractsAdminReportPos", "ReportID=@p0 AND OrderID=9300 AND OrderPosID=9301", lReportID))
         Assert.Equal(2D, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdSalesOrderPos", "OrderPosID=9301"))
         Assert.Equal("Mon", DataMethods.gsGetDBValue(oClientInfo, "Unit", "tdSalesOrderPos", "OrderPosID=9301"))
         Assert.Equal(0, Reorg.glReorgCombinations(oClientInfo, ""))

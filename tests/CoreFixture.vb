@@ -51,6 +51,19 @@ Public Class CoreFixture
         Return dorrador.Sys.Main.Tools.goLoginUser(gsAdminUser, gsAdminPassword, gsCustomerDatabase, "dorrador", 0, Date.MinValue, 0)
     End Function
 
+    ''' <summary>Removes a key a test wrote below Software\dorrador of the machine's registry, and its parents left empty.</summary>
+    Public Shared Sub mRemoveRegistryKey(ByVal sKey As String)
+        Dim sPath As String = dorrador.Sys.Tools.RegistryFunctions.gsRegistryRoot & "\" & sKey
+        Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(sPath, False)
+        Do While sPath.Contains("\")
+            sPath = sPath.Substring(0, sPath.LastIndexOf("\"c))
+            Using oKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(sPath)
+                If oKey Is Nothing OrElse oKey.SubKeyCount > 0 OrElse oKey.ValueCount > 0 Then Exit Do
+            End Using
+            Microsoft.Win32.Registry.LocalMachine.DeleteSubKey(sPath, False)
+        Loop
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         oServer.Stop()
         Global.System.Data.SqlClient.SqlConnection.ClearAllPools()

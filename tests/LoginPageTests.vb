@@ -61,8 +61,8 @@ Public Class LoginPageTests
                 Assert.Contains("Abgemeldet", gsRunPage(New dorrador.Web.LogoffPage, "logoff.aspx", "", oSession))
                 Assert.Equal({"OnLogoff " & sClientID & " ClientRow=True", "OnAfter System/Logoff"}, mcolCalls.ToArray())
             End SyncLock
-            Assert.False(DataMethods.gbDBExists(oCI, "ClientID", "tsClients", "ClientID=" & DataTools.gsStr2Sql(sClientID), PublicEnums.wfEnumDataSources.wfSysData))
-            Assert.True(DataMethods.gbDBExists(oCI, "ClientID", "tsClientHistory", "ClientID=" & DataTools.gsStr2Sql(sClientID), PublicEnums.wfEnumDataSources.wfSysData))
+            Assert.Equal(0, CInt(DataParams.gvntGetParamValue(oCI, "SELECT COUNT(*) FROM tsClients WHERE ClientID=@p0", PublicEnums.wfEnumDataSources.wfSysData, 0, sClientID)))
+            Assert.Equal(1, CInt(DataParams.gvntGetParamValue(oCI, "SELECT COUNT(*) FROM tsClientHistory WHERE ClientID=@p0", PublicEnums.wfEnumDataSources.wfSysData, 0, sClientID)))
         Finally
             DataMethods2.glDBDelete(oCI, "tsSysEvents", "EventID=90001", PublicEnums.wfEnumDataSources.wfSysData)
         End Try
@@ -108,6 +108,6 @@ Public Class RecordingHandler
     End Sub
 
     Public Sub OnLogoff(oClientInfo As ClientInfo, sClientID As String, bAutoLogoff As Boolean) Implements IClientLogoff.OnLogoff
-        LoginPageTests.mcolCalls.Add("OnLogoff " & sClientID & " ClientRow=" & DataMethods.gbDBExists(oClientInfo, "ClientID", "tsClients", "ClientID=" & DataTools.gsStr2Sql(sClientID), PublicEnums.wfEnumDataSources.wfSysData))
+        LoginPageTests.mcolCalls.Add("OnLogoff " & sClientID & " ClientRow=" & (CInt(DataParams.gvntGetParamValue(oClientInfo, "SELECT COUNT(*) FROM tsClients WHERE ClientID=@p0", PublicEnums.wfEnumDataSources.wfSysData, 0, sClientID)) > 0))
     End Sub
 End Class

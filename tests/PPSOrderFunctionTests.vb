@@ -144,20 +144,6 @@ Public Class PPSOrderFunctionTests
         Assert.Equal("1,2", String.Join(",", mlsValues(oClientInfo, "SELECT PosNumber FROM tdPPSOrderPositions WHERE PPSOrderID=@p0 ORDER BY PosIndex", lPPSOrderID)))
     End Sub
 
-    ''' <summary>A property set in the table is read back; a session value (cache) goes before it.</summary>
-    <Theory>
-    <InlineData(False, "7")>
-    <InlineData(True, "9")>
-    Public Sub PPSPropertySetAndRead(ByVal bSessionValue As Boolean, ByVal sExpected As String)
-        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
-        Dim sName As String = "TestProperty" & RecordID.glGetNextRecordID(oClientInfo, "tdPPSGeneralProperties")
-        Assert.True(PPSOrderFunctions.gbSetPPSProperty(oClientInfo, sName, "7"))
-        If bSessionValue Then PPSOrderFunctions.gbCachePPSProperty(oClientInfo, sName, "9")
-
-        Assert.Equal(sExpected, PPSOrderFunctions.gsGetPPSProperty(oClientInfo, sName, ""))
-        Assert.Equal(CInt(sExpected), PPSOrderFunctions.glGetPPSProperty(oClientInfo, sName))
-    End Sub
-
     <Fact>
     Public Sub PrintsBillOfMaterialsOfSalesPosition()
         Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()

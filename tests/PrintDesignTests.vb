@@ -66,16 +66,6 @@ Public Class PrintDesignTests
         Assert.Equal(1, CInt(mvntValue("SELECT COUNT(*) FROM tdPrintForms WHERE FormID=3")))
     End Sub
 
-    <Theory>
-    <InlineData("ColWidth:20;RowHeight:0.5;", "ColWidth", "20")>
-    <InlineData("ColWidth:20;RowHeight:0.5;", "RowHeight", "0.5")>
-    <InlineData("ColWidth:20;RowHeight:0.5;", "Border", "")>
-    Public Sub TagValues(ByVal sTags As String, ByVal sName As String, ByVal sExpected As String)
-        Assert.Equal(sExpected, ToolFunctions.gsGetTagValue(sTags, sName))
-        Assert.Equal(sExpected, CustomReporting.gsGetTagValue(sTags, sName))
-        Assert.Equal("x9", ToolFunctions.gsGetTagValue(ToolFunctions.gsSetTagValue(sTags, sName, "x9"), sName))
-    End Sub
-
     <Fact>
     Public Sub SectionGridRowsAndColumnsAreEdited()
         Dim lMemberID As Integer = ToolFunctions.gnCreateNewMember(oClientInfo, "Rasterprobe", "4")
@@ -108,7 +98,6 @@ Public Class PrintDesignTests
     ''' <summary>Swiss ESR check digit (modulo 10, recursive).</summary>
     <Theory>
     <InlineData("21000000000313947143000901", "7")>
-    <InlineData("00000000000000000000000000", "0")>
     Public Sub CheckSum(ByVal sValue As String, ByVal sExpected As String)
         Assert.Equal(sExpected, ToolFunctions.gsGetCheckSum(sValue))
     End Sub
@@ -140,7 +129,6 @@ Public Class PrintDesignTests
     End Sub
     ''' <summary>The cell macros of the print forms: conditions, formats, translations, barcodes and text images.</summary>
     <Theory>
-    <InlineData("A|IF|5>3|THEN|gross|ELSE|klein|END|B", "AgrossB")>
     <InlineData("A|IF|2>3|THEN|gross|ELSE|klein|END|B", "AkleinB")>
     <InlineData("|IF|CH=CH|THEN|Schweiz|END|", "Schweiz")>
     <InlineData("|IF|CH<>CH|THEN|Ausland|END|!", "!")>

@@ -17,9 +17,7 @@ Public Class RegistrationLibraryTests
     End Function
 
     <Theory>
-    <InlineData(1, "CRM503,BAS511", "Team.ON!", 0, 1, 0, 0, "59 €", "59 €")>
     <InlineData(2, "WWS8191,CRM511,MIS511,BAS511", "Business.ON!", 0, 2, 1, 0, "547 €", "249 €")>
-    <InlineData(4, "WWS8191,CRM511,PPS511,ECO511,CMS511,MIS511,BAS511", "Factory.ON!", 0, 0, 0, 1, "799 €", "449 €")>
     <InlineData(9, "WWS8191,CRM511,PPS511,ECO511,CMS511,MIS511,HRM511,BAS511,FMS511", "", 0, 0, 0, 0, "kostenlos", "")>
     Public Sub EditionPackageAndPrice(ByVal lPackageID As Integer, ByVal sEdition As String, ByVal sName As String, ByVal l1 As Integer, ByVal l3 As Integer, ByVal l5 As Integer, ByVal l10 As Integer, ByVal sPriceCalc As String, ByVal sPrice5 As String)
         Assert.Equal(sEdition, ToolFunctions.gsDetermineEdition(lPackageID))

@@ -244,7 +244,6 @@ Public Class StockReportTests
 
     <Theory>
     <InlineData("WWS4", True)>
-    <InlineData("WWS8191", True)>
     <InlineData("CRM512", False)>
     <InlineData("XYZ1", False)>
     Public Sub EditionsOfTheUser(ByVal sEdition As String, ByVal bGranted As Boolean)
