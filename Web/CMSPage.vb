@@ -22,7 +22,7 @@ Public Class CMSPage
     Public Sub ProcessRequest(ByVal oContext As HttpContext) Implements IHttpHandler.ProcessRequest
         Dim oClientInfo As ClientInfo = Nothing
         If oContext.Session IsNot Nothing Then oClientInfo = TryCast(oContext.Session(gsSessionKey), ClientInfo)
-        oContext.Response.ContentType = "text/html"
+        oContext.Response.ContentType = PageParams.gsContentTypeHtml
         If Not ASPCMSFunctions.gbGetGlobalClientInfo(oClientInfo, "dorrador") Then
             oContext.Response.StatusCode = 500
             oContext.Response.Write("Portal client could not log in")

@@ -17,7 +17,7 @@ Public Class ConfirmAboPage
     End Property
 
     Public Sub ProcessRequest(ByVal oContext As HttpContext) Implements IHttpHandler.ProcessRequest
-        oContext.Response.ContentType = "text/html"
+        oContext.Response.ContentType = PageParams.gsContentTypeHtml
         oContext.Response.Write("<html><head><title>Registrierung</title></head><body><p id=""Result"">" & HttpUtility.HtmlEncode(gsConfirm(oContext, oContext.Request.QueryString("HostingID"))) & "</p></body></html>")
     End Sub
 

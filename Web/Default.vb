@@ -11,7 +11,7 @@ Public Class DefaultPage
     End Property
 
     Public Sub ProcessRequest(ByVal oContext As HttpContext) Implements IHttpHandler.ProcessRequest
-        oContext.Response.ContentType = "text/html"
+        oContext.Response.ContentType = PageParams.gsContentTypeHtml
         oContext.Response.Write("<html><head><title>dorrador ERP</title></head><body><h1>dorrador ERP</h1><a href=""ie50/login.aspx"">Login</a></body></html>")
     End Sub
 End Class

@@ -6,11 +6,15 @@ Imports dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate
 ''' ie50/system/editsave.aspx: saves an edit form. It takes the form's name (EditName), the
 ''' record ID (RecordID, empty for a new record) and the posted new and original values
 ''' (XmlNewValues, XmlOrigValues), runs the IBaseUpdate classes registered for the form in
-''' tsEditFormUpdates in their order in one transaction, and shows the result, the new record
+''' tsEditFormUpdates in their order in one transaction (raising the before-event baseeditmain/EditName
+''' first and the after-event after the save), and shows the result, the new record
 ''' ID, whether the form must reload, and the errors.
 ''' </summary>
 Public Class EditSave
     Implements IHttpHandler, System.Web.SessionState.IRequiresSessionState
+
+    ''' <summary>The publisher of the save events (before and after the save; event name = EditName).</summary>
+    Public Const gsEventPublisher As String = "baseeditmain"
 
     Public ReadOnly Property IsReusable As Boolean Implements IHttpHandler.IsReusable
         Get
@@ -60,13 +64,21 @@ Public Class EditSave
             rs.MoveNext()
         Loop
         rs.Close()
-        If aoHandlers.Count = 0 Then
+        ' Event handlers of the form (publisher baseeditmain, event = EditName) count as its registrations too.
+        Dim bEvents As Boolean = Sys.Tools.DataTypeFunctions.glCInt(DataParams.gvntGetParamValue(oClientInfo, "SELECT COUNT(*) FROM tsSysEvents WHERE Publisher=@p0 AND EventName=@p1 AND Active<>0", wfEnumDataSources.wfServerTableData, 0, gsEventPublisher, oUpdate.sEditName)) > 0
+        If aoHandlers.Count = 0 AndAlso Not bEvents Then
             oClientInfo.oErrors.bAdd(0, Sys.Main.Dictionary.gsTranslate(oClientInfo, "Für dieses Formular ist keine Speicherung eingerichtet:") & " " & oUpdate.sEditName, "editsave")
             Return False
         End If
 
         If Not oClientInfo.oDataConn.gbBeginTrans(oClientInfo) Then Return False
         Try
+            Dim sMsg As String = ""
+            If Not Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, gsEventPublisher, oUpdate.sEditName, oUpdate.sXmlNewValues, oUpdate, sMsg) Then
+                oClientInfo.oDataConn.gbRollbackTrans(oClientInfo)
+                oClientInfo.oErrors.bAdd(0, sMsg, "editsave")
+                Return False
+            End If
             For Each oHandler As IBaseUpdate In aoHandlers
                 If Not oHandler.gbBaseUpdate(oClientInfo, oUpdate) Then
                     oClientInfo.oDataConn.gbRollbackTrans(oClientInfo)
@@ -78,7 +90,10 @@ Public Class EditSave
             oClientInfo.oErrors.bAdd(0, ex.Message, "editsave")
             Return False
         End Try
-        Return oClientInfo.oDataConn.gbCommitTrans(oClientInfo)
+        If Not oClientInfo.oDataConn.gbCommitTrans(oClientInfo) Then Return False
+        Dim sAfterMsg As String = ""
+        If Not Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, gsEventPublisher, oUpdate.sEditName, oUpdate.sXmlNewValues, oUpdate, sAfterMsg) Then oClientInfo.oErrors.bAdd(0, sAfterMsg, "editsave")
+        Return True
     End Function
 
 End Class

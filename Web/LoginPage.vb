@@ -22,7 +22,7 @@ Public Class LoginPage
         Dim sUser As String = If(oContext.Request("UserName"), "")
         Dim sDatabase As String = If(oContext.Request("Database"), "")
         Dim sMessage As String = ""
-        oContext.Response.ContentType = "text/html"
+        oContext.Response.ContentType = PageParams.gsContentTypeHtml
         If sUser <> "" Then
             Dim oClientInfo As ClientInfo = dorrador.Sys.Main.Tools.goLoginUser(sUser, If(oContext.Request("Password"), ""), sDatabase, "dorrador", 0, Date.MinValue, 0)
             If oClientInfo IsNot Nothing Then
@@ -58,7 +58,7 @@ Public Class LogoffPage
     End Property
 
     Public Sub ProcessRequest(ByVal oContext As HttpContext) Implements IHttpHandler.ProcessRequest
-        oContext.Response.ContentType = "text/html"
+        oContext.Response.ContentType = PageParams.gsContentTypeHtml
         Dim oClientInfo As ClientInfo = Nothing
         If oContext.Session IsNot Nothing Then oClientInfo = TryCast(oContext.Session(LoginPage.gsSessionKey), ClientInfo)
         If oClientInfo IsNot Nothing Then

@@ -8,14 +8,16 @@ Imports dorrador.FrontendApp.Print
 ''' ie50/system/printvariants/print.aspx: a sales order, purchase order, reminder or custom report as one HTML
 ''' page of its print form (001's DataFunctions.gfsGetOrderHTML). Parameters: Type (Sales, Purchase, Reminder,
 ''' Report), ID (order, reminder or custom report), FormID (0 = the form the data names), Preview (-1/1),
-''' Zoom (10..100), DlgParams (report parameters). The handlers registered for the "PrintForm" event of
-''' "Print" may add a script to the page (printer selection).
+''' Zoom (10..100), DlgParams (report parameters), Direct (1: direct print). The handlers registered for the
+''' "PrintForm" event of "Print" (and for the before-event "PrintFormDirect" on direct print) may add a script
+''' to the page (printer selection).
 ''' </summary>
 Public Class PrintPage
     Implements IHttpHandler, IRequiresSessionState
 
     Public Const gsEventPublisher As String = "Print"
     Public Const gsEventPrintForm As String = "PrintForm"
+    Public Const gsEventPrintFormDirect As String = "PrintFormDirect"
 
     Public ReadOnly Property IsReusable As Boolean Implements IHttpHandler.IsReusable
         Get
@@ -26,7 +28,7 @@ Public Class PrintPage
     Public Sub ProcessRequest(ByVal oContext As HttpContext) Implements IHttpHandler.ProcessRequest
         Dim oClientInfo As ClientInfo = PageParams.goGetClientInfo(oContext)
         If oClientInfo Is Nothing Then Return
-        oContext.Response.Write(gsRender(oClientInfo, oContext.Request.Params))
+        oContext.Response.Write(gsRender(oClientInfo, PageParams.gcolParams(oContext)))
     End Sub
 
     ''' <summary>The page for the request parameters oParams.</summary>
@@ -46,6 +48,14 @@ Public Class PrintPage
         End If
         Dim sHTML As String = fsHTML.sString
         Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, gsEventPublisher, gsEventPrintForm, ClientValues.gsGetClientValue(oClientInfo, "CurrentPrintForm"), Nothing, sMsg)
+        If Sys.Tools.DataTypeFunctions.gbCBool(oParams("Direct")) Then
+            ' The direct-print script asks the server for the form's printer (page variable sFormID) by a synchronous request.
+            Dim sDirect As String = ""
+            Dim lPrintForm As Integer = ClientValues.glGetClientValue(oClientInfo, "CurrentPrintForm", lFormID)
+            Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, gsEventPublisher, gsEventPrintFormDirect, CStr(lPrintForm), Nothing, sDirect)
+            sMsg &= vbCrLf & "var sFormID='" & lPrintForm & "';" & vbCrLf &
+                "function gsCallServerMethod(sURL, sData) { var oRequest = new XMLHttpRequest(); oRequest.open(sData ? 'POST' : 'GET', sURL, false); oRequest.send(sData || null); return oRequest.responseText; }" & vbCrLf & sDirect
+        End If
         If sMsg <> "" Then sHTML = sHTML.Replace("</html>", "<script type=""text/javascript"">" & sMsg & "</script></html>")
         Return sHTML
     End Function
@@ -67,7 +77,7 @@ Public Class ReportPrintChoicePage
     Public Sub ProcessRequest(ByVal oContext As HttpContext) Implements IHttpHandler.ProcessRequest
         Dim oClientInfo As ClientInfo = PageParams.goGetClientInfo(oContext)
         If oClientInfo Is Nothing Then Return
-        oContext.Response.Write(gsRender(oClientInfo, oContext.Request.Params))
+        oContext.Response.Write(gsRender(oClientInfo, PageParams.gcolParams(oContext)))
     End Sub
 
     ''' <summary>The page for the request parameters oParams (ReportID, DlgParams).</summary>

@@ -22,7 +22,7 @@ Public Class RegisterPage
     Public Sub ProcessRequest(ByVal oContext As HttpContext) Implements IHttpHandler.ProcessRequest
         Dim oRequest As HttpRequest = oContext.Request
         Dim oResponse As HttpResponse = oContext.Response
-        oResponse.ContentType = "text/html"
+        oResponse.ContentType = PageParams.gsContentTypeHtml
         oResponse.Write("<html><head><title>Registrierung</title></head><body>")
         If oRequest.HttpMethod = "POST" Then
             oResponse.Write("<p id=""Result"">" & HttpUtility.HtmlEncode(gsRegister(oContext)) & "</p>")

@@ -41,10 +41,12 @@ Public Class ReportPage
 
     ''' <summary>The report class named by the tsReportingPage row (as the print engine builds the name).</summary>
     Public Shared Function goCreateReport(ByVal oClientInfo As ClientInfo, ByVal sReportingName As String) As IRptInterface
-        Dim sWhere As String = "ReportingName=" & DataTools.gsStr2Sql(sReportingName)
-        Dim sComponent As String = DataMethods.gsGetDBValue(oClientInfo, "BusinessComponent", "tsReportingPage", sWhere, "", PublicEnums.wfEnumDataSources.wfSystemDS)
-        Dim sTask As String = DataMethods.gsGetDBValue(oClientInfo, "BusinessTask", "tsReportingPage", sWhere, "", PublicEnums.wfEnumDataSources.wfSystemDS)
-        Dim sFullName As String = DataMethods.gsGetDBValue(oClientInfo, "BusinessTaskFullName", "tsReportingPage", sWhere, "", PublicEnums.wfEnumDataSources.wfSystemDS)
+        Dim rs As Recordset = DataParams.grsGetParamRecordset(oClientInfo, "SELECT BusinessComponent, BusinessTask, BusinessTaskFullName FROM tsReportingPage WHERE ReportingName=@p0", PublicEnums.wfEnumDataSources.wfSystemDS, sReportingName)
+        If rs.EOF Then Return Nothing
+        Dim sComponent As String = rs("BusinessComponent").sValue
+        Dim sTask As String = rs("BusinessTask").sValue
+        Dim sFullName As String = rs("BusinessTaskFullName").sValue
+        rs.Close()
         If sComponent = "" Then Return Nothing
         If sFullName = "" Then
             If LCase(Left(sComponent, 5)) = "wfrpt" Then

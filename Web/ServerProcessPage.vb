@@ -31,6 +31,11 @@ Public Class ServerProcessPage
             Return
         End If
         Dim lBatchSize As Integer = DataTypeFunctions.glCInt(PageParams.gsParam(oContext, "BatchSize"))
+        ' Fields ClientValue.<name> give the process its client values (e.g. SalesValues' SalesContractValuesCalcYear).
+        Dim colParams As Collections.Specialized.NameValueCollection = PageParams.gcolParams(oContext)
+        For Each sName As String In colParams.AllKeys
+            If sName IsNot Nothing AndAlso sName.StartsWith("ClientValue.", StringComparison.OrdinalIgnoreCase) Then ClientValues.gbSetClientValue(oClientInfo, sName.Substring(12), colParams(sName))
+        Next
         oContext.Response.Write(gsRunProcess(oClientInfo, oProcess, sClass, If(PageParams.gsParam(oContext, "Params"), ""), lBatchSize))
     End Sub
 
@@ -44,6 +49,8 @@ Public Class ServerProcessPage
         Dim sResult As String
 
         If lBatchSize < 1 Then lBatchSize = 50
+        ' The page shows the errors of this run only.
+        oClientInfo.oErrors.bClear()
         bOK = oProcess.bOpenServerProcess(oClientInfo, sParams)
         If bOK Then bOK = oProcess.bGetItemList(oClientInfo, sParams, sItemList)
         If bOK Then

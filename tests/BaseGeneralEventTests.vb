@@ -39,13 +39,16 @@ Public Class BaseGeneralEventTests
         gExec(oCI, "DELETE FROM tdEmployees")
     End Sub
 
+    ' editsave.aspx raises the edit form's event: the number-format form is saved by its handler alone.
     <Theory>
-    <InlineData("baseeditmain", "basenumberformats", "Adressen")>
-    <InlineData("baseeditmain", "otherevent", "")>
-    Public Sub NumberFormatsEditRefreshesDescriptions(ByVal sPublisher As String, ByVal sEvent As String, ByVal sExpected As String)
+    <InlineData("basenumberformats", "Adressen", True)>
+    <InlineData("otherevent", "", False)>
+    Public Sub NumberFormatsEditRefreshesDescriptions(ByVal sEditName As String, ByVal sExpected As String, ByVal bSaved As Boolean)
         Dim oCI As ClientInfo = moCore.oClientInfo
         gExec(oCI, "UPDATE tdBaseNumberFormats SET EntityDesc=''")
-        SysEvents.gbRaiseBeforeEventObject(oCI, sPublisher, sEvent, "", Nothing, "")
+        Dim oUpdate As New dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.BaseUpdateInfo With {.sEditName = sEditName, .sXmlNewValues = "<DlgParams/>"}
+        Assert.Equal(bSaved, dorrador.Web.EditSave.gbRunBaseUpdates(oCI, oUpdate))
+        oCI.oErrors.bClear()
         Assert.Equal(sExpected, gvValue(oCI, "SELECT EntityDesc FROM tdBaseNumberFormats WHERE EntityName='Addresses'"))
     End Sub
 

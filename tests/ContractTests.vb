@@ -96,14 +96,22 @@ Public Class ContractTests
         Assert.Equal(dtExpected, DataMethods.gdtGetDBValue(oClientInfo, "NextCancelDate", "tdSalesOrderContracts", "ContractID=9301"))
     End Sub
 
+    ' The page shows the errors of its run, not those the client collected before.
+    <Fact>
+    Public Sub ServerProcessPageShowsErrorsOfThisRunOnly()
+        Dim oSession As System.Web.SessionState.HttpSessionStateContainer = StockReportTests.goLoggedInSession()
+        CType(LoginPageTests.gvntSessionValue(oSession, "ClientInfo"), ClientInfo).oErrors.bAdd("Fehler einer früheren Anfrage")
+        Dim sPage As String = LoginPageTests.gsRunPage(New ServerProcessPage, "serverprocess.aspx", "Process=dorrador.BusinessTasks.Sales.Contracts.NextCancelDates", oSession)
+        Assert.Contains("<ul class=""errors""></ul>", sPage)
+    End Sub
+
     ' The server process spreads the contract's monthly turnover (2 months at 50) over the months of
     ' the calculation year and notes the calculation date.
     <Fact>
     Public Sub SalesValuesFromServerProcessPage()
         Dim oSession As System.Web.SessionState.HttpSessionStateContainer = StockReportTests.goLoggedInSession()
         Dim oClientInfo As ClientInfo = CType(LoginPageTests.gvntSessionValue(oSession, "ClientInfo"), ClientInfo)
-        ClientValues.gbSetClientValue(oClientInfo, "SalesContractValuesCalcYear", 2026)
-        Dim sPage As String = LoginPageTests.gsRunPage(New ServerProcessPage, "serverprocess.aspx", "Process=dorrador.BusinessTasks.Sales.Contracts.SalesValues", oSession)
+        Dim sPage As String = LoginPageTests.gsRunPage(New ServerProcessPage, "serverprocess.aspx", "Process=dorrador.BusinessTasks.Sales.Contracts.SalesValues&ClientValue.SalesContractValuesCalcYear=2026", oSession)
         Assert.Contains("data-ok=""1""", sPage)
         Assert.Equal(12, mlCount("tsTempSalesContractValues", "ContractID=9301 AND SalesValue=100"))
         Assert.NotEqual("", Sys.Main.GeneralProperties.gsGetGeneralProperty(oClientInfo, "SalesContractValuesCalcDate2026"))

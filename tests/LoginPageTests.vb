@@ -48,6 +48,16 @@ Public Class LoginPageTests
         Assert.Equal(Not bLoggedIn, sHtml.Contains("Anmeldung fehlgeschlagen"))
     End Sub
 
+    ''' <summary>The pages say that they send UTF-8 (else a browser shows "FÃ¤llig" for "Fällig").</summary>
+    <Fact>
+    Public Sub PagesSendUtf8Charset()
+        For Each oPage As IHttpHandler In New IHttpHandler() {New dorrador.Web.LoginPage, New dorrador.Web.PrintPage}
+            Dim oContext As HttpContext = goNewContext("x.aspx", "", goNewSession(), New StringWriter)
+            oPage.ProcessRequest(oContext)
+            Assert.Equal("text/html; charset=utf-8", oContext.Response.ContentType)
+        Next
+    End Sub
+
     <Fact>
     Public Sub LogoffPageRunsLogoffHandlersAndEndsClient()
         Dim oCI As ClientInfo = moCore.oClientInfo

@@ -132,7 +132,7 @@ Public Class PrintDesignTests
     Public Sub FileDocumentIsWrittenBelowTheDocumentPath()
         Dim oClient As ClientInfo = moCore.goNewClientInfo()
         oClient.sDocPath = IO.Path.Combine(moCore.sDataFolder, "docs")
-        IO.Directory.CreateDirectory(IO.Path.Combine(oClient.sDocPath, oClient.oClientProperties.sCurrentDatabase(True)))
+        DatabaseSetup.gbEnsureDatabases("", oClient.sDocPath)
         Dim lDocID As Integer = ToolFunctions.glString2Document(oClient, "<html><body>Offerte 12</body></html>", False, "Offerte", "OF 12")
         Dim sFile As String = IO.Path.Combine(oClient.sDocPath, oClient.oClientProperties.sCurrentDatabase(True), "OF12.htm")
         Assert.Contains("Offerte 12", IO.File.ReadAllText(sFile))

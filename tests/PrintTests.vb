@@ -94,10 +94,14 @@ Public Class PrintTests
 
     <Fact>
     Public Sub DirectPrintAsksTheServerForThePrinter()
-        Dim sMsg As String = ""
-        dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(moCore.oClientInfo, "Print", "PrintFormDirect", "", Nothing, sMsg)
-        Assert.Contains("printformprintersdetailsprocess.aspx?Cmd=GetPrinterPath' + " & vbCrLf & "               '&FormID=' + sFormID", sMsg)
-        Assert.Contains("SetDefaultPrinter(sPrinterPath)", sMsg)
+        mMakeReminder()
+        mExec("DELETE FROM tdPrintFormPrinters")
+        mExec("INSERT INTO tdPrintFormPrinters (FormID, UserName, UserGroups, PrinterPath) VALUES (2, 'ADMIN', '', @p0)", "\\srv\laser2")
+        Dim sHTML As String = dorrador.Web.PrintPage.gsRender(moCore.oClientInfo, New NameValueCollection From {{"Type", "Reminder"}, {"ID", "9001"}, {"FormID", "2"}, {"Direct", "1"}})
+        Assert.Contains("var sFormID='2';", sHTML)
+        Assert.Contains("function gsCallServerMethod(", sHTML)
+        Assert.Contains("printformprintersdetailsprocess.aspx?Cmd=GetPrinterPath' + " & vbCrLf & "               '&FormID=' + sFormID", sHTML)
+        Assert.Equal(";\\srv\laser2", LoginPageTests.gsRunPage(New dorrador.Web.PrintFormPrintersPage, "printformprintersdetailsprocess.aspx", "Cmd=GetPrinterPath&FormID=2", StockReportTests.goLoggedInSession()))
     End Sub
 
     ''' <summary>Printer lookup order: user row, group row, '*' row of the form, then the same rows of form 0.</summary>
@@ -227,6 +231,21 @@ Public Class PrintTests
         mMakeCustomReports()
         Dim sHTML As String = dorrador.Web.ReportPrintChoicePage.gsRender(moCore.oClientInfo, New NameValueCollection From {{"ReportID", "9401"}, {"DlgParams", msInventoryParams}})
         Assert.Matches("Zählliste(.|\n)*ST-100(.|\n)*Inventurdifferenzen(.|\n)*ST-100", sHTML)
+    End Sub
+
+    ''' <summary>Both print pages take the report parameters as XML, past the request validation of the program.</summary>
+    <Fact>
+    Public Sub PrintPagesTakeDlgParamsXml()
+        mMakeCustomReports()
+        Dim sQuery As String = "&DlgParams=" & System.Web.HttpUtility.UrlEncode(msInventoryParams)
+        Dim colPages As New List(Of String)
+        For Each oPage As System.Web.IHttpHandler In New System.Web.IHttpHandler() {New dorrador.Web.PrintPage, New dorrador.Web.ReportPrintChoicePage}
+            Dim oWriter As New IO.StringWriter
+            Dim oContext As System.Web.HttpContext = LoginPageTests.goNewContext("print.aspx", "Type=Report&ID=9401&ReportID=9401" & sQuery, StockReportTests.goLoggedInSession(), oWriter)
+            oContext.Request.ValidateInput()
+            oPage.ProcessRequest(oContext)
+            Assert.Contains("Inventory: 9001; ShowBalanceSystem: ja", oWriter.ToString())
+        Next
     End Sub
 
     <Fact>
@@ -374,7 +393,7 @@ Public Class PrintTests
 
         Dim oClient As ClientInfo = moCore.goNewClientInfo()
         oClient.sDocPath = IO.Path.Combine(moCore.sDataFolder, "maildocs")
-        IO.Directory.CreateDirectory(IO.Path.Combine(oClient.sDocPath, oClient.oClientProperties.sCurrentDatabase))
+        DatabaseSetup.gbEnsureDatabases("", oClient.sDocPath)
         Dim lMailID As Integer = dorrador.FrontendApp.Print.ToolFunctions.glSendOrderMail(oClient, 9201, 1, dorrador.FrontendApp.Print.ToolFunctions.wfEnumOrderType.ofrmSalesOrders4, False, "Ihre Rechnung")
         Dim rs As Recordset = DataParams.grsGetParamRecordset(moCore.oClientInfo, "SELECT MailTo, Body, DocumentIDs FROM tdMails WHERE MailID=@p0", 0, lMailID)
         Assert.Equal("einkauf@muster.example", rs("MailTo").sValue)

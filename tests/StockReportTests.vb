@@ -37,6 +37,12 @@ Public Class StockReportTests
         Return Text.RegularExpressions.Regex.Replace(sHtml, "<(?!img)[^>]+>", "")
     End Function
 
+    ' The report name of the query is a value of the lookup, not a part of its SQL.
+    <Fact>
+    Public Sub ReportPageTakesTheReportNameAsValue()
+        Assert.Contains("Bericht nicht gefunden", LoginPageTests.gsRunPage(New ReportPage, "report.aspx", "Report=Kein%00Bericht", goLoggedInSession()))
+    End Sub
+
     <Fact>
     Public Sub CountingListShowsPositionsPerWarehouseWithSignatureFooter()
         Dim sReport As String = msReport("CountingList", "<txtInventory>9001</txtInventory><chkShowBalanceSystem>-1</chkShowBalanceSystem>")

@@ -27,8 +27,10 @@ Namespace Global.dorrador.Sys.Data
             Return colCandidates(0)
         End Function
 
-        ''' <summary>Makes sure the system and the customer databases exist; True when all scripts ran.</summary>
-        Public Shared Function gbEnsureDatabases(Optional ByVal sScriptFolder As String = "") As Boolean
+        ''' <summary>Makes sure the system and the customer databases exist, and each customer database's upload
+        ''' folders (by name and by folder name) below sUploadFolder (default: CustomUpload of the web application);
+        ''' True when all scripts ran.</summary>
+        Public Shared Function gbEnsureDatabases(Optional ByVal sScriptFolder As String = "", Optional ByVal sUploadFolder As String = "") As Boolean
             If sScriptFolder Is Nothing OrElse sScriptFolder = "" Then sScriptFolder = gsDefaultScriptFolder()
             Dim sSystem As String = DataConn.gsSystemDatabase
             If Not gbDatabaseExists(sSystem) Then mCreate(sSystem, sScriptFolder, "system")
@@ -46,6 +48,13 @@ Namespace Global.dorrador.Sys.Data
             For Each sDatabase As String In colCustomers
                 If Not gbDatabaseExists(sDatabase) Then mCreate(sDatabase, sScriptFolder, "customer")
             Next
+            If sUploadFolder = "" AndAlso System.Web.HttpRuntime.AppDomainAppPath IsNot Nothing Then sUploadFolder = Path.Combine(System.Web.HttpRuntime.AppDomainAppPath, "CustomUpload")
+            If sUploadFolder <> "" Then
+                For Each sDatabase As String In colCustomers
+                    Directory.CreateDirectory(Path.Combine(sUploadFolder, sDatabase))
+                    Directory.CreateDirectory(Path.Combine(sUploadFolder, Tools.StringFunctions.gsEncryptString(sDatabase)))
+                Next
+            End If
             Return True
         End Function
 
