@@ -48,6 +48,25 @@ Public Class PPSProcessTests
         Assert.Equal(4D, gcPPSValue(oClientInfo, "SELECT State2 FROM tdPPSOrderStates WHERE PPSOrderID=@p0", lPPSOrderID))
     End Sub
 
+    ''' <summary>Production (3 gives type 6) then finished (5 gives type 7): the parts are booked out once, the product in.</summary>
+    <Fact>
+    Public Sub SetStateFinishedBooksPartsOnce()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lProductID As Integer = glNewProduct(oClientInfo, 8)
+        Dim lPartID As Integer = glNewProduct(oClientInfo, 1)
+        gSetWarehouses(oClientInfo, lProductID, 2, 1)
+        gSetWarehouses(oClientInfo, lPartID, 2, 1)
+        Dim lPPSOrderID As Integer = PPSOrderFunctions.glCreatePPSOrder(oClientInfo, glNewBOM(oClientInfo, lProductID, lPartID, 3D), 2D, "Stk")
+
+        For Each lState As Integer In New Integer() {2, 3, 5}
+            Assert.True(mbRun(oClientInfo, "ProcessPPSSetState", "<Params><State>" & lState & "</State><ChangeAction>0</ChangeAction><PPSOrderIDs>" & lPPSOrderID & "</PPSOrderIDs></Params>"), oClientInfo.oErrors.sErrText)
+        Next
+
+        Assert.Equal(2D, gcPPSValue(oClientInfo, "SELECT State5 FROM tdPPSOrderStates WHERE PPSOrderID=@p0", lPPSOrderID))
+        Assert.Equal(-6D, gcStock(oClientInfo, lPartID, 1))
+        Assert.Equal(2D, gcStock(oClientInfo, lProductID, 2))
+    End Sub
+
     <Fact>
     Public Sub BatchPrintQueuesReports()
         Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()

@@ -788,12 +788,13 @@ INSERT INTO tdPPSStateTypes (PPSStateTypeID, StateTypeDesc, SetState1, SetState2
 INSERT INTO tdPPSStateTypes (PPSStateTypeID, StateTypeDesc, SetState1, SetState2, SetState3, SetState4, SetState5, IsStartState) VALUES (7, 'Fertig mit Lagerzugang', 0, 0, 0, -1, -1, 0);
 
 -- Actions of the states: State1 plans the product and its components, State3 hands external
--- work to suppliers, State5 books the finished product into stock and the components out.
+-- work to suppliers, State4 (confirmation) books the components out, State5 books the finished
+-- product into stock.
 INSERT INTO tdPPSStateActions (StateID, ChangePlanningNotConfirmedOrder, ChangePlanningNotConfirmedPos, ChangeProductPlanningOrder, ChangeProductPlanningPos, ChangeStockOrder, ChangeStockPos, CreateExternal) VALUES (1, 0, 0, 1, 1, 0, 0, 0);
 INSERT INTO tdPPSStateActions (StateID, ChangePlanningNotConfirmedOrder, ChangePlanningNotConfirmedPos, ChangeProductPlanningOrder, ChangeProductPlanningPos, ChangeStockOrder, ChangeStockPos, CreateExternal) VALUES (2, 0, 0, 0, 0, 0, 0, 0);
 INSERT INTO tdPPSStateActions (StateID, ChangePlanningNotConfirmedOrder, ChangePlanningNotConfirmedPos, ChangeProductPlanningOrder, ChangeProductPlanningPos, ChangeStockOrder, ChangeStockPos, CreateExternal) VALUES (3, 0, 0, 0, 0, 0, 0, -1);
-INSERT INTO tdPPSStateActions (StateID, ChangePlanningNotConfirmedOrder, ChangePlanningNotConfirmedPos, ChangeProductPlanningOrder, ChangeProductPlanningPos, ChangeStockOrder, ChangeStockPos, CreateExternal) VALUES (4, 0, 0, 0, 0, 0, 0, 0);
-INSERT INTO tdPPSStateActions (StateID, ChangePlanningNotConfirmedOrder, ChangePlanningNotConfirmedPos, ChangeProductPlanningOrder, ChangeProductPlanningPos, ChangeStockOrder, ChangeStockPos, CreateExternal) VALUES (5, 0, 0, -1, -1, -1, -1, 0);
+INSERT INTO tdPPSStateActions (StateID, ChangePlanningNotConfirmedOrder, ChangePlanningNotConfirmedPos, ChangeProductPlanningOrder, ChangeProductPlanningPos, ChangeStockOrder, ChangeStockPos, CreateExternal) VALUES (4, 0, 0, 0, 0, 0, -1, 0);
+INSERT INTO tdPPSStateActions (StateID, ChangePlanningNotConfirmedOrder, ChangePlanningNotConfirmedPos, ChangeProductPlanningOrder, ChangeProductPlanningPos, ChangeStockOrder, ChangeStockPos, CreateExternal) VALUES (5, 0, 0, -1, -1, -1, 0, 0);
 
 -- Print variant 1 (the default batch print variant): all positions, full quantity.
 INSERT INTO tdPPSPrintVariants (PrintVariantID, CreateTypeCheck, CreateData) VALUES (1, 2, 0);
