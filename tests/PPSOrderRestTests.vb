@@ -173,7 +173,7 @@ Public Class PPSOrderRestTests
 
     ''' <summary>
     ''' With GetStockInType 2 the stock-in price is the stock-in line of the calculation scheme
-    ''' over the planned costs (2.5 for the 6 parts) spread over the ordered quantity 2.
+    ''' over the planned costs (4 pieces x 3 parts at 1.75 = 21.00) spread over the ordered quantity 4.
     ''' </summary>
     <Fact>
     Public Sub StockInPriceFromCalculationScheme()
@@ -183,18 +183,18 @@ Public Class PPSOrderRestTests
         gSetWarehouses(oClientInfo, lProductID, 2, 1)
         Dim lCostTypeID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdCostTypes")
         mExec(oClientInfo, "INSERT INTO tdCostTypes (CostTypeID, CostTypeDesc, IsCostPerUnit) VALUES (@p0, 'Material', -1)", lCostTypeID)
-        mExec(oClientInfo, "INSERT INTO tdProductCostTypes (ProductCostID, ProductID, CostTypeID, CostValue) VALUES (@p0, @p1, @p2, 2.5)", RecordID.glGetNextRecordID(oClientInfo, "tdProductCostTypes"), lPartID, lCostTypeID)
+        mExec(oClientInfo, "INSERT INTO tdProductCostTypes (ProductCostID, ProductID, CostTypeID, CostValue) VALUES (@p0, @p1, @p2, 1.75)", RecordID.glGetNextRecordID(oClientInfo, "tdProductCostTypes"), lPartID, lCostTypeID)
         Dim lSchemeID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdCalculationSchemePositions")
         mExec(oClientInfo, "INSERT INTO tdCalculationSchemePositions (SchemeID, VersionID, PosIndex, PosDesc, CostTypeID, PPSStockIn) VALUES (@p0, 1, 1, 'Herstellkosten', @p1, '-1')", lSchemeID, lCostTypeID)
-        Dim lPPSOrderID As Integer = PPSOrderFunctions.glCreatePPSOrder(oClientInfo, glNewBOM(oClientInfo, lProductID, lPartID, 3D), 2D, "Stk")
+        Dim lPPSOrderID As Integer = PPSOrderFunctions.glCreatePPSOrder(oClientInfo, glNewBOM(oClientInfo, lProductID, lPartID, 3D), 4D, "Stk")
         PPSOrderFunctions.gbCachePPSProperty(oClientInfo, "GetStockInType", "2")
         PPSOrderFunctions.gbCachePPSProperty(oClientInfo, "CalculationSchemeID", CStr(lSchemeID))
         PPSOrderFunctions.gbCachePPSProperty(oClientInfo, "VersionID", "1")
         PPSOrderFunctions.gbCachePPSProperty(oClientInfo, "UseJournal", "0")
 
-        Assert.True(PPSOrderStockFunctions.gbCreateStockInEntries(oClientInfo, lPPSOrderID, 2D), oClientInfo.oErrors.sErrText)
+        Assert.True(PPSOrderStockFunctions.gbCreateStockInEntries(oClientInfo, lPPSOrderID, 4D), oClientInfo.oErrors.sErrText)
 
-        Assert.Equal(1.25D, gcPPSValue(oClientInfo, "SELECT Price FROM tsTempPPSFinalStock WHERE PPSOrderID=@p0 AND ProductID=@p1", lPPSOrderID, lProductID))
+        Assert.Equal(5.25D, gcPPSValue(oClientInfo, "SELECT Price FROM tsTempPPSFinalStock WHERE PPSOrderID=@p0 AND ProductID=@p1", lPPSOrderID, lProductID))
     End Sub
 
     ''' <summary>

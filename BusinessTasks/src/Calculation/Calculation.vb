@@ -14,8 +14,8 @@ Namespace Global.dorrador.BusinessTasks.Calculation.Calculation
 
     ''' <summary>
     ''' A calculation scheme version, evaluated over the costs of a production order
-    ''' (tdPPSOrderCalculation): each line sums the costs of its cost type (all costs for cost
-    ''' type 0), planned costs or, with the journal, the booked ones.
+    ''' (tdPPSOrderCalculation): each line sums the costs (rate CostValue times Quantity) of its cost
+    ''' type (all costs for cost type 0), planned costs or, with the journal, the booked ones.
     ''' </summary>
     Public Class CalculationDefinition
 
@@ -48,7 +48,7 @@ Namespace Global.dorrador.BusinessTasks.Calculation.Calculation
             Dim cValue As Decimal
 
             For Each oPos As CalculationPos In oPositions
-                cValue = BTDataAccess.gcScalarDec(oClientInfo, "SELECT SUM(CostValue) FROM tdPPSOrderCalculation WHERE PPSOrderID=@p0 AND ((@p1 = -1 AND PPSJournalID > 0) OR (@p1 <> -1 AND PPSJournalID = 0)) AND (@p2 = 0 OR CostTypeID=@p2)",
+                cValue = BTDataAccess.gcScalarDec(oClientInfo, "SELECT SUM(CostValue * Quantity) FROM tdPPSOrderCalculation WHERE PPSOrderID=@p0 AND ((@p1 = -1 AND PPSJournalID > 0) OR (@p1 <> -1 AND PPSJournalID = 0)) AND (@p2 = 0 OR CostTypeID=@p2)",
                                                   lPPSOrderID, lUseJournal, oPos.oMembers.lProp("CostTypeID", 0))
                 oPos.oMembers.set_Prop("Quantity" & cQuantity, cValue)
             Next
