@@ -15,15 +15,9 @@ Public Class PPSSchedulingTests
         DataParams.glParamExecute(oClientInfo, sSql, PublicEnums.glDataSourceCustomer, avValues)
     End Sub
 
-    ''' <summary>
-    ''' With automatic scheduling an order of 2 of a product made in one work process (30 minutes
-    ''' per piece on a machine), due in ten days, is scheduled back from its end on the machine's
-    ''' time model, and its workplan books the machine.
-    ''' </summary>
-    <Fact>
-    Public Sub ScheduledOrderBooksResourceInWorkplan()
-        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
-        Dim lResourceID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdResources")
+    ''' <summary>A work process of 30 minutes per piece on a machine of its own (lResourceID).</summary>
+    Private Function mlNewWorkProcess(ByVal oClientInfo As ClientInfo, ByRef lResourceID As Integer) As Integer
+        lResourceID = RecordID.glGetNextRecordID(oClientInfo, "tdResources")
         Dim lWorkCenterID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdWorkcenters")
         Dim lWorkProcessID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdWorkProcesses")
         Dim lTimeTypeID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdComponentTimeTypes")
@@ -32,10 +26,15 @@ Public Class PPSSchedulingTests
         mExec(oClientInfo, "INSERT INTO tdWorkProcesses (WorkProcessID, Name1, WorkCenterID) VALUES (@p0, 'Fraesen', @p1)", lWorkProcessID, lWorkCenterID)
         mExec(oClientInfo, "INSERT INTO tdComponentTimeTypes (ComponentTimeTypeID, TimeDesc, IsTimePerUnit) VALUES (@p0, 'Bearbeiten', -1)", lTimeTypeID)
         mExec(oClientInfo, "INSERT INTO tdWorkProcessTimes (WorkProcessTimeID, WorkProcessID, TimeTypeID, TimeValue, TimeUnit) VALUES (@p0, @p1, @p2, 30, 'min')", lWorkProcessID, lWorkProcessID, lTimeTypeID)
-        Dim lProductID As Integer = glNewProduct(oClientInfo, 8)
-        Dim lComponentID As Integer = glNewBOM(oClientInfo, lProductID)
-        mExec(oClientInfo, "INSERT INTO tdComponentPos (ComponentPosID, ComponentID, ParentID, PosIndex, ComponentPosTypeID, ReferenceKeyID, Quantity, ComponentPosUnit, ReferenceIsFixed) VALUES (@p0, @p1, 0, 1, 3, @p2, 1, 'Stk', 0)",
-              RecordID.glGetNextRecordID(oClientInfo, "tdComponentPos"), lComponentID, lWorkProcessID)
+        Return lWorkProcessID
+    End Function
+
+    ''' <summary>With automatic scheduling, an order of 2 of the bill of materials with the work processes added, due in ten days.</summary>
+    Private Function mlNewScheduledOrder(ByVal oClientInfo As ClientInfo, ByVal lComponentID As Integer, ByVal ParamArray alWorkProcessIDs() As Integer) As Integer
+        For lIndex As Integer = 0 To alWorkProcessIDs.Length - 1
+            mExec(oClientInfo, "INSERT INTO tdComponentPos (ComponentPosID, ComponentID, ParentID, PosIndex, ComponentPosTypeID, ReferenceKeyID, Quantity, ComponentPosUnit, ReferenceIsFixed) VALUES (@p0, @p1, 0, @p2, 3, @p3, 1, 'Stk', 0)",
+                  RecordID.glGetNextRecordID(oClientInfo, "tdComponentPos"), lComponentID, lIndex + 5, alWorkProcessIDs(lIndex))
+        Next
         PPSOrderFunctions.gbCachePPSProperty(oClientInfo, "AutoScheduling", "-1")
         PPSOrderFunctions.gbCachePPSProperty(oClientInfo, "DefaultScheduling", "")
 
@@ -44,12 +43,57 @@ Public Class PPSSchedulingTests
         oParams.Prop("PlanningType") = 1
 
         Dim lPPSOrderID As Integer = PPSOrderFunctions.glCreatePPSOrder(oClientInfo, lComponentID, 2D, "Stk", 0, False, oParams)
-
         Assert.True(lPPSOrderID > 0, oClientInfo.oErrors.sErrText)
+        Return lPPSOrderID
+    End Function
+
+    ''' <summary>
+    ''' With automatic scheduling an order of 2 of a product made in one work process (30 minutes
+    ''' per piece on a machine), due in ten days, is scheduled back from its end on the machine's
+    ''' time model, and its workplan books the machine.
+    ''' </summary>
+    <Fact>
+    Public Sub ScheduledOrderBooksResourceInWorkplan()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lResourceID As Integer
+        Dim lWorkProcessID As Integer = mlNewWorkProcess(oClientInfo, lResourceID)
+
+        Dim lPPSOrderID As Integer = mlNewScheduledOrder(oClientInfo, glNewBOM(oClientInfo, glNewProduct(oClientInfo, 8)), lWorkProcessID)
+
         Dim lPPSOrderPosID As Integer = CInt(gcPPSValue(oClientInfo, "SELECT PPSOrderPosID FROM tdPPSOrderPositions WHERE PPSOrderID=@p0", lPPSOrderID))
         Assert.Equal(CDec(lResourceID), gcPPSValue(oClientInfo, "SELECT ResourceID FROM tdPPSOrderWorkplanPositions WHERE PPSOrderPosID=@p0", lPPSOrderPosID))
         Assert.Equal(3600D, gcPPSValue(oClientInfo, "SELECT Duration FROM tdPPSOrderWorkplanPositions WHERE PPSOrderPosID=@p0", lPPSOrderPosID))
         Assert.Equal(1D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdResourceAllocation WHERE ResourceID=@p0", lResourceID))
+    End Sub
+
+    ''' <summary>An order with a part beside its work process is scheduled too.</summary>
+    <Fact>
+    Public Sub SchedulesOrderWithPartAndWorkProcess()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lResourceID As Integer
+        Dim lWorkProcessID As Integer = mlNewWorkProcess(oClientInfo, lResourceID)
+        Dim lProductID As Integer = glNewProduct(oClientInfo, 8)
+
+        mlNewScheduledOrder(oClientInfo, glNewBOM(oClientInfo, lProductID, glNewProduct(oClientInfo, 1), 3D), lWorkProcessID)
+
+        Assert.Equal(1D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdResourceAllocation WHERE ResourceID=@p0", lResourceID))
+    End Sub
+
+    ''' <summary>Each work-process position has its own resource plan: reducing the first one's keeps the second one's machine booked.</summary>
+    <Fact>
+    Public Sub ReducingOnePositionKeepsOtherBooking()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lResourceID1, lResourceID2 As Integer
+        Dim lWorkProcessID1 As Integer = mlNewWorkProcess(oClientInfo, lResourceID1)
+        Dim lWorkProcessID2 As Integer = mlNewWorkProcess(oClientInfo, lResourceID2)
+        Dim lPPSOrderID As Integer = mlNewScheduledOrder(oClientInfo, glNewBOM(oClientInfo, glNewProduct(oClientInfo, 8)), lWorkProcessID1, lWorkProcessID2)
+        Dim lPPSOrderPosID As Integer = CInt(gcPPSValue(oClientInfo, "SELECT PPSOrderPosID FROM tdPPSOrderPositions WHERE PPSOrderID=@p0 AND ReferenceKeyID=@p1", lPPSOrderID, lWorkProcessID1))
+        Dim lPPSJournalPosID As Integer = CInt(gcPPSValue(oClientInfo, "SELECT PPSJournalPosID FROM tdPPSOrderWorkplanPositions WHERE PPSOrderPosID=@p0", lPPSOrderPosID))
+
+        Assert.True(PPSOrderWorkPlanFunctions.gbReduceWorkplan(oClientInfo, lPPSOrderPosID, lPPSJournalPosID, False), oClientInfo.oErrors.sErrText)
+
+        Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdResourceAllocation WHERE ResourceID=@p0", lResourceID1))
+        Assert.Equal(1D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdResourceAllocation WHERE ResourceID=@p0", lResourceID2))
     End Sub
 
 End Class

@@ -351,6 +351,7 @@ Public Class PPSOrderWorkPlanFunctions
 
                     dtStart = Nothing
                     dtEnd = Nothing
+                    lPlanID = 0
 
                     ' Only the current user's schedule rows for this order position are used.
                     rs = grsGetDBRecordset(oClientinfo, "*", "tsTempPPSScheduling", _
@@ -375,9 +376,8 @@ Public Class PPSOrderWorkPlanFunctions
                     Loop
 
 
-                    ' lPlanID lives for one call, so only the first work-process position in this
-                    ' list creates a resource plan. Later positions in the same list book onto
-                    ' that plan, and each recursive call starts again at 0.
+                    ' lPlanID is reset for each work-process position, so each creates its own
+                    ' resource plan.
                     If lPlanID = 0 Then
                         lPlanID = mlCreatePlanning(oClientinfo, oOrderPos.oMember.lProp("PPSOrderPosID", 0), _
                                                    oOrderPos.oMember.sProp("DescriptionText", ""), _

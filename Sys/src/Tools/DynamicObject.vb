@@ -4,7 +4,7 @@ Namespace Global.dorrador.Sys.Tools
 
     ''' <summary>
     ''' A bag of named values (names case-insensitive). Typed readers convert leniently; a missing
-    ''' property reads as Nothing / "" / 0 / False / Date.MinValue or the default given.
+    ''' property reads as Nothing / "" / 0 / False / Date.MinValue or the default given (dtProp: also a NULL one).
     ''' </summary>
     Public Class DynamicObject
         Implements System.Collections.IEnumerable
@@ -55,7 +55,7 @@ Namespace Global.dorrador.Sys.Tools
         End Function
 
         Public Function dtProp(ByVal sName As String, Optional ByVal dtDefault As Date = Nothing) As Date
-            If Not moProps.ContainsKey(sName) Then Return dtDefault
+            If Not moProps.ContainsKey(sName) OrElse moProps(sName) Is Nothing OrElse TypeOf moProps(sName) Is DBNull Then Return dtDefault
             Return DataTypeFunctions.gdtCDate(moProps(sName))
         End Function
 
