@@ -1,9 +1,10 @@
 -- Part 009 (production orders): its event handlers.
 -- Saving a sales order creates or updates its production orders or proposals; deleting a sales
--- order or one of its positions deletes them, or refuses when production has started.
+-- order or one of its positions deletes them, or refuses when production has started (EventKind 1:
+-- the before-event only; the handler's after-event part is meant for the save).
 INSERT INTO tsSysEvents (EventID, Publisher, EventName, AssemblyName, ClassName, SortOrder, Active) VALUES (901, 'SalesOrder', 'Save', 'dorrador.BusinessTasks.PPS.PPSOrders', 'dorrador.BusinessTasks.PPS.PPSOrders.EventPPSOrderSales', 90, -1);
-INSERT INTO tsSysEvents (EventID, Publisher, EventName, AssemblyName, ClassName, SortOrder, Active) VALUES (902, 'SalesOrder', 'Delete', 'dorrador.BusinessTasks.PPS.PPSOrders', 'dorrador.BusinessTasks.PPS.PPSOrders.EventPPSOrderSales', 90, -1);
-INSERT INTO tsSysEvents (EventID, Publisher, EventName, AssemblyName, ClassName, SortOrder, Active) VALUES (903, 'SalesOrderPos', 'Delete', 'dorrador.BusinessTasks.PPS.PPSOrders', 'dorrador.BusinessTasks.PPS.PPSOrders.EventPPSOrderSales', 90, -1);
+INSERT INTO tsSysEvents (EventID, Publisher, EventName, AssemblyName, ClassName, SortOrder, Active, EventKind) VALUES (902, 'SalesOrder', 'Delete', 'dorrador.BusinessTasks.PPS.PPSOrders', 'dorrador.BusinessTasks.PPS.PPSOrders.EventPPSOrderSales', 90, -1, 1);
+INSERT INTO tsSysEvents (EventID, Publisher, EventName, AssemblyName, ClassName, SortOrder, Active, EventKind) VALUES (903, 'SalesOrderPos', 'Delete', 'dorrador.BusinessTasks.PPS.PPSOrders', 'dorrador.BusinessTasks.PPS.PPSOrders.EventPPSOrderSales', 90, -1, 1);
 -- The menu text: production menu entries follow the PPS settings (edition tags).
 INSERT INTO tsSysEvents (EventID, Publisher, EventName, AssemblyName, ClassName, SortOrder, Active) VALUES (904, 'Menu', 'GetMenu', 'dorrador.BusinessTasks.PPS.PPSOrders', 'dorrador.BusinessTasks.PPS.PPSOrders.EventPPSAttributes', 90, -1);
 -- Descriptions of the entities the production order prints name.

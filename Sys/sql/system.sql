@@ -8,7 +8,7 @@ CREATE TABLE tsUserDatabases (UserID nvarchar(20), DatabaseName nvarchar(100));
 CREATE TABLE tsDatabases (DatabaseName nvarchar(100), ServerName nvarchar(100), DBName nvarchar(100), DatabaseDesc nvarchar(255));
 CREATE TABLE tsClients (ClientID nvarchar(50), UserInitials nvarchar(20), UserName nvarchar(50), DatabaseName nvarchar(100), AppName nvarchar(100), ClientInfo nvarchar(4000), CMSUsed int, LoginDate datetime, LastAccess datetime);
 CREATE TABLE tsClientHistory (ClientID nvarchar(50), UserName nvarchar(50), DatabaseName nvarchar(100), AppName nvarchar(100), LoginDate datetime, LastAccess datetime, LogoffDate datetime);
-CREATE TABLE tsSysEvents (EventID int, Publisher nvarchar(100), EventName nvarchar(100), AssemblyName nvarchar(255), ClassName nvarchar(255), SortOrder int, Active int);
+CREATE TABLE tsSysEvents (EventID int, Publisher nvarchar(100), EventName nvarchar(100), AssemblyName nvarchar(255), ClassName nvarchar(255), SortOrder int, Active int, EventKind int DEFAULT 0);
 CREATE TABLE tsRecordIDs (TableName nvarchar(100), LastID int);
 
 -- The administrator (password "admin", stored as Sys.Tools.StringFunctions.gsEncryptString("admin")) and the customer database.

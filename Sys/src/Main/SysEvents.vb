@@ -18,8 +18,9 @@ Namespace Global.dorrador.Sys.Main
 
     ''' <summary>
     ''' The event dispatcher. Handlers are registered in the system database's table
-    ''' tsSysEvents (EventID, Publisher, EventName, AssemblyName, ClassName, SortOrder, Active): a row names the
-    ''' publisher and event it listens to ('*' = any) and the class to create (Sys.Tools.BasicFunctions.CreateObject).
+    ''' tsSysEvents (EventID, Publisher, EventName, AssemblyName, ClassName, SortOrder, Active, EventKind): a row names the
+    ''' publisher and event it listens to ('*' = any) and the class to create (Sys.Tools.BasicFunctions.CreateObject);
+    ''' EventKind 0 runs it for the before- and the after-event, 1 for the before-event only, 2 for the after-event only.
     ''' Handlers run in SortOrder; a class implementing ISysEvents2 gets the event's object, one implementing
     ''' ISysEvents does not. A before-event is refused (False) when a handler sets bCancel, an after-event fails
     ''' when one sets bError; sMsg carries the handlers' messages. Register a handler from a part's seed script:
@@ -44,11 +45,11 @@ Namespace Global.dorrador.Sys.Main
         End Function
 
         ''' <summary>The handler objects registered for a publisher and event, in their order.</summary>
-        Friend Function gcolGetEventHandlers(ByVal oClientInfo As ClientInfo, ByVal sPublisher As String, ByVal sEventName As String) As List(Of Object)
+        Friend Function gcolGetEventHandlers(ByVal oClientInfo As ClientInfo, ByVal sPublisher As String, ByVal sEventName As String, Optional ByVal lEventKind As Integer = 0) As List(Of Object)
             Dim colHandlers As New List(Of Object)
             Dim rs As Recordset = DataParams.grsGetParamRecordset(oClientInfo,
-                "SELECT AssemblyName, ClassName FROM tsSysEvents WHERE (Publisher=@p0 OR Publisher='*') AND (EventName=@p1 OR EventName='*') AND Active<>0 ORDER BY SortOrder, EventID",
-                Sys.Data.PublicEnums.glDataSourceSystem, If(sPublisher, ""), If(sEventName, ""))
+                "SELECT AssemblyName, ClassName FROM tsSysEvents WHERE (Publisher=@p0 OR Publisher='*') AND (EventName=@p1 OR EventName='*') AND Active<>0 AND (EventKind IS NULL OR EventKind=0 OR EventKind=@p2) ORDER BY SortOrder, EventID",
+                Sys.Data.PublicEnums.glDataSourceSystem, If(sPublisher, ""), If(sEventName, ""), lEventKind)
             Do While Not rs.EOF
                 Dim oHandler As Object = Sys.Tools.BasicFunctions.CreateObject(rs("AssemblyName").sValue, rs("ClassName").sValue)
                 If oHandler IsNot Nothing Then colHandlers.Add(oHandler)
@@ -60,7 +61,7 @@ Namespace Global.dorrador.Sys.Main
         Private Function mbRaise(ByVal nKind As EventKind, ByVal oClientInfo As ClientInfo, ByVal sPublisher As String, ByVal sEventName As String, ByVal sParams As String, ByVal oParam As Object, ByRef sMsg As String) As Boolean
             Dim bResult As Boolean = True
             If sParams Is Nothing Then sParams = ""
-            For Each oHandler As Object In gcolGetEventHandlers(oClientInfo, sPublisher, sEventName)
+            For Each oHandler As Object In gcolGetEventHandlers(oClientInfo, sPublisher, sEventName, If(nKind = EventKind.Before, 1, 2))
                 Dim bFlag As Boolean = False
                 Dim sHandlerMsg As String = ""
                 Try
