@@ -137,6 +137,22 @@ Namespace Global.dorrador.BusinessTasks.Sales.Orders
             RowStore.gInsert(oClientInfo, "tdSalesOrders", o)
             Return lOrderID
         End Function
+
+        ''' <summary>The order as its save's after-event sees it: the same header, payments and positions, less the deleted positions.</summary>
+        Friend Shared Function goWithoutDeleted(ByVal oOrder As SalesOrder) As SalesOrder
+            Dim oSaved As New SalesOrder With {.oMember = oOrder.oMember, .Payments = oOrder.Payments, .Taxes = oOrder.Taxes}
+            For Each oPos As SalesOrderPos In oOrder.Positions
+                If oPos.oMember.lProp("PosDeleted") = 0 Then oSaved.Positions.bAdd(oPos)
+            Next
+            Return oSaved
+        End Function
+
+        ''' <summary>Hands an event handler's refusal or message on: into the order's "Message" and the client's errors.</summary>
+        Friend Shared Sub gSetEventMessage(ByVal oClientInfo As ClientInfo, ByVal oOrder As SalesOrder, ByVal sMessage As String)
+            If sMessage Is Nothing OrElse sMessage = "" Then Return
+            oOrder.oMember.Prop("Message") = sMessage
+            If Not oClientInfo.oErrors.sErrText.Contains(sMessage) Then oClientInfo.oErrors.bAdd(0, sMessage, "", PublicEnums.wfEnumErrorTypes.wfAppError)
+        End Sub
     End Class
 
     ''' <summary>Creating sales orders.</summary>
@@ -264,15 +280,20 @@ Namespace Global.dorrador.BusinessTasks.Sales.Orders
     ''' <summary>Saving sales orders.</summary>
     Public Class SalesOrderMethodsT
 
-        ''' <summary>Saves the order and returns its OrderID (0 if it could not be saved; the reason in oMember "Message").</summary>
+        ''' <summary>
+        ''' Saves the order and returns its OrderID (0 if it could not be saved). The handlers' refusal or
+        ''' message (before or after event; the after event gets the order without its deleted positions)
+        ''' is in oMember "Message" and the client's errors.
+        ''' </summary>
         Public Shared Function glSaveSalesOrder(ByVal oClientInfo As ClientInfo, ByVal oOrder As SalesOrder, Optional ByVal bRaiseEvents As Boolean = True) As Integer
             Dim sMessage As String = ""
             If bRaiseEvents AndAlso Not Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesOrder", "Save", "", oOrder, sMessage) Then
-                oOrder.oMember.Prop("Message") = sMessage
+                SalesOrderTools.gSetEventMessage(oClientInfo, oOrder, sMessage)
                 Return 0
             End If
             Dim lOrderID As Integer = SalesOrderTools.glSaveOrder(oClientInfo, oOrder)
-            If bRaiseEvents Then Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesOrder", "Save", "", oOrder, sMessage)
+            If bRaiseEvents Then Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesOrder", "Save", "", SalesOrderTools.goWithoutDeleted(oOrder), sMessage)
+            SalesOrderTools.gSetEventMessage(oClientInfo, oOrder, sMessage)
             Return lOrderID
         End Function
 
@@ -302,7 +323,7 @@ Namespace Global.dorrador.BusinessTasks.Sales.Orders
         ''' <summary>
         ''' Marks a position deleted (the next save leaves it out). The before event
         ''' (SalesOrderPos/Delete, with the position as "SalesOrderPos" of a DynamicObject) may refuse;
-        ''' its message is then in the order's oMember "Message".
+        ''' its refusal or message (before or after event) is then in the order's oMember "Message" and the client's errors.
         ''' </summary>
         Public Shared Function gbDeletePosition(ByVal oClientInfo As ClientInfo, ByVal oOrder As SalesOrder, ByVal oPos As SalesOrderPos) As Boolean
             Dim sMessage As String = ""
@@ -310,11 +331,12 @@ Namespace Global.dorrador.BusinessTasks.Sales.Orders
             oParam.Prop("SalesOrderPos") = oPos
             oParam.Prop("SalesOrder") = oOrder
             If Not Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesOrderPos", "Delete", "", oParam, sMessage) Then
-                oOrder.oMember.Prop("Message") = sMessage
+                SalesOrderTools.gSetEventMessage(oClientInfo, oOrder, sMessage)
                 Return False
             End If
             oPos.oMember.Prop("PosDeleted") = -1
             Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesOrderPos", "Delete", "", oParam, sMessage)
+            SalesOrderTools.gSetEventMessage(oClientInfo, oOrder, sMessage)
             Return True
         End Function
 
