@@ -391,9 +391,9 @@ Public Class EventPPSOrderSales
                                 End If
                             End If
 
-                            'Wenn Snapshot noch erzeugt werden soll State_1 auf 0 setzen
+                            'Wenn Snapshot noch erzeugt werden soll State1 auf 0 setzen
                             If Not bIsOffer And lPPSProposalID = 0 Then
-                                ' With no proposal and State_1 still 0, the setting is forced
+                                ' With no proposal and State1 still 0, the setting is forced
                                 ' to -1 so the order's quantity and start state are written
                                 ' below.
                                 If oPPSOrder.oStates.cProp("State1") = 0 Then
