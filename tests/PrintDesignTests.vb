@@ -236,6 +236,9 @@ Public Class PrintDesignTests
         Dim lImportID As Integer = CInt(mvntValue("SELECT MAX(FormID) FROM tdPrintForms WHERE FormDesc='Etikett Import'"))
         Assert.Equal("0;10;5", mvntValue("SELECT PageSize FROM tdPrintForms WHERE FormID=@p0", lImportID))
         Assert.Equal(1, CInt(mvntValue("SELECT COUNT(*) FROM tdPrintFormsSettings WHERE FormID=@p0", lImportID)))
+        Dim lImportMemberID As Integer = CInt(mvntValue("SELECT MemberID FROM tdPrintFormsSettings WHERE FormID=@p0", lImportID))
+        Assert.Equal("1:1,1:2", msCells(lImportMemberID))
+        Assert.Equal(mvntValue("SELECT DesignType FROM tdPrintFormMembers WHERE MemberID=@p0", lMemberID), mvntValue("SELECT DesignType FROM tdPrintFormMembers WHERE MemberID=@p0", lImportMemberID))
 
         ' A copy with sections gets new sections; without, it shares them.
         Dim lShared As Integer = ToolFunctions.gnCopyForm(oClientInfo, CStr(lFormID), "Etikett 2")

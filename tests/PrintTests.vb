@@ -16,7 +16,7 @@ Public Class PrintTests
     End Sub
 
     ''' <summary>A reminder for customer K-9001 with two open invoices (ReminderID 9001).</summary>
-    Private Sub mMakeReminder()
+    Friend Sub mMakeReminder()
         mExec("DELETE FROM tdReminderResults WHERE ReminderID=9001")
         mExec("DELETE FROM tdReminderResultsPos WHERE ReminderID=9001")
         mExec("DELETE FROM tdReminderBatches WHERE BatchID=9001")
@@ -169,7 +169,7 @@ Public Class PrintTests
         Assert.Equal("<ServerPrint><PrinterPath>\\srv\etiketten</PrinterPath><Params><Copies>2</Copies></Params></ServerPrint>", IO.File.ReadAllText(sInfo))
     End Sub
     ''' <summary>Sales order 9201 (type 9201 "Rechnung") of customer 9001 with two positions; purchase order 9301 of supplier 9301.</summary>
-    Private Sub mMakeOrders()
+    Friend Sub mMakeOrders()
         mMakeReminder()
         mExec("DELETE FROM tdSalesOrders WHERE OrderID=9201")
         mExec("DELETE FROM tdSalesOrderPos WHERE OrderID=9201")
@@ -201,9 +201,9 @@ Public Class PrintTests
         Next
     End Sub
     ''' <summary>Custom report 9401 (the stock counting list of part 002) with the difference list 9402 as its sub-report.</summary>
-    Private Const msInventoryParams As String = "<DlgParams><REPORT>CountingList</REPORT><txtInventory>9001</txtInventory><chkShowBalanceSystem>-1</chkShowBalanceSystem><cboUnitType>SystemUnit</cboUnitType></DlgParams>"
+    Friend Const msInventoryParams As String = "<DlgParams><REPORT>CountingList</REPORT><txtInventory>9001</txtInventory><chkShowBalanceSystem>-1</chkShowBalanceSystem><cboUnitType>SystemUnit</cboUnitType></DlgParams>"
 
-    Private Sub mMakeCustomReports()
+    Friend Sub mMakeCustomReports()
         TestData.gLoadOnce(moCore.oClientInfo, "stock.sql")
         mExec("DELETE FROM tdCustomReports WHERE ReportID IN (9401, 9402)")
         mExec("DELETE FROM tdCustomReportsSub WHERE ReportID=9401")
@@ -357,7 +357,7 @@ Public Class PrintTests
         Dim sReportFields As String = msRows(dorrador.FrontendApp.Print.ToolFunctions.grsGetDataSourceFieldNames(ci, "9401", 0, msInventoryParams), "ActionID", "ActionDesc", "ActionText")
         Assert.Contains("153|Artikel|$ProductNumber,0$;154|Kurzbezeichnung|$Matchcode,0$", sReportFields)
         Assert.Contains("997|Berichtskopf|$REPORTCAPTION,0$;998|Auswahl|$REPORTSELECTION,0$", sReportFields)
-        Assert.Contains("153|Artikel|$ProductNumber,0$", msRows(dorrador.FrontendApp.Print.CustomReporting.grsGetDataSourceFieldNames(ci, "9401", 0, msInventoryParams), "ActionID", "ActionDesc", "ActionText"))
+        Assert.Contains("151|Gruppentitel-Value|$RptGroupValue,0$;153|Artikel|$ProductNumber,0$", msRows(dorrador.FrontendApp.Print.CustomReporting.grsGetDataSourceFieldNames(ci, "9401", 0, msInventoryParams), "ActionID", "ActionDesc", "ActionText"))
         Assert.Contains("K-9001|Zürich", msRows(dorrador.FrontendApp.Print.ToolFunctions.grsGetDataViewData(ci, 9501), "Customers_CustomerNumber", "CustomerAddresses_City"))
         Assert.Equal("benutzerdef. DataCode(DocumentNr)", dorrador.FrontendApp.Print.ToolFunctions.gsGetContentDesc(ci, 202, 2, 1))
     End Sub

@@ -173,7 +173,7 @@ Partial Public Class DataFunctions
                 Case Else
 
             End Select
-            If sFORMID = "" Then
+            If sFORMID = "" Or sFORMID = "0" Then
                 Dim sTMP As String = wfa.PrintServices.ToolFunctions.gsGetFormsToPrint(oClientInfo, sOrderNo, sCurrType)
                 If sTMP <> ("") And Sys.Tools.DataTypeFunctions.IsNumeric(sTMP) Then
                     sFORMID = sTMP
@@ -192,7 +192,7 @@ Partial Public Class DataFunctions
             End If
 
             ' Falls back to form 1 when no form was found.
-            If sFORMID = "" Then
+            If sFORMID = "" Or sFORMID = "0" Then
                 sFORMID = "1"
             End If
 

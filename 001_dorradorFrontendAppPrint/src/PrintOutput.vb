@@ -32,8 +32,9 @@ Public Class PrintOutput
         Dim oPrint As Print
 
         oPrint = New Print
-        ' An ID of 0 or less still adds a Print, but it is never initialised.
-        If lID > 0 Then oPrint.gbNew(moClientinfo, lID, 0, DataFunctions.wfDesignModeEnum.Report)
+        ' An ID of 0 or less still adds a Print, but it is never initialised. The list has no client
+        ' before fsHTML, so the report's form is looked up there.
+        If lID > 0 Then oPrint.gbNew(moClientinfo, lID, -1, DataFunctions.wfDesignModeEnum.Report)
 
         If mcolPrints Is Nothing Then mcolPrints = New dorrador.Sys.Tools.Collection
         ' A negative or past-the-end position is passed as -1, the same as calling without a
@@ -87,6 +88,9 @@ Public Class PrintOutput
         ' Stored here because bAdd by ID and mbSetReportParams have no client info parameter.
         ' Before the first fsHTML call they see Nothing.
         moClientinfo = oClientinfo
+        For Each oPrint As Print In Me
+            If oPrint.lFormID = -1 Then oPrint.gbNew(moClientinfo, oPrint.lID, 0, oPrint.lPrintType)
+        Next
 
         oFS.bAppend(DataFunctions.gfsGetMasterReportHTML(moClientinfo, Me, False, 100).sString)
         Return oFS

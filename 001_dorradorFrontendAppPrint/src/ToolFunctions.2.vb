@@ -126,6 +126,8 @@ Partial Public Class ToolFunctions
         End If
 
         sOrderHTML = DataFunctions.gfsGetOrderHTML(oClientInfo, lOrderID, lFormID, sOrderType, False)
+        ' Form 0 is the form the print engine chose; its page size is read below.
+        If lFormID = 0 Then lFormID = ClientValues.glGetClientValue(oClientInfo, "CurrentPrintForm", 0)
         ' Only the HTML output gets the doctype and UTF-8 meta header. The private path stores
         ' it as UTF-8 bytes, which matches this header. The PDF writer receives the bare
         ' markup.
@@ -324,6 +326,8 @@ Partial Public Class ToolFunctions
                 sDocPath = sDocPath & "\" & Replace(sFileName, " ", "") & sExt
             Else
                 sDocPath = sDocPath & "\Order.htm"
+                ' The record names the file written.
+                sFileName = "Order" : sExt = ".htm"
             End If
 
             If bAsPDF Then

@@ -256,7 +256,7 @@ Partial Public Class ToolFunctions
 
     For i = 1 To Sys.Tools.StringFunctions.Len(sWork)
       sChar = Sys.Tools.StringFunctions.Mid(sWork, i, 1)
-      If sChar = "$" Then
+      If sChar = "$" And bAddText Then
         bAddText = False
         lPos1 = i
       End If

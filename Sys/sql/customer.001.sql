@@ -18,7 +18,7 @@ CREATE TABLE tdReminderBatches (BatchID int, ProcessDate datetime, UserName nvar
 CREATE TABLE tdReminderResults (ReminderID int, BatchID int, CustomerID int, LevelID int, CurrUnit nvarchar(10), SumInvoiced decimal(18,2), SumPayed decimal(18,2), SumInterest decimal(18,2), ReminderFee decimal(18,2), Language nvarchar(10));
 CREATE TABLE tdReminderResultsPos (ReminderID int, ReminderLevel int, DueDate datetime, InterestDays int, Invoiced decimal(18,2), Payed decimal(18,2), OpenItemNr nvarchar(50), DocumentDate datetime, Interest decimal(18,2), DocumentNr nvarchar(50));
 CREATE TABLE tdReminderTexts (LevelID int, Language nvarchar(10), GeneralFormOfAddress nvarchar(255), Title nvarchar(255), Prolog nvarchar(4000), Epilog nvarchar(4000));
-CREATE TABLE tdReminderLevels (LevelID int, PaymentPeriod int, ReminderCondition int);
+CREATE TABLE tdReminderLevels (LevelID int, PaymentPeriod int, ReminderCondition int, PrintForms nvarchar(255));
 CREATE TABLE tdReminderConditions (ConditionID int, InterestRate decimal(18,4));
 CREATE TABLE tdDocumentStorage (StorageID int, BinaryData varbinary(max));
 CREATE TABLE tdMails (MailID int, MailFrom nvarchar(255), MailTo nvarchar(1000), MailCC nvarchar(1000), MailBCC nvarchar(1000), Subject nvarchar(255), Body nvarchar(max), Priority int, IsHTML int, MailState nvarchar(50), DocumentIDs nvarchar(255), AddressID int, UserName nvarchar(50), CreationDate datetime);

@@ -439,7 +439,8 @@ CREATE TABLE tdPurchaseOrderPosVar (
 );
 CREATE TABLE tdPurchaseOrderTypes (
     OrderType int DEFAULT 0,
-    OrderTypeDesc nvarchar(255)
+    OrderTypeDesc nvarchar(255),
+    PrintForms nvarchar(255)
 );
 CREATE TABLE tdPurchasePrices (
     SupplierID int DEFAULT 0,

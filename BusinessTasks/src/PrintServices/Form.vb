@@ -19,7 +19,8 @@ Namespace Global.dorrador.BusinessTasks.PrintServices
 
         ''' <summary>
         ''' Imports a form (&lt;Form FormDesc PageSize Margins Params PageDisplayParams DesignType&gt;
-        ''' &lt;Member MemberTypeID MemberDesc Sequence PageDisplayParams/&gt;...&lt;/Form&gt;) as form lFormID.
+        ''' &lt;Member MemberTypeID MemberDesc DesignType Sequence PageDisplayParams&gt;&lt;Cell .../&gt;...&lt;/Member&gt;...
+        ''' &lt;/Form&gt;) as form lFormID, each member a new section with its cells.
         ''' An existing form is only overwritten with bOverride; 0 or an unknown ID makes a new form
         ''' and hands its ID back.
         ''' </summary>
@@ -52,8 +53,11 @@ Namespace Global.dorrador.BusinessTasks.PrintServices
                 Dim lMemberID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdPrintFormMembers")
                 Dim lMemberTypeID As Integer
                 Integer.TryParse(oMember.GetAttribute("MemberTypeID"), lMemberTypeID)
-                DataParams.glParamExecute(oClientInfo, "INSERT INTO tdPrintFormMembers(MemberID,MemberTypeID,MemberDesc) VALUES (@p0,@p1,@p2)",
-                                          eDS, lMemberID, lMemberTypeID, oMember.GetAttribute("MemberDesc"))
+                DataParams.glParamExecute(oClientInfo, "INSERT INTO tdPrintFormMembers(MemberID,MemberTypeID,MemberDesc,DesignType) VALUES (@p0,@p1,@p2,@p3)",
+                                          eDS, lMemberID, lMemberTypeID, oMember.GetAttribute("MemberDesc"), Sys.Tools.DataTypeFunctions.glCInt(oMember.GetAttribute("DesignType")))
+                For Each oCell As Global.System.Xml.XmlElement In oMember.SelectNodes("Cell")
+                    Section.mInsertCell(oClientInfo, lMemberID, Function(sField) oCell.GetAttribute(sField))
+                Next
                 DataParams.glParamExecute(oClientInfo, "INSERT INTO tdPrintFormsSettings(FormID,MemberID,Sequence,PageDisplayParams) VALUES (@p0,@p1,@p2,@p3)",
                                           eDS, lFormID, lMemberID, lSequence, oMember.GetAttribute("PageDisplayParams"))
             Next
@@ -113,7 +117,7 @@ Namespace Global.dorrador.BusinessTasks.PrintServices
             Return lNewFormID
         End Function
 
-        ''' <summary>The form as XML in the form gbFormImport reads (&lt;Form ...&gt;&lt;Member .../&gt;&lt;/Form&gt;); "" if it does not exist.</summary>
+        ''' <summary>The form as XML in the form gbFormImport reads (&lt;Form ...&gt;&lt;Member ...&gt;&lt;Cell .../&gt;&lt;/Member&gt;&lt;/Form&gt;); "" if it does not exist.</summary>
         Public Shared Function gsFormExport(ByVal oClientInfo As ClientInfo, ByVal lFormID As Integer) As String
             Dim eDS As wfEnumDataSources = wfEnumDataSources.wfDataSourceDB
             Dim rs As Recordset = DataParams.grsGetParamRecordset(oClientInfo, "SELECT * FROM tdPrintForms WHERE FormID=@p0", eDS, lFormID)
@@ -124,11 +128,16 @@ Namespace Global.dorrador.BusinessTasks.PrintServices
             For Each sField As String In New String() {"FormDesc", "PageSize", "Margins", "Params", "PageDisplayParams", "DesignType"}
                 oRoot.SetAttribute(sField, rs(sField).sValue)
             Next
-            rs = DataParams.grsGetParamRecordset(oClientInfo, "SELECT m.MemberTypeID, m.MemberDesc, s.Sequence, s.PageDisplayParams FROM tdPrintFormsSettings s INNER JOIN tdPrintFormMembers m ON m.MemberID=s.MemberID WHERE s.FormID=@p0 ORDER BY s.Sequence", eDS, lFormID)
+            rs = DataParams.grsGetParamRecordset(oClientInfo, "SELECT m.MemberID, m.MemberTypeID, m.MemberDesc, m.DesignType, s.Sequence, s.PageDisplayParams FROM tdPrintFormsSettings s INNER JOIN tdPrintFormMembers m ON m.MemberID=s.MemberID WHERE s.FormID=@p0 ORDER BY s.Sequence", eDS, lFormID)
             Do While Not rs.EOF
                 Dim oMember As Global.System.Xml.XmlElement = oDoc.CreateElement("Member")
-                For Each sField As String In New String() {"MemberTypeID", "MemberDesc", "Sequence", "PageDisplayParams"}
+                For Each sField As String In New String() {"MemberTypeID", "MemberDesc", "DesignType", "Sequence", "PageDisplayParams"}
                     oMember.SetAttribute(sField, rs(sField).sValue)
+                Next
+                Dim oSection As New Global.System.Xml.XmlDocument
+                oSection.LoadXml(Section.gsSectionExport(oClientInfo, rs("MemberID").lValue))
+                For Each oCell As Global.System.Xml.XmlNode In oSection.DocumentElement.SelectNodes("Cell")
+                    oMember.AppendChild(oDoc.ImportNode(oCell, True))
                 Next
                 oRoot.AppendChild(oMember)
                 rs.MoveNext()

@@ -132,7 +132,7 @@ Namespace Global.dorrador.BusinessTasks.PrintServices
             Return dSum
         End Function
 
-        Private Shared Sub mInsertCell(ByVal oClientInfo As ClientInfo, ByVal lMemberID As Integer, ByVal fnValue As Func(Of String, Object))
+        Friend Shared Sub mInsertCell(ByVal oClientInfo As ClientInfo, ByVal lMemberID As Integer, ByVal fnValue As Func(Of String, Object))
             DataParams.glParamExecute(oClientInfo, "INSERT INTO tdPrintFormsMemberContent(MemberID,Row,Col,Content,ActionID,ActionText,Align,Params,CustomFieldParams) VALUES (@p0,@p1,@p2,@p3,@p4,@p5,@p6,@p7,@p8)",
                                       meDS, lMemberID, Sys.Tools.DataTypeFunctions.glCInt(fnValue("Row")), Sys.Tools.DataTypeFunctions.glCInt(fnValue("Col")),
                                       Sys.Tools.DataTypeFunctions.gsCStr(fnValue("Content")), Sys.Tools.DataTypeFunctions.glCInt(fnValue("ActionID")),

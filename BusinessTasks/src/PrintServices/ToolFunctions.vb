@@ -42,12 +42,24 @@ Namespace Global.dorrador.BusinessTasks.PrintServices
 
 
         ''' <summary>
-        ''' The print forms (";"-separated form IDs) of a record of the given kind: for "Sales" the forms of
-        ''' the sales order's order type (tdSalesOrderTypes.PrintForms); "" when none are set.
+        ''' The print forms (";"-separated form IDs) of a record of the given kind: for "Sales"/"SalesOrders"
+        ''' the forms of the sales order's order type (tdSalesOrderTypes.PrintForms), for "Purchase"/
+        ''' "PurchaseOrders" those of the purchase order's type (tdPurchaseOrderTypes.PrintForms), for
+        ''' "Reminder" those of the reminder's level (tdReminderLevels.PrintForms); "" when none are set.
         ''' </summary>
         Public Shared Function gsGetFormsToPrint(ByVal oClientInfo As ClientInfo, ByVal sRecordID As String, ByVal sType As String) As String
-            If String.Compare(sType, "Sales", True) <> 0 Then Return ""
-            Return Sys.Tools.DataTypeFunctions.gsCStr(DataParams.gvntGetParamValue(oClientInfo, "SELECT t.PrintForms FROM tdSalesOrders s INNER JOIN tdSalesOrderTypes t ON s.OrderType = t.OrderType WHERE s.OrderID=@p0", glDataSourceCustomer, "", Sys.Tools.DataTypeFunctions.glCInt(sRecordID)))
+            Dim sSQL As String
+            Select Case If(sType, "").ToLowerInvariant()
+                Case "sales", "salesorders"
+                    sSQL = "SELECT t.PrintForms FROM tdSalesOrders s INNER JOIN tdSalesOrderTypes t ON s.OrderType = t.OrderType WHERE s.OrderID=@p0"
+                Case "purchase", "purchaseorders"
+                    sSQL = "SELECT t.PrintForms FROM tdPurchaseOrders s INNER JOIN tdPurchaseOrderTypes t ON s.OrderType = t.OrderType WHERE s.OrderID=@p0"
+                Case "reminder"
+                    sSQL = "SELECT l.PrintForms FROM tdReminderResults r INNER JOIN tdReminderLevels l ON r.LevelID = l.LevelID WHERE r.ReminderID=@p0"
+                Case Else
+                    Return ""
+            End Select
+            Return Sys.Tools.DataTypeFunctions.gsCStr(DataParams.gvntGetParamValue(oClientInfo, sSQL, glDataSourceCustomer, "", Sys.Tools.DataTypeFunctions.glCInt(sRecordID)))
         End Function
 
         ''' <summary>

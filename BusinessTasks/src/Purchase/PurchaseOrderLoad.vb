@@ -33,7 +33,8 @@ Namespace Global.dorrador.BusinessTasks.Purchase.Orders
         ''' (tdPurchaseOrderPos by PosNumber) with their variant lines (tdPurchaseOrderPosVar). For the
         ''' printout: the address of the order (AddressID, else the supplier's), the order type's description
         ''' (OrderTypeDesc), each position's total
-        ''' PriceS (quantity × price) and the taxes per tax key (TaxKey, TaxRate of the positions).
+        ''' PriceS (quantity × price), the order's OrderSum when none is stored (the total of PriceS) and the
+        ''' taxes per tax key (TaxKey, TaxRate of the positions).
         ''' </summary>
         Public Shared Function gbLoadOrder(ByVal oClientInfo As ClientInfo, ByVal oOrder As PurchaseOrder, ByVal lOrderID As Integer) As Boolean
             Const lDS As Integer = Global.dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDefault
@@ -86,6 +87,8 @@ Namespace Global.dorrador.BusinessTasks.Purchase.Orders
                     oTax.cTaxValue = Math.Round(oTax.cTaxBase * oTax.cTaxRate / 100D, 2, MidpointRounding.AwayFromZero)
                 End If
             Next
+            ' An order saved without its sum gets the positions' total.
+            If o.vntProp("OrderSum") Is Nothing Then o.Prop("OrderSum") = oOrder.Positions.Cast(Of PurchaseOrderPos).Sum(Function(p) p.oMember.cProp("PriceS"))
             Return True
         End Function
 

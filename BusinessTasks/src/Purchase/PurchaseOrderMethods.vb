@@ -119,10 +119,12 @@ Namespace Global.dorrador.BusinessTasks.Purchase.Orders
             Try
                 oClientInfo.oDataConn.gbBeginTrans(oClientInfo)
                 lOrderID = RecordID.glGetNextRecordID(oClientInfo, "tdPurchaseOrders")
-                BTDataAccess.glExecute(oClientInfo, "INSERT INTO tdPurchaseOrders (OrderID, OrderNumber, OrderType, OrderState, SupplierID, AddressID, OrderDate, BookingDate, DivisionNr, CurrUnit, CreationUser, CreationDate) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11)",
+                ' The order's sum as the sales order keeps it: quantity × price of the positions.
+                Dim cOrderSum As Decimal = oOrder.Positions.Cast(Of PurchaseOrderPos).Sum(Function(p) p.oMember.cProp("Quantity", 0) * p.oMember.cProp("Price", 0))
+                BTDataAccess.glExecute(oClientInfo, "INSERT INTO tdPurchaseOrders (OrderID, OrderNumber, OrderType, OrderState, SupplierID, AddressID, OrderDate, BookingDate, DivisionNr, CurrUnit, CreationUser, CreationDate, OrderSum) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12)",
                                        lOrderID, Sys.Main.BaseNumberFormat.gsFormatBaseNumberNew(oClientInfo, "*", "PurchaseOrders"), oOrder.oMember.lProp("OrderType", 2), oOrder.oMember.lProp("OrderState", 0),
                                        oOrder.oMember.lProp("SupplierID", 0), oOrder.oMember.lProp("AddressID", 0), oOrder.oMember.dtProp("OrderDate", Date.Today), oOrder.oMember.dtProp("BookingDate", Date.Today),
-                                       oOrder.oMember.lProp("DivisionNr", 0), oOrder.oMember.sProp("CurrUnit", ""), oClientInfo.oClientProperties.sCurrentUser, Date.Now)
+                                       oOrder.oMember.lProp("DivisionNr", 0), oOrder.oMember.sProp("CurrUnit", ""), oClientInfo.oClientProperties.sCurrentUser, Date.Now, cOrderSum)
                 For Each oPos In oOrder.Positions
                     lPosID = RecordID.glGetNextRecordID(oClientInfo, "tdPurchaseOrderPos")
                     cBaseQuantity = oPos.oMember.cProp("Quantity", 0) * oPos.oMember.cProp("UnitConversion", 1)

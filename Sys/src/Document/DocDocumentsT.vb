@@ -4,14 +4,14 @@ Imports dorrador.Sys.Tools
 Namespace Global.dorrador.Sys.Document
 
     ''' <summary>
-    ''' Documents of the customer database (tdDocuments: DocumentID, FileName) as links: the files lie in
+    ''' Documents of the customer database (tdDocuments: DocumentID, DocumentPath) as links: the files lie in
     ''' the documents folder of the database, served as /CustomUpload/&lt;encoded database&gt;/Documents/.
     ''' </summary>
     Public Class DocDocumentsT
 
         ''' <summary>URL of a document ("" when it does not exist).</summary>
         Public Shared Function gsGetDocumentLink(ByVal oClientInfo As ClientInfo, ByVal bSSL As Boolean, ByVal lDocumentID As Integer, Optional ByVal bDownload As Boolean = False, Optional ByVal sDesc As String = "", Optional ByVal sTarget As String = "") As String
-            Dim sFile As String = CStr(DataParams.gvntGetParamValue(oClientInfo, "SELECT FileName FROM tdDocuments WHERE DocumentID=@p0", PublicEnums.wfEnumDataSources.wfDataSourceDB, "", lDocumentID))
+            Dim sFile As String = CStr(DataParams.gvntGetParamValue(oClientInfo, "SELECT DocumentPath FROM tdDocuments WHERE DocumentID=@p0", PublicEnums.wfEnumDataSources.wfDataSourceDB, "", lDocumentID))
             If sFile = "" Then Return ""
             Dim sUrl As String = SysOptions.sWebRootName(bSSL, oClientInfo.sAppName) & "/CustomUpload/" & StringFunctions.gsEncryptString(oClientInfo.oClientProperties.sCurrentDatabase) & "/Documents/" & Uri.EscapeDataString(sFile)
             If sDesc = "" Then Return sUrl
