@@ -403,7 +403,7 @@ Exit_Module:
                         For i = 0 To oRS.Fields.Count - 1
                             ' Columns whose names contain "hidden" or "Entity" are not offered as
                             ' commands.
-                            If (InStr(1, CType(oRS.Fields()(i), Field).Name, "hidden", True) = 0) And (InStr(1, CType(oRS.Fields()(i), Field).Name, "Entity") = 0) Then
+                            If (InStr(1, CType(oRS.Fields()(i), Field).Name, "hidden", False) = 0) And (InStr(1, CType(oRS.Fields()(i), Field).Name, "Entity") = 0) Then
                                 lCountAddFields = lCountAddFields + 1
                                 oRS2.AddNew()
                                 ' Action IDs by range: data-source columns get 150 plus the
@@ -416,7 +416,7 @@ Exit_Module:
                                     oRS2.Fields("ActionDesc").Value = Dictionary.gsTranslate(oClientInfo, "Feld") & "(" & gsCStr(i) & ")"
                                     oRS2.Fields("ActionText").Value = "$" & gsCStr(i) & ",0$"
                                 Else
-                                    If InStr(1, CType(oRS.Fields()(i), Field).Name, "rptGroup", True) > 0 Then
+                                    If InStr(1, CType(oRS.Fields()(i), Field).Name, "rptGroup", False) > 0 Then
                                         ' A group-title column is listed, but it takes itself back
                                         ' out of the count so it does not shift the header index
                                         ' for the columns after it.

@@ -264,7 +264,7 @@ Partial Public Class ToolFunctions
                                         ' Columns whose names contain "hidden" or "Entity" are
                                         ' never offered. k still counts them, so the ids skip
                                         ' numbers.
-                                        If InStr(1, .Fields(k).Name, "hidden", True) = 0 And InStr(1, .Fields(k).Name, "Entity") = 0 Then
+                                        If InStr(1, .Fields(k).Name, "hidden", False) = 0 And InStr(1, .Fields(k).Name, "Entity") = 0 Then
                                             rsNew.AddNew()
                                             rsNew("Actionid").Value = 150 + k
                                             ' A column without a name is addressed by position:

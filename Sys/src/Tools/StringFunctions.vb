@@ -5,20 +5,21 @@ Namespace Global.dorrador.Sys.Tools
     ''' <summary>
     ''' String helpers of the framework. Files that import dorrador.Sys.Tools see these members instead of
     ''' the VB runtime functions of the same name, so each one accepts the VB call forms and behaves like
-    ''' VB's; the optional Boolean flag of Replace/InStr means text (case-insensitive) comparison.
+    ''' VB's; the Boolean flag of Replace/InStr/ReplaceFirst means binary comparison as the parts pass it:
+    ''' True compares with case, False without; left out, it compares with case as VB does.
     ''' </summary>
     Public Module StringFunctions
 
-        Private Function mnCompare(ByVal bTextCompare As Boolean) As CompareMethod
-            Return If(bTextCompare, CompareMethod.Text, CompareMethod.Binary)
+        Private Function mnCompare(ByVal bBinaryCompare As Boolean) As CompareMethod
+            Return If(bBinaryCompare, CompareMethod.Binary, CompareMethod.Text)
         End Function
 
         Public Function Replace(ByVal sExpression As String, ByVal sFind As String, ByVal sReplacement As String) As String
             Return Replace(sExpression, sFind, sReplacement, CompareMethod.Binary)
         End Function
 
-        Public Function Replace(ByVal sExpression As String, ByVal sFind As String, ByVal sReplacement As String, ByVal bTextCompare As Boolean) As String
-            Return Replace(sExpression, sFind, sReplacement, mnCompare(bTextCompare))
+        Public Function Replace(ByVal sExpression As String, ByVal sFind As String, ByVal sReplacement As String, ByVal bBinaryCompare As Boolean) As String
+            Return Replace(sExpression, sFind, sReplacement, mnCompare(bBinaryCompare))
         End Function
 
         Public Function Replace(ByVal sExpression As String, ByVal sFind As String, ByVal sReplacement As String, ByVal nCompare As CompareMethod) As String
@@ -38,8 +39,8 @@ Namespace Global.dorrador.Sys.Tools
             Return Replace(sExpression, sFind, DataTypeFunctions.gsCStr(vntReplacement))
         End Function
 
-        Public Function Replace(ByVal sExpression As String, ByVal sFind As String, ByVal vntReplacement As Object, Optional ByVal bTextCompare As Boolean = False) As String
-            Return Replace(sExpression, sFind, DataTypeFunctions.gsCStr(vntReplacement), bTextCompare)
+        Public Function Replace(ByVal sExpression As String, ByVal sFind As String, ByVal vntReplacement As Object, Optional ByVal bBinaryCompare As Boolean = True) As String
+            Return Replace(sExpression, sFind, DataTypeFunctions.gsCStr(vntReplacement), bBinaryCompare)
         End Function
 
         Public Function InStr(ByVal sString1 As String, ByVal sString2 As String) As Integer
@@ -50,8 +51,8 @@ Namespace Global.dorrador.Sys.Tools
             Return InStr(1, sString1, sString2, nCompare)
         End Function
 
-        Public Function InStr(ByVal lStart As Integer, ByVal sString1 As String, ByVal sString2 As String, Optional ByVal bTextCompare As Boolean = False) As Integer
-            Return InStr(lStart, sString1, sString2, mnCompare(bTextCompare))
+        Public Function InStr(ByVal lStart As Integer, ByVal sString1 As String, ByVal sString2 As String, Optional ByVal bBinaryCompare As Boolean = True) As Integer
+            Return InStr(lStart, sString1, sString2, mnCompare(bBinaryCompare))
         End Function
 
         ''' <summary>Like VB's InStr; a start below 1 searches from the beginning.</summary>
@@ -119,10 +120,10 @@ Namespace Global.dorrador.Sys.Tools
             Return Global.System.Web.HttpUtility.UrlEncode(If(sText, ""))
         End Function
 
-        ''' <summary>Replace for the first occurrence only (bTextCompare: case-insensitive).</summary>
-        Public Function ReplaceFirst(ByVal sExpression As String, ByVal sFind As String, ByVal vntReplacement As Object, Optional ByVal bTextCompare As Boolean = False) As String
+        ''' <summary>Replace for the first occurrence only (bBinaryCompare False: case-insensitive).</summary>
+        Public Function ReplaceFirst(ByVal sExpression As String, ByVal sFind As String, ByVal vntReplacement As Object, Optional ByVal bBinaryCompare As Boolean = True) As String
             If String.IsNullOrEmpty(sExpression) OrElse String.IsNullOrEmpty(sFind) Then Return If(sExpression, "")
-            Dim lPos As Integer = sExpression.IndexOf(sFind, If(bTextCompare, StringComparison.OrdinalIgnoreCase, StringComparison.Ordinal))
+            Dim lPos As Integer = sExpression.IndexOf(sFind, If(bBinaryCompare, StringComparison.Ordinal, StringComparison.OrdinalIgnoreCase))
             If lPos < 0 Then Return sExpression
             Return sExpression.Substring(0, lPos) & CStr(If(vntReplacement, "")) & sExpression.Substring(lPos + sFind.Length)
         End Function
