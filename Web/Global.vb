@@ -1,7 +1,7 @@
 Imports System.Web
 Imports dorrador.Sys.Data
 
-''' <summary>The web application: prepares the databases when it starts; a session that ends logs its client off.</summary>
+''' <summary>The web application: prepares the databases when it starts; a session that ends logs its clients off (login page and portal).</summary>
 Public Class [Global]
     Inherits HttpApplication
 
@@ -10,7 +10,9 @@ Public Class [Global]
     End Sub
 
     Protected Sub Session_End(ByVal sender As Object, ByVal e As EventArgs)
-        Dim oClientInfo As ClientInfo = TryCast(Session(LoginPage.gsSessionKey), ClientInfo)
-        If oClientInfo IsNot Nothing Then ClientLogin.gbLogoff(oClientInfo, True)
+        For Each sKey As String In {LoginPage.gsSessionKey, CMSPage.gsSessionKey}
+            Dim oClientInfo As ClientInfo = TryCast(Session(sKey), ClientInfo)
+            If oClientInfo IsNot Nothing Then ClientLogin.gbLogoff(oClientInfo, True)
+        Next
     End Sub
 End Class

@@ -99,6 +99,54 @@ Public Class CMSTests
         Assert.Contains("Unsere Produkte", sHtml)
         Assert.Contains("<HTML>", sHtml.ToUpperInvariant())
         Assert.Equal(2, oInfo.lGroupID)
+        ' the inline CSS of the formats used (class attributes found without case), the seeded font size,
+        ' rows with their class attribute, cells without colspan/rowspan and the seeded title cell
+        Assert.Contains("<HEAD><STYLE type=""text/css"">.Standard{", sHtml)
+        Assert.Contains("FONT-SIZE:10pt;", sHtml)
+        Assert.Contains("<TR Class=""Standard"" >", sHtml)
+        Assert.DoesNotContain("span=", sHtml)
+        Assert.Contains(">Portal</TD>", sHtml)
+    End Sub
+
+    <Fact>
+    Public Sub DirectPageIsServedAndNamedForSearchEngines()
+        Dim oCI As ClientInfo = moCore.oClientInfo
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSDirectPage (DatabaseName, PageName, SiteID, SiteGroupID) VALUES (@p0, @p1, @p2, 0)", 3, "wfUser_Demo", "P027Produkte", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSGeneralProperties (CMSID, PropertyName, PropertyValue) VALUES (1, @p0, @p1)", 2, "UseSearchEngine", "-1")
+        Try
+            ' the page the robot indexing wrote shows its site
+            Assert.Contains("Unsere Produkte", gsRunPage(New dorrador.Web.CMSPage, "/CMS/Portal/P027Produkte.aspx", "", Nothing))
+            ' with the search engine on, the site's page carries the direct page's name
+            Dim sHtml As String = msPage("SiteID=2")
+            Assert.True(sHtml.Contains("<H1>P027Produkte</H1>"), sHtml)
+        Finally
+            DataParams.glParamExecute(oCI, "DELETE FROM tdCMSGeneralProperties WHERE PropertyName=@p0", 2, "UseSearchEngine")
+            DataParams.glParamExecute(oCI, "DELETE FROM tdCMSDirectPage WHERE PageName=@p0", 3, "P027Produkte")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub MetaTagsNameTheirAttribute()
+        Dim oCI As ClientInfo = moCore.oClientInfo
+        DataParams.glParamExecute(oCI, "INSERT INTO tdcmsMetatags (SiteID, GroupID, tagName, TagValue, TagType) VALUES (@p0, 0, @p1, @p2, @p3)", 2, 1, "description", "P027 Portal", "NAME")
+        Try
+            Assert.Contains("<meta NAME=""description"" CONTENT=""P027 Portal"" >", msPage("SiteID=1"))
+        Finally
+            DataParams.glParamExecute(oCI, "DELETE FROM tdcmsMetatags WHERE TagValue=@p0", 2, "P027 Portal")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub EndedSessionLogsPortalClientOff()
+        Dim oSession As System.Web.SessionState.HttpSessionStateContainer = LoginPageTests.goNewSession()
+        gsRunPage(New dorrador.Web.CMSPage, "/CMS/CMS.aspx", "SiteID=1", Nothing, oSession)
+        Dim sClientID As String = CType(LoginPageTests.gvntSessionValue(oSession, dorrador.Web.CMSPage.gsSessionKey), ClientInfo).sClientID
+        ' the runtime ends a session as Mono's HttpApplicationFactory does: session set, then Session_End
+        Dim oApp As New dorrador.Web.Global
+        Dim lFlags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        GetType(System.Web.HttpApplication).GetMethod("SetSession", lFlags).Invoke(oApp, {LoginPageTests.goNewContext("x.aspx", "", oSession, New IO.StringWriter).Session})
+        GetType(dorrador.Web.Global).GetMethod("Session_End", lFlags).Invoke(oApp, {oApp, EventArgs.Empty})
+        Assert.False(DataMethods.gbDBExists(moCore.oClientInfo, "ClientID", "tsClients", "ClientID=" & DataTools.gsStr2Sql(sClientID), PublicEnums.wfEnumDataSources.wfSysData))
     End Sub
 
     <Fact>
@@ -137,6 +185,8 @@ Public Class CMSTests
         ' the name is taken by no other database
         Assert.False(ASPCMSFunctions.gbDirectPageDatabaseExists(oCI, "Portal", "CMS"))
         dorrador.Sys.Tools.RegistryFunctions.gbSetRegistryValueString(oCI.sAppName & "\Options", "Inhouse", "true", True)
+        ' links written outside a request take the program's URL from its setting
+        SysOptions.gsWebRootSetting = "http://erp.example:8123"
         Try
             DataParams.glParamExecute(oCI, "INSERT INTO tdCMSGeneralProperties (CMSID, PropertyName, PropertyValue) VALUES (1, 'UrlRewriting_CMSTexts', '-1')", 2)
             DataParams.glParamExecute(oCI, "INSERT INTO tdCMSGeneralProperties (CMSID, PropertyName, PropertyValue) VALUES (1, 'UrlRewriting_CMSTextSiteID', '1')", 2)
@@ -147,12 +197,13 @@ Public Class CMSTests
             DataParams.glParamExecute(oCI, "INSERT INTO tdWebShopProducts (ProductID, WebDescription) VALUES (906101, 'Rad')", 2)
             Assert.True(ASPCMSFunctions.gbCreateRobotIndexing(oCI))
             Dim sFolder As String = IO.Path.Combine(oCI.sAppPath, "CMS", "Portal")
-            Assert.True(IO.File.Exists(IO.Path.Combine(sFolder, "Index.html")))
+            Assert.Contains("http://erp.example:8123/CMS/Portal/P006Rad.aspx", IO.File.ReadAllText(IO.Path.Combine(sFolder, "Index.html")))
             Assert.True(IO.File.Exists(IO.Path.Combine(sFolder, "P006Rad.aspx")))
             Assert.Equal(2, CInt(DataParams.gvntGetParamValue(oCI, "SELECT SiteID FROM tdCMSDirectPage WHERE PageName='P006Rad' AND CategoryType='Products'", 3, 0)))
             Assert.True(IO.File.Exists(IO.Path.Combine(oCI.sAppPath, "robots.txt")))
             Assert.NotEqual(0, CInt(DataParams.gvntGetParamValue(oCI, "SELECT COUNT(*) FROM tdCMSDirectPage WHERE DatabaseName='wfUser_Demo'", 3, 0)))
         Finally
+            SysOptions.gsWebRootSetting = Nothing
             dorrador.Sys.Tools.RegistryFunctions.gbSetRegistryValueString(oCI.sAppName & "\Options", "Inhouse", "", True)
         End Try
     End Sub
@@ -190,6 +241,19 @@ Public Class CMSTests
         oInfo.oCMSInfos.Prop("AccountPermissionGroups") = "Kunde"
         Assert.False(ASPCMSFunctions.gbCheckPermission(oInfo, 67, 5000))
         Assert.True(ASPCMSFunctions.gbCheckPermission(oInfo, 2, 5000))
+    End Sub
+
+    <Fact>
+    Public Sub AdditionalClauseFieldComparesByItsType()
+        Dim oCI As ClientInfo = moCore.oClientInfo
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCustomers (CustomerID, CustomerNumber, AddressID) VALUES (@p0, @p1, 0), (@p2, @p3, 0)", 2, 927001, "A-Q27-1", 927002, "B-Q27-2")
+        DataParams.glParamExecute(oCI, "INSERT INTO tdUserDataViews (UserDataViewID, DataViewName, UserDataViewDesc, Owner) VALUES (@p0, @p1, @p2, @p3)", 2, 271, "Customers", "Kunden", "*")
+        Dim oDataView As New dorrador.Sys.DataViews.DataView
+        Assert.True(oDataView.bInit(oCI, 271))
+        oDataView.bAddDataFields(oCI, "Customers.CustomerNumber")
+        oDataView.bAddAdditionalClauseField(oCI, "Customers.CustomerNumber", "Q27", PublicEnums.wfEnumCompareTypes.Contains)
+        Assert.True(dorrador.Sys.DataViews.DataViewMethods.gbGetDataViewData(oCI, oDataView))
+        Assert.Equal(2, oDataView.rsData.RecordCount)
     End Sub
 
     <Fact>

@@ -1425,7 +1425,7 @@ Public Class ASPCMSDesign
                     If bSignTR Then
                         sTR = " wfTR" & CInt(rsLayoutContent.Fields("Row").lValue) & " "
                     End If
-                    fsLayout.bAppend("<TR" & sTR & sTdTagAdditional & oInfo.wfCacheDesignFormat & ">" & vbCrLf)
+                    fsLayout.bAppend("<TR" & sTR & sTdTagAdditional & " " & oInfo.wfCacheDesignFormat & ">" & vbCrLf)
                     lRow = CInt(rsLayoutContent.Fields("Row").lValue)
                 End If
 

@@ -1394,7 +1394,7 @@ Public Class ASPCMSMain
             oLinks.bAppend("<TR>")
             oLinks.bAppend("<TD>")
             oLinks.bAppend("<H1>")
-            oLinks.bAppend(DataMethods.gsGetDBValue(oInfo.oClientInfo, "PageName", "tdCMSDirectPage", "DatabaseName=" & DataTools.gsStr2Sql(oInfo.oClientInfo.oClientProperties.sCurrentDatabase) & " AND SiteID=" & lSiteID & " AND SiteGroupID=" & lSiteGroupID, "Hiddenlink", PublicEnums.wfEnumDataSources.wfSourceDefault))
+            oLinks.bAppend(DataMethods.gsGetDBValue(oInfo.oClientInfo, "PageName", "tdCMSDirectPage", "DatabaseName=" & DataTools.gsStr2Sql(oInfo.oClientInfo.oClientProperties.sCurrentDatabase) & " AND SiteID=" & lSiteID & " AND SiteGroupID=" & lSiteGroupID, "Hiddenlink", PublicEnums.wfEnumDataSources.wfSourceDBMaster))
             oLinks.bAppend("</H1>")
             oLinks.bAppend("</TD>")
             oLinks.bAppend("</TR>")

@@ -31,7 +31,7 @@ CREATE TABLE tdCMSFormatStyles (StyleID int, FormatID int, StyleTag nvarchar(100
 CREATE TABLE tdCMSDataViews (SiteTypeID int, DataView nvarchar(100), TargetField nvarchar(100), TargetStatus int, TargetField2 nvarchar(100), TargetStatus2 int, ReferenceField nvarchar(100), ReferenceStatus int, ReferenceDefault nvarchar(100), ReferenceField2 nvarchar(100), ReferenceStatus2 int, ReferenceDefault2 nvarchar(100), SortStatus int, DynamicValuesStatus int, NullReferenceType nvarchar(100), NullReferenceStatus int, NullReferenceField nvarchar(100), DirectEntity nvarchar(100), DirectEntityField nvarchar(100), EventParameter nvarchar(100), EventParameterStatus int, FreeClause nvarchar(1000), EntitySearchHistoryStatus int, EntitySearchHistory nvarchar(100), EntitySetReadRecordHistory nvarchar(100));
 CREATE TABLE tdAttributes (AttributeName nvarchar(50), AttributeDesc nvarchar(100), AttributeType int);
 CREATE TABLE tdAttributeTargets (AttributeName nvarchar(50), AttributeEntity int);
-CREATE TABLE tdcmsMetatags (SiteID int, GroupID int, tagName nvarchar(100), TagValue nvarchar(1000), TagType int);
+CREATE TABLE tdcmsMetatags (SiteID int, GroupID int, tagName nvarchar(100), TagValue nvarchar(1000), TagType nvarchar(20));
 CREATE TABLE tsUserDataViewClauses (UserDataViewID int, UserDataViewClauseID int, FieldName nvarchar(100), DataViewName nvarchar(100), CompareType int, FieldType int, ClauseType int);
 CREATE TABLE tdCMSCacheValues (AddressID int, ContactID int, CacheKey nvarchar(100), CacheValues nvarchar(max));
 CREATE TABLE tdCMSPageLog (LogDate datetime, SiteID int, SiteGroupID int, Language nvarchar(10), HostAddress nvarchar(50));
@@ -52,11 +52,11 @@ INSERT INTO tdCMSSites (SiteID, MainSiteGroupID, LayoutID, FormatID, Title, UseS
 INSERT INTO tdCMSSites (SiteID, MainSiteGroupID, LayoutID, FormatID, Title, UseSSL) VALUES (2, 2, 1, 1, 'Produkte', 0);
 INSERT INTO tdCMSSiteGroupSites (SiteID, SiteGroupID, SortIndex) VALUES (1, 1, 1);
 INSERT INTO tdCMSSiteGroupSites (SiteID, SiteGroupID, SortIndex) VALUES (2, 2, 1);
-INSERT INTO tdCMSFormats (FormatID, NameIndividual, FontFamily, FontSize, FontColor, Bold, Italic, Underline, Repeat) VALUES (1, 'Standard', 'Arial', '10pt', '#000000', 0, 0, 0, 0);
+INSERT INTO tdCMSFormats (FormatID, NameIndividual, FontFamily, FontSize, FontColor, Bold, Italic, Underline, Repeat) VALUES (1, 'Standard', 'Arial', '10', '#000000', 0, 0, 0, 0);
 INSERT INTO tdCMSLayouts (LayoutID, SiteTypeID, LayoutDesc, FormatID, RowLayout, CenterHorizontal) VALUES (1, 0, 'Standard', 1, 0, 0);
-INSERT INTO tdCMSLayoutContent (LayoutID, Row, Col, FormatID, Content) VALUES (1, 1, 1, 1, '$Menu:1$');
-INSERT INTO tdCMSLayoutContent (LayoutID, Row, Col, FormatID, Content) VALUES (1, 1, 2, 1, '$Content:2$');
-INSERT INTO tdCMSLayoutContent (LayoutID, Row, Col, FormatID, Content) VALUES (1, 2, 1, 1, '$CMSInfo:Title$');
+INSERT INTO tdCMSLayoutContent (LayoutID, Row, Col, FormatID, colspan, Rowspan, Content) VALUES (1, 1, 1, 1, 1, 1, '$Menu:1$');
+INSERT INTO tdCMSLayoutContent (LayoutID, Row, Col, FormatID, colspan, Rowspan, Content) VALUES (1, 1, 2, 1, 1, 1, '$Content:2$');
+INSERT INTO tdCMSLayoutContent (LayoutID, Row, Col, FormatID, colspan, Rowspan, Content) VALUES (1, 2, 1, 1, 1, 1, '$CMSInfo:TEMP_PageTitle$');
 INSERT INTO tdCMSContentTypeClasses (ContentTypeClassID, ShowClass, BusinessTaskFullName) VALUES (1, 'dorrador.FrontendApp.CMS.ASPCMS', 'dorrador.FrontendApp.CMS.ASPCMS.ASPCMSTextContent');
 INSERT INTO tdCMSContentTypes (ContentTypeID, ContentTypeDesc, ContentTypeClassID) VALUES (1, 'Menü', 1);
 INSERT INTO tdCMSContentTypes (ContentTypeID, ContentTypeDesc, ContentTypeClassID) VALUES (2, 'Text', 1);

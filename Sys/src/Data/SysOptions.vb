@@ -15,9 +15,12 @@ Namespace Global.dorrador.Sys.Data
             Return sValue
         End Function
 
+        ''' <summary>The program's URL for calls outside a request: the appSetting WebRootName, which the start sets.</summary>
+        Public Shared gsWebRootSetting As String = Global.System.Configuration.ConfigurationManager.AppSettings("WebRootName")
+
         ''' <summary>
         ''' Public URL root of the web application without a trailing slash: the option
-        ''' WebRootName (WebRootNameSSL for https), else the root of the current request.
+        ''' WebRootName (WebRootNameSSL for https), else the root of the current request, else gsWebRootSetting.
         ''' </summary>
         Public Shared Function sWebRootName(Optional ByVal bSSL As Boolean = False, Optional ByVal sAppName As String = "") As String
             Dim sRoot As String = sOption(If(bSSL, "WebRootNameSSL", "WebRootName"), sAppName)
@@ -26,7 +29,7 @@ Namespace Global.dorrador.Sys.Data
                 Dim oRequest As Global.System.Web.HttpRequest = Global.System.Web.HttpContext.Current.Request
                 sRoot = oRequest.Url.Scheme & "://" & oRequest.Url.Authority & oRequest.ApplicationPath
             End If
-            If sRoot = "" Then sRoot = "http://localhost"
+            If sRoot = "" Then sRoot = If(String.IsNullOrEmpty(gsWebRootSetting), "http://localhost", gsWebRootSetting)
             If bSSL AndAlso sRoot.StartsWith("http://", StringComparison.OrdinalIgnoreCase) Then sRoot = "https://" & sRoot.Substring(7)
             Return sRoot.TrimEnd("/"c)
         End Function

@@ -22,8 +22,8 @@ Namespace Global.dorrador.Sys.DataViews
         Public DataViewReferences As New Collection
         ''' <summary>Free clauses (already SQL) added by the caller.</summary>
         Public colAdditionalClauses As New List(Of String)
-        ''' <summary>Values of the additional clause fields (View.Field = value), sent as parameters.</summary>
-        Public colAdditionalFields As New List(Of KeyValuePair(Of String, String))
+        ''' <summary>The additional clause fields (View.Field compared with the value by its compare type), sent as parameters.</summary>
+        Public colAdditionalFields As New List(Of DataClause)
         Public oUserMembers As New DynamicObject
         Public rsData As New Recordset
 
@@ -78,9 +78,9 @@ Namespace Global.dorrador.Sys.DataViews
             Return True
         End Function
 
-        ''' <summary>Restricts the rows to View.Field = value.</summary>
+        ''' <summary>Restricts the rows to View.Field = value (compare type Equal) or View.Field containing the value (Contains).</summary>
         Public Function bAddAdditionalClauseField(ByVal oClientInfo As ClientInfo, ByVal sField As String, ByVal sValue As String, ByVal lCompareType As Integer) As Boolean
-            colAdditionalFields.Add(New KeyValuePair(Of String, String)(sField, sValue))
+            colAdditionalFields.Add(New DataClause With {.sFieldName = sField, .sCompareValue = sValue, .lCompareType = CType(lCompareType, PublicEnums.wfEnumCompareTypes)})
             Return True
         End Function
 

@@ -59,16 +59,21 @@ Namespace Global.dorrador.Sys.DataViews
                     sAnd &= If(sAnd = "", "", " AND ") & sPart
                 End If
             Next
-            For Each oPair As KeyValuePair(Of String, String) In oDataView.colAdditionalFields
+            For Each oField As DataClause In oDataView.colAdditionalFields
                 Dim sView As String = oDataView.sMainViewName
-                Dim sField As String = oPair.Key
+                Dim sField As String = oField.sFieldName
                 If sField.Contains(".") Then
                     sView = sField.Substring(0, sField.IndexOf("."c))
                     sField = sField.Substring(sField.IndexOf("."c) + 1)
                 End If
                 If Not oDataView.DataViewTables.bItemExists(sView) Then Continue For
-                sAnd &= If(sAnd = "", "", " AND ") & msColumn(oDataView, sView, sField) & " = @p" & colValues.Count
-                colValues.Add(oPair.Value)
+                If oField.lCompareType = PublicEnums.wfEnumCompareTypes.Contains Then
+                    sAnd &= If(sAnd = "", "", " AND ") & msColumn(oDataView, sView, sField) & " LIKE @p" & colValues.Count
+                    colValues.Add("%" & oField.sCompareValue & "%")
+                Else
+                    sAnd &= If(sAnd = "", "", " AND ") & msColumn(oDataView, sView, sField) & " = @p" & colValues.Count
+                    colValues.Add(oField.sCompareValue)
+                End If
             Next
             For Each sClause As String In oDataView.colAdditionalClauses
                 sAnd &= If(sAnd = "", "", " AND ") & "(" & sClause & ")"
