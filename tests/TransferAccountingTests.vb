@@ -260,4 +260,16 @@ Public Class TransferAccountingTests
         Assert.Contains("Hauptbetrieb", sHtml)
         Assert.DoesNotContain("A1432", sHtml)
     End Sub
+
+    <Fact>
+    Public Sub OpenReportListsRowsOfTheWebLoginsDivision()
+        mExec("INSERT INTO tdSalesOrders (OrderID, OrderNumber, CustomerID, BookingDate, OrderSum, CurrUnit) VALUES (1441, 'A1441', 1441, @p0, 10, 'EUR')", New Date(2036, 1, 10))
+        mExec("INSERT INTO tdTransferAccounting (TransferID, ItemType, ItemID, DivisionNr, TransferStatus, LogDate) VALUES (1441, 1, 1441, 0, 0, @p0)", New Date(2036, 1, 10))
+        Dim oWebCI As ClientInfo = moCore.oClientInfo   ' division 0, as the web login
+
+        Dim sHtml As String = dorrador.Web.ReportPage.gsRenderReport(oWebCI, dorrador.Web.ReportPage.goCreateReport(oWebCI, "TransferAccountingOpen"), "TransferAccountingOpen",
+                                                                     "<DlgParams><txtDateFrom>01.01.2036</txtDateFrom><txtDateTo>31.01.2036</txtDateTo><cboDivisionID>0</cboDivisionID></DlgParams>", 1)
+
+        Assert.Contains("A1441", sHtml)
+    End Sub
 End Class

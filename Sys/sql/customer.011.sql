@@ -65,6 +65,9 @@ CREATE TABLE tdPaymentConditions (
 GO
 INSERT INTO tdDivisions (DivisionID, DivisionDesc) VALUES (1, 'Hauptbetrieb')
 GO
+-- Division 0 is the one the web login opens.
+INSERT INTO tdDivisions (DivisionID, DivisionDesc) VALUES (0, 'Standard')
+GO
 
 CREATE TABLE tdTransferAccounting (
     TransferID int NOT NULL PRIMARY KEY,
