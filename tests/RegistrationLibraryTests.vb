@@ -96,20 +96,20 @@ Public Class RegistrationLibraryTests
         Assert.Contains(sPwd, sMail)
     End Sub
 
-    <Fact>
-    Public Sub ConfirmationMailCarriesLinkAndContract()
+    <Theory>
+    <InlineData(2, "ASP-Vertrag-4.6.07.pdf")>
+    <InlineData(1, "ASP-Vertrag-Team-ON-4.6.07.pdf")>
+    Public Sub ConfirmationMailCarriesLinkAndContract(ByVal lPackageID As Integer, ByVal sContract As String)
         Dim oCI As ClientInfo = goClient(moCore)
+        oCI.sAppPath = gsWebFolder()   ' the contracts ship there
         Dim sMails As String = gsNewMailFolder()
-        Dim sFolder As String = Path.Combine(oCI.sAppPath, "IE50", "Useraccounts", "register")
-        Directory.CreateDirectory(sFolder)
-        File.WriteAllText(Path.Combine(sFolder, "dorrador ASP-Vertrag-4.6.07.pdf"), "%PDF-1.4 Vertrag")
         Dim lHostingID As Integer = RecordID.glGetNextRecordID(oCI, "tdHosting")
-        DataParams.glParamExecute(oCI, "INSERT INTO tdHosting (HostingID, Guid, PackageID, UserCount, UserCount3, ContactEmail, ContactAddrTitle, ContactLastName) VALUES (@p0, 'abc123', 2, 3, 1, 'kunde@firma.example', 'Frau', 'Kunde')", 2, lHostingID)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdHosting (HostingID, Guid, PackageID, UserCount, UserCount3, ContactEmail, ContactAddrTitle, ContactLastName) VALUES (@p0, 'abc123', @p1, 3, 1, 'kunde@firma.example', 'Frau', 'Kunde')", 2, lHostingID, lPackageID)
         Assert.True(ToolFunctions.bCreateConfirmMail(oCI, lHostingID))
         Dim sMail As String = gasMails(sMails).Single()
         Assert.Contains("confirmAbo.aspx?HostingID=abc123", sMail)
         Assert.Contains("Sehr geehrte Frau Kunde", sMail)
-        Assert.Contains("ASP-Vertrag-4.6.07.pdf", sMail)
+        Assert.Contains(sContract, sMail)
     End Sub
 
     <Theory>
@@ -146,8 +146,8 @@ Public Class RegistrationLibraryTests
         Assert.True(sResult = "OK", sResult)
         Assert.Equal("wfUser_Demo", msValue(oCI, 3, "SELECT AspDatabaseName FROM tsUsers WHERE UserName='mitarbeiter1'"))
         Assert.NotEqual("", msValue(oCI, 2, "SELECT EmployeeID FROM tdEmployees WHERE UserAccount=@p0", oUser.sUserInitials))
-        ' all seats taken: no further user
-        Dim lUsers As Integer = CInt(msValue(oCI, 3, "SELECT COUNT(*) FROM tsUsers WHERE AspDatabaseName='wfUser_Demo' AND InActive=0"))
+        ' all seats taken (the new user's among them): no further user
+        Dim lUsers As Integer = CInt(msValue(oCI, 3, "SELECT COUNT(*) FROM tsUsers WHERE AspDatabaseName='wfUser_Demo' AND (InActive=0 OR InActive IS NULL)"))
         DataParams.glParamExecute(oCI, "UPDATE tsDatabases SET MaxUserCount=@p0 WHERE DatabaseName='wfUser_Demo'", 3, lUsers)
         Try
             Assert.False(oUser.bCheckEdition(oCI, "CRM503,BAS511", sMsg))

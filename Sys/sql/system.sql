@@ -3,7 +3,7 @@
 -- A table created here gets ALTER TABLE t ADD col type lines in a part's file, not a second CREATE.
 -- Event handlers are registered in tsSysEvents (see dorrador.Sys.Main.SysEvents); use EventID = part * 100 + n.
 
-CREATE TABLE tsUsers (UserName nvarchar(50), UserPWD nvarchar(255), UserDesc nvarchar(100), UserInitials nvarchar(20), UserEMail nvarchar(100), UserLanguage nvarchar(10), AspDatabaseName nvarchar(100), InActive int);
+CREATE TABLE tsUsers (UserName nvarchar(50), UserPWD nvarchar(255), UserDesc nvarchar(100), UserInitials nvarchar(20), UserEMail nvarchar(100), UserLanguage nvarchar(10), AspDatabaseName nvarchar(100), InActive int DEFAULT 0);
 CREATE TABLE tsUserDatabases (UserID nvarchar(20), DatabaseName nvarchar(100));
 CREATE TABLE tsDatabases (DatabaseName nvarchar(100), ServerName nvarchar(100), DBName nvarchar(100), DatabaseDesc nvarchar(255));
 CREATE TABLE tsClients (ClientID nvarchar(50), UserInitials nvarchar(20), UserName nvarchar(50), DatabaseName nvarchar(100), AppName nvarchar(100), ClientInfo nvarchar(4000), CMSUsed int, LoginDate datetime, LastAccess datetime);
