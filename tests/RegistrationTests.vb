@@ -76,6 +76,10 @@ Public Class RegistrationTests
         Assert.Equal("wfUser_Demo", msSys(oCI, "SELECT MasterUser FROM tsUsers WHERE UserName=@p0", "Admin_BeispielAG"))
         Dim sAddressID As String = msCust(oCI, "SELECT MAX(AddressID) FROM tdAddresses WHERE Name1='Beispiel AG'")
         Assert.Equal("0|91|226", msCust(oCI, "SELECT CAST(CancelID AS nvarchar) + '|' + CAST(GroupAccount AS nvarchar) + '|' + CAST(RevenueCode AS nvarchar) FROM tdCustomers WHERE AddressID=@p0", CInt(sAddressID)))
+        ' the address numbered from its number format, its contact as <address number>.1
+        Dim sAddressNumber As String = msCust(oCI, "SELECT AddressNumber FROM tdAddresses WHERE AddressID=@p0", CInt(sAddressID))
+        Assert.Matches("^A\d{5}$", sAddressNumber)
+        Assert.Equal(sAddressNumber & ".1", msCust(oCI, "SELECT ContactNumber FROM tdContacts WHERE AddressID=@p0", CInt(sAddressID)))
         Assert.NotEmpty(gasMails(sMails))
         ' the link works once only
         Assert.Contains("oder wurde bereits verwendet", gsRunPage(New dorrador.Web.ConfirmAboPage, "/ie50/useraccounts/register/confirmAbo.aspx", "HostingID=" & sGuid, Nothing))

@@ -3,6 +3,8 @@
 
 ALTER TABLE tdBaseNumberFormats ADD NumberFormat nvarchar(50);
 ALTER TABLE tdBaseNumberFormats ADD LastNumber int DEFAULT 0;
+-- Addresses (and their contacts, numbered <address number>.n) get running numbers.
+UPDATE tdBaseNumberFormats SET NumberFormat = 'A#####', LastNumber = 0 WHERE EntityName = 'Addresses';
 CREATE TABLE tdCalculationCostTypeDefaults (
     CostTypeID int DEFAULT 0,
     UseProductionPos int DEFAULT 0,
