@@ -19,7 +19,8 @@
 ' databases from the shipped scripts (Sys/sql: system.sql, customer.sql and every part's system.NNN.sql /
 ' customer.NNN.sql, copied to bin/sql) with the program's own DatabaseSetup, and logs in the seeded
 ' administrator (Admin / admin, database wfUser_Demo) through Sys.Main.Tools.goLoginUser.
-' goNewClientInfo() logs in another client of the same user. The databases are shared by all tests of the
+' goNewClientInfo() logs in another client of the same user. The administrator holds no editions: a test that
+' needs one runs within gWithEditions. The databases are shared by all tests of the
 ' collection: give your test rows their own keys, or clean up after yourself.
 Imports dorrador.Sys.Data
 Imports Xunit
@@ -50,6 +51,16 @@ Public Class CoreFixture
     Public Function goNewClientInfo() As ClientInfo
         Return dorrador.Sys.Main.Tools.goLoginUser(gsAdminUser, gsAdminPassword, gsCustomerDatabase, "dorrador", 0, Date.MinValue, 0)
     End Function
+
+    ''' <summary>Runs oAction while the administrator holds sEditions (a tsUserEditions row of the test's own, removed after).</summary>
+    Public Sub gWithEditions(ByVal sEditions As String, ByVal oAction As Action)
+        DataParams.glParamExecute(oClientInfo, "INSERT INTO tsUserEditions (UserName, UserType, Edition) VALUES (@p0, 0, @p1)", PublicEnums.glDataSourceSystem, oClientInfo.oClientProperties.sCurrentUser, sEditions)
+        Try
+            oAction()
+        Finally
+            DataParams.glParamExecute(oClientInfo, "DELETE FROM tsUserEditions WHERE UserName=@p0 AND Edition=@p1", PublicEnums.glDataSourceSystem, oClientInfo.oClientProperties.sCurrentUser, sEditions)
+        End Try
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         oServer.Stop()

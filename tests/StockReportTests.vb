@@ -90,7 +90,8 @@ Public Class StockReportTests
 
     <Fact>
     Public Sub SessionPosListShowsPositionsWithValueAndState()
-        Dim sReport As String = msReport("SessionPosList", "<chkAllDivisions>-1</chkAllDivisions><cboUnitType>BME</cboUnitType>" & msProducts)
+        Dim sReport As String = ""
+        moCore.gWithEditions("WWS4", Sub() sReport = msReport("SessionPosList", "<chkAllDivisions>-1</chkAllDivisions><cboUnitType>BME</cboUnitType>" & msProducts))
         Assert.Contains("Sitzungsname: ST Wareneingang; Bewegungsdatum: ", sReport)
         Assert.Contains(" | ST-100 | Schraube |  |  | ST Hauptlager | 10 | Stk | 2.50 | <img SRC=""../../images/Stock/Position_Processed.gif"">", sReport)
     End Sub
@@ -248,7 +249,8 @@ Public Class StockReportTests
     <InlineData("CRM512", False)>
     <InlineData("XYZ1", False)>
     Public Sub EditionsOfTheUser(ByVal sEdition As String, ByVal bGranted As Boolean)
-        Assert.Equal(bGranted, Sys.Permissions.Editions.gbCheckUserEditions(moCore.oClientInfo, sEdition))
+        Assert.False(Sys.Permissions.Editions.gbCheckUserEditions(moCore.oClientInfo, sEdition))   ' the seed grants none
+        moCore.gWithEditions("WWS8191,CRM511", Sub() Assert.Equal(bGranted, Sys.Permissions.Editions.gbCheckUserEditions(moCore.oClientInfo, sEdition)))
     End Sub
 End Class
 

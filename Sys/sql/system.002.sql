@@ -20,5 +20,3 @@ INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, Bus
 INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES ('WarehouseValuation', 'wfRptStockInfo', 'WarehouseValuation', '');
 INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES ('StockProductList', 'wfRptStockInfo', 'StockProductList', '');
 INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, BusinessTaskFullName) VALUES ('StockChargeTrace', 'wfRptStockInfo', 'StockChargeTrace', '');
--- The administrator holds every edition (module and bit mask).
-INSERT INTO tsUserEditions (UserName, UserType, Edition) VALUES ('ADMIN', 0, 'WWS8191,CRM511,PPS511,ECO511,CMS511,MIS511,HRM511,BAS511,FMS511');
