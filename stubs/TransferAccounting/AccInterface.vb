@@ -29,8 +29,8 @@ Public Class AccInterface
         Dim oTransfer As New LedgerTransfer
         Dim sFolder As String
 
-        sFolder = DataMethods.gsGetDBValue(oClientInfo, "SettingValue", "tdTransferAccountingSettings", _
-            "Setting='StubStoreFolder' AND DivisionNr=" & lDivisionNr, "", DataSources.wfDBDataSource)
+        sFolder = DataTypeFunctions.gsCStr(DataParams.gvntGetParamValue(oClientInfo, "SELECT SettingValue FROM tdTransferAccountingSettings " & _
+            "WHERE Setting='StubStoreFolder' AND DivisionNr=@p0", DataSources.wfDBDataSource, "", lDivisionNr))
         If sFolder = "" Then sFolder = Path.Combine(Path.GetTempPath(), "wfTransferAccountingStub")
         Directory.CreateDirectory(sFolder)
 
@@ -78,15 +78,15 @@ Public Class AccInterface
         Dim sPartner As String
         Dim oPosting As XmlElement
 
-        rs = DataMethods.grsGetDBRecordset(oClientInfo, "ItemType, ItemID", "tdTransferAccounting", "TransferID=" & lTransferID)
+        rs = DataParams.grsGetParamRecordset(oClientInfo, "SELECT ItemType, ItemID FROM tdTransferAccounting WHERE TransferID=@p0", DataSources.wfDBDataSource, lTransferID)
         If rs.EOF Then Return mbError(oClientInfo, "Übergabesatz nicht gefunden")
         lItemType = rs("ItemType").lValue
         If lItemType = 1 Then
             sPartner = "Customer"
-            rs = DataMethods.grsGetDBRecordset(oClientInfo, "OrderNumber, BookingDate, CustomerID AS PartnerID, OrderSum, CurrUnit", "tdSalesOrders", "OrderID=" & rs("ItemID").lValue)
+            rs = DataParams.grsGetParamRecordset(oClientInfo, "SELECT OrderNumber, BookingDate, CustomerID AS PartnerID, OrderSum, CurrUnit FROM tdSalesOrders WHERE OrderID=@p0", DataSources.wfDBDataSource, rs("ItemID").lValue)
         ElseIf lItemType = 2 Then
             sPartner = "Supplier"
-            rs = DataMethods.grsGetDBRecordset(oClientInfo, "OrderNumber, BookingDate, SupplierID AS PartnerID, OrderSum, CurrUnit", "tdPurchaseOrders", "OrderID=" & rs("ItemID").lValue)
+            rs = DataParams.grsGetParamRecordset(oClientInfo, "SELECT OrderNumber, BookingDate, SupplierID AS PartnerID, OrderSum, CurrUnit FROM tdPurchaseOrders WHERE OrderID=@p0", DataSources.wfDBDataSource, rs("ItemID").lValue)
         Else
             Return mbError(oClientInfo, "Belegart wird nicht übernommen: " & lItemType)
         End If
@@ -113,7 +113,7 @@ Public Class AccInterface
         Dim sID As String
         Dim oPosting As XmlElement
 
-        sID = DataMethods.gsGetDBValue(oClientInfo, "ExternalID", "tdTransferAccountingBatchItems", "BatchItemID=" & lBatchItemID)
+        sID = DataTypeFunctions.gsCStr(DataParams.gvntGetParamValue(oClientInfo, "SELECT ExternalID FROM tdTransferAccountingBatchItems WHERE BatchItemID=@p0", DataSources.wfDBDataSource, "", lBatchItemID))
         oPosting = CType(CType(oTransfer, LedgerTransfer).oDoc.DocumentElement.SelectSingleNode("Posting[@ID='" & sID.Replace("'", "") & "' and @Undone='0']"), XmlElement)
         If oPosting Is Nothing Then Return mbError(oClientInfo, "Buchung " & sID & " nicht gefunden")
         oPosting.SetAttribute("Undone", "1")
@@ -141,7 +141,7 @@ Public Class AccInterface
         Dim rs As Recordset
         Dim oAccount As XmlElement
 
-        rs = DataMethods.grsGetDBRecordset(oClientInfo, sPartner & "Number", "td" & sPartner & "s", sPartner & "ID=" & lID)
+        rs = DataParams.grsGetParamRecordset(oClientInfo, "SELECT " & sPartner & "Number FROM td" & sPartner & "s WHERE " & sPartner & "ID=@p0", DataSources.wfDBDataSource, lID)
         If rs.EOF Then Return mbError(oClientInfo, sPartner & " " & lID & " nicht gefunden")
         oAccount = mFind(oTransfer, sPartner, lID)
         If oAccount Is Nothing Then
