@@ -4,7 +4,9 @@
 set -eu
 cd "$(dirname "$0")"
 ROOT=$(pwd)
+set -a   # the ports go to the programs' environment (web.config and tsBusinessLinks name %SQL_PORT%, %PARTNER_PORT%)
 . ./settings.env
+set +a
 RUN="$ROOT/.run"
 if [ -f "$RUN/pids" ]; then
     while read -r pid; do kill "$pid" 2>/dev/null || true; done < "$RUN/pids"

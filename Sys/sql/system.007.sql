@@ -47,8 +47,8 @@ INSERT INTO tsSettings (Setting, SettingValue) VALUES ('SaaSEMail_Accounting', '
 INSERT INTO tsSettings (Setting, SettingValue) VALUES ('SaaSChangePackageEMailFrom', 'abo@company.example');
 INSERT INTO tsSettings (Setting, SettingValue) VALUES ('SaaSChangePackageEMailTo', 'accounting@company.example');
 INSERT INTO tsSettings (Setting, SettingValue) VALUES ('UsrAccntDemoEdition', 'CRM511,WWS511,ECO511,CMS511,MIS511,PPS511,HRM511');
--- The partner system (stubs/PartnerSystem, port PARTNER_PORT of settings.env).
-INSERT INTO tsBusinessLinks (PartnerID, PartnerURL) VALUES (1, 'http://127.0.0.1:14340/');
+-- The partner system (stubs/PartnerSystem); BusinessLinks replaces %PARTNER_PORT% by the environment's (settings.env through start.sh).
+INSERT INTO tsBusinessLinks (PartnerID, PartnerURL) VALUES (1, 'http://127.0.0.1:%PARTNER_PORT%/');
 -- The script that makes a new customer database (ToolFunctions.gbCreateDatabase).
 INSERT INTO tsSysConstants (ConstantName, ConstantValue) VALUES ('NewDBScript', 'CREATE TABLE tdGeneralProperties (PropertyName nvarchar(100), PropertyValue nvarchar(1000), FiscalYear int, DivisionNr int);
 CREATE TABLE tsSecBaseData (PropertyName nvarchar(100), PropertyValue nvarchar(255));

@@ -23,18 +23,14 @@ Namespace Global.dorrador.Sys.Data
         Private ReadOnly moTransactions As New Dictionary(Of String, SqlTransaction)(StringComparer.OrdinalIgnoreCase)
 
         ''' <summary>
-        ''' Connection string of the SQL Server without a database. From web.config: connectionStrings "SqlServer",
-        ''' else appSettings "SqlServer" (host,port). Tests set it.
+        ''' Connection string of the SQL Server without a database: web.config's connectionStrings "SqlServer",
+        ''' environment variables written %NAME% replaced (SQL_PORT from settings.env through start.sh). Tests set it.
         ''' </summary>
         Public Shared Property gsConnectionString As String
             Get
                 If msConnectionString Is Nothing Then
                     Dim oSetting As ConnectionStringSettings = ConfigurationManager.ConnectionStrings("SqlServer")
-                    If oSetting IsNot Nothing Then
-                        msConnectionString = oSetting.ConnectionString
-                    Else
-                        msConnectionString = "Data Source=" & If(ConfigurationManager.AppSettings("SqlServer"), "127.0.0.1,14330") & ";User ID=sa;Password=sa;Encrypt=false"
-                    End If
+                    If oSetting IsNot Nothing Then msConnectionString = Global.System.Environment.ExpandEnvironmentVariables(oSetting.ConnectionString)
                 End If
                 Return msConnectionString
             End Get

@@ -5,7 +5,8 @@ Namespace Global.dorrador.Sys.Main
 
     ''' <summary>
     ''' Business links: calls a method of a partner system over HTTP. The partner's address is
-    ''' tsBusinessLinks.PartnerURL of the partner ID (system database); the call is a POST of the
+    ''' tsBusinessLinks.PartnerURL of the partner ID (system database), environment variables written
+    ''' %NAME% replaced (the seed's %PARTNER_PORT% comes from settings.env through start.sh); the call is a POST of the
     ''' XML to PartnerURL?Method=..&amp;Param1=..&amp;Param2=.., the answer's body is the result.
     ''' </summary>
     Public Module BusinessLinks
@@ -13,7 +14,7 @@ Namespace Global.dorrador.Sys.Main
         Public Function gbSendPartnerMethod(ByVal oClientInfo As ClientInfo, ByVal lPartnerID As Integer, ByVal sMethod As String, ByVal sXml As String, ByVal lParam1 As Integer, ByVal lParam2 As Integer, ByRef sResult As String) As Boolean
             Dim sUrl As String
             sResult = ""
-            sUrl = CStr(DataParams.gvntGetParamValue(oClientInfo, "SELECT PartnerURL FROM tsBusinessLinks WHERE PartnerID=@p0", Data.PublicEnums.wfEnumDataSources.wfSysData, "", lPartnerID))
+            sUrl = Global.System.Environment.ExpandEnvironmentVariables(CStr(DataParams.gvntGetParamValue(oClientInfo, "SELECT PartnerURL FROM tsBusinessLinks WHERE PartnerID=@p0", Data.PublicEnums.wfEnumDataSources.wfSysData, "", lPartnerID)))
             If sUrl = "" Then
                 sResult = "No business link for partner " & CStr(lPartnerID)
                 oClientInfo.LogSysEvent("BusinessLinks.gbSendPartnerMethod: " & sResult)
