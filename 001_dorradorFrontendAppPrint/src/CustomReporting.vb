@@ -421,7 +421,7 @@ Exit_Module:
                                         ' out of the count so it does not shift the header index
                                         ' for the columns after it.
                                         lCountAddFields = lCountAddFields - 1
-                                        oRS2.Fields("ActionDesc").Value = StringFunctions.Replace(gsCStr(CType(oRS.Fields()(i), Field).Name), "rptGroup", "Gruppentitel-", True)
+                                        oRS2.Fields("ActionDesc").Value = StringFunctions.Replace(gsCStr(CType(oRS.Fields()(i), Field).Name), "rptGroup", "Gruppentitel-", False)
                                         oRS2.Fields("ActionText").Value = "$" & gsCStr(CType(oRS.Fields()(i), Field).Name) & ",0$"
                                         oRS2.Fields("ActionInfoText").Value = Dictionary.gsTranslate(oClientInfo, "Hinweis: Fügen Sie diesen Befehl in eine gesonderte Zeile unterhalb der Überschrift-Zeile ein.")
                                     Else

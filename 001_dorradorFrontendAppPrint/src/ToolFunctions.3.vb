@@ -485,7 +485,7 @@ Partial Public Class ToolFunctions
                             For k = 0 To .Fields.Count() - 1
                                 ' A column is also left out when tsFilterFieldsPrivate lists its
                                 ' name. This costs one count query per column.
-                                If InStr(1, .Fields(k).Name, "hidden", True) = 0 And InStr(1, .Fields(k).Name, "Entity") = 0 _
+                                If InStr(1, .Fields(k).Name, "hidden", False) = 0 And InStr(1, .Fields(k).Name, "Entity") = 0 _
                                         And DataMethods.glGetDBCount(oClientInfo, "tsFilterFieldsPrivate", "FieldName=" & DataTools.gsStr2Sql(.Fields(k).Name), "*", Sys.Data.PublicEnums.wfEnumDataSources.tsdef) = 0 Then
                                     rsNew.AddNew()
                                     rsNew("Actionid").Value = 150 + k

@@ -16,7 +16,7 @@ Namespace Global.dorrador.Sys.Data
         End Function
 
         ''' <summary>The program's URL for calls outside a request: the appSetting WebRootName, which the start sets.</summary>
-        Public Shared gsWebRootSetting As String = Global.System.Configuration.ConfigurationManager.AppSettings("WebRootName")
+        Public Shared gsWebRootSetting As String = Global.System.Environment.ExpandEnvironmentVariables(If(Global.System.Configuration.ConfigurationManager.AppSettings("WebRootName"), ""))
 
         ''' <summary>
         ''' Public URL root of the web application without a trailing slash: the option
