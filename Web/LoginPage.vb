@@ -32,7 +32,7 @@ Public Class LoginPage
                 If oContext.Session IsNot Nothing Then oContext.Session(gsSessionKey) = oClientInfo
                 oContext.Response.Write("<html><head><title>dorrador ERP</title></head><body><p id=""login"">" & Dictionary.gsTranslate(oClientInfo, "Angemeldet") & ": " &
                     HttpUtility.HtmlEncode(oClientInfo.oClientProperties.sCurrentUser) & " (" & HttpUtility.HtmlEncode(oClientInfo.oClientProperties.sCurrentDatabase) & ")</p>" &
-                    "<a href=""logoff.aspx"">" & Dictionary.gsTranslate(oClientInfo, "Abmelden") & "</a></body></html>")
+                    "<a href=""system/menu.aspx"">" & Dictionary.gsTranslate(oClientInfo, "Menü") & "</a> <a href=""logoff.aspx"">" & Dictionary.gsTranslate(oClientInfo, "Abmelden") & "</a></body></html>")
                 Return
             End If
             sMessage = Dictionary.gsTranslate(Nothing, "Anmeldung fehlgeschlagen: Benutzer, Kennwort oder Datenbank ist falsch.")

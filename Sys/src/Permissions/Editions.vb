@@ -8,7 +8,8 @@ Namespace Global.dorrador.Sys.Permissions
         ''' <summary>
         ''' True if the user's editions grant sEdition. Editions are written module and bit mask, the
         ''' user's list comma-separated (e.g. "WWS8191,CRM511"): "WWS4" is granted by a WWS entry whose
-        ''' mask has bit 4 set.
+        ''' mask has bit 4 set. A module without mask ("PPS", as the menu's edition tags may be written) is
+        ''' granted by any entry of that module.
         ''' </summary>
         Public Function gbCheckUserEditions(ByVal oClientInfo As ClientInfo, ByVal sEdition As String) As Boolean
             Dim sModule As String = ""
@@ -28,12 +29,13 @@ Namespace Global.dorrador.Sys.Permissions
 
         Private Function mbSplitEdition(ByVal sEdition As String, ByRef sModule As String, ByRef lMask As Integer) As Boolean
             sEdition = If(sEdition, "").Trim()
+            lMask = 0
             Dim lPos As Integer = 0
             While lPos < sEdition.Length AndAlso Char.IsLetter(sEdition(lPos))
                 lPos += 1
             End While
             sModule = sEdition.Substring(0, lPos)
-            Return sModule <> "" AndAlso Integer.TryParse(sEdition.Substring(lPos), lMask)
+            Return sModule <> "" AndAlso (lPos = sEdition.Length OrElse Integer.TryParse(sEdition.Substring(lPos), lMask))
         End Function
 
     End Module
