@@ -4,7 +4,8 @@
 INSERT INTO tsSysEvents (EventID, Publisher, EventName, AssemblyName, ClassName, SortOrder, Active) VALUES (901, 'SalesOrder', 'Save', 'dorrador.BusinessTasks.PPS.PPSOrders', 'dorrador.BusinessTasks.PPS.PPSOrders.EventPPSOrderSales', 90, -1);
 INSERT INTO tsSysEvents (EventID, Publisher, EventName, AssemblyName, ClassName, SortOrder, Active) VALUES (902, 'SalesOrder', 'Delete', 'dorrador.BusinessTasks.PPS.PPSOrders', 'dorrador.BusinessTasks.PPS.PPSOrders.EventPPSOrderSales', 90, -1);
 INSERT INTO tsSysEvents (EventID, Publisher, EventName, AssemblyName, ClassName, SortOrder, Active) VALUES (903, 'SalesOrderPos', 'Delete', 'dorrador.BusinessTasks.PPS.PPSOrders', 'dorrador.BusinessTasks.PPS.PPSOrders.EventPPSOrderSales', 90, -1);
--- The menu text: production menu entries follow the PPS settings (edition tags).
+-- The menu text (after-event "GetMenu" of "Menu", raised by ie50/system/menu.aspx with the text of
+-- Web/ie50/system/menu.xml): production menu entries follow the PPS settings (edition tags).
 INSERT INTO tsSysEvents (EventID, Publisher, EventName, AssemblyName, ClassName, SortOrder, Active) VALUES (904, 'Menu', 'GetMenu', 'dorrador.BusinessTasks.PPS.PPSOrders', 'dorrador.BusinessTasks.PPS.PPSOrders.EventPPSAttributes', 90, -1);
 -- Descriptions of the entities the production order prints name.
 UPDATE tsEntities SET DBDescField='Matchcode' WHERE EntityName='Products';
