@@ -43,6 +43,30 @@ Public Class ContractTests
         Assert.Equal(3, mlCount("tdSalesOrderContractResults", "ContractID=9301"))
     End Sub
 
+    ' With chkCurrency and chkPriceType the order takes the customer's currency and gross prices: 50 EUR
+    ' net at 0.5 EUR per USD and 19 % tax become 119 USD. Its batch is numbered with three digits.
+    <Fact>
+    Public Sub ContractOrderTakesCustomersCurrencyAndPriceType()
+        Dim oClientInfo As ClientInfo = moCore.oClientInfo
+        StockReportTests.gInsert(oClientInfo, "tdCustomers", "CustomerID, CustomerNumber, Matchcode, CustomerGroup, PriceType, CurrencyUnit, PaymentConditions", 9304, "CT-4", "Dollar Inc", "CT Standard", 1, "USD", 3)
+        StockReportTests.gInsert(oClientInfo, "tdSalesOrders", "OrderID, OrderNumber, OrderType, OrderState, CustomerID, DivisionNr, BookingDate, PriceType, CurrUnit", 9340, "CT-V4", 93, 1, 9304, 0, New Date(2026, 1, 1), 0, "EUR")
+        StockReportTests.gInsert(oClientInfo, "tdSalesOrderPos", "OrderPosID, OrderID, PosNumber, PosType, ProductID, Quantity, UnitConversion, Unit, Price, TaxRate", 9341, 9340, 1, 1, 9311, 1, 1, "Mon", 50, 19)
+        StockReportTests.gInsert(oClientInfo, "tdSalesOrderContracts", "ContractID, CustomerID, OrderID, ContractTypeName, StartDate, EndDate, PositionType, Active, PreserveCustomer, IsCanceled, CancelID", 9304, 9304, 9340, "CT Waehrung", New Date(2026, 1, 1), New Date(2026, 12, 31), 2, -1, 0, 0, 0)
+        StockReportTests.gInsert(oClientInfo, "tdSalesOrderContractOrders", "ContractOrderID, ContractID, ContractTermID, OrderType, DueDateFirst, BatchPrint, PrintQuantity", 9304, 9304, 9301, 94, 0, 0, 1)
+        StockReportTests.gInsert(oClientInfo, "tdCurrencyRates", "CurrUnit, ValidFrom, CurrRate", "USD", New Date(2000, 1, 1), 0.5)
+        StockReportTests.gInsert(oClientInfo, "tdCurrencyRates", "CurrUnit, ValidFrom, CurrRate", "EUR", New Date(2000, 1, 1), 1)
+        Try
+            Dim lBatchID As Integer = Contracts.glCreateContracts(oClientInfo, "<DlgParams><txtCustomerFromExt>CT-4</txtCustomerFromExt><txtCustomerToExt>CT-4</txtCustomerToExt><txtToDate>2026-01-31</txtToDate><chkCurrency>-1</chkCurrency><chkPriceType>-1</chkPriceType></DlgParams>", "CT Waehrung")
+            Assert.Matches(" - \d{3}$", DataParams.gvntGetParamValue(oClientInfo, "SELECT BatchDesc FROM tdSalesOrderContractBatches WHERE ContractBatchID=@p0", glDataSourceCustomer, "", lBatchID))
+            Dim lOrderID As Integer = DataParams.gvntGetParamValue(oClientInfo, "SELECT OrderID FROM tdSalesOrderContractResults WHERE ContractID=@p0", glDataSourceCustomer, 0, 9304)
+            Dim rs As Recordset = DataParams.grsGetParamRecordset(oClientInfo, "SELECT p.Price, s.CurrUnit, s.PriceType FROM tdSalesOrders s INNER JOIN tdSalesOrderPos p ON s.OrderID=p.OrderID WHERE s.OrderID=@p0", glDataSourceCustomer, lOrderID)
+            Assert.Equal(119D, rs("Price").cValue)
+            Assert.Equal("USD 1", rs("CurrUnit").sValue & " " & rs("PriceType").lValue)
+        Finally
+            DataParams.glParamExecute(oClientInfo, "DELETE FROM tdCurrencyRates WHERE ValidFrom=@p0", glDataSourceCustomer, New Date(2000, 1, 1))
+        End Try
+    End Sub
+
     ' The pre-check finds contract orders that ask for batch printing (contract 9302); creating its
     ' contracts queues one print job per form of the invoice type, with the batch description escaped.
     <Fact>

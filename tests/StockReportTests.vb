@@ -24,6 +24,12 @@ Public Class StockReportTests
         Return oSession
     End Function
 
+    ''' <summary>Inserts a row of test data into the customer database, its values as parameters.</summary>
+    Friend Shared Sub gInsert(ByVal oClientInfo As ClientInfo, ByVal sTable As String, ByVal sColumns As String, ByVal ParamArray avValues() As Object)
+        Dim sNames As String = String.Join(", ", Enumerable.Range(0, avValues.Length).Select(Function(l) "@p" & l))
+        DataParams.glParamExecute(oClientInfo, "INSERT INTO " & sTable & " (" & sColumns & ") VALUES (" & sNames & ")", glDataSourceCustomer, avValues)
+    End Sub
+
     ''' <summary>
     ''' Page lPage of the report registered as sReport, from report.aspx: one line per table row, cells
     ''' joined by " | ".

@@ -96,7 +96,7 @@ Namespace Global.dorrador.Sys.Tools
             Return dtValue.Year > 1900
         End Function
 
-        Public Function gsFormatNumber(ByVal vntValue As Object, Optional ByVal lDecimals As Integer = 2) As String
+        Public Function gsFormatNumber(ByVal vntValue As Object, Optional ByVal lDecimals As Integer = 0) As String
             If lDecimals < 0 Then lDecimals = 2
             Return Strings.FormatNumber(gdCDbl(vntValue), lDecimals, TriState.True, TriState.False, TriState.True)
         End Function

@@ -164,8 +164,8 @@ Namespace Global.dorrador.BusinessTasks.Sales.Orders
 
         ''' <summary>
         ''' A new, unsaved order of type lOrderType copied from the order sSourceOrderID (header, positions,
-        ''' variant lines, payments, all with new IDs): the customer lCustomerID when given, else the source's
-        ''' (its defaults taken anew unless bPreserveCustomer); booking date today's booking date. With
+        ''' variant lines, payments, all with new IDs; the source's customer values kept): the customer lCustomerID
+        ''' taken with its defaults when given; booking date today's booking date. With
         ''' bAddNewPos an empty entry line leads the positions.
         ''' </summary>
         Public Shared Function goCreateSalesOrder2(ByVal oClientInfo As ClientInfo, ByVal lOrderType As Integer, ByVal sSourceOrderID As String, ByVal lCustomerID As Integer, ByVal bAddNewPos As Boolean, Optional ByVal lDivisionNr As Integer = 0, Optional ByVal bPreserveCustomer As Boolean = False) As SalesOrder
@@ -201,8 +201,6 @@ Namespace Global.dorrador.BusinessTasks.Sales.Orders
             If lDivisionNr <> 0 Then oOrder.oMember.Prop("DivisionNr") = lDivisionNr
             If lCustomerID <> 0 Then
                 SalesOrderMethods2.gbSetCustomer(oClientInfo, oOrder, lCustomerID)
-            ElseIf Not bPreserveCustomer AndAlso oOrder.oMember.lProp("CustomerID") <> 0 Then
-                SalesOrderMethods2.gbSetCustomer(oClientInfo, oOrder, oOrder.oMember.lProp("CustomerID"))
             End If
             If bAddNewPos Then
                 Dim oNewPos As New SalesOrderPos
@@ -242,13 +240,35 @@ Namespace Global.dorrador.BusinessTasks.Sales.Orders
             Return gbSetPayment(oClientInfo, oOrder, rs.Fields("PaymentConditions").lValue)
         End Function
 
-        ''' <summary>Sets the order's currency (the position prices are kept as they are).</summary>
+        ''' <summary>
+        ''' Sets the order's currency and converts the position prices into it at the rates of the
+        ''' order's booking date (Currencies.gdCurrRate). False, and nothing changed, when either
+        ''' currency has no rate.
+        ''' </summary>
         Public Shared Function gbChangeCurrency(ByVal oClientInfo As ClientInfo, ByVal oOrder As SalesOrder, ByVal sCurrUnit As String) As Boolean
+            Dim dtDate As Date = oOrder.oMember.dtProp("BookingDate")
+            Dim cRateOld As Decimal = Sys.Main.Currencies.gdCurrRate(oClientInfo, dtDate, oOrder.oMember.sProp("CurrUnit"))
+            Dim cRateNew As Decimal = Sys.Main.Currencies.gdCurrRate(oClientInfo, dtDate, sCurrUnit)
+            If cRateOld = 0 Or cRateNew = 0 Then Return False
+            For Each oPos As SalesOrderPos In oOrder.Positions
+                oPos.oMember.Prop("Price") = Math.Round(oPos.oMember.cProp("Price") * cRateOld / cRateNew, 4, MidpointRounding.AwayFromZero)
+            Next
             oOrder.oMember.Prop("CurrUnit") = sCurrUnit
             Return True
         End Function
 
+        ''' <summary>
+        ''' Sets the order's price type (wfNetPriceType: 0 net, else gross); between net and gross the
+        ''' position prices are converted with each position's tax rate (TaxRate in percent).
+        ''' </summary>
         Public Shared Function gbChangePriceType(ByVal oClientInfo As ClientInfo, ByVal oOrder As SalesOrder, ByVal lPriceType As Integer) As Boolean
+            Dim bGross As Boolean = (lPriceType <> 0)
+            If bGross <> (oOrder.oMember.lProp("PriceType") <> 0) Then
+                For Each oPos As SalesOrderPos In oOrder.Positions
+                    Dim cFactor As Decimal = 1D + oPos.oMember.cProp("TaxRate") / 100D
+                    oPos.oMember.Prop("Price") = Math.Round(If(bGross, oPos.oMember.cProp("Price") * cFactor, oPos.oMember.cProp("Price") / cFactor), 4, MidpointRounding.AwayFromZero)
+                Next
+            End If
             oOrder.oMember.Prop("PriceType") = lPriceType
             Return True
         End Function
