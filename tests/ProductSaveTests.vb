@@ -110,13 +110,14 @@ Public Class ProductSaveTests
     Public Sub ProductMainCopyModeCopiesChildDataStockSettingsLockAndValuation()
         Dim lOrig As Integer = mlNewProduct("P004-ORIG")
         mExec("UPDATE tdProducts SET StockUnit='Stk', AllowNegative=-1, LockTypes=1, MemoText='Notiz', Stock=5 WHERE ProductID=@p0", lOrig)
-        mExec("INSERT INTO tdPriceListProducts (PriceID, PricelistID, ProductID, Quantity, Price) VALUES (@p0, 1, @p0, 0, 9.5)", lOrig)
+        Dim lPriceID As Integer = RecordID.glGetNextRecordID(moCore.oClientInfo, "tdPriceListProducts")
+        mExec("INSERT INTO tdPriceListProducts (PriceID, PricelistID, ProductID, Quantity, Price) VALUES (@p1, 1, @p0, 0, 9.5)", lOrig, lPriceID)
         mExec("INSERT INTO tdProductUnits (ProductID, Unit, UnitConversion, UnitDecimals) VALUES (@p0, 'Pal', 100, 0)", lOrig)
         mExec("INSERT INTO tdProductStockInfo (ProductID, DivisionNr, VariantID, CalcPurchasePrice, Stock) VALUES (@p0, 0, 0, 12.5, 5)", lOrig)
 
         Dim lCopy As Integer = mlNewProduct("P004-COPY", "cboRevenueBase", "5", "txtOrigProductID", CStr(lOrig))
         Assert.Equal(9.5D, CDec(mvValue("SELECT Price FROM tdPriceListProducts WHERE ProductID=@p0", lCopy)))
-        Assert.NotEqual(lOrig, CInt(mvValue("SELECT PriceID FROM tdPriceListProducts WHERE ProductID=@p0", lCopy)))
+        Assert.NotEqual(lPriceID, CInt(mvValue("SELECT PriceID FROM tdPriceListProducts WHERE ProductID=@p0", lCopy)))
         Assert.Equal("Pal", mvValue("SELECT Unit FROM tdProductUnits WHERE ProductID=@p0", lCopy))
         Assert.Equal(12.5D, CDec(mvValue("SELECT ValuationPrice FROM tdProductStockInfo WHERE ProductID=@p0 AND DivisionNr=0", lCopy)))
         Assert.Equal(12.5D, CDec(mvValue("SELECT ValuationPrice FROM tdProducts WHERE ProductID=@p0", lCopy)))
@@ -137,13 +138,15 @@ Public Class ProductSaveTests
         Assert.Equal(If(bMatching, 1, 0), CInt(mvValue("SELECT COUNT(*) FROM tdPriceListProducts WHERE ProductID=@p0 AND PricelistID=3 AND Quantity=10 AND Price=7.25", lID)))
     End Sub
 
+    ' Posted together with the price page, the discount page reads its own rows' quantities.
     <Fact>
     Public Sub ProductDiscountsSavesAndClearsDiscountListRows()
         Dim lID As Integer = mlNewProduct("P004-DISC")
         Dim oUpdate As BaseUpdateInfo = Nothing
-        Assert.True(mbSave(CStr(lID), gsXml("txtXmlMasterPageRecordID5", CStr(lID), "cboDiscountListID_R0", "2", "txtQuantity_R0", "5", "txtDiscount_R0", "3.5"), "<DlgParams/>", oUpdate))
+        Assert.True(mbSave(CStr(lID), gsXml("txtXmlMasterPageRecordID4", CStr(lID), "cboPriceListID_R0", "3", "txtQuantity_R0", "10", "txtPrice_R0", "7.25",
+                                            "txtXmlMasterPageRecordID5", CStr(lID), "cboDiscountListID_R0", "2", "txtDiscountQuantity_R0", "5", "txtDiscount_R0", "3.5"), "<DlgParams/>", oUpdate))
         Assert.True(oUpdate.bReload)
-        Dim lDiscountID As Integer = CInt(mvValue("SELECT DiscountID FROM tdDiscountListProducts WHERE ProductID=@p0 AND DiscountListID=2 AND Discount=3.5", lID))
+        Dim lDiscountID As Integer = CInt(mvValue("SELECT DiscountID FROM tdDiscountListProducts WHERE ProductID=@p0 AND DiscountListID=2 AND Quantity=5 AND Discount=3.5", lID))
         Assert.True(mbSave(CStr(lID), gsXml("txtXmlMasterPageRecordID5", CStr(lID), "txtDiscountIDOrig_R0", CStr(lDiscountID), "cboDiscountListID_R0", ""), "<DlgParams/>", oUpdate))
         Assert.Equal(0, CInt(mvValue("SELECT COUNT(*) FROM tdDiscountListProducts WHERE ProductID=@p0", lID)))
     End Sub

@@ -12,15 +12,15 @@ Namespace Global.dorrador.FrontendApp.AspSalesTools
 
         Public Shared Function gbUpdateProductPrices(ByVal oClientInfo As ClientInfo, ByVal lProductID As Integer, ByVal sXmlValues As String) As Boolean
             Return ProductGridTools.gbUpdateGrid(oClientInfo, lProductID, sXmlValues, "tdPriceListProducts", "PriceID", "PricelistID",
-                                                 "txtPriceIDOrig_R", "cboPriceListID_R", "txtPrice_R", "Price", True)
+                                                 "txtPriceIDOrig_R", "cboPriceListID_R", "txtPrice_R", "Price", True, "txtQuantity_R", "cboVariantID_R")
         End Function
 
     End Class
 
     ''' <summary>
     ''' The discount-list page of the product edit form: grid rows _R0.._R9 with
-    ''' txtDiscountIDOrig_Rn, cboDiscountListID_Rn, txtQuantity_Rn, txtDiscount_Rn and
-    ''' cboVariantID_Rn, kept in tdDiscountListProducts.
+    ''' txtDiscountIDOrig_Rn, cboDiscountListID_Rn, txtDiscountQuantity_Rn, txtDiscount_Rn and
+    ''' cboDiscountVariantID_Rn (names of its own, as both pages post in one form), kept in tdDiscountListProducts.
     ''' </summary>
     Public Class DiscountListDiscT
 
@@ -28,7 +28,7 @@ Namespace Global.dorrador.FrontendApp.AspSalesTools
             Dim lProductID As Integer
             If Not Integer.TryParse(sProductID, lProductID) Then Return False
             Return ProductGridTools.gbUpdateGrid(oClientInfo, lProductID, sXmlValues, "tdDiscountListProducts", "DiscountID", "DiscountListID",
-                                                 "txtDiscountIDOrig_R", "cboDiscountListID_R", "txtDiscount_R", "Discount", False)
+                                                 "txtDiscountIDOrig_R", "cboDiscountListID_R", "txtDiscount_R", "Discount", False, "txtDiscountQuantity_R", "cboDiscountVariantID_R")
         End Function
 
     End Class
@@ -43,7 +43,8 @@ Namespace Global.dorrador.FrontendApp.AspSalesTools
         Friend Shared Function gbUpdateGrid(ByVal oClientInfo As ClientInfo, ByVal lProductID As Integer, ByVal sXmlValues As String,
                                             ByVal sTable As String, ByVal sIDField As String, ByVal sListField As String,
                                             ByVal sOrigControl As String, ByVal sListControl As String,
-                                            ByVal sValueControl As String, ByVal sValueField As String, ByVal bPriceUnit As Boolean) As Boolean
+                                            ByVal sValueControl As String, ByVal sValueField As String, ByVal bPriceUnit As Boolean,
+                                            ByVal sQuantityControl As String, ByVal sVariantControl As String) As Boolean
             If lProductID = 0 Then Return False
             Dim oDoc As New Global.System.Xml.XmlDocument
             Try
@@ -58,9 +59,9 @@ Namespace Global.dorrador.FrontendApp.AspSalesTools
                 For lRow As Integer = 0 To 9
                     Dim lOrigID As Integer = mlInt(oRoot, sOrigControl & lRow)
                     Dim lListID As Integer = mlInt(oRoot, sListControl & lRow)
-                    Dim cQuantity As Decimal = mcDec(oRoot, "txtQuantity_R" & lRow)
+                    Dim cQuantity As Decimal = mcDec(oRoot, sQuantityControl & lRow)
                     Dim cValue As Decimal = mcDec(oRoot, sValueControl & lRow)
-                    Dim lVariantID As Integer = mlInt(oRoot, "cboVariantID_R" & lRow)
+                    Dim lVariantID As Integer = mlInt(oRoot, sVariantControl & lRow)
                     Dim cPriceUnit As Decimal = mcDec(oRoot, "txtPriceUnit_R" & lRow)
                     If cPriceUnit = 0 Then cPriceUnit = 1
                     If lOrigID <> 0 AndAlso lListID = 0 Then
