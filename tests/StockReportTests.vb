@@ -12,9 +12,39 @@ Public Class StockReportTests
     Private Const msProducts As String = "<txtProductFromExt>ST-100</txtProductFromExt><txtProductToExt>ST-399</txtProductToExt>"
     Private ReadOnly moCore As CoreFixture
 
+    Private Shared mbUnitRowsMade As Boolean
+
     Public Sub New(ByVal oCore As CoreFixture)
         moCore = oCore
         TestData.gLoadOnce(oCore.oClientInfo, "stock.sql")
+        mMakeUnitRows(oCore.oClientInfo)
+    End Sub
+
+    ''' <summary>
+    ''' Product SX-1 (base unit Stk, no stock unit; a Kart holds 12 Stk) in warehouse SX Lager: 10 Stk of
+    ''' batch X1 and 5 Stk of the expired batch X2, a session position of 3 Stk, and inventory 9401 counting
+    ''' 2 Kart against a book stock of 24 Stk.
+    ''' </summary>
+    Private Shared Sub mMakeUnitRows(ByVal oCI As ClientInfo)
+        SyncLock GetType(StockReportTests)
+            If mbUnitRowsMade Then Return
+            gInsert(oCI, "tdWarehouses", "WarehouseID, WarehouseDesc, ParentID, MainParentID, WarehouseDeviceType", 9401, "SX Lager", 0, 9401, 0)
+            gInsert(oCI, "tdProducts", "ProductID, ProductNumber, Matchcode, Name1, BaseUnit, BaseDecimals, MainSupplier, ProductType", 9401, "SX-1", "Kiste", "Kiste", "Stk", 0, 0, 1)
+            gInsert(oCI, "tdProductUnits", "ProductID, Unit, UnitConversion, UnitDecimals", 9401, "Kart", 12, 0)
+            gInsert(oCI, "tdProductVariants", "VariantID, ProductID, VariantDesc, isExpired, MainVariantID", 9401, 9401, "Charge X1", 0, 0)
+            gInsert(oCI, "tdProductVariants", "VariantID, ProductID, VariantDesc, isExpired, MainVariantID", 9402, 9401, "Charge X2", -1, 0)
+            gInsert(oCI, "tdDimensionCombinations", "VariantID, DimensionID, DimensionValueID", 9402, 9002, 9402)
+            gInsert(oCI, "tdStockMain", "StockMainID, ProductID, Quantity", 9401, 9401, 15)
+            gInsert(oCI, "tdStockWarehouses", "StockWarehouseID, StockMainID, WarehouseID, VariantID, WarehouseQuantity, WarehouseUnit", 9401, 9401, 9401, 9401, 10, "Stk")
+            gInsert(oCI, "tdStockWarehouses", "StockWarehouseID, StockMainID, WarehouseID, VariantID, WarehouseQuantity, WarehouseUnit", 9402, 9401, 9401, 9402, 5, "Stk")
+            gInsert(oCI, "tdStockSessions", "SessionID, SessionDesc, MovementDate, Username, DivisionNr", 9401, "SX Zugang", New Date(2026, 1, 10), "Admin", 0)
+            gInsert(oCI, "tdStockSessionPos", "PosID, SessionID, MovementType, ProductID, SourceWarehouseID, TargetWarehouseID, PosState, MovementDate, Quantity, Unit, Price, WarehouseDevice",
+                    9401, 9401, 9001, 9401, 0, 9401, 0, New Date(2026, 1, 10), 3, "Stk", 1, 0)
+            gInsert(oCI, "tdInventory", "InventoryID, InventoryDesc", 9401, "SX Inventur")
+            gInsert(oCI, "tdInventoryPos", "PosID, InventoryPosID, InventoryID, WarehouseID, ProductID, FixVariantID, BalanceSystem, BalanceCount, InventoryUnit, Unit, PriceOpen, PriceClose, Locked",
+                    9401, 9401, 9401, 9401, 9401, 0, 24, 2, "Kart", "Stk", 1, 1, 0)
+            mbUnitRowsMade = True
+        End SyncLock
     End Sub
 
     ''' <summary>A session of the administrator, logged in through the login page.</summary>
@@ -170,6 +200,30 @@ Public Class StockReportTests
         Dim sReport As String = msReport("StockWarehouseList", "<chkSubWarehouses>" & sSub & "</chkSubWarehouses><txtWarehouseFromExt>" & sWarehouse & "</txtWarehouseFromExt><txtWarehouseToExt>" & sWarehouse & "</txtWarehouseToExt>" & msProducts)
         Assert.Contains(sShown, sReport)
         If sSub = "" Then Assert.DoesNotContain("ST Regal A", sReport)
+    End Sub
+
+    ' "Only not expired" ticked leaves the expired batch's 5 Stk out, unticked counts them.
+    <Theory>
+    <InlineData("-1", "10 Stk")>
+    <InlineData("", "15 Stk")>
+    Public Sub StockWarehouseListOnlyNotExpired(ByVal sOnlyNotExpired As String, ByVal sShown As String)
+        Dim sReport As String = msReport("StockWarehouseList", "<chkOnlyNotExpired>" & sOnlyNotExpired & "</chkOnlyNotExpired><txtProductFromExt>SX-1</txtProductFromExt><txtProductToExt>SX-1</txtProductToExt>")
+        Assert.Contains("SX-1 | Kiste | " & sShown & " | ", sReport)
+    End Sub
+
+    ' In the stock unit (LME) a product without one shows its base unit.
+    <Fact>
+    Public Sub StockUnitFallsBackToBaseUnit()
+        Assert.Contains("SX-1 | Kiste |  | Stk", msReport("CountingList", "<txtInventory>9401</txtInventory><chkShowInLME>-1</chkShowInLME>"))
+        Assert.Contains(" | 3 | Stk | ", msReport("SessionPosList", "<chkAllDivisions>-1</chkAllDivisions><cboUnitType>LME</cboUnitType><txtProductFromExt>SX-1</txtProductFromExt><txtProductToExt>SX-1</txtProductToExt>"))
+    End Sub
+
+    ' 2 Kart counted are the 24 Stk booked: the valuation footers total them in base units as the rows
+    ' do, and the difference list has no difference to show.
+    <Fact>
+    Public Sub CountedInventoryUnitConvertedInTotalsAndDifferences()
+        Assert.Contains(vbLf & "Summe: |  |  |  |  | 24.0000 |  |  | 24.0000 | 0.0000", msReport("ValuationList", "<cboInventory>9401</cboInventory>"))
+        Assert.Contains("Keine Daten vorhanden.", msReport("DifferencyList", "<txtInventory>9401</txtInventory><cboUnitType>SystemUnit</cboUnitType><chkShowOnlyDifferences>-1</chkShowOnlyDifferences>"))
     End Sub
 
     ' The batch trace without a stock state shows every batch.

@@ -204,7 +204,7 @@ Public Class CountingList
 
             'Entity Unit setzen
             rsData.Fields("Unit").Value = IIf(bShowInLME, rsData.Fields("HIDDENStockUnit").sValue, rsData.Fields("HIDDENBaseUnit").sValue)
-            If bShowInLME And IsDBNull(rsData.Fields("Unit").Value) Then
+            If bShowInLME And rsData.Fields("Unit").sValue = "" Then
                 'Falls LME ungleich Basis-ME ist, muss ein Datensatz dafür vorhanden sein, darum hier Fall nicht vorhanden einfach Base-ME anzeigen
                 rsData.Fields("Unit").Value = rsData.Fields("HIDDENBaseUnit").Value
             End If

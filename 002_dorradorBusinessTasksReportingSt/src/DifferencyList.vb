@@ -302,7 +302,9 @@ Public Class DifferencyList
 			End If
 			
 			' Only Differencies Requested?
-			If bOnlyDifferencies Then sWhere = gsClauseAnd(sWhere, "tdInventoryPos.BalanceSystem <> tdInventoryPos.BalanceCount")
+			' Both quantities are compared in base units, as the rows convert them.
+			If bOnlyDifferencies Then sWhere = gsClauseAnd(sWhere, "tdInventoryPos.BalanceSystem * ISNULL((SELECT UnitConversion FROM tdProductUnits WHERE tdProductUnits.ProductID = tdInventoryPos.ProductID AND tdProductUnits.Unit = tdInventoryPos.Unit), 1)" & _
+				" <> tdInventoryPos.BalanceCount * ISNULL((SELECT UnitConversion FROM tdProductUnits WHERE tdProductUnits.ProductID = tdInventoryPos.ProductID AND tdProductUnits.Unit = ISNULL(tdInventoryPos.InventoryUnit, tdInventoryPos.Unit)), 1)")
 			
 			msGetClause = sWhere
 			

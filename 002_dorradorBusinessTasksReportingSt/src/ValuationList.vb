@@ -18,6 +18,11 @@ Imports Dictionary = dorrador.Sys.Main.Dictionary
 Public Class ValuationList
     Implements IRptInterface
 
+    ' The counted quantity in base units for the footers, converted as the rows convert it
+    ' (ProductUnit: a unit without a tdProductUnits row counts as the base unit).
+    Private Const msBalanceCountBase As String = "balanceCount * ISNULL((SELECT UnitConversion FROM tdProductUnits WHERE tdProductUnits.ProductID = tdInventoryPos.ProductID" _
+        & " AND tdProductUnits.Unit = ISNULL(tdInventoryPos.InventoryUnit, tdInventoryPos.Unit)), 1)"
+
     ''' <summary>
     ''' Die Methode liefert die Überschrift des Reports.
     ''' </summary>
@@ -236,7 +241,7 @@ Public Class ValuationList
         ' The totals are summed in SQL over every row matching the filter, not only the
         ' current page, so a warehouse that spans several pages still gets its full total.
         rs = grsGetDBRecordset(oClientInfo,
-                               "sum(balanceSystem * PriceOpen) as SumOpen , sum(balanceCount * PriceClose) as SumClose",
+                               "sum(balanceSystem * PriceOpen) as SumOpen , sum(" & msBalanceCountBase & " * PriceClose) as SumClose",
                                "tdInventoryPos " _
                                & " INNER JOIN tdProducts ON tdInventoryPos.ProductID = tdProducts.ProductID " _
                                & " LEFT OUTER JOIN tdProductGroups ON tdProducts.ProductGroup = tdProductGroups.ProductGroupName " _
@@ -289,7 +294,7 @@ Public Class ValuationList
         ' This is the same query as the group footer but without the warehouse restriction, so
         ' it totals every warehouse the filter selects.
         rs = grsGetDBRecordset(oClientInfo,
-                               "sum(balanceSystem * PriceOpen) as SumOpen , sum(balanceCount * PriceClose) as SumClose",
+                               "sum(balanceSystem * PriceOpen) as SumOpen , sum(" & msBalanceCountBase & " * PriceClose) as SumClose",
                                "tdInventoryPos " _
                                & " INNER JOIN tdProducts ON tdInventoryPos.ProductID = tdProducts.ProductID " _
                                & " LEFT OUTER JOIN tdProductGroups ON tdProducts.ProductGroup = tdProductGroups.ProductGroupName " _

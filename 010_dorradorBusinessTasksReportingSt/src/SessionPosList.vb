@@ -230,7 +230,7 @@ Public Class SessionPosList
                     dblTargetQuantity = dblCalcQuantity
                     dblCalcPrice = rsSource.Fields("HIDDENPrice").cValue
                 Case "LME"
-                    sUnit = IIf(IsDBNull(rsSource.Fields("HIDDENStockUnit").sValue), rsSource.Fields("CalcUnit").sValue, rsSource.Fields("HIDDENStockUnit").sValue)
+                    sUnit = IIf(rsSource.Fields("HIDDENStockUnit").sValue = "", rsSource.Fields("CalcUnit").sValue, rsSource.Fields("HIDDENStockUnit").sValue)
                     ProductUnit.gbConvertToTargetUnit(oClientInfo, dblCalcQuantity, sUnit, rsSource.Fields("EntityProducts").lValue, dblTargetQuantity)
                     ProductUnit.gbConvertToBaseUnit(oClientInfo, rsSource.Fields("HIDDENPrice").cValue, sUnit, rsSource.Fields("EntityProducts").lValue, dblCalcPrice)
             End Select

@@ -341,7 +341,7 @@ Public Class StockWarehouseList
         End If
 
         Dim sClauseVariant As String
-        If gsGetXMLText(sParams, "chkOnlyNotExpired") <> "-1" Then
+        If gsGetXMLText(sParams, "chkOnlyNotExpired") = "-1" Then
             ' The subquery is correlated through sm and sw from the outer query. A stock row with
             ' no matching variant is never excluded. The dimension tables are outer joined, so a
             ' variant flagged as expired is enough by itself to match.
