@@ -48,6 +48,27 @@ Public Class ProductTermsTests
         Assert.Equal(14, CInt(mvValue("SELECT ProcurementTime FROM tdProductSuppliers WHERE ProductID=800903 AND SupplierID=803 AND Price=5.25")))
     End Sub
 
+    ' Saved a second time, a row keeps one price and one discount per tier, for customers, projects and suppliers.
+    <Fact>
+    Public Sub ProductTermsSavedTwiceKeepOneRowPerTier()
+        Dim oCI As ClientInfo = moCore.oClientInfo
+        Dim sTerms As String = "<txtPrice_R0>10</txtPrice_R0><txtDiscount_R0>2</txtDiscount_R0><txtXmlDetailValues_R0><DlgParams><txtPriceQuantity_R0>10</txtPriceQuantity_R0>" &
+            "<txtPrice_R0>9</txtPrice_R0><txtDiscountQuantity_R0>10</txtDiscountQuantity_R0><txtDiscount_R0>5</txtDiscount_R0></DlgParams></txtXmlDetailValues_R0></DlgParams>"
+        Dim fnRow As Func(Of String, Integer, Boolean, String) = Function(sKey, lID, bSaved) "<DlgParams><txt" & sKey & "ID_R0>" & lID & "</txt" & sKey & "ID_R0>" &
+            If(bSaved, "<txt" & sKey & "IDOrig_R0>" & lID & "</txt" & sKey & "IDOrig_R0>", "") & sTerms
+        For Each bSaved As Boolean In {False, True}
+            Assert.True(ProductCustomersT.gbUpdateProductCustomers(oCI, 800905, fnRow("Customer", 805, bSaved)))
+            Assert.True(ProductProjectsT.gbUpdateProjectProducts(oCI, 805, fnRow("Product", 800905, bSaved)))
+            Assert.True(ProductSuppliersT.gbUpdateProductSuppliers(oCI, 800905, fnRow("Supplier", 805, bSaved)))
+        Next
+        ' The base price and discount (quantity 0) and the tier of quantity 10; a supplier's base values are in tdProductSuppliers.
+        For Each sTable As String In {"tdProductCustomerPrices", "tdProductCustomerDiscounts", "tdProductProjectPrices", "tdProductProjectDiscounts"}
+            Assert.Equal(2, CInt(mvValue("SELECT COUNT(*) FROM " & sTable & " WHERE ProductID=800905")))
+        Next
+        Assert.Equal(1, CInt(mvValue("SELECT COUNT(*) FROM tdProductSupplierPrices WHERE ProductID=800905 AND Quantity=10")))
+        Assert.Equal(1, CInt(mvValue("SELECT COUNT(*) FROM tdProductSupplierDiscounts WHERE ProductID=800905 AND Quantity=10")))
+    End Sub
+
     <Fact>
     Public Sub ProductSupplierDialogWithoutTableDefinitionLeavesNoOpenTransaction()
         Dim oCI As ClientInfo = moCore.goNewClientInfo()

@@ -36,11 +36,11 @@ CREATE TABLE tdStockLocks (StockLockID int NOT NULL PRIMARY KEY, EntityName nvar
 CREATE TABLE tdSuppliers (SupplierID int NOT NULL PRIMARY KEY, CurrencyUnit nvarchar(10) NULL, PrintVariants int NULL);
 CREATE TABLE tdProductSuppliers (ProductID int NOT NULL, SupplierID int NOT NULL, CurrUnit nvarchar(10) NULL,
     Price decimal(19,4) NULL, Discount decimal(19,4) NULL, PriceUnit decimal(19,4) NULL);
-CREATE TABLE tdProductSupplierPrices (PriceID int NOT NULL PRIMARY KEY, ProductID int NOT NULL, SupplierID int NULL, Quantity decimal(19,4) NULL, Price decimal(19,4) NULL, VariantID int NULL);
-CREATE TABLE tdProductSupplierDiscounts (DiscountID int NOT NULL PRIMARY KEY, ProductID int NOT NULL, SupplierID int NULL, Quantity decimal(19,4) NULL, Discount decimal(19,4) NULL, VariantID int NULL);
+CREATE TABLE tdProductSupplierPrices (PriceID int NOT NULL PRIMARY KEY, ProductID int NOT NULL, SupplierID int NULL, Quantity decimal(19,4) NULL, Price decimal(19,4) NULL, VariantID int NOT NULL DEFAULT 0);
+CREATE TABLE tdProductSupplierDiscounts (DiscountID int NOT NULL PRIMARY KEY, ProductID int NOT NULL, SupplierID int NULL, Quantity decimal(19,4) NULL, Discount decimal(19,4) NULL, VariantID int NOT NULL DEFAULT 0);
 CREATE TABLE tdProductCustomers (ProductID int NOT NULL, CustomerID int NOT NULL, ReferenceNumber nvarchar(50) NULL, CurrUnit nvarchar(10) NULL);
-CREATE TABLE tdProductCustomerPrices (PriceID int NOT NULL PRIMARY KEY, ProductID int NOT NULL, CustomerID int NULL, Quantity decimal(19,4) NULL, Price decimal(19,4) NULL, VariantID int NULL);
-CREATE TABLE tdProductCustomerDiscounts (DiscountID int NOT NULL PRIMARY KEY, ProductID int NOT NULL, CustomerID int NULL, Quantity decimal(19,4) NULL, Discount decimal(19,4) NULL, VariantID int NULL);
+CREATE TABLE tdProductCustomerPrices (PriceID int NOT NULL PRIMARY KEY, ProductID int NOT NULL, CustomerID int NULL, Quantity decimal(19,4) NULL, Price decimal(19,4) NULL, VariantID int NOT NULL DEFAULT 0);
+CREATE TABLE tdProductCustomerDiscounts (DiscountID int NOT NULL PRIMARY KEY, ProductID int NOT NULL, CustomerID int NULL, Quantity decimal(19,4) NULL, Discount decimal(19,4) NULL, VariantID int NOT NULL DEFAULT 0);
 CREATE TABLE tdPriceListProducts (PriceID int NOT NULL PRIMARY KEY, PricelistID int NULL, ProductID int NOT NULL, Quantity decimal(19,4) NULL, Price decimal(19,4) NULL, PriceUnit decimal(19,4) NULL, VariantID int NULL);
 CREATE TABLE tdDiscountListProducts (DiscountID int NOT NULL PRIMARY KEY, DiscountListID int NULL, ProductID int NOT NULL, Quantity decimal(19,4) NULL, Discount decimal(19,4) NULL, VariantID int NULL);
 CREATE TABLE tdProductDimensions (ProductID int NOT NULL, DimensionID int NOT NULL);

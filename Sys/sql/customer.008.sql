@@ -38,8 +38,8 @@ CREATE TABLE tdCountryGroups (CountryGroupName nvarchar(50), DefaultCustomer int
 -- Appointments and tasks (Appointment, AppointmentTools, Task, TaskTools)
 CREATE TABLE tsTasks (TaskID int, TaskSeriesID int, ResourcePlanningID int, TaskCycle int, TaskDate datetime, TaskDueDate datetime, TaskTimeFrom nvarchar(20),
     TaskTimeTo nvarchar(20), ReminderDate datetime, Remind int, TaskDesc nvarchar(255), TaskText nvarchar(max), TaskLocation nvarchar(100), UserName nvarchar(50),
-    CreatorName nvarchar(50), CreationDate datetime, CreationUser nvarchar(50), TaskType int, TaskCommand nvarchar(255), TaskDone int, PercentComplete int,
-    TaskState int, Importance int);
+    CreatorName nvarchar(50), CreationDate datetime, CreationUser nvarchar(50), TaskType int, TaskCommand nvarchar(255), TaskDone int DEFAULT 0, PercentComplete int,
+    TaskState int DEFAULT 0, Importance int);
 CREATE TABLE tsTaskSeries (TaskSeriesID int, TaskID int, SeriesEndDate datetime, TaskCycleCount int, SeriesDayCount int, SeriesDayMode int, SeriesWeekCount int,
     Monday int, Tuesday int, Wednesday int, Thursday int, Friday int, Saturday int, Sunday int, SeriesMonthMode int, SeriesMonthCount int, SeriesMonthDayCount int,
     SeriesMonthDayID int, SeriesMonthWeekID int, SeriesYearMode int, SeriesYearDayCount int, SeriesYearMonthID int);
@@ -62,8 +62,8 @@ ALTER TABLE tdProductCustomers ADD PriceText nvarchar(255);
 ALTER TABLE tdProductCustomers ADD PriceDate datetime;
 ALTER TABLE tdProductCustomers ADD DescriptionText nvarchar(max);
 CREATE TABLE tdProductProjects (ProjectID int, ProductID int, ReferenceNumber nvarchar(50), CurrUnit nvarchar(10), Name1 nvarchar(100), Name2 nvarchar(100), PriceDecimals int);
-CREATE TABLE tdProductProjectPrices (PriceID int, ProjectID int, ProductID int, Quantity decimal(19,4), Price decimal(19,4), VariantID int);
-CREATE TABLE tdProductProjectDiscounts (DiscountID int, ProjectID int, ProductID int, Quantity decimal(19,4), Discount decimal(19,4), VariantID int);
+CREATE TABLE tdProductProjectPrices (PriceID int, ProjectID int, ProductID int, Quantity decimal(19,4), Price decimal(19,4), VariantID int NOT NULL DEFAULT 0);
+CREATE TABLE tdProductProjectDiscounts (DiscountID int, ProjectID int, ProductID int, Quantity decimal(19,4), Discount decimal(19,4), VariantID int NOT NULL DEFAULT 0);
 ALTER TABLE tdProductSuppliers ADD ProductPurchaseNumber nvarchar(50);
 ALTER TABLE tdProductSuppliers ADD ProductPurchaseName1 nvarchar(100);
 ALTER TABLE tdProductSuppliers ADD ProductPurchaseName2 nvarchar(100);
@@ -76,8 +76,8 @@ ALTER TABLE tdProductSuppliers ADD ExternalProduction int;
 CREATE TABLE tdSupplierProjectProducts (SupplierProjectID int, ProductID int, ProductPurchaseNumber nvarchar(50), PurchaseUnit nvarchar(20), PriceDate datetime,
     CurrUnit nvarchar(10), Price decimal(19,4), Discount decimal(19,4), ProductPurchaseName1 nvarchar(100), ProductPurchaseName2 nvarchar(100), PriceUnit decimal(19,4),
     ProcurementTime int, MinQuantity decimal(19,4), ExternalProduction int, PriceDecimals int);
-CREATE TABLE tdSupplierProjectProductPrices (PriceID int, SupplierProjectID int, ProductID int, Quantity decimal(19,4), Price decimal(19,4), VariantID int);
-CREATE TABLE tdSupplierProjectProductDiscounts (DiscountID int, SupplierProjectID int, ProductID int, Quantity decimal(19,4), Discount decimal(19,4), VariantID int);
+CREATE TABLE tdSupplierProjectProductPrices (PriceID int, SupplierProjectID int, ProductID int, Quantity decimal(19,4), Price decimal(19,4), VariantID int NOT NULL DEFAULT 0);
+CREATE TABLE tdSupplierProjectProductDiscounts (DiscountID int, SupplierProjectID int, ProductID int, Quantity decimal(19,4), Discount decimal(19,4), VariantID int NOT NULL DEFAULT 0);
 -- Product lists (ProductLists; the table name is spelled as the code spells it)
 CREATE TABLE tdProductLists (ProductListID int, EntityID int, EntityRecordID int);
 CREATE TABLE tdProductListPosistions (ProductListPosID int, ProductListID int, ProductID int, VariantID int);
