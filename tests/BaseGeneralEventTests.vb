@@ -69,6 +69,23 @@ Public Class BaseGeneralEventTests
     End Sub
 
     <Fact>
+    Public Sub MoveFilesMovesIntoTheDocumentFolder()
+        Dim oCI As ClientInfo = moCore.goNewClientInfo()
+        oCI.sDocPath = IO.Path.Combine(moCore.sDataFolder, "movedocs")
+        Dim sSource As String = IO.Path.Combine(moCore.sDataFolder, "movesource25") & IO.Path.DirectorySeparatorChar
+        ' A target starting with "." lies in the document path's folder of the encrypted database name.
+        Dim sTarget As String = IO.Path.Combine(oCI.sDocPath, dorrador.Sys.Tools.StringFunctions.gsEncryptString("wfUser_Demo"), "VBDocs")
+        IO.Directory.CreateDirectory(sSource)
+        IO.Directory.CreateDirectory(sTarget)
+        IO.File.WriteAllText(sSource & "d.txt", "D")
+        gExec(oCI, "INSERT INTO tdMoveFiles (MoveKey, MoveSource, MoveTarget, MoveInterval, MoveNextTime) VALUES ('M25', @p0, './VBDocs/', 60, NULL)", sSource)
+        Assert.True(mbRaiseLogin(oCI))
+        gExec(oCI, "DELETE FROM tdMoveFiles WHERE MoveKey='M25'")
+        Assert.True(IO.File.Exists(IO.Path.Combine(sTarget, "d.txt")))
+        Assert.False(IO.File.Exists(sSource & "d.txt"))
+    End Sub
+
+    <Fact>
     Public Sub TemplateImportImportsDataviewFormAndReport()
         Dim oCI As ClientInfo = moCore.goNewClientInfo()
         oCI.sAppPath = ProductSaveTests.gsWebPath()
@@ -91,15 +108,22 @@ Public Class BaseGeneralEventTests
         DataParams.glParamExecute(oCI, "INSERT INTO tsUsers (UserName, UserPWD, UserDesc, UserInitials, InActive) VALUES ('Maier', '', 'Eva Maier', 'EM', 0)", PublicEnums.glDataSourceSystem)
         DataParams.glParamExecute(oCI, "INSERT INTO tsUserDatabases (UserID, DatabaseName) VALUES ('EM', 'wfUser_Demo')", PublicEnums.glDataSourceSystem)
         DataParams.glParamExecute(oCI, "INSERT INTO tsUserGroupMembers (UserGroup, MemberName, MemberType) VALUES ('VERK', 'EM', 0)", PublicEnums.glDataSourceSystem)
+        ' VERK belongs to the group LEIT (a group link, MemberType -1).
+        DataParams.glParamExecute(oCI, "INSERT INTO tsUserGroups (UserGroupInitials, UserGroupDesc) VALUES ('LEIT', 'Leitung')", PublicEnums.glDataSourceSystem)
+        DataParams.glParamExecute(oCI, "INSERT INTO tsUserGroupMembers (UserGroup, MemberName, MemberType) VALUES ('LEIT', 'VERK', -1)", PublicEnums.glDataSourceSystem)
         GeneralProperties.gbSetGeneralProperty(oCI, "UpdateDatabaseUsers", "0")
         GeneralProperties.gbSetGeneralProperty(oCI, "UpdateDatabaseUserGroups", "0")
         GeneralProperties.gbSetGeneralProperty(oCI, "UpdateMainUserGroup", "0")
         Assert.True(mbRaiseLogin(oCI))
         Assert.Equal("Eva Maier", gvValue(oCI, "SELECT UserName FROM tsDatabaseUsers WHERE UserInitials='EM' AND UserType=0"))
-        Assert.Equal(1, CInt(gvValue(oCI, "SELECT COUNT(*) FROM tsUserGroups WHERE UserGroupInitials='VERK'")))
+        Assert.Equal(1, CInt(gvValue(oCI, "SELECT COUNT(*) FROM tsUserGroups WHERE UserGroupInitials='VERK' AND UserGroupDesc='Verkauf'")))
+        Assert.Equal("Leitung", gvValue(oCI, "SELECT UserGroupDesc FROM tsUserGroups WHERE UserGroupInitials='LEIT'"))
+        Assert.Equal(1, CInt(gvValue(oCI, "SELECT COUNT(*) FROM tsUserGroupMembers WHERE UserGroup='LEIT' AND MemberName='VERK' AND MemberType=-1")))
         Assert.Equal(2, CInt(gvValue(oCI, "SELECT COUNT(*) FROM tsUserGroupMembers WHERE UserGroup='VERK' AND MemberType=0")))
         Assert.Equal(1, CInt(gvValue(oCI, "SELECT COUNT(*) FROM tsUserGroupMembers WHERE UserGroup='AL001' AND MemberName='EM'")))
         Assert.Equal("2", GeneralProperties.gsGetGeneralProperty(oCI, "UpdateDatabaseUsers"))
+        DataParams.glParamExecute(oCI, "DELETE FROM tsUserGroupMembers WHERE UserGroup='LEIT'", PublicEnums.glDataSourceSystem)
+        DataParams.glParamExecute(oCI, "DELETE FROM tsUserGroups WHERE UserGroupInitials='LEIT'", PublicEnums.glDataSourceSystem)
     End Sub
 
 End Class

@@ -50,10 +50,10 @@ Public Class MoveFiles
 
         Try
             ' A target starting with "." goes below the document path in a folder named from the
-            ' encrypted database name. Mid from position 1 keeps the dot.
+            ' encrypted database name; the dot itself is dropped.
             If StringFunctions.Left(sMoveTarget, 1) = "." Then
                 sMoveTarget = oClientInfo.sDocPath & "\" & _
-                    StringFunctions.gsEncryptString(oClientInfo.oClientProperties.sCurrentDatabase(False)) & StringFunctions.Mid(sMoveTarget, 1)
+                    StringFunctions.gsEncryptString(oClientInfo.oClientProperties.sCurrentDatabase(False)) & StringFunctions.Mid(sMoveTarget, 2)
             End If
 
             oFolder = FileSystem.GetFolder(sMoveSource)

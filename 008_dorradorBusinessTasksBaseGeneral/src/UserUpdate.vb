@@ -165,7 +165,7 @@ Public Class UserUpdate
     
         If Not DataMethods.gbDBExists(oClientInfo, "UserGroupInitials", "tsUserGroups", sCrit) Then
             'Beschreibung aus vorhandenen Daten holen
-            sUserGroupDesc = DataMethods.gsGetDBValue(oClientInfo, "UserGroupDesc", "tsUserGroups", sCrit)
+            sUserGroupDesc = DataMethods.gsGetDBValue(oClientInfo, "UserGroupDesc", "tsUserGroups", sCrit, "", wfEnumDataSources.wfDataSourceSystem)
             'einfügen
             sSql = "INSERT INTO tsUserGroups(UserGroupInitials,UserGroupDesc) " & _
                 " VALUES (" & DataTools.gsStr2Sql(sUserGroup) & "," & DataTools.gsStr2Sql(sUserGroupDesc) & ")"
@@ -198,9 +198,9 @@ Public Class UserUpdate
     
         'Unterbenutzergruppen
         sCrit = "MemberType=-1 AND MemberName=" & DataTools.gsStr2Sql(sUserGroup)
-        ' Selects the groups that list sUserGroup as a member (MemberType -1). Each one is handled
-        ' recursively before its link row is checked.
-        ors = DataMethods.grsGetDBRecordset(oClientInfo, "UserGroup", "tsUserGroupMembers", sCrit, "", "")
+        ' Selects the groups that list sUserGroup as a member (MemberType -1) in the system database.
+        ' Each one is handled recursively before its link row is checked.
+        ors = DataMethods.grsGetDBRecordset(oClientInfo, "UserGroup", "tsUserGroupMembers", sCrit, "", "", wfEnumDataSources.wfDataSourceSystem)
     
         While Not ors.EOF
             'Rekursiv mit den Untergruppen durchführen
