@@ -34,7 +34,7 @@ Public Class AppointmentTaskTests
         Assert.NotEqual(0, lID)
         Dim lPlanID As Integer = CInt(mvValue("SELECT ResourcePlanningID FROM tsTasks WHERE TaskID=@p0 AND TaskDesc='Besprechung 008'", lID))
         Dim lAllocID As Integer = CInt(mvValue("SELECT PlanningAllocationID FROM tdResourcePlanningAllocation WHERE PlanningID=@p0", lPlanID))
-        Assert.Equal("KB", mvValue("SELECT UserName FROM tsTasks WHERE TaskType=4 AND TaskCommand=@p0", "plannings;" & lPlanID & ";" & lAllocID))
+        Assert.Equal("KB", mvValue("SELECT UserName FROM tsTasks WHERE TaskType=3 AND TaskCommand=@p0", "plannings;" & lPlanID & ";" & lAllocID))
 
         Dim oLoaded As New Appointment
         Assert.True(oLoaded.gbLoad(oCI, lID))
@@ -45,6 +45,25 @@ Public Class AppointmentTaskTests
         Assert.True(oLoaded.gbDel())
         Assert.Equal(0, CInt(mvValue("SELECT COUNT(*) FROM tsTasks WHERE TaskID=@p0", lID)))
         Assert.Equal(0, CInt(mvValue("SELECT COUNT(*) FROM tdResourcePlannings WHERE PlanningID=@p0", lPlanID)))
+    End Sub
+
+    ' Saved in the program's German culture, and saved again with only its location changed.
+    <Fact>
+    Public Sub AppointmentSavedAgainKeepsItsCalendarEntries()
+        Dim oCI As ClientInfo = moCore.oClientInfo
+        Dim oCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim lID As Integer = moNewAppointment("Wieder 008", "2026-03-05 10:00:00", "2026-03-05 11:30:00").glSave(oCI)
+            Dim oLoaded As New Appointment
+            oLoaded.gbLoad(oCI, lID)
+            oLoaded.oMember.Prop("TaskLocation") = "Raum 2"
+            Assert.Equal(lID, oLoaded.glSave(oCI))
+            Assert.Equal(5400D, CDec(mvValue("SELECT Seconds FROM tdResourcePlanningAllocation WHERE PlanningID=@p0", oLoaded.lPlanID)))
+            Assert.Equal(1, CInt(mvValue("SELECT COUNT(*) FROM tdResourceAllocation WHERE AllocationPlanID=@p0 AND AllocTo=@p1", oLoaded.lPlanID, New Date(2026, 3, 5, 11, 30, 0))))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = oCulture
+        End Try
     End Sub
 
     <Fact>
@@ -60,7 +79,7 @@ Public Class AppointmentTaskTests
     <Theory>
     <InlineData(1, "SeriesDayMode=0;SeriesDayCount=2", "2026-04-10", "04-02;04-04;04-06;04-08;04-10")>
     <InlineData(2, "SeriesWeekCount=1;Monday=-1;Thursday=-1", "2026-04-16", "04-02;04-06;04-09;04-13;04-16")>
-    <InlineData(4, "SeriesMonthMode=1;SeriesMonthCount=1;SeriesMonthDayCount=2", "2026-07-02", "04-02;05-02;06-02;07-02")>
+    <InlineData(4, "SeriesMonthMode=1;SeriesMonthCount=1;SeriesMonthDayCount=2;TaskCycleCount=3", "2026-12-02", "04-02;05-02;06-02;07-02")>
     <InlineData(6, "SeriesYearMode=1;SeriesYearMonthID=4;SeriesYearDayCount=2", "2028-04-02", "04-02;04-02;04-02")>
     Public Sub AppointmentSeriesElementsAreCreated(ByVal lCycle As Integer, ByVal sSettings As String, ByVal sEnd As String, ByVal sDays As String)
         Dim oCI As ClientInfo = moCore.oClientInfo
@@ -75,9 +94,9 @@ Public Class AppointmentTaskTests
         Dim rs As Recordset = DataParams.grsGetParamRecordset(oCI, "SELECT TaskDate FROM tsTasks WHERE TaskSeriesID=@p0 ORDER BY TaskDate", PublicEnums.glDataSourceCustomer, lSeriesID)
         Dim colDates As New List(Of String)
         Do While Not rs.EOF
-            ' Each element keeps the time of day; a month series' first candidate is the start day itself.
+            ' Each element keeps the time of day; the first appointment's date is not repeated.
             Assert.Equal(9, rs("TaskDate").dtValue.Hour)
-            If Not colDates.Contains(rs("TaskDate").dtValue.ToString("yyyy-MM-dd")) Then colDates.Add(rs("TaskDate").dtValue.ToString("yyyy-MM-dd"))
+            colDates.Add(rs("TaskDate").dtValue.ToString("yyyy-MM-dd"))
             rs.MoveNext()
         Loop
         Assert.Equal(sDays, String.Join(";", colDates.ConvertAll(Function(s) s.Substring(5))))
@@ -111,6 +130,31 @@ Public Class AppointmentTaskTests
         Assert.Equal(0, CInt(mvValue("SELECT COUNT(*) FROM tsTasks WHERE TaskID=@p0 OR TaskCommand=@p1", lID, "Tasks;" & lID)))
     End Sub
 
+    ' A weekly task done: its next occurrence is a new open task of its user, who logged in before.
+    <Fact>
+    Public Sub WeeklyTaskDoneRepeatsAsNewTask()
+        Dim oCI As ClientInfo = moCore.oClientInfo
+        DataParams.glParamExecute(oCI, "INSERT INTO tsUsers (UserName, UserPWD, UserDesc, UserInitials, InActive) VALUES ('Wolf', @p0, 'Wolf', 'W25', 0)",
+                                  PublicEnums.glDataSourceSystem, dorrador.Sys.Tools.StringFunctions.gsEncryptString("wolf"))
+        DataParams.glParamExecute(oCI, "INSERT INTO tsUserDatabases (UserID, DatabaseName) VALUES ('W25', 'wfUser_Demo')", PublicEnums.glDataSourceSystem)
+        Dim oUser As ClientInfo = dorrador.Sys.Main.Tools.goLoginUser("Wolf", "wolf", CoreFixture.gsCustomerDatabase, "dorrador", 0, Date.MinValue, 0)
+        DataParams.glParamExecute(oCI, "DELETE FROM tsUserDatabases WHERE UserID='W25'", PublicEnums.glDataSourceSystem)
+        DataParams.glParamExecute(oCI, "DELETE FROM tsUsers WHERE UserInitials='W25'", PublicEnums.glDataSourceSystem)
+        Dim oTask As New Task
+        oTask.gbNew(oCI)
+        oTask.oMember.Prop("TaskDesc") = "Wochenbericht 008"
+        oTask.oMember.Prop("TaskDate") = New Date(2026, 5, 11, 9, 0, 0)
+        oTask.oMember.Prop("TaskDueDate") = New Date(2026, 5, 11, 12, 0, 0)
+        oTask.oMember.Prop("TaskCycle") = 2
+        oTask.oMember.Prop("UserName") = "W25"
+        Dim lID As Integer = oTask.glSave(oCI)
+        Assert.True(oTask.gbSetTaskDone(oCI))
+        oTask.oMember.Prop("TaskState") = 2
+        Assert.Equal(lID, oTask.glSave(oCI, True, True))
+        Assert.Equal(0, CInt(mvValue("SELECT TaskDone FROM tsTasks WHERE TaskDesc='Wochenbericht 008' AND TaskDate=@p0", New Date(2026, 5, 18, 9, 0, 0))))
+        Assert.Equal(1, TaskTools.glNewTasksAvail(oUser))
+    End Sub
+
     <Fact>
     Public Sub AppointmentResourceRemovedWithItsAgreementTask()
         Dim oCI As ClientInfo = moCore.oClientInfo
@@ -122,10 +166,10 @@ Public Class AppointmentTaskTests
         oLoaded.gbLoad(oCI, lID)
         Assert.Equal(2, oLoaded.AppointmentResources.lCount)
         Dim lPlanID As Integer = oLoaded.lPlanID
-        Assert.Equal(1, CInt(mvValue("SELECT COUNT(*) FROM tsTasks WHERE TaskType=4 AND UserName='RM' AND TaskCommand LIKE @p0", "plannings;" & lPlanID & ";%")))
+        Assert.Equal(1, CInt(mvValue("SELECT COUNT(*) FROM tsTasks WHERE TaskType=3 AND UserName='RM' AND TaskCommand LIKE @p0", "plannings;" & lPlanID & ";%")))
         Assert.True(oLoaded.AppointmentResources.bRemove(oCI, lResourceID))
         Assert.Equal(1, oLoaded.AppointmentResources.lCount)
-        Assert.Equal(0, CInt(mvValue("SELECT COUNT(*) FROM tsTasks WHERE TaskType=4 AND UserName='RM' AND TaskCommand LIKE @p0", "plannings;" & lPlanID & ";%")))
+        Assert.Equal(0, CInt(mvValue("SELECT COUNT(*) FROM tsTasks WHERE TaskType=3 AND UserName='RM' AND TaskCommand LIKE @p0", "plannings;" & lPlanID & ";%")))
         Assert.Equal(1, CInt(mvValue("SELECT COUNT(*) FROM tdResourcePlanningAllocation WHERE PlanningID=@p0", lPlanID)))
     End Sub
 

@@ -54,7 +54,7 @@ Namespace Global.dorrador.BusinessTasks.Resources
 
         ''' <summary>
         ''' Books a planned allocation of the plan (all of them when lPlanningAllocationID is 0)
-        ''' into the resource calendar, tdResourceAllocation.
+        ''' into the resource calendar, tdResourceAllocation, and marks it allocated.
         ''' </summary>
         Public Function bTransferDirectToAlloc(ByVal oClientInfo As ClientInfo, ByVal lPlanningID As Integer, ByVal lPlanningAllocationID As Integer, Optional ByVal lCalendarID As Integer = 0) As Boolean
             Dim rs As Recordset
@@ -69,7 +69,7 @@ Namespace Global.dorrador.BusinessTasks.Resources
                     BTDataAccess.glExecute(oClientInfo, "INSERT INTO tdResourceAllocation (AllocationID, CalendarID, AllocationPlanID, PlanningAllocationID, ResourceID, AllocFrom, AllocTo, AllocDesc) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7)",
                                            RecordID.glGetNextRecordID(oClientInfo, "tdResourceAllocation"), lCalendarID, lPlanningID, rs("PlanningAllocationID").lValue, rs("ResourceID").lValue,
                                            rs("FromTime").dtValue, rs("ToTime").dtValue, rs("TimeDesc").sValue)
-                    BTDataAccess.glExecute(oClientInfo, "UPDATE tdResourcePlanningAllocation SET Allocated=-1 WHERE PlanningAllocationID=@p0", rs("PlanningAllocationID").lValue)
+                    BTDataAccess.glExecute(oClientInfo, "UPDATE tdResourcePlanningAllocation SET Allocated=-1, State=@p1 WHERE PlanningAllocationID=@p0", rs("PlanningAllocationID").lValue, CInt(wfEnumPlanningState.etsAllocated))
                     rs.MoveNext()
                 Loop
                 Return True

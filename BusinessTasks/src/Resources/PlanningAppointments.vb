@@ -23,11 +23,20 @@ Namespace Global.dorrador.BusinessTasks.Resources
             Return bInit(oClientInfo, lPlanningID, "", 0)
         End Function
 
-        ''' <summary>Creates a plan of the category for the period and loads it; its ID (0 on failure).</summary>
+        ''' <summary>
+        ''' Creates a plan of the category for the period, loads it and books the period in the calendar
+        ''' (an entry of the plan without resource, until glAddResource plans one): an appointment makes
+        ''' its series elements before its resources are booked, and they are checked against it. Its ID
+        ''' (0 on failure).
+        ''' </summary>
         Public Function lCreate(ByVal oClientInfo As ClientInfo, ByVal sDesc As String, ByVal lCategory As Integer, ByVal dtFrom As Date, ByVal dtTo As Date, ByVal sUser As String) As Integer
             If sUser = "" Then sUser = oClientInfo.oClientProperties.sCurrentUser
             Dim lPlanningID As Integer = ToolFunctions.glCreatePlanning(oClientInfo, sDesc, lCategory, 0, dtFrom, dtTo, sUser)
-            If lPlanningID <> 0 Then bInit(oClientInfo, lPlanningID)
+            If lPlanningID <> 0 Then
+                bInit(oClientInfo, lPlanningID)
+                BTDataAccess.glExecute(oClientInfo, "INSERT INTO tdResourceAllocation (AllocationID, CalendarID, AllocationPlanID, PlanningAllocationID, ResourceID, AllocFrom, AllocTo, AllocDesc) VALUES (@p0, 0, @p1, 0, 0, @p2, @p3, @p4)",
+                                       RecordID.glGetNextRecordID(oClientInfo, "tdResourceAllocation"), lPlanningID, BTDataAccess.gvDate(dtFrom), BTDataAccess.gvDate(dtTo), sDesc)
+            End If
             Return lPlanningID
         End Function
 
@@ -38,8 +47,9 @@ Namespace Global.dorrador.BusinessTasks.Resources
         Public Function glAddResource(ByVal oClientInfo As ClientInfo, ByVal lResourceID As Integer, ByVal dtFrom As Date, ByVal dtTo As Date, ByVal sDesc As String, ByVal sAmount As String) As Integer
             Dim lPlanningID As Integer = oMember.lProp("PlanningID", 0)
             If lPlanningID = 0 Then Return 0
+            BTDataAccess.glExecute(oClientInfo, "DELETE FROM tdResourceAllocation WHERE AllocationPlanID=@p0 AND PlanningAllocationID=0", lPlanningID)
             Dim cSeconds As Decimal = DataTypeFunctions.gcCCur(sAmount) * 3600
-            Dim lAllocationID As Integer = ToolFunctions.glAddPlanningAllocationSeconds(oClientInfo, lPlanningID, lResourceID, dtFrom, dtTo, sDesc, cSeconds.ToString(Globalization.CultureInfo.InvariantCulture), "100")
+            Dim lAllocationID As Integer = ToolFunctions.glAddPlanningAllocationSeconds(oClientInfo, lPlanningID, lResourceID, dtFrom, dtTo, sDesc, DataTypeFunctions.gsCStr(cSeconds), "100")
             If lAllocationID <> 0 Then
                 BTDataAccess.glExecute(oClientInfo, "UPDATE tdResourcePlanningAllocation SET PlanningAllocationDesc=@p0, State=@p1 WHERE PlanningAllocationID=@p2",
                                        sDesc, CInt(wfEnumPlanningState.etsOpen), lAllocationID)
@@ -73,7 +83,7 @@ Namespace Global.dorrador.BusinessTasks.Resources
 
         ''' <summary>
         ''' Asks the users of the planned resources (lPlanningAllocationID; -1 = all of the loaded
-        ''' plan) for their agreement: a request task (type 4) per user with the command
+        ''' plan) for their agreement: a request task (type 3) per user with the command
         ''' plannings;&lt;plan&gt;;&lt;allocation&gt;, and the allocation gets the state given.
         ''' </summary>
         Public Function bCreateUserAgreementTasks(ByVal lPlanningAllocationID As Integer, Optional ByVal sText As String = "",
@@ -89,7 +99,7 @@ Namespace Global.dorrador.BusinessTasks.Resources
             Do While Not rs.EOF
                 If rs("UserInitials").sValue <> "" Then
                     Dim sDesc As String = If(sText <> "", sText, Sys.Main.Dictionary.gsTranslate(moClientInfo, "Terminanfrage") & ": " & rs("PlanningAllocationDesc").sValue)
-                    BTDataAccess.glExecute(moClientInfo, "INSERT INTO tsTasks (TaskID, TaskType, TaskCycle, TaskDesc, TaskCommand, UserName, CreatorName, TaskDate, TaskDueDate, CreationDate, TaskDone) VALUES (@p0, 4, 0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, 0)",
+                    BTDataAccess.glExecute(moClientInfo, "INSERT INTO tsTasks (TaskID, TaskType, TaskCycle, TaskDesc, TaskCommand, UserName, CreatorName, TaskDate, TaskDueDate, CreationDate, TaskDone) VALUES (@p0, 3, 0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, 0)",
                         RecordID.glGetNextRecordID(moClientInfo, "tsTasks"), sDesc, "plannings;" & lPlanningID & ";" & rs("PlanningAllocationID").lValue,
                         rs("UserInitials").sValue, sFromUserInitials, rs("FromTime").dtValue, rs("ToTime").dtValue, Date.Now)
                 End If
