@@ -1,6 +1,8 @@
 Imports System.IO
 Imports System.Globalization
+Imports System.Security.Cryptography
 Imports System.Security.Cryptography.Pkcs
+Imports System.Security.Cryptography.X509Certificates
 Imports dorrador.Sys.Data
 Imports dorrador.Sys.Tools
 Imports dorrador.BusinessTasks.Accounting.Tools
@@ -12,43 +14,40 @@ Public Class AccountingExportTests
     Private ReadOnly moCore As CoreFixture
     Private ReadOnly moCI As ClientInfo
 
-    ' A throw-away self-signed certificate standing in for the tax office's public key.
-    Private Const msCertificate As String = "-----BEGIN CERTIFICATE-----
-MIIDDTCCAfWgAwIBAgIUTj+F57M94LtmBmFCsnnFwUYmBrkwDQYJKoZIhvcNAQEL
-BQAwFjEUMBIGA1UEAwwLRWxzdGVyIFRlc3QwHhcNMjYxMjE1MDYyNzMzWhcNMzYx
-MjEyMDYyNzMzWjAWMRQwEgYDVQQDDAtFbHN0ZXIgVGVzdDCCASIwDQYJKoZIhvcN
-AQEBBQADggEPADCCAQoCggEBALNnwAfzj174YcAF1rWEgazVu8pjIh4SA5l8Rvaq
-WCPsTogb2XqANon+wyQPss+mN1XGxFCTkBV0nAAfO4PdSXAaceK3AjvvCjz79mda
-scxPa+o5TzXq2FjZUkavAmgInmhHsZ9p1zgeNoT5kyaeIO1U9gQ//f9e57UpwXi5
-VckzGo6BrV0RcbnKJm+RCno59deu9jcCNPEwFGW0h+CghjuIwfpjH/1HBoZ21EUW
-laNSNuxgfl1zX0nRQiG11dqgheErNGbj0DXWulCrRa90fdVVlh4I4d71fMa4yIXZ
-RQ9tl5kQ/AzCi08Eo9nJ+/2HCxQiPu7FiSObRw0oEnNuW/kCAwEAAaNTMFEwHQYD
-VR0OBBYEFA72grjsh45E4CA4QuU3IgQJHVpbMB8GA1UdIwQYMBaAFA72grjsh45E
-4CA4QuU3IgQJHVpbMA8GA1UdEwEB/wQFMAMBAf8wDQYJKoZIhvcNAQELBQADggEB
-AGLjBr3fUOYuEfYXVFjxOko8jkNfrmIxSHA07tLZ2mk8b9HfoJ9sGGw/gNriB5YG
-o1O8hNz241lhwR/6QITrh9lWCMxXLUrT2HRAdyBU8w6i0J1rlGeMLG0EIWumC+uM
-U9ct96/0p8pcAA5aQrnC5adO+8Z67wu7sU0K9KLFN/hhiskwpRK7dmgwMYXGpsqS
-5Q96Rf9zagVXSiqmNuWtGSycryrlyyqu0nk7L9Drdc5VGsMJX+a+1/ffSWDTrEMX
-gCIGlx247NPuY/wUQfHAhNRQHlMa2A4JTIk37hhLBZQeK/riSuCk6JDDpjEuJAqm
-W+b8O/19gPKJeRItMMN8FNI=
------END CERTIFICATE-----"
-
     Public Sub New(ByVal oCore As CoreFixture)
         moCore = oCore
         moCI = goDivisionClient()
     End Sub
 
+    ' The data part opened with the private key of the stand-in certificate (stubs/Elster). By hand, as Mono's
+    ' EnvelopedCms.Decrypt opens the user's certificate store: RSA gives the 3DES key, whose IV follows its OID;
+    ' the decrypted content is the data as a DER octet string.
+    Private Shared Function mabOpenDataPart(ByVal sBase64 As String) As Byte()
+        Dim abCms() As Byte = Convert.FromBase64String(sBase64)
+        Dim oCms As New EnvelopedCms
+        oCms.Decode(abCms)
+        Dim oKey As New X509Certificate2(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Elster2Cry.pfx"), "")
+        Dim lIV As Integer = BitConverter.ToString(abCms).IndexOf("06-08-2A-86-48-86-F7-0D-03-07-04-08-") \ 3 + 12
+        Dim oDes As New TripleDESCryptoServiceProvider With {.Key = DirectCast(oKey.PrivateKey, RSACryptoServiceProvider).Decrypt(oCms.RecipientInfos(0).EncryptedKey, False)}
+        oDes.IV = abCms.Skip(lIV).Take(8).ToArray()
+        Dim abZip() As Byte = oDes.CreateDecryptor().TransformFinalBlock(oCms.ContentInfo.Content, 0, oCms.ContentInfo.Content.Length)
+        Dim lHead As Integer = If(abZip(1) < &H80, 2, 2 + (abZip(1) And &H7F))
+        Using oZip As New Compression.GZipStream(New MemoryStream(abZip, lHead, abZip.Length - lHead), Compression.CompressionMode.Decompress), oText As New MemoryStream
+            oZip.CopyTo(oText)
+            Return oText.ToArray()
+        End Using
+    End Function
+
+    ' With the stand-in certificate the program ships (stubs/Elster, placed in ie50/accounting/... by the build).
     <Fact>
     Public Sub ElsterDeclarationIsEncryptedAndLoggedPlain()
-        Dim sCertFile As String = Path.Combine(moCI.sAppPath, "ie50", "accounting", "VAT", "VATDeclaration", "Elster", "Elster2Cry.b64.cer")
-        Directory.CreateDirectory(Path.GetDirectoryName(sCertFile))
-        File.WriteAllText(sCertFile, msCertificate)
         glExec(moCI, "INSERT INTO tdVATDeclarationPos (PosNr, PosDesc, Elster, ElsterDecimals, IsTaxPos) VALUES (5901, 'Umsätze 19%', 'Kz81', 2, 0)")
         glExec(moCI, "INSERT INTO tdVATDeclarationPos (PosNr, PosDesc, Elster, ElsterDecimals, IsTaxPos) VALUES (5902, 'Steuer 19%', '', 2, -1)")
         glExec(moCI, "INSERT INTO tdVATDeclarationList (ListID, ListYear, ListMonth, ListQuarter) VALUES (5901, 2026, 3, 0)")
         glExec(moCI, "INSERT INTO tdVATDeclarationListPos (ListID, VATPosNr, Amount) VALUES (5901, 5901, 1234.56)")
         glExec(moCI, "INSERT INTO tdVATDeclarationListPos (ListID, VATPosNr, Amount) VALUES (5901, 5902, 234.57)")
         glExec(moCI, "INSERT INTO tdGeneralProperties (PropertyName, PropertyValue, DivisionNr, FiscalYear) VALUES ('VATDeclaration_VATID', '9198011310010', 1, 0)")
+        glExec(moCI, "INSERT INTO tdGeneralProperties (PropertyName, PropertyValue, DivisionNr, FiscalYear) VALUES ('VATDeclaration_City', 'Lübeck', 1, 0)")
         Dim oParams As New DynamicObject
         oParams.Prop("RecordID") = 5901
         oParams.Prop("Testmerker") = "000000000"
@@ -65,10 +64,10 @@ W+b8O/19gPKJeRItMMN8FNI=
         End Try
 
         Assert.StartsWith("<?xml version=""1.0"" encoding=""ISO-8859-1"" ?><Elster xmlns=""http://www.elster.de/2002/XMLSchema""", sXml)
+        ' The data part is written in ISO-8859-1, as the header declares.
         Dim sData As String = sXml.Substring(sXml.IndexOf("<DatenTeil>") + 11)
-        Dim oCms As New EnvelopedCms
-        oCms.Decode(Convert.FromBase64String(sData.Substring(0, sData.IndexOf("</DatenTeil>"))))
-        Assert.Equal(1, oCms.RecipientInfos.Count)
+        Dim sPlain As String = Text.Encoding.GetEncoding("ISO-8859-1").GetString(mabOpenDataPart(sData.Substring(0, sData.IndexOf("</DatenTeil>"))))
+        Assert.Contains("<Ort>Lübeck</Ort>", sPlain)
         Dim sLog As String = CStr(gvValue(moCI, "SELECT ElsterLog FROM tdVATDeclarationList WHERE ListID=5901"))
         For Each sPart As String In {"<Jahr>2026</Jahr>", "<Zeitraum>03</Zeitraum>", "<Steuernummer>9198011310010</Steuernummer>", "<Kz10>1</Kz10>", "<Kz81>1234.56</Kz81>", "<Kz83>234.57</Kz83>"}
             Assert.Contains(sPart, sLog)

@@ -492,8 +492,8 @@ Public Class ElsterTransfer
 
             oX509 = CType(oParams.oProp("X509Certificate2"), X509Certificate2)
 
-            ' The text is converted with the system's default ANSI code page before compression.
-            bData = System.Text.Encoding.Default.GetBytes(sValue)
+            ' The text is converted to ISO-8859-1, as the document's header declares, before compression.
+            bData = System.Text.Encoding.GetEncoding("ISO-8859-1").GetBytes(sValue)
 
             Dim oStream As New MemoryStream
             Dim oZipStream As New GZipStream(oStream, CompressionMode.Compress)
