@@ -45,16 +45,14 @@ Namespace Global.dorrador.Sys.Data
                     End Using
                 End Using
             End Using
+            If sUploadFolder = "" AndAlso System.Web.HttpRuntime.AppDomainAppPath IsNot Nothing Then sUploadFolder = Path.Combine(System.Web.HttpRuntime.AppDomainAppPath, "CustomUpload")
             For Each sDatabase As String In colCustomers
                 If Not gbDatabaseExists(sDatabase) Then mCreate(sDatabase, sScriptFolder, "customer")
-            Next
-            If sUploadFolder = "" AndAlso System.Web.HttpRuntime.AppDomainAppPath IsNot Nothing Then sUploadFolder = Path.Combine(System.Web.HttpRuntime.AppDomainAppPath, "CustomUpload")
-            If sUploadFolder <> "" Then
-                For Each sDatabase As String In colCustomers
+                If sUploadFolder <> "" Then
                     Directory.CreateDirectory(Path.Combine(sUploadFolder, sDatabase))
                     Directory.CreateDirectory(Path.Combine(sUploadFolder, Tools.StringFunctions.gsEncryptString(sDatabase)))
-                Next
-            End If
+                End If
+            Next
             Return True
         End Function
 

@@ -67,13 +67,9 @@ Namespace Global.dorrador.Sys.DataViews
                     sField = sField.Substring(sField.IndexOf("."c) + 1)
                 End If
                 If Not oDataView.DataViewTables.bItemExists(sView) Then Continue For
-                If oField.lCompareType = PublicEnums.wfEnumCompareTypes.Contains Then
-                    sAnd &= If(sAnd = "", "", " AND ") & msColumn(oDataView, sView, sField) & " LIKE @p" & colValues.Count
-                    colValues.Add("%" & oField.sCompareValue & "%")
-                Else
-                    sAnd &= If(sAnd = "", "", " AND ") & msColumn(oDataView, sView, sField) & " = @p" & colValues.Count
-                    colValues.Add(oField.sCompareValue)
-                End If
+                Dim bContains As Boolean = (oField.lCompareType = PublicEnums.wfEnumCompareTypes.Contains)
+                sAnd &= If(sAnd = "", "", " AND ") & msColumn(oDataView, sView, sField) & If(bContains, " LIKE @p", " = @p") & colValues.Count
+                colValues.Add(If(bContains, "%" & oField.sCompareValue & "%", oField.sCompareValue))
             Next
             For Each sClause As String In oDataView.colAdditionalClauses
                 sAnd &= If(sAnd = "", "", " AND ") & "(" & sClause & ")"
