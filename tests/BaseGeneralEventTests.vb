@@ -50,6 +50,11 @@ Public Class BaseGeneralEventTests
         Assert.Equal(bSaved, dorrador.Web.EditSave.gbRunBaseUpdates(oCI, oUpdate))
         oCI.oErrors.bClear()
         Assert.Equal(sExpected, gvValue(oCI, "SELECT EntityDesc FROM tdBaseNumberFormats WHERE EntityName='Addresses'"))
+        If bSaved Then
+            ' The seeded production and purchase order formats keep their descriptions.
+            Assert.Equal("Produktionsaufträge", gvValue(oCI, "SELECT EntityDesc FROM tdBaseNumberFormats WHERE EntityName='PPSOrders'"))
+            Assert.Equal("Bestellungen", gvValue(oCI, "SELECT EntityDesc FROM tdBaseNumberFormats WHERE EntityName='PurchaseOrders'"))
+        End If
     End Sub
 
     <Fact>

@@ -11,3 +11,6 @@ INSERT INTO tsSysEvents (EventID, Publisher, EventName, AssemblyName, ClassName,
 -- Descriptions of the entities the production order prints name.
 UPDATE tsEntities SET DBDescField='Matchcode' WHERE EntityName='Products';
 INSERT INTO tsEntities (EntityID, EntityName, DBTableName, DBIndexField, ItemDescription, DBDescField) VALUES (901, 'WorkProcesses', 'tdWorkProcesses', 'WorkProcessID', 'Arbeitsgänge', 'Name1');
+-- The entities of the number formats customer.009.sql seeds (008's NumberFormatsEdit takes their descriptions from here).
+INSERT INTO tsEntities (EntityID, EntityName, DBTableName, DBIndexField, ItemDescription) VALUES (902, 'PPSOrders', 'tdPPSOrders', 'PPSOrderID', 'Produktionsaufträge');
+INSERT INTO tsEntities (EntityID, EntityName, DBTableName, DBIndexField, ItemDescription) VALUES (903, 'PurchaseOrders', 'tdPurchaseOrders', 'OrderID', 'Bestellungen');
