@@ -401,6 +401,19 @@ Public Class PrintTests
         Assert.Equal("R-9201.htm", DataParams.gvntGetParamValue(moCore.oClientInfo, "SELECT DocumentPath FROM tdDocuments WHERE DocumentID=@p0", 0, "", CInt(rs("DocumentIDs").sValue)))
         Assert.Contains("Schraube M8", IO.File.ReadAllText(IO.Path.Combine(oClient.sDocPath, oClient.oClientProperties.sCurrentDatabase, "R-9201.htm")))
     End Sub
+
+    ''' <summary>A new data view report saved before a data view is chosen is stored with data view 0.</summary>
+    <Fact>
+    Public Sub NewDataViewReportIsSavedWithoutDataView()
+        Dim oXml As New dorrador.Sys.Xml.XmlDocument
+        oXml.loadXML("<DlgParams><txtCurrReportID></txtCurrReportID><txtReportDesc>Kunden neu</txtReportDesc><txtDataSourceType>2</txtDataSourceType><cboBusinessData></cboBusinessData><cboDataView></cboDataView><cboForm>3</cboForm></DlgParams>")
+        Dim lReportID As Integer = dorrador.FrontendApp.Print.CustomReporting.glReportSave(moCore.oClientInfo, oXml)
+        Try
+            Assert.Equal(0, CInt(DataParams.gvntGetParamValue(moCore.oClientInfo, "SELECT UserDataViewID FROM tdCustomReports WHERE ReportID=@p0", 0, -1, lReportID)))
+        Finally
+            mExec("DELETE FROM tdCustomReports WHERE ReportID=@p0", lReportID)
+        End Try
+    End Sub
 End Class
 
 ''' <summary>A batch commit task's handler: notes publisher, event, params and the job's BatchTypeID of each call.</summary>

@@ -81,7 +81,7 @@ Public Class CustomReporting
                         sSQLST = StringFunctions.Replace(sSQLST, "#5#", "0", True)
                     Case "2"
                         sSQLST = StringFunctions.Replace(sSQLST, "#4#", "", True)
-                        sSQLST = StringFunctions.Replace(sSQLST, "#5#", gsSqlNumber(oXMLNode.selectSingleNode("//cboDataView").text), True)
+                        sSQLST = StringFunctions.Replace(sSQLST, "#5#", IIf(oXMLNode.selectSingleNode("//cboDataView").text <> "", gsSqlNumber(oXMLNode.selectSingleNode("//cboDataView").text), "0"), True)
                     Case Else
                         sSQLST = StringFunctions.Replace(sSQLST, "#4#", "", True)
                         sSQLST = StringFunctions.Replace(sSQLST, "#5#", "0", True)
@@ -199,6 +199,7 @@ Exit_Function:
 
                     oRS.MoveNext()
                 Loop
+                oRS.Close()
 
                 ' FormID is read from tdCustomReports again here, so the report row must only be
                 ' deleted after this line.
@@ -300,6 +301,7 @@ Exit_Function:
 
             DataMethods2.glDBExecute(oClientInfo, sSQLST)
 
+            oRS.Close()
             glReportCopy = CInt(sNewReportID)
 
 
