@@ -131,8 +131,10 @@ Partial Public Class DataFunctions
         sRet = sRet & "<!--  ######## Open Main Table ####### -->" & vbCrLf
         ' Exactly one page-break style is written. Without mbForceIE6PB a 1px DIV carries
         ' PAGE-BREAK-AFTER; with it the next main table carries PAGE-BREAK-BEFORE instead.
+        ' PAGE-BREAK-AFTER opens the style, as glConvertBatchToServerprint looks for
+        ' "style='PAGE-BREAK-AFTER".
         If mbForceIE6PB = False Then
-            sRet = sRet & "<DIV style='height:1px;width:100%;' style='PAGE-BREAK-AFTER: always;overflow:hidden;'></DIV>"
+            sRet = sRet & "<DIV style='PAGE-BREAK-AFTER: always;height:1px;width:100%;overflow:hidden;'></DIV>"
         End If
 
 
