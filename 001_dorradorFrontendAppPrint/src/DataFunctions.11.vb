@@ -58,6 +58,7 @@ Partial Public Class DataFunctions
             End If
 
             asAnd = Split(sShowDate, "+")
+            nNoDateMatch = UBound(asAnd) + 1
             For i = 0 To nNoDateMatch - 1
 
                 sFrom = Split(asAnd(i), "-")(0)
@@ -69,7 +70,7 @@ Partial Public Class DataFunctions
                 nFromDay = glCInt(Split(sFrom, ".")(1))
                 nToDay = glCInt(Split(sTill, ".")(1))
 
-                If nFromMonthOrDay + nFromDay > nToMonthOrDay + nToDay Then
+                If gdtCDate(sFrom & "." & nActualYear) > gdtCDate(sTill & "." & nActualYear) Then
 
                     dtFrom = gdtCDate(sFrom & "." & nActualYear)
                     dtTill = gdtCDate(sTill & "." & gsCStr(glCInt(nActualYear) + 1))
