@@ -235,13 +235,13 @@ Partial Public Class DataFunctions
                             Else
                                 oCurrOrderPos = oPurchaseOrder.Positions(lOrderPosCounter).oMember
                             End If
-                        ' Moves back only while the counter is below the last index, and then
+                        ' Moves back only while the counter is above index 0, and then
                         ' skips backwards past deleted positions. It stops at index 0 even if that
-                        ' position is deleted. At the last index nothing happens.
+                        ' position is deleted. At index 0 nothing happens.
                         Case "MOVEPREVIOUS" 'Position
                             Dim lPosCount As Integer
                             lPosCount = lOrderPosCount - 1
-                            If lOrderPosCounter < lPosCount Then
+                            If lOrderPosCounter > 0 Then
                                 lOrderPosCounter = lOrderPosCounter - 1
                                 If lOrderDataType = wfEnOderDataType.Sales Then
                                     oCurrOrderPos = oSalesOrder.Positions(lOrderPosCounter).oMember
@@ -390,7 +390,7 @@ Partial Public Class DataFunctions
                                         sString = AspSalesTools.SalesOrderInfo.gsGetCombinationsText(moClientInfo, oSalesOrder, oSalesOrder.Positions(lOrderPosCounter))
                                     Case wfEnOderDataType.Purchase
                                 End Select
-                                If sString <> "" Then sString = Replace(sString, "class=""clsComb""", "style='FONT-SIZE:" & msSTDCombTextFontSize & "pt;1FONT-FAMILY: arial'")
+                                If sString <> "" Then sString = Replace(sString, "class=""clsComb""", "style='FONT-SIZE:" & msSTDCombTextFontSize & "pt;FONT-FAMILY: arial'")
                                 If msTempText <> "" Then
                                     sString = msCheckTextPB(msTempText, "Combinations_Variants_Only_TR", mnGetFieldWidth(mlCurrRow, mlCurrCol, msMemberIDbeforePB))
                                 Else
