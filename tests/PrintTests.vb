@@ -269,6 +269,17 @@ Public Class PrintTests
         Assert.Matches("K-9001(.|\n)*Muster AG(.|\n)*Zürich", sHTML)
     End Sub
 
+    ''' <summary>A cell shown only on the last record leaves the cells after it their data.</summary>
+    <Fact>
+    Public Sub LastRecordCellKeepsTheRestOfTheRow()
+        PrintPageRendersDataViewReport()
+        Dim lFormID As Integer = dorrador.FrontendApp.Print.ToolFunctions.gnCopyForm(moCore.oClientInfo, "3", "Bericht Ende", True)
+        Dim lBodyID As Integer = CInt(DataParams.gvntGetParamValue(moCore.oClientInfo, "SELECT s.MemberID FROM tdPrintFormsSettings s INNER JOIN tdPrintFormMembers m ON m.MemberID=s.MemberID WHERE s.FormID=@p0 AND m.MemberTypeID=99", 0, 0, lFormID))
+        mExec("UPDATE tdPrintFormsMemberContent SET ActionText='ENDE', Params='ColWidth:16;RowHeight:0.5;GroupTypeToShow:2;' WHERE MemberID=@p0 AND Row=2 AND Col=1", lBodyID)
+        Dim sHTML As String = dorrador.Web.PrintPage.gsRender(moCore.oClientInfo, New NameValueCollection From {{"Type", "Report"}, {"ID", "9501"}, {"FormID", CStr(lFormID)}})
+        Assert.Matches("ENDE</TD><TD[^>]*>[^<]+</TD>", sHTML)
+    End Sub
+
     ''' <summary>A report longer than a page breaks into pages, each with the table header of the body section.</summary>
     <Fact>
     Public Sub LongReportRepeatsTheTableHeaderOnEveryPage()

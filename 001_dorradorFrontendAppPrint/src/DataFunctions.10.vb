@@ -537,17 +537,20 @@ Partial Public Class DataFunctions
                 mbCheckPosFieldDisplay = True
             Else
                 'Gruppentype ermitteln Reporting
+                Dim bAtEnd As Boolean = moBodyRs.EOF
                 If Me.mbCheckGroupChange = True Then
                     ' The group type is "12" when mbCheckGroupChange and mbCheckRsEof(moBodyRs)
                     ' are both True, "1" for the first alone, "2" for the second alone and "0" for
                     ' neither.
                     If Me.mbCheckRsEof(moBodyRs) = True Then
+                        If Not bAtEnd Then moBodyRs.MovePrevious()
                         msCurrGroupType = "12"
                     Else
                         msCurrGroupType = "1"
                     End If
                 Else
                     If Me.mbCheckRsEof(moBodyRs) = True Then
+                        If Not bAtEnd Then moBodyRs.MovePrevious()
                         msCurrGroupType = "2"
                     Else
                         msCurrGroupType = "0"

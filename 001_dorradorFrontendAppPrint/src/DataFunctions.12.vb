@@ -1322,7 +1322,9 @@ Partial Public Class DataFunctions
                                 If msRptGroupValue = "" Then
                                     msRptGroupValue = moBodyRs.Fields(msRptGroupName).sValue
                                 End If
+                                Dim bAtEnd As Boolean = moBodyRs.EOF
                                 If mbCheckRsEof(moBodyRs) Then
+                                    If Not bAtEnd Then moBodyRs.MovePrevious()
                                     sNewRptGroupValue = ""
                                 Else
                                     moBodyRs.MoveNext()

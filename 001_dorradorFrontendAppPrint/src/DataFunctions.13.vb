@@ -15,7 +15,11 @@ Partial Public Class DataFunctions
         If msRptGroupName <> "" Then
             ' The value is cached only while empty; this function never updates it.
             If msRptGroupValue = "" Then msRptGroupValue = moBodyRs(msRptGroupName).sValue
+            Dim bAtEnd As Boolean = moBodyRs.EOF
             If mbCheckRsEof(moBodyRs) Then
+                ' mbCheckRsEof left the cursor past the last record, so step back unless it
+                ' stood there already.
+                If Not bAtEnd Then moBodyRs.MovePrevious()
                 sNextValue = ""
             Else
                 moBodyRs.MoveNext()
