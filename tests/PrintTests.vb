@@ -425,6 +425,23 @@ Public Class PrintTests
             mExec("DELETE FROM tdCustomReports WHERE ReportID=@p0", lReportID)
         End Try
     End Sub
+
+    ''' <summary>A 16-digit reference without a format of its own is made of the customer and order digits.</summary>
+    <Fact>
+    Public Sub ReferenceNumberWithoutFormatTakesCustomerAndOrderDigits()
+        mMakeOrders()
+        Dim lFormID As Integer = dorrador.FrontendApp.Print.ToolFunctions.gnCopyForm(moCore.oClientInfo, "1", "Auftrag Referenz", True)
+        Dim lHeadID As Integer = CInt(DataParams.gvntGetParamValue(moCore.oClientInfo, "SELECT s.MemberID FROM tdPrintFormsSettings s INNER JOIN tdPrintFormMembers m ON m.MemberID=s.MemberID WHERE s.FormID=@p0 AND m.MemberTypeID=4", 0, 0, lFormID))
+        mExec("UPDATE tdPrintFormsMemberContent SET ActionText='Ref: $CUSTOMREFERENCENUMBERNOTRIM$' WHERE MemberID=@p0 AND Row=2 AND Col=1", lHeadID)
+        mExec("INSERT INTO tdGeneralProperties (PropertyName, PropertyValue, DivisionNr, FiscalYear) VALUES ('RefNumberSize', '16', 0, 0)")
+        mExec("INSERT INTO tdGeneralProperties (PropertyName, PropertyValue, DivisionNr, FiscalYear) VALUES ('RefNrFormat', '', 0, 0)")
+        Try
+            Dim sHTML As String = dorrador.Web.PrintPage.gsRender(moCore.oClientInfo, New NameValueCollection From {{"Type", "Sales"}, {"ID", "9201"}, {"FormID", CStr(lFormID)}})
+            Assert.Contains("Ref: 0 00000 09001 9201", sHTML)
+        Finally
+            mExec("DELETE FROM tdGeneralProperties WHERE PropertyName IN ('RefNumberSize', 'RefNrFormat')")
+        End Try
+    End Sub
 End Class
 
 ''' <summary>A batch commit task's handler: notes publisher, event, params and the job's BatchTypeID of each call.</summary>

@@ -59,6 +59,8 @@ Partial Public Class DataFunctions
         For i = 1 To Len(sCustomerNr)
             If IsNumeric((Mid(sCustomerNr, i, 1))) Then sCustomerNumber = sCustomerNumber & Mid(sCustomerNr, i, 1)
         Next i
+        iCustomerLen = Len(sCustomerNumber)
+        iOrderLen = Len(sOrderNumber)
 
         Select Case iLengthRefNumber
             Case 16
@@ -96,8 +98,8 @@ Partial Public Class DataFunctions
                     sRefNumber = gsCharToString("0", 15 - Len(sRefNumber)) & sRefNumber
                 Else
                     sRefNumber = gsCharToString("0", 15 - iCustomerLen - iOrderLen) _
-                               & Right(sCustomerNr, iCustomerLen) _
-                               & Right(sOrderNr, iOrderLen)
+                               & Right(sCustomerNumber, iCustomerLen) _
+                               & Right(sOrderNumber, iOrderLen)
                 End If
 
             Case 27
@@ -141,8 +143,8 @@ Partial Public Class DataFunctions
                 Else
                     ' should not happen... This is just for fail safing
                     sRefNumber = gsCharToString("0", 15 - iCustomerLen - iOrderLen) _
-                                & Right(sCustomerNr, iCustomerLen) _
-                                & Right(sOrderNr, iOrderLen)
+                                & Right(sCustomerNumber, iCustomerLen) _
+                                & Right(sOrderNumber, iOrderLen)
                     sRefNumber = gsCharToString("0", 12 - Len(sPostalCenterAccount)) & sPostalCenterAccount & sRefNumber
                 End If
         End Select
