@@ -63,25 +63,26 @@ Partial Public Class DataFunctions
                             ' Mid skips the four characters of "<br>", so the marker is replaced
                             ' by "$FF$". For example, a break at 10 keeps characters 1–9 and
                             ' continues at 14.
-                            msCheckTextPB = Left(sText, nLastLinePos - 1) _
+                            msCheckTextPB = If(nLastLinePos = 0, sText, Left(sText, nLastLinePos - 1) _
                                    & IIf(mbDebug, "Rest-Höhe vorher:" & gsCStr(nContainerHeight) & "Höhe gesamt:" & gsCStr(nCheckHeight) & "Höhe:" & gsCStr(nCurrHeight) _
                                              & "Breite:" & gsCStr(nFieldWidth) & "FontHeight:" & gsCStr(nCharRowHeight) & "AvgCharsPerRow:" & gsCStr(mlGetCharacterPerRow(moClientInfo, sText, gcCCur(nFieldWidth), True)), "") _
                                    & "$FF$" _
-                                    & Mid(sText, nLastLinePos + 4)
+                                    & Mid(sText, nLastLinePos + 4))
                             ' nCheckHeight cancels out, so this is minus the placed height minus
                             ' the footer height. For example, 12 and 3 give -15.
                             mnCurrPageSize = nCheckHeight - nCurrHeight - nCheckHeight - 0 - mnCurrFooterHeight
-                            ' The second pass starts at the break that overflowed. It measures
-                            ' against a whole new page: the form height minus the footer and the
-                            ' page start height.
+                            ' The second pass starts at the break that overflowed, or at the last
+                            ' break when all of them fitted. It measures against a whole new page:
+                            ' the form height minus the footer and the page start height.
+                            If nBreakPos = 0 Then nBreakPos = nLastLinePos
                             nCurrIndex = nBreakPos
 
                             nContainerHeight = myVal(msFormHeight) - mnCurrFooterHeight - Me.mnGetPageStartHeight(gsCStr(mlCurrFormID), False)
 
-                            nCheckHeight = mnGetTextHeight(Mid(sText, nCurrIndex), nFieldWidth, sTextType = "PosText", sTextType = "PosText")
+                            If nCurrIndex > 0 Then nCheckHeight = mnGetTextHeight(Mid(sText, nCurrIndex), nFieldWidth, sTextType = "PosText", sTextType = "PosText")
                             ' The remainder is still taller than a full page, so a second "$FF$"
                             ' is placed inside it.
-                            If nContainerHeight < nCheckHeight Then
+                            If nCurrIndex > 0 AndAlso nContainerHeight < nCheckHeight Then
                                 sCheck = ""
                                 sCheck = Mid(msCheckTextPB, nLastLinePos + 4)
                                 nCurrHeight = 0
@@ -174,11 +175,11 @@ Partial Public Class DataFunctions
                             ' whole row moves to the next page. The kept part is closed with
                             ' </TABLE>, and the remainder gets a fresh table tag. The original
                             ' table attributes are not carried over.
-                            msCheckTextPB = Left(sText, nLastLinePos - 1) _
+                            msCheckTextPB = If(nLastLinePos = 0, "", Left(sText, nLastLinePos - 1) _
                                 & IIf(mbDebug, "Rest-Höhe vorher:" & gsCStr(nContainerHeight) & "Höhe gesamt:" & gsCStr(nCheckHeight) & "Höhe:" & gsCStr(nCurrHeight) _
                                            & "Breite:" & gsCStr(nFieldWidth), "") _
-                                   & "</TABLE>"
-                            msTempText = "<TABLE width=100% CELLSPACING=1 CELLPADDING=1 >" + Mid(sText, nLastLinePos)
+                                   & "</TABLE>")
+                            msTempText = "<TABLE width=100% CELLSPACING=1 CELLPADDING=1 >" + Mid(sText, Math.Max(nLastLinePos, 1))
                             mnCurrPageSize = nCheckHeight - nCurrHeight - nCheckHeight - 0 - mnCurrFooterHeight
                         Case "Combinations_Variants_Only_TR"
                             nCurrTextLineCounter = 0
@@ -319,6 +320,8 @@ Partial Public Class DataFunctions
                                 mnCurrPageSize = mnCurrPageSize + (nLastCurrHeight * nPadHeight)
                             Else
                                 'Spalten nicht im Einzelnen, sondern über alles 
+                                nCurrHeight = 0
+                                nBreakPos = 0
                                 Do While nCurrHeight < nContainerHeight
                                     nLastLinePos = nBreakPos
                                     nLastCurrHeight = nCurrHeight
