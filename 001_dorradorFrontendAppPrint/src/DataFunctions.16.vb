@@ -36,11 +36,11 @@ Partial Public Class DataFunctions
         Else
             msXMLDecode = sValue
             If msXMLDecode <> "" Then
-                msXMLDecode = Replace(msXMLDecode, "&amp;", "&")
                 msXMLDecode = Replace(msXMLDecode, "&lt;", "<")
                 msXMLDecode = Replace(msXMLDecode, "&gt;", ">")
-                msXMLDecode = Replace(msXMLDecode, "&apos;", "\'")
+                msXMLDecode = Replace(msXMLDecode, "&apos;", "'")
                 msXMLDecode = Replace(msXMLDecode, "&quot;", """")
+                msXMLDecode = Replace(msXMLDecode, "&amp;", "&")
             End If
         End If
 
@@ -101,6 +101,7 @@ Partial Public Class DataFunctions
                 nMemberType = glCInt(DataMethods.gsGetDBValueCache(oClientInfo, "MemberTypeID", "tdPrintFormMembers", _
                                                       "MemberID=" & gsCStr(nMemberId)))
 
+                Try
                 Do Until oRs.EOF
                     ' Action IDs of 100 or more go through position fields and "Block_" markers.
                     ' Lower IDs are rendered directly and are then translated, filled and
@@ -326,7 +327,9 @@ Partial Public Class DataFunctions
                     oRs.MoveNext()
 
                 Loop
-                oRs.Close()
+                Finally
+                    oRs.Close()
+                End Try
                 ' The row height is taken from sParams after every cell has run, so a value
                 ' overwritten by a block cell applies here.
                 sCellHeight = ToolFunctions.gsGetTagValue(sParams, "RowHeight")
