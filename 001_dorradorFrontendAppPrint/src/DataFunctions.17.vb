@@ -748,7 +748,7 @@ Partial Public Class DataFunctions
             ' When block calculation is on, the finished HTML is passed for measuring. This covers
             ' every field type above 0, and plain text only when mbCalcUserText is set; -1 is
             ' never measured. The block size is then zeroed so it cannot carry into the next cell.
-            If mbPBBlockCalc And (nActionID > 0 Or mbCalcUserText) Then
+            If mbPBBlockCalc And (nActionID > 0 Or (mbCalcUserText And nActionID <> -1)) Then
                 mbCheckIsMaxFieldText(nMemberId, nRow, nCol, nActionID, sHTML, sWhere)
                 mnLastBlockActionSize = 0
             End If
