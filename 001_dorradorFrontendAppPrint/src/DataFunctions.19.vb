@@ -174,10 +174,10 @@ Partial Public Class DataFunctions
                 End If
                 sRetVal = "<TABLE valign=middle class=addressTable CELLSPACING='0' CELLPADDING='0' style='height:3cm;padding-left:0;padding-right:0;padding-top:0;padding-bottom:0'>"
                 If sHeader <> "" Then
-                    sRetVal = sRetVal & "<TR STYLE='" & sStyleHeader & "><TD colspan=2 valign=top width='100%' id='AddressLine'><EM>" & sHeader & "</EM></TD></TR>"
+                    sRetVal = sRetVal & "<TR STYLE='" & sStyleHeader & "><TD colspan=2 valign=top width='100%'><EM>" & sHeader & "</EM></TD></TR>"
                 End If
                 If bWithAddressLine = True Then
-                    sRetVal = sRetVal & "<TR><TD colspan=2 width=250px  align=center STYLE='FONT-FAMILY: arial,sans-serif;FONT-SIZE:6pt; border-bottom:1 black solid;'>" & sAddressLine & "</TD></TR>"
+                    sRetVal = sRetVal & "<TR><TD colspan=2 width=250px  align=center STYLE='FONT-FAMILY: arial,sans-serif;FONT-SIZE:6pt; border-bottom:1 black solid;' id='AddressLine'>" & sAddressLine & "</TD></TR>"
                 End If
 
                 sAddessDefines = "<TR STYLE='" & sFontHeight & "><TD colspan=2 valign=top width='100%' id='Name1'>" & msAddNodeProp("Name1", oDynOrderMember, 0) & "</TD></TR>"
@@ -253,7 +253,7 @@ Partial Public Class DataFunctions
     End Function
 
     Private Function msGetXmlNode(ByRef sNodeName As String) As String
-        Dim sXmlDoc As Sys.Xml.XmlDocument = Nothing
+        Dim sXmlDoc As Sys.Xml.XmlDocument = New Sys.Xml.XmlDocument()
 
         Dim oNode As Sys.Xml.XmlNode
         Dim sRetVal As String = ""
