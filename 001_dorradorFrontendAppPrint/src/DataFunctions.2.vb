@@ -207,11 +207,12 @@ Partial Public Class DataFunctions
 
 							End If
 
-							' A failing body query returns False without logging or rethrowing,
+							' A failing body query is logged and returns False without rethrowing,
 							' unlike errors in the rest of gbInit.
 							Try
 								moBodyRs = moDataComponent.grsGetRptBody(oClientInfo, sReportParams, -1)
 							Catch ex As Exception
+								oClientInfo.LogSysEvent("Error in Sys.Print.gbInit (report body):" & StringFunctions.vbCrLf & ex.Message)
 								Return False
 							End Try
 
@@ -385,7 +386,7 @@ Partial Public Class DataFunctions
 					Try
 						vMultiRowSplit = Split(sRowHeight, "+")
 						nTagValue = 0
-						For nCount = 0 To 0
+						For nCount = 0 To UBound(vMultiRowSplit)
 							nTagValue = nTagValue + myVal(Replace(vMultiRowSplit(nCount), ",", "."))
 						Next nCount
 						mnCurrFooterHeight = mnCurrFooterHeight + nTagValue
