@@ -486,7 +486,7 @@ Partial Public Class DataFunctions
                 'cause of problems with long text in pdf calculation
                 nAnzCharPerRow = mlGetCharacterPerRow(moClientInfo, sText, gcCCur(nFieldWidth), True)
 
-                sOutText = msCutHTMLFromText(Replace(sText, "<br>", "$break$", False))
+                sOutText = msCutHTMLFromText(Replace(sText, "<BR>", "$break$", False))
 
                 sBefore = sOutText
                 nLenText = Len(sOutText)
@@ -646,10 +646,10 @@ Partial Public Class DataFunctions
 
 
             nEmptyDivCount = 0
-            nIdx = 1
+            nIdx = 0
 
             While True
-                nIdx = InStr(nIdx + 10, sText, "<DIV>&nbsp;</DIV>", True)
+                nIdx = InStr(nIdx + 1, sText, "<DIV>&nbsp;</DIV>", True)
 
                 If nIdx <> 0 Then
                     nEmptyDivCount = nEmptyDivCount + 1
@@ -681,7 +681,7 @@ Partial Public Class DataFunctions
             End If
 
 
-            nIdx = 1
+            nIdx = 0
             While True
                 nIdx = InStr(nIdx + 1, sText, "<IMG", False)
 
