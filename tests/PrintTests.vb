@@ -204,6 +204,19 @@ Public Class PrintTests
             Assert.Contains(sExpected, sHTML)
         Next
     End Sub
+
+    ''' <summary>A position text in nested lower-case divs is measured and printed.</summary>
+    <Fact>
+    Public Sub PrintPageRendersPositionTextInNestedDivs()
+        mMakeOrders()
+        mExec("UPDATE tdPurchaseOrderPos SET PosText=@p0 WHERE OrderPosID=9311", "<div><div>Blech 2mm</div></div>")
+        Try
+            Dim sHTML As String = dorrador.Web.PrintPage.gsRender(moCore.oClientInfo, New NameValueCollection From {{"Type", "Purchase"}, {"ID", "9301"}, {"FormID", "1"}})
+            Assert.Contains("Blech 2mm", sHTML)
+        Finally
+            mExec("UPDATE tdPurchaseOrderPos SET PosText='Blech 2mm' WHERE OrderPosID=9311")
+        End Try
+    End Sub
     ''' <summary>Custom report 9401 (the stock counting list of part 002) with the difference list 9402 as its sub-report.</summary>
     Friend Const msInventoryParams As String = "<DlgParams><REPORT>CountingList</REPORT><txtInventory>9001</txtInventory><chkShowBalanceSystem>-1</chkShowBalanceSystem><cboUnitType>SystemUnit</cboUnitType></DlgParams>"
 

@@ -381,12 +381,12 @@ Partial Public Class DataFunctions
 			' First if there are identical divs next to each other replace to leave just one.
 			Do While InStr(1, sText, "<DIV><DIV>", vbTextCompare) <> 0
 				' Repeats because one Replace pass turns three adjacent tags into two.
-				sText = Replace(sText, "<DIV><DIV>", "<DIV>")
+				sText = Replace(sText, "<DIV><DIV>", "<DIV>", 1, -1, vbTextCompare)
 			Loop
 
 			' First if there are identical divs next to each other replace to leave just one.
 			Do While InStr(1, sText, "</DIV></DIV>", vbTextCompare) <> 0
-				sText = Replace(sText, "</DIV></DIV>", "</DIV>")
+				sText = Replace(sText, "</DIV></DIV>", "</DIV>", 1, -1, vbTextCompare)
 			Loop
 
 			' Remove an extra space which CLS automaticly add to the beginning of a DIV.
@@ -404,7 +404,7 @@ Partial Public Class DataFunctions
 
 			i = Len(sText)
 
-			j = -3
+			j = -2
 
 			Do
 				iLookPos = InStr(j + 3, sLookText, sLook)
