@@ -88,7 +88,8 @@ Partial Public Class DataFunctions
       sHeight = Replace(Split(gsGetDBValue(oClientInfo, "PageSize", "tdPrintForms", "FormID=" & FormID, "", wfEnumDataSources.wfDataSourceMain), ";")(2), ",", ".", True) & sUoM
       '0=lOffsetLeft ..... 4=Uom
       sMargins = gsGetDBValue(oClientInfo, "Margins", "tdPrintForms", "FormID=" & FormID, "", wfEnumDataSources.wfDataSourceMain)
-      ' Margins needs five fields: left, top, right, bottom, then the unit at index 4.
+      ' Margins needs five fields: left, right, top, bottom, then the unit at index 4, so
+      ' sTopMargin holds the right margin and sRightMargin the top one.
       Dim sUoMMargin As String = Split(sMargins, ";")(4)
       sLeftMargin = Replace(Split(sMargins, ";")(0) & sUoMMargin, ",", ".", True)
       sTopMargin = Replace(Split(sMargins, ";")(1) & sUoMMargin, ",", ".", True)
@@ -208,13 +209,15 @@ Partial Public Class DataFunctions
           If btest > lPos + 50 Then
             lPos = InStr(lPos + 50, sHtml, sTagAddLine, CompareMethod.Text)
             'delete Height 
-            lHeightPos = InStr(lPos, sHtml, "height", CompareMethod.Binary)
-            If lHeightPos > 0 Then
-              sHtml = Left(sHtml, lHeightPos - 1) & Mid(sHtml, lHeightPos + 6)
-            End If
-            lHeightPos = InStr(lPos, sHtml, "height", CompareMethod.Binary)
-            If lHeightPos > 0 Then
-              sHtml = Left(sHtml, lHeightPos - 1) & Mid(sHtml, lHeightPos + 6)
+            If lPos > 0 Then
+              lHeightPos = InStr(lPos, sHtml, "height", CompareMethod.Binary)
+              If lHeightPos > 0 Then
+                sHtml = Left(sHtml, lHeightPos - 1) & Mid(sHtml, lHeightPos + 6)
+              End If
+              lHeightPos = InStr(lPos, sHtml, "height", CompareMethod.Binary)
+              If lHeightPos > 0 Then
+                sHtml = Left(sHtml, lHeightPos - 1) & Mid(sHtml, lHeightPos + 6)
+              End If
             End If
           Else
             lPos = 0
