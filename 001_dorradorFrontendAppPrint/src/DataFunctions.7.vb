@@ -23,11 +23,12 @@ Partial Public Class DataFunctions
 
     Public Function gsGetSectionHTML(ByVal oClientInfo As dorrador.Sys.Data.ClientInfo, ByVal nMemberID As Integer, _
               ByVal sFormID As String, ByVal sPreview As String) As String
+        Dim rs As dorrador.Sys.Data.Recordset = Nothing
         Try
 
 
             Dim nMemberTypeID As Integer, nRow As Integer, sHTML As String
-            Dim sTopOffset As Double, rs As dorrador.Sys.Data.Recordset, nCounter As Integer
+            Dim sTopOffset As Double, nCounter As Integer
             Dim bLastPos As Boolean
             Dim _sHTML As New Sys.Tools.FastString, sWhere As String, sOrder As String, nCurrPageHeightLastPos As Double
             Dim bFirstPos As Boolean
@@ -338,6 +339,7 @@ Partial Public Class DataFunctions
                         If lOrderPosCounter = nPosCount Then Exit For
                     Next
                     mbPositionsRunning = False
+                    rs.Close()
                 Case 100 'TaxMember
                     Select Case Me.lOrderDataType
                         Case wfEnOderDataType.Sales
@@ -384,6 +386,7 @@ Partial Public Class DataFunctions
                             Next
 
                     End Select
+                    rs.Close()
 
                 Case 5 'PageFooter
 
@@ -450,6 +453,7 @@ Partial Public Class DataFunctions
             ' The error is logged with the member ID and then rethrown, so the caller still sees
             ' it.
             moClientInfo.LogSysEvent("Error in gsGetSectionHTML(MemberID):" & gsCStr(nMemberID) & vbCrLf & ex.Message)
+            If rs IsNot Nothing Then rs.Close()
             Throw ex
         End Try
     End Function
