@@ -25,6 +25,9 @@ Partial Public Class DataFunctions
     '''''''''''''''''''''wenn headerbereiczh
     Private Function mnGetPageStartHeight(ByRef sFormID As String, ByRef bWithPosTabHeader As Boolean) As Double
         Dim nPageStartHeight As Double
+        Dim rsSections As Data.Recordset = Nothing
+        Dim rsMembers As Data.Recordset = Nothing
+        Dim rsContent As Data.Recordset = Nothing
         Try
             ' Once set, the cached value is returned for any sFormID and bWithPosTabHeader until
             ' mnCurrPageStartHeight is reset.
@@ -34,9 +37,6 @@ Partial Public Class DataFunctions
 
             Dim sSQL As String
             Dim sSectionSQL As String
-            Dim rsSections As Data.Recordset
-            Dim rsMembers As Data.Recordset
-            Dim rsContent As Data.Recordset
 
             Dim sMemberTypeSections As String
             Dim sSectionSequence As String
@@ -51,7 +51,7 @@ Partial Public Class DataFunctions
                 sMemberTypeSections = "(4)"
             End If
 
-            sSQL = "SELECT Sequence FROM tdPrintFormsSettings, tdPrintFormMembers, tdPrintFormsMemberTypes " & _
+            sSQL = "SELECT DISTINCT Sequence FROM tdPrintFormsSettings, tdPrintFormMembers, tdPrintFormsMemberTypes " & _
                                 " WHERE FormID=" & sFormID & _
                                 " AND tdPrintFormsSettings.MemberID=tdPrintFormMembers.MemberID " & _
                                 " AND tdPrintFormMembers.MemberTypeID=tdPrintFormsMemberTypes.MemberTypeID " & _
@@ -120,16 +120,19 @@ Partial Public Class DataFunctions
                         End While
 
                         rsContent.Close()
+                        rsContent = Nothing
                     End If
 
                     rsMembers.MoveNext()
                 End While
 
                 rsMembers.Close()
+                rsMembers = Nothing
                 rsSections.MoveNext()
 
             End While
             rsSections.Close()
+            rsSections = Nothing
 
             ' The cache is filled only after every section has been read, so a failed run leaves
             ' it unset.
@@ -137,6 +140,9 @@ Partial Public Class DataFunctions
 
         Catch ex As Exception
             moClientInfo.LogSysEvent("Error in mnCurrPageStartHeight:" & StringFunctions.vbCrLf() & ex.Message)
+            If rsContent IsNot Nothing Then rsContent.Close()
+            If rsMembers IsNot Nothing Then rsMembers.Close()
+            If rsSections IsNot Nothing Then rsSections.Close()
             Throw ex
         End Try
         Return nPageStartHeight
