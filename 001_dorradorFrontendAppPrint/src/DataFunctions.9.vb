@@ -152,10 +152,10 @@ Partial Public Class DataFunctions
 
             sResult = sResult & vbCrLf & vbCrLf & "<!--  ######## Footer Row ####### -->" & vbCrLf & _
             "<TR id='PageFooter' height=*  " & _
-            IIf((sPreview = "True") And (sBackgroundImageCell = ""), "BGColor='#cccccc'", "") & _
+            IIf((sPreview = "True") And (sBackgroundImageCell = "" Or sBackgroundImageCell = "''"), "BGColor='#cccccc'", "") & _
             ">" & vbCrLf & _
             "<TD " & _
-            IIf((sPreview = "True") And (sBackgroundImageCell = ""), "BGColor='#cccccc'", "") & _
+            IIf((sPreview = "True") And (sBackgroundImageCell = "" Or sBackgroundImageCell = "''"), "BGColor='#cccccc'", "") & _
             " style='width:100%;" & _
             "padding-left:" & sMarginLeftValue & _
             ";padding-right:" & sMarginRightValue & _
@@ -168,7 +168,7 @@ Partial Public Class DataFunctions
             "<!--  ######## End Footer ####### -->" & vbCrLf
 
             sResult = sResult & vbCrLf & vbCrLf & "<TR id='BottomMargin' style='height:" & sBottomMargin & "' " & _
-            IIf((sPreview = "True") And (sBackgroundImageCell = ""), "BGColor='#cccccc'", "") & _
+            IIf((sPreview = "True") And (sBackgroundImageCell = "" Or sBackgroundImageCell = "''"), "BGColor='#cccccc'", "") & _
             ">" & vbCrLf & _
             "<TD>" & _
             IIf(gcCCur(sPreview) > 0, "&nbsp;", "") & "</TD></TR>" & vbCrLf
@@ -177,18 +177,19 @@ Partial Public Class DataFunctions
             "<!--  ######## Open Main Table ####### -->" & vbCrLf
 
             ' Exactly one break mechanism is written. It is either this div with PAGE-BREAK-AFTER
-            ' or, with mbForceIE6PB, PAGE-BREAK-BEFORE on the next main table.
+            ' or, with mbForceIE6PB, PAGE-BREAK-BEFORE on the next main table. The style starts
+            ' with the break, as glConvertBatchToServerprint looks for "style='PAGE-BREAK-AFTER".
             If Not mbForceIE6PB Then
-                sResult = sResult & "<DIV style='height:1px;width:100%;' style='PAGE-BREAK-AFTER: always;overflow:hidden;'></DIV>"
+                sResult = sResult & "<DIV style='PAGE-BREAK-AFTER: always;height:1px;width:100%;overflow:hidden;'></DIV>"
             End If
             ' The new main table has the full page size. It stays open until the next page break
             ' or the end of the document.
             sResult = sResult & _
-            "<TABLE " & msFormFontFamily & "  " & msFormSTDFontSize & "  " & IIf((sPreview = "True") And (sBackgroundImageCell = ""), "BGColor='#cccccc'", "") & "style='" & _
+            "<TABLE " & msFormFontFamily & "  " & msFormSTDFontSize & "  " & IIf((sPreview = "True") And (sBackgroundImageCell = "" Or sBackgroundImageCell = "''"), "BGColor='#cccccc'", "") & "style='" & _
             IIf(mbForceIE6PB, "PAGE-BREAK-BEFORE: always;", "") & _
             "width:" & sMainPageWidth & _
-            ";height:" & sMainPageHeight & ";' CELLSPACING='0' CELLPADDING='0'  " & _
-            " BACKGROUND=" & sBackgroundImageCell & " style='background-Repeat:no-repeat;' >" & vbCrLf
+            ";height:" & sMainPageHeight & ";background-Repeat:no-repeat;' CELLSPACING='0' CELLPADDING='0'  " & _
+            " BACKGROUND=" & sBackgroundImageCell & " >" & vbCrLf
 
             sResult = sResult & "<TR style='height:10%'>" & vbCrLf
             sResult = sResult & "<TD style='width:100%;padding-left:" & sMarginLeftValue & _
