@@ -194,11 +194,11 @@ Partial Public Class DataFunctions
 
         If mbDebug = True Then
 
-            ' Seconds and Milliseconds are TimeSpan components, not totals. A span of 75.2 s
-            ' prints as 15,200s.
+            ' Whole seconds come from the total elapsed time and milliseconds from the
+            ' component. A span of 75.2 s prints as 75,200s.
             mtsLog = System.DateTime.Now.Subtract(mdtLogStart)
 
-            moClientInfo.LogSysEvent(sVal & "::Timer=" & gsCStr(mtsLog.Seconds & "," & mtsLog.Milliseconds & "s"))
+            moClientInfo.LogSysEvent(sVal & "::Timer=" & gsCStr(CLng(Math.Floor(mtsLog.TotalSeconds)) & "," & mtsLog.Milliseconds & "s"))
 
         End If
 
@@ -266,6 +266,8 @@ Partial Public Class DataFunctions
 
     Function gsGetSectionHTMLRs(ByVal oClientInfo As ClientInfo, ByVal nMemberId As Integer, ByVal sFormID As String, ByVal sPreview As String) As String
 
+        Dim rsTemp As Recordset = Nothing
+
         Try
 
 
@@ -277,7 +279,6 @@ Partial Public Class DataFunctions
             Dim nRowCount As Integer
             Dim dOldRowFieldHeight As Double
             Dim dOldPos As Double
-            Dim rsTemp As Recordset
             Dim sSQL As String
             Dim sWhere As String
             Dim lRow As Integer
@@ -527,6 +528,7 @@ Partial Public Class DataFunctions
 
                     Loop
                     rsTemp.Close()
+                    rsTemp = Nothing
 
                 Case Else
 
@@ -565,6 +567,7 @@ Partial Public Class DataFunctions
 
 
                     rsTemp.Close()
+                    rsTemp = Nothing
 
             End Select
 
@@ -584,6 +587,8 @@ Partial Public Class DataFunctions
             ' The error is logged, then rethrown so the caller still sees the failure.
             oClientInfo.LogSysEvent("Error in gsGetSectionHTMLRs:" & vbCrLf & objErr.Message)
             Throw objErr
+        Finally
+            If rsTemp IsNot Nothing Then rsTemp.Close()
         End Try
     End Function
 
