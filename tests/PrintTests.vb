@@ -47,7 +47,7 @@ Public Class PrintTests
         Assert.Contains("617", sHTML)
         Assert.Contains("Seite 1 von 1", sHTML)
     End Sub
-    ''' <summary>Custom reports 9101 (no group) and 9102 (group 9100) in the menu; 9103 is granted to another user only.</summary>
+    ''' <summary>Custom reports 9101 (no group) and 9102 (group 9100) in the menu; 9103 (group 9100) and 9104 (no group) are granted to another user only.</summary>
     Private Sub mMakeMenuReports()
         mExec("DELETE FROM tdCustomReports WHERE ReportID BETWEEN 9100 AND 9199")
         mExec("DELETE FROM tdCustomReportGroups WHERE CustomReportGroupID=9100")
@@ -57,6 +57,8 @@ Public Class PrintTests
         mExec("INSERT INTO tdCustomReports (ReportID, ReportDesc, DataSourceType, FormID, CreateMenu, CustomReportGroup) VALUES (9102, 'Inventurliste', 1, 3, -1, 9100)")
         mExec("INSERT INTO tdCustomReports (ReportID, ReportDesc, DataSourceType, FormID, CreateMenu, CustomReportGroup) VALUES (9103, 'Geheimliste', 1, 3, -1, 9100)")
         mExec("INSERT INTO tsSecItemApprovals (EntityID, ItemID, UserName, UserType, Permission) VALUES (1001, 9103, 'OTHER', 0, 1)")
+        mExec("INSERT INTO tdCustomReports (ReportID, ReportDesc, DataSourceType, FormID, CreateMenu, CustomReportGroup) VALUES (9104, 'Lohnliste', 1, 3, -1, 0)")
+        mExec("INSERT INTO tsSecItemApprovals (EntityID, ItemID, UserName, UserType, Permission) VALUES (1001, 9104, 'OTHER', 0, 1)")
     End Sub
 
     Private Function mcolMenuNodes(ByVal sParentNodeID As String) As List(Of String)
@@ -79,6 +81,7 @@ Public Class PrintTests
         Dim colLevel1 As List(Of String) = mcolMenuNodes("MIS_CustomReports")
         Assert.Contains("MIS_CustomReportGroup_9100|Lagerberichte|", colLevel1)
         Assert.Contains("MIS_CustomReport_9101|Umsatzliste|System/CustomReporting/reportprintchoice.aspx?ReportID=9101$;$CustomReportPrintChoice_9101$;$0", colLevel1)
+        Assert.DoesNotContain(colLevel1, Function(sNode) sNode.StartsWith("MIS_CustomReport_9104|"))
         Assert.Equal(New List(Of String) From {"MIS_CustomReport_9102|Inventurliste|System/CustomReporting/reportprintchoice.aspx?ReportID=9102$;$CustomReportPrintChoice_9102$;$0"},
                      mcolMenuNodes("MIS_CustomReportGroup_9100"))
     End Sub

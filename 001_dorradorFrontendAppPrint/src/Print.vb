@@ -337,10 +337,10 @@ Partial Public Class DataFunctions
                     sContent = oSql.Item(0).sValue
 
                     sTagValue = gsGetTagValue(sContent, "ColSpan")
-                    ' Each earlier cell in this row adds its ColSpan, less one when above 1:
-                    ' ColSpan 3 adds 2, ColSpan 1 adds 1. The total shifts the column looked
+                    ' Each earlier cell in this row adds its ColSpan, less one when set:
+                    ' ColSpan 3 adds 2, ColSpan 1 adds 0. The total shifts the column looked
                     ' up in the row above.
-                    nTmpSpan = nTmpSpan + Sys.Tools.glCInt(sTagValue) - Sys.Tools.iif(Sys.Tools.glCInt(sTagValue) > 1, 1, 0)
+                    nTmpSpan = nTmpSpan + Sys.Tools.glCInt(sTagValue) - Sys.Tools.iif(Sys.Tools.glCInt(sTagValue) > 0, 1, 0)
                     oSql.MoveNext()
 
                 End While
@@ -472,12 +472,14 @@ Public Class MenuTree
                 sSql = "SELECT * FROM tdCustomReports as t1 WHERE NOT Exists( SELECT * FROM tdCustomReportGroups WHERE CustomReportGroupID=t1.CustomReportGroup)  AND CreateMenu=-1  ORDER BY ReportDesc"
                 oNodeSql = grsGetDBRecordsetDirect(oClientInfo, sSql)
                 While Not oNodeSql.EOF
-                    oTree = New FrontendSystem.AspTools.AspTreeViewNode("MIS_CustomReport_" & oNodeSql("ReportID").sValue, oNodeSql("ReportDesc").sValue, False, False)
-                    sUrlParams = "System/CustomReporting/reportprintchoice.aspx?ReportID=" & oNodeSql("ReportID").sValue
-                    ' sData holds URL, key and a trailing 0, separated by "$;$".
-                    oTree.sData = sUrlParams & "$;$CustomReportPrintChoice_" & oNodeSql("ReportID").sValue & "$;$0"
-                    oTree.sImage = oClientInfo.sWebPageRoot & "/images/tasks/task_main_1.gif"
-                    oNodes.Add(oTree, "", -1, -1)
+                    If Sys.Permissions.ItemApprovals.gbCheckItemPermission(oClientInfo, nCustomReportsEntityID, oNodeSql("ReportID").lValue, dorrador.Sys.Permissions.Permissions.wfEnumPermissions.eShow, "", 0) Then
+                        oTree = New FrontendSystem.AspTools.AspTreeViewNode("MIS_CustomReport_" & oNodeSql("ReportID").sValue, oNodeSql("ReportDesc").sValue, False, False)
+                        sUrlParams = "System/CustomReporting/reportprintchoice.aspx?ReportID=" & oNodeSql("ReportID").sValue
+                        ' sData holds URL, key and a trailing 0, separated by "$;$".
+                        oTree.sData = sUrlParams & "$;$CustomReportPrintChoice_" & oNodeSql("ReportID").sValue & "$;$0"
+                        oTree.sImage = oClientInfo.sWebPageRoot & "/images/tasks/task_main_1.gif"
+                        oNodes.Add(oTree, "", -1, -1)
+                    End If
                     oNodeSql.MoveNext()
                 End While
                 oNodeSql.Close()
