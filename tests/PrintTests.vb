@@ -126,6 +126,15 @@ Public Class PrintTests
         Next
         Assert.Equal(sExpected, dorrador.FrontendApp.Print.PrintFormPrinter.msGetPrinterPath(moCore.oClientInfo, 2, "ADMIN"))
     End Sub
+
+    ''' <summary>A user in no group gets the '*' row of the form, not another user's own row.</summary>
+    <Fact>
+    Public Sub PrinterPathOfAUserWithoutGroups()
+        mExec("DELETE FROM tdPrintFormPrinters")
+        mExec("INSERT INTO tdPrintFormPrinters (FormID, UserName, UserGroups, PrinterPath) VALUES (2, 'OTHER', '', 'PRN-OTHER')")
+        mExec("INSERT INTO tdPrintFormPrinters (FormID, UserName, UserGroups, PrinterPath) VALUES (2, '*', '', 'PRN-ALL')")
+        Assert.Equal("PRN-ALL", dorrador.FrontendApp.Print.PrintFormPrinter.msGetPrinterPath(moCore.oClientInfo, 2, "NOGROUP"))
+    End Sub
     <Fact>
     Public Sub ReminderIsFiledAsDocument()
         mMakeReminder()

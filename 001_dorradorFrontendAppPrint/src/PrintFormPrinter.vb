@@ -105,11 +105,13 @@ Public Class PrintFormPrinter
         asGroups = StringFunctions.Split(sGroups, ";")
 
         For lGroup = 0 To asGroups.Length - 1
+            If asGroups(lGroup) = "" Then Continue For
 
             If sSearchStr <> "" Then sSearchStr = sSearchStr & ","
 
             sSearchStr = sSearchStr & gsStr2Sql(asGroups(lGroup))
         Next
+        If sSearchStr = "" Then sSearchStr = "NULL"
 
         sAllWhere = " WHERE FormID=" & lFormID & " AND UserGroups IN (" & sSearchStr & ")"
 
