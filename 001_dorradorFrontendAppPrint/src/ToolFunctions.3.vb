@@ -48,7 +48,7 @@ Partial Public Class ToolFunctions
             sTemp2 = msGetFieldDataCodes(Mid(sText, iPos2 + 1))
             msGetFieldDataCodes = sTemp & IIf(sTemp2 = "", "", ";" & sTemp2)
         Else
-            msGetFieldDataCodes = Mid(sText, 1, iPos1 - 1) & IIf(msGetFieldDataCodes = "", "", ";") & sTemp
+            msGetFieldDataCodes = IIf(msGetFieldDataCodes = "", "", ";") & sTemp
         End If
     End Function
 
@@ -80,6 +80,8 @@ Partial Public Class ToolFunctions
             sTemp2 = msGetFieldActions(Mid(sText, iPos2 + 1))
             If sTemp <> "$TRA$" And sTemp <> "$TRE$" Then
                 msGetFieldActions = sTemp & IIf(sTemp2 = "", "", ";" & sTemp2)
+            Else
+                msGetFieldActions = sTemp2
             End If
         Else
             If sTemp <> "$TRA$" And sTemp <> "$TRE$" Then
@@ -103,7 +105,7 @@ Partial Public Class ToolFunctions
         msRemoveFunctionalCodes = Replace(msRemoveFunctionalCodes, "ReGroup", "")
         msRemoveFunctionalCodes = Replace(msRemoveFunctionalCodes, "MAKEPAGEBREAKBEFORE", "")
         msRemoveFunctionalCodes = Replace(msRemoveFunctionalCodes, "COUNTER", "")
-        msRemoveFunctionalCodes = Replace(msRemoveFunctionalCodes, ";;", ";", True)
+        msRemoveFunctionalCodes = Replace(msRemoveFunctionalCodes, ";;", ";")
         If Left(msRemoveFunctionalCodes, 1) = ";" Then msRemoveFunctionalCodes = Mid(msRemoveFunctionalCodes, 2)
     End Function
 #End Region
