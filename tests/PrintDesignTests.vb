@@ -133,6 +133,7 @@ Public Class PrintDesignTests
     <InlineData("|IF|CH=CH|THEN|Schweiz|END|", "Schweiz")>
     <InlineData("|IF|CH<>CH|THEN|Ausland|END|!", "!")>
     <InlineData("Summe |FORMAT,0.00|1234.5|FORMATEND|", "Summe 1234.50")>
+    <InlineData("Summe total |FORMAT,0.00|1234.5", "Summe total |0.00|1234.5")>
     <InlineData("$TRA$Rechnung$TRE$ 12", "Rechnung 12")>
     Public Sub CellMacros(ByVal sText As String, ByVal sExpected As String)
         Dim sResult As String = ToolFunctions.gsTranslateActionText(oClientInfo, ToolFunctions.gsCheckFormats(oClientInfo, ToolFunctions.gsCheckConditions(oClientInfo, sText)))

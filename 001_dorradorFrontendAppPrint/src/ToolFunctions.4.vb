@@ -118,6 +118,9 @@ Partial Public Class ToolFunctions
         Do While iPositionStart > 0
 
             sImage = ""
+            sStyleHeight = ""
+            sWidth = ""
+            sHeigth = ""
             Dim iPositionEnd As Integer = InStr(1, sActionText, "$BARCODEE$")
 
             ' Both barcode markers are 10 characters long. With no end marker, the leading "$"
@@ -161,9 +164,9 @@ Partial Public Class ToolFunctions
                         ' The length works out to iOption - 1, which is the text before the
                         ' first ";". For "12345;40px;200", iOption is 6, so the barcode is
                         ' "12345".
-                        sBarcode = Mid(sActionText, iPositionStart + 10, iOption + iPositionStart - iPositionStart - 1)
+                        sBarcode = Left(sActionCode, iOption - 1)
                     Else
-                        sBarcode = Mid(sActionText, iPositionStart + 10, iPositionEnd - iPositionStart - 10)
+                        sBarcode = sActionCode
                     End If
 
                 Catch
@@ -399,9 +402,13 @@ Partial Public Class ToolFunctions
             Catch
             End Try
 
-            ' A failure while parsing or formatting leaves sText empty, so the block is simply
-            ' removed. "|FORMATEND|" is 11 characters long.
-            sActionText = Left(sActionText, iPositionStart - 1) & sText & Mid(sActionText, iPositionEnd + 11)
+            ' A failure while parsing or formatting leaves sText empty, so a block with an end
+            ' marker is simply removed. "|FORMATEND|" is 11 characters long.
+            If iPositionEnd > 0 Then
+                sActionText = Left(sActionText, iPositionStart - 1) & sText & Mid(sActionText, iPositionEnd + 11)
+            Else
+                sActionText = Left(sActionText, iPositionStart) & Mid(sActionText, iPositionStart + 8)
+            End If
             Dim iPositionStartInner As Integer = InStr(1, sActionText, "|FORMAT,")
 
             ' One block per call. Recursion continues until no "|FORMAT," is left.
@@ -631,6 +638,8 @@ Partial Public Class ToolFunctions
             rs = grsGetDBRecordsetDirect(oClientInfo, sSql)
             sSql = ""
 
+            Try
+
             While Not rs.EOF
 
                 ' Attribute type 8 is a checkbox. It is flagged with 1 in the action text so
@@ -683,7 +692,9 @@ Partial Public Class ToolFunctions
                 rs.MoveNext()
             End While
 
-            rs.Close()
+            Finally
+                rs.Close()
+            End Try
 
             Return True
 
@@ -726,6 +737,7 @@ Partial Public Class ToolFunctions
             sSql = "SELECT * FROM tdPrintFormsMemberContent WHERE MemberID=" & glCInt(sMemberID) & " And Row=" & glCInt(sCurrRow) & " ORDER by COL"
             rs = grsGetDBRecordsetDirect(oClientInfo, sSql)
 
+            Try
             Do While Not rs.EOF
 
                 sSql = "INSERT tdPrintFormsMemberContent (MemberID,Row,Col,Content,ActionID,ActionText,Align,Params,CustomFieldParams) " _
@@ -754,6 +766,9 @@ Partial Public Class ToolFunctions
                 rs.MoveNext()
 
             Loop
+            Finally
+                rs.Close()
+            End Try
 
         Catch ex As Exception
             oClientInfo.LogSysEvent("Error in gbCopySectionRow:" & vbCrLf & ex.Message)
@@ -831,7 +846,8 @@ Partial Public Class ToolFunctions
                 If glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfSQLDBMaster) > 0 Then
                     gbInsertSectionRow = True
                 Else
-                    gbInsertSectionRow = True
+                    gbInsertSectionRow = False
+                    Exit Function
                 End If
 
             Next
