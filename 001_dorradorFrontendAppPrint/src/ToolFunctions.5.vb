@@ -199,7 +199,7 @@ Partial Public Class ToolFunctions
 
             ' The range is inclusive, so lCount cells after sCol are taken: sCol = 2 with lCount =
             ' 1 reads columns 2 and 3.
-            sSQL = "SELECT * FROM tdPrintFormsMemberContent WHERE MemberID=" & sMemberID & " AND Row=" & sRow & " AND Col>=" & sCol & " AND Col<=" & CStr(glCInt(sCol) + lCount)
+            sSQL = "SELECT * FROM tdPrintFormsMemberContent WHERE MemberID=" & sMemberID & " AND Row=" & sRow & " AND Col>=" & sCol & " AND Col<=" & CStr(glCInt(sCol) + lCount) & " ORDER BY Col"
             Dim ors As Sys.Data.Recordset = Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL)
             Do While Not (ors.EOF)
                 sContent = sContent & ors.Fields("Content").sValue()
@@ -296,6 +296,7 @@ Partial Public Class ToolFunctions
 
         sSQL = "SELECT * FROM tdPrintFormsMemberContent  WHERE Row=" & sRow & " AND Col=" & sCol & " AND MemberID=" & sMemberID
         oRs = grsGetDBRecordsetDirect(oClientInfo, sSQL)
+        Try
         If oRs.EOF Then
             gbInsertSectionField = False
         Else
@@ -315,8 +316,10 @@ Partial Public Class ToolFunctions
             Else
                 gbInsertSectionField = False
             End If
-            oRs.Close()
         End If
+        Finally
+            oRs.Close()
+        End Try
     End Function
 
 
@@ -415,29 +418,37 @@ Partial Public Class ToolFunctions
             oRs = grsGetDBRecordsetDirect(oClientInfo, sSQL)
             If Not oRs.EOF Then
                 oClientInfo.oErrors.bAdd(gsTranslate(oClientInfo, "Dieses Formular wird noch in einem Druckstapel verwendet und kann daher nicht gelöscht werden."))
+                oRs.Close()
                 Return True
             End If
+            oRs.Close()
 
             sSQL = "select * from tdCustomers WHERE PrintVariants=" & glCInt(sFormID)
             oRs = grsGetDBRecordsetDirect(oClientInfo, sSQL)
             If Not oRs.EOF Then
                 oClientInfo.oErrors.bAdd(gsTranslate(oClientInfo, "Dieses Formular wird noch bei Kunden verwendet und kann daher nicht gelöscht werden."))
+                oRs.Close()
                 Return True
             End If
+            oRs.Close()
 
             sSQL = "select * from tdSuppliers WHERE PrintVariants=" & glCInt(sFormID)
             oRs = grsGetDBRecordsetDirect(oClientInfo, sSQL)
             If Not oRs.EOF Then
                 oClientInfo.oErrors.bAdd(gsTranslate(oClientInfo, "Dieses Formular wird noch bei Lieferanten verwendet und kann daher nicht gelöscht werden."))
+                oRs.Close()
                 Return True
             End If
+            oRs.Close()
 
             sSQL = "select * from tdPrintVariantsConfig WHERE FormID=" & glCInt(sFormID)
             oRs = grsGetDBRecordsetDirect(oClientInfo, sSQL)
             If Not oRs.EOF Then
                 oClientInfo.oErrors.bAdd(gsTranslate(oClientInfo, "Dieses Formular wird noch in den Druckvorgaben verwendet und kann daher nicht gelöscht werden."))
+                oRs.Close()
                 Return True
             End If
+            oRs.Close()
 
         Catch oEx As Exception
             oClientInfo.LogSysEvent("Error in gbCheckFormIsUsed:" & vbCrLf & oEx.Message)
