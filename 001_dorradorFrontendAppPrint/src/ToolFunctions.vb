@@ -116,7 +116,8 @@ Partial Public Class ToolFunctions
 					oPDF.bSaveToFile(Replace(sPath, ".htm", ".pdf", False))
 					oPDF = Nothing
 				Catch ex As Exception
-
+					oClientInfo.LogSysEvent("pdf create in gsCreateServerPrintFile:" & Sys.Tools.StringFunctions.vbCrLf() & ex.Message)
+					Return ""
 				End Try
 			End If
 		End If
@@ -150,9 +151,9 @@ Partial Public Class ToolFunctions
 		sContent &= "<Params>" + sParamsXML + "</Params>"
 		sContent &= "</ServerPrint>"
 
-		' The name is cut at the first dot anywhere in the path, folders included, and ".xml" is
-		' added, e.g. "C:/Print/ServerPrint123.htm" gives "C:/Print/ServerPrint123.xml".
-		sName = Sys.Tools.StringFunctions.Left(sServerPrintFilePath, Sys.Tools.StringFunctions.InStr(1, sServerPrintFilePath, ".") - 1) & ".xml"
+		' The file name's extension is replaced by ".xml", or ".xml" is added if it has none,
+		' e.g. "C:/Print/ServerPrint123.htm" gives "C:/Print/ServerPrint123.xml".
+		sName = Path.ChangeExtension(sServerPrintFilePath, ".xml")
 		If bWebServerPrint Then
 			Dim lDocID As Integer = glString2Document(oClientInfo, sContent, True, sName, sName, "", "", "", False, 21, 29)
 			Dim lFileID As Integer
@@ -343,7 +344,7 @@ Partial Public Class ToolFunctions
 			sSQL = "INSERT tdDocuments (DocumentID, UserName,CreationDate,DocumentType,DocumentDesc,DivisionNR,DocumentPath) VALUES( " &
 				lDocID & "," & Sys.Data.DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) &
 				"," & Sys.Data.DataTools.gsDate2Sql(oClientInfo.oClientProperties.dtBookingDate) & ",1,'Order',0," &
-				Sys.Data.DataTools.gsStr2Sql(Replace(sOrderNumber, " ", "") & ".htm") & ")"
+				Sys.Data.DataTools.gsStr2Sql(If(sOrderNumber <> "", Replace(sOrderNumber, " ", ""), "Order") & ".htm") & ")"
 			Sys.Data.DataMethods2.glDBExecute(oClientInfo, sSQL)
 			BusinessTasks.Base.MailTools.MailTools.gbSaveMail(oClientInfo, lMailID, lSaveMailID,
 					 sEMailFrom, sEMailTo & "$,$" & lAddressID, "",
