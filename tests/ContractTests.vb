@@ -124,6 +124,20 @@ Public Class ContractTests
         Assert.Equal(dtExpected, DataMethods.gdtGetDBValue(oClientInfo, "NextCancelDate", "tdSalesOrderContracts", "ContractID=9301"))
     End Sub
 
+    ' A deadline counted from the end date leaves a contract without end date as it was.
+    <Fact>
+    Public Sub NextCancelDateStaysWithoutEndDate()
+        Dim oClientInfo As ClientInfo = moCore.oClientInfo
+        StockReportTests.gInsert(oClientInfo, "tdSalesOrderContracts", "ContractID, CustomerID, OrderID, ContractTypeName, StartDate, PositionType, Active, PreserveCustomer, IsCanceled, CancelID, NextCancelDate", 9305, 9301, 9300, "CT Offen", New Date(2026, 1, 1), 2, -1, 0, 0, 9301, New Date(2030, 6, 30))
+        Try
+            Dim sPage As String = LoginPageTests.gsRunPage(New ServerProcessPage, "serverprocess.aspx", "Process=dorrador.BusinessTasks.Sales.Contracts.NextCancelDates", StockReportTests.goLoggedInSession())
+            Assert.Contains("data-ok=""1""", sPage)
+            Assert.Equal(New Date(2030, 6, 30), DataMethods.gdtGetDBValue(oClientInfo, "NextCancelDate", "tdSalesOrderContracts", "ContractID=9305"))
+        Finally
+            DataParams.glParamExecute(oClientInfo, "DELETE FROM tdSalesOrderContracts WHERE ContractID=9305", glDataSourceCustomer)
+        End Try
+    End Sub
+
     ' The page shows the errors of its run, not those the client collected before.
     <Fact>
     Public Sub ServerProcessPageShowsErrorsOfThisRunOnly()

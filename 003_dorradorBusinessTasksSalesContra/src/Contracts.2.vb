@@ -87,6 +87,7 @@ Public Class NextCancelDates
                                     RecordsetTypeDB)
         ' A contract that no longer exists is skipped, and the call still reports success.
         If rsContract.EOF Then
+            rsContract.Close()
             Return True
         End If
 
@@ -98,6 +99,8 @@ Public Class NextCancelDates
                                     RecordsetTypeDB)
         ' Without a cancellation rule, NextCancelDate is left unchanged.
         If rsCancel.EOF Then
+            rsCancel.Close()
+            rsContract.Close()
             Return True
         End If
 
@@ -144,7 +147,7 @@ Public Class NextCancelDates
                 ' and only once. For example, end date 31 December with 3 months gives 30
                 ' September, because AddMonths keeps the day inside the month. Checked after that
                 ' day, the deadline becomes 30 September of the next year.
-                If dNextCancelDate < Date.Today Then
+                If dNextCancelDate <> Date.MinValue And dNextCancelDate < Date.Today Then
                     dNextCancelDate = dNextCancelDate.AddYears(1)
                 End If
             End If
@@ -169,14 +172,19 @@ Public Class NextCancelDates
             ' Year end rolls over the same way. For example, 6 weeks gives 31 December minus 42
             ' days, which is 19 November. Once that day has passed, the deadline becomes 19
             ' November of the next year.
-            If dNextCancelDate < Date.Today Then
+            If dNextCancelDate <> Date.MinValue And dNextCancelDate < Date.Today Then
                 dNextCancelDate = dNextCancelDate.AddYears(1)
             End If
         End If
 
-        glDBUpdate(oClientInfo, "tdSalesOrderContracts", _
-                                "NextCancelDate=" & gsDate2Sql(dNextCancelDate), _
-                                "ContractID=" & glCInt(sItemID))
+        rsCancel.Close()
+        rsContract.Close()
+
+        If dNextCancelDate <> Date.MinValue Then
+            glDBUpdate(oClientInfo, "tdSalesOrderContracts", _
+                                    "NextCancelDate=" & gsDate2Sql(dNextCancelDate), _
+                                    "ContractID=" & glCInt(sItemID))
+        End If
 
         Return True
     End Function
