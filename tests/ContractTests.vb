@@ -159,6 +159,25 @@ Public Class ContractTests
         Assert.NotEqual("", Sys.Main.GeneralProperties.gsGetGeneralProperty(oClientInfo, "SalesContractValuesCalcDate2026"))
     End Sub
 
+    ' A half-yearly contract billed at period end from November to February books nothing in its
+    ' first year: its half-year ends in the next one.
+    <Fact>
+    Public Sub SalesValuesOfHalfYearEndingNextYear()
+        Dim oClientInfo As ClientInfo = moCore.oClientInfo
+        StockReportTests.gInsert(oClientInfo, "tdSalesOrderContractTerms", "TermID, IntervallValue, IntervallType, StandardIntervall, SplitOrders", 9306, 1, 4, 0, 0)
+        StockReportTests.gInsert(oClientInfo, "tdSalesOrderContracts", "ContractID, CustomerID, OrderID, ContractTypeName, StartDate, EndDate, PositionType, Active, PreserveCustomer, IsCanceled, CancelID", 9306, 9301, 9300, "CT Halbjahr", New Date(2026, 11, 1), New Date(2027, 2, 28), 2, -1, 0, 0, 0)
+        StockReportTests.gInsert(oClientInfo, "tdSalesOrderContractOrders", "ContractOrderID, ContractID, ContractTermID, OrderType, DueDateFirst, BatchPrint, PrintQuantity", 9306, 9306, 9306, 94, 0, 0, 1)
+        Try
+            Dim sPage As String = LoginPageTests.gsRunPage(New ServerProcessPage, "serverprocess.aspx", "Process=dorrador.BusinessTasks.Sales.Contracts.SalesValues&ClientValue.SalesContractValuesCalcYear=2026", StockReportTests.goLoggedInSession())
+            Assert.Contains("data-ok=""1""", sPage)
+            Assert.Equal(0, mlCount("tsTempSalesContractValues", "ContractID=9306"))
+        Finally
+            DataParams.glParamExecute(oClientInfo, "DELETE FROM tdSalesOrderContractOrders WHERE ContractOrderID=9306", glDataSourceCustomer)
+            DataParams.glParamExecute(oClientInfo, "DELETE FROM tdSalesOrderContracts WHERE ContractID=9306", glDataSourceCustomer)
+            DataParams.glParamExecute(oClientInfo, "DELETE FROM tdSalesOrderContractTerms WHERE TermID=9306", glDataSourceCustomer)
+        End Try
+    End Sub
+
     <Theory>
     <InlineData("<DlgParams><chkAllDivisions>-1</chkAllDivisions></DlgParams>", "s.OrderType=13 AND p.PosType=1 AND a.ProductType=7 AND (s.OrderState=1 OR s.OrderState=3)")>
     <InlineData("<DlgParams><chkAllDivisions>-1</chkAllDivisions><txtProductFromExt>A'1</txtProductFromExt><cboProductGroup>X</cboProductGroup></DlgParams>", " AND p.ProductNumber>='A''1' AND a.ProductGroup='X'")>

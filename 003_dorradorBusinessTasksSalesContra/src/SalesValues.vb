@@ -313,7 +313,7 @@ Public Class SalesValues
 										lPosCnt = 12
 									End If
 									
-									mclCalcMonatsUmsatz(lMonthStart) = mclCalcMonatsUmsatz(lMonthStart) + lPosCnt * cContractValue
+									mclCalcMonatsUmsatz(lMonthEnd) = mclCalcMonatsUmsatz(lMonthEnd) + lPosCnt * cContractValue
 								End If
 							End If
 						End If
@@ -443,7 +443,7 @@ Public Class SalesValues
 											If lMonthPosCnt < 8 Then
 												mclCalcMonatsUmsatz(lMonthPosCnt + 5) = mclCalcMonatsUmsatz(lMonthPosCnt + 5) + lPosCnt * cContractValue
 											End If
-										Else
+										ElseIf lMonthEnd < 13 Then
 											mclCalcMonatsUmsatz(lMonthEnd) = mclCalcMonatsUmsatz(lMonthEnd) + lPosCnt * cContractValue
 										End If
 									End If
