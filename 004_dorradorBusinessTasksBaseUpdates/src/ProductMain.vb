@@ -365,11 +365,13 @@ Public Class ProductMain
                                                      sMsg,
                                                      "",
                                                      wfEnumErrorTypes.wfError, 0)
+                            rsBase.Close()
                             Return False
                         End If
                     End If
                 End If
             End If
+            rsBase.Close()
 
             Dim sSrcField As String = ""
 
@@ -580,6 +582,7 @@ Public Class ProductMain
         ' start with " AND ".
         rs = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, sFields, sCopyTable, sProductField & "=" & lOrigProductID & sAddClause, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceDB)
         sXmlData = Sys.Data.DataTools.gsRecordset2XmlCData(rs)
+        rs.Close()
         oDoc = New Sys.Xml.XmlDocument
         oDoc.loadXML(sXmlData)
         ' The return value always is True, whatever the insert did.
