@@ -56,6 +56,7 @@ Public Class CashBookFunctions
                             "tdCashBookPos", _
                              sSQL)
     If Not oRs.EOF Then cEndBalance = cEndBalance + oRs(0).cValue
+    oRs.Close()
     Return cEndBalance
   End Function
   Shared Function gbCloseCashBook(ByVal oClientInfo As ClientInfo, _
