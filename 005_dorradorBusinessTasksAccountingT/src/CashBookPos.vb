@@ -90,6 +90,7 @@ Public Class CashBookPos
                              )
     If oRs.EOF Then
       oClientInfo.oErrors.bAdd(gsTranslate(oClientInfo, "Schablone konnte nicht ermittelt werden"))
+      oRs.Close()
       Return False
     End If
 
@@ -98,6 +99,7 @@ Public Class CashBookPos
     oMember.Prop("ContraAccountID") = oRs("ContraAccountID").lValue
     oMember.Prop("BookingDirection") = oRs("BookingDirection").lValue
     oMember.Prop("BookingText") = oRs("BookingText").sValue
+    oRs.Close()
     Return True
   End Function
   Function bSave(ByVal oClientInfo As ClientInfo) As Boolean
