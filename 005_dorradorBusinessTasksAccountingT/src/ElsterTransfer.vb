@@ -437,7 +437,7 @@ Public Class ElsterTransfer
     End Function
 
     ''' <summary>
-    ''' The value is written verbatim with no escaping, so it must already be valid XML text. A line
+    ''' The value is written with "&", "<" and ">" escaped as XML entities. A line
     ''' break follows each element.
     ''' </summary>
     Private Shared Function mbAddNode(ByVal oReturn As Sys.Tools.FastString, _
@@ -445,7 +445,7 @@ Public Class ElsterTransfer
                                             ByVal sNodeValue As String) As Boolean
 
         oReturn.bAppend("<" & sNodeName & ">")
-        oReturn.bAppend(sNodeValue)
+        oReturn.bAppend(Replace(Replace(Replace(sNodeValue, "&", "&amp;"), "<", "&lt;"), ">", "&gt;"))
         oReturn.bAppend("</" & sNodeName & ">")
         oReturn.bAppend(vbNewLine)
 
