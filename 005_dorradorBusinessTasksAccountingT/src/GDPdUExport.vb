@@ -65,6 +65,7 @@ Public Class GDPdUExport
 		Dim sCompanyName As String
 		Dim sFilter As String
 		Dim sTable As String
+		Dim sAlias As String
 
 		Dim rsData As Recordset
 		Dim sRecord As String
@@ -87,8 +88,8 @@ Public Class GDPdUExport
 		"<DataSet>" & _
 		"<Version>" & oParam.sExportVersion & "</Version>" & _
 		"<DataSupplier>" & _
-		"<Name>" & sCompanyName & "</Name>" & _
-		"<Location>" & sCompanyAddress & "</Location>" & _
+		"<Name>" & System.Security.SecurityElement.Escape(sCompanyName) & "</Name>" & _
+		"<Location>" & System.Security.SecurityElement.Escape(sCompanyAddress) & "</Location>" & _
 		"<Comment>" & Dictionary.gsTranslate(oClientInfo, "Datenträgerüberlassung nach GDPdU") & "</Comment>" & _
 		"</DataSupplier>" & _
 		"<Media>" & _
@@ -169,25 +170,27 @@ Public Class GDPdUExport
 
 					Do Until rsData.EOF
 						sFilter = ""
+						lCnt += 1
+						sAlias = "GDPdURel" & lCnt.ToString()
 
 						If rsData("DestFilter").sValue <> "" Then
-							sFilter = rsData("DBTableName").sValue & "." & rsData("DestCol").sValue & " IN ( " & rsData("DestFilter").sValue & ") "
+							sFilter = sAlias & "." & rsData("DestCol").sValue & " IN ( " & rsData("DestFilter").sValue & ") "
 						End If
 
 						If rsData("PeriodColumn").sValue <> "" Then
 							If sFilter <> "" Then sFilter &= " AND "
-							sFilter &= rsData("DBTableName").sValue & "." & rsData("PeriodColumn").sValue & " IN ( " & oParam.sPeriodIDList & " )"
+							sFilter &= sAlias & "." & rsData("PeriodColumn").sValue & " IN ( " & oParam.sPeriodIDList & " )"
 						End If
 
 						If rsData("DivisionColumn").sValue <> "" And oParam.lDevisionNr > -1 Then
 							If sFilter <> "" Then sFilter &= " AND "
-							sFilter &= rsData("DBTableName").sValue & "." & rsData("DivisionColumn").sValue & " = " & oParam.lDevisionNr.ToString() & ""
+							sFilter &= sAlias & "." & rsData("DivisionColumn").sValue & " = " & oParam.lDevisionNr.ToString() & ""
 						End If
 
 						If sFilter <> "" Then
-							sTable &= ", " & rsData("DBTableName").sValue
+							sTable &= ", " & rsData("DBTableName").sValue & " " & sAlias
 							If sRecord <> "" Then sRecord &= " AND "
-							sRecord &= "( ( " & oTabParams.sTable & "." & rsData("SourceCol").sValue & "=" & rsData("DBTableName").sValue & "." & rsData("DestCol").sValue & " ) AND " & _
+							sRecord &= "( ( " & oTabParams.sTable & "." & rsData("SourceCol").sValue & "=" & sAlias & "." & rsData("DestCol").sValue & " ) AND " & _
 							"( " & sFilter & " ) ) "
 						End If
 						rsData.MoveNext()
@@ -306,8 +309,8 @@ Public Class GDPdUExport
 			oXmlDoc.loadXML( _
 			"<Table>" & _
 			"<URL>" & .sURL & "</URL>" & _
-			"<Name>" & .sName & "</Name>" & _
-			"<Description>" & .sDescription & "</Description>" & _
+			"<Name>" & System.Security.SecurityElement.Escape(.sName) & "</Name>" & _
+			"<Description>" & System.Security.SecurityElement.Escape(.sDescription) & "</Description>" & _
 			"<Validity><Range><From>" & .sValidityFrom & "</From><To>" & .sValidityTo & "</To></Range><Format>DD.MM.YYYY</Format></Validity>" & _
 			"<UTF8/>" & _
 			"<DecimalSymbol>,</DecimalSymbol>" & _
@@ -343,7 +346,7 @@ Public Class GDPdUExport
 		Do Until rs.EOF
 			oTabParam.bHasColumns = True
 
-			If sPrimKeyFields.IndexOf(rs("Name").sValue) > -1 Then
+			If System.Text.RegularExpressions.Regex.IsMatch(sPrimKeyFields, "(^|\W)" & System.Text.RegularExpressions.Regex.Escape(rs("Name").sValue) & "(\W|$)") Then
 				oNewNode = oXmlDoc.createElement("VariablePrimaryKey")
 			Else
 				oNewNode = oXmlDoc.createElement("VariableColumn")
