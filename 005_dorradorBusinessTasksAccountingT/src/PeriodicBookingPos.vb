@@ -34,11 +34,13 @@ Public Class PeriodicBookingPos
         Dim rs As Recordset = grsGetDBRecordset(oClientInfo, "*", "tdPeriodicBookingPos", "PosID=" & lPosID, "", "", PublicEnums.wfEnumDataSources.Database)
         ' A missing row records a translated error and returns False, and no sub-lines are read.
         If rs.EOF Then
+            rs.Close()
             oClientInfo.oErrors.bAdd(gsTranslate(oClientInfo, "Fehler beim Lesen der Buchungsposition"))
             Return False
         End If
 
         gbInit(oMember, rs)
+        rs.Close()
 
         ' Sub-lines are appended to oSplits and oCostAccs only when bWithSub is set, so the header
         ' can be loaded alone.
@@ -50,6 +52,7 @@ Public Class PeriodicBookingPos
                 oSplits.bAdd(oPos, -1)
                 rs.MoveNext()
             End While
+            rs.Close()
 
             rs = grsGetDBRecordset(oClientInfo, "*", "tdPeriodicBookingPosCostAcc", "SessionPosID=" & lPosID, "", "", PublicEnums.wfEnumDataSources.Database)
             While Not rs.EOF
@@ -58,6 +61,7 @@ Public Class PeriodicBookingPos
                 oCostAccs.bAdd(oPos, -1)
                 rs.MoveNext()
             End While
+            rs.Close()
         End If
 
         Return True
