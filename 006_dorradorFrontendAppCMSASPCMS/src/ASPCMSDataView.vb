@@ -122,8 +122,10 @@ Public Class ASPCMSDataView
                                    oNode.text = Replace(oNode.text, "*", "%", True)
 
                                    Dim aCompareValues() As String = Split(oNode.text, "$;$")
-                                   oDataClause = New DataClause
-                                   Call oDataClause.bInitUserClause(oInfo.oClientInfo, oRecordset.Item("UserDataViewClauseID").lValue)
+                                   If Not bCompare Then
+                                       oDataClause = New DataClause
+                                       Call oDataClause.bInitUserClause(oInfo.oClientInfo, oRecordset.Item("UserDataViewClauseID").lValue)
+                                   End If
 
                                    If bCaseSensitiveSearch Then
                                        oDataClause.lCompareType = PublicEnums.wfEnumCompareTypes.Equal
@@ -189,6 +191,7 @@ Public Class ASPCMSDataView
                            End If
                            oRecordset.MoveNext()
                        Loop
+                       oRecordset.Close()
 
                        '*** Allfelder suche
                        For Each oNode In oXML.selectNodes("//*/" & "DataView_AllFields")
@@ -354,7 +357,7 @@ Public Class ASPCMSDataView
                                                                        " and SearchField like " & DataTools.gsStr2Sql(oDataClause.sFieldName), 0, PublicEnums.wfEnumDataSources.DB_Primary)
                            If Not lValue = 0 Then
                                sNewHistory = sNewHistory & "<View" & lValue & ">"
-                               sNewHistory = sNewHistory & oDataClause.sCompareValue
+                               sNewHistory = sNewHistory & XmlFunctions.gsXMLEncode(oDataClause.sCompareValue)
                                sNewHistory = sNewHistory & "</View" & lValue & ">"
                                bAddClause = True
                            End If
@@ -579,6 +582,7 @@ Public Class ASPCMSDataView
                iStart = InStr(iFrom, sHTML, "href=&quot;", False)
                If iStart > 0 Then
                    iFrom = InStr(iStart + Len("href=&quot;"), sHTML, "&quot;", True)
+                   If iFrom = 0 Then Exit Do
                    sNewHTML = Mid(sHTML, iStart + Len("href=&quot;"), iFrom - iStart - Len("href=&quot;"))
                    sReplaceLinkTarget = Replace(sReplaceLinkTarget, _
                                                 "href=&quot;" & sNewHTML & "&quot;", _
@@ -615,6 +619,8 @@ Public Class ASPCMSDataView
                    sCMSLinkInfo = Mid(sHTML, iStart + Len("$DataView_Detail"), iFrom - iStart - Len("$DataView_Detail"))
 
                    '*** Informationen aufsplitten**************************************'
+                   lSiteParamStatusID = 0
+                   lGroupParamStatusID = 0
                    Try
                        aLinkInfo = Split(sCMSLinkInfo, ";")
                        lDataViewDetailID = glCint(aLinkInfo(1))
