@@ -856,8 +856,8 @@ Public Class ASPCMSDesign
             rs = DataMethods.grsGetDBRecordset(oinfo.oClientInfo, "*", "tdCMSDataViews", "SiteTypeID=" & lSiteTypeID)
             If Not rs.EOF Then
 
-                If sDirectEntityField <> "" Then
-                    sDataViewFields = sDataViewFields & "," & sDirectEntityField
+                If rs("DirectEntity").sValue <> "" And rs("DirectEntityField").sValue <> "" Then
+                    sDataViewFields = sDataViewFields & "," & rs("DirectEntityField").sValue
                 End If
                 ' The reference value falls back from the status value, to the temp_Status_
                 ' property a status-only pass may have set, to ReferenceDefault.
@@ -960,7 +960,7 @@ Public Class ASPCMSDesign
         If Not bOnlySetDataviewStatus Then
 
             Do Until rsClassActions.EOF
-                If InStr(0, rsClassActions(0).sValue, "@UserAttribute,1000@") > 0 Then
+                If InStr(1, rsClassActions(0).sValue, "@UserAttribute,1000@") > 0 Then
                     'need a seperate action for every userattribute
                     rs2 = DataMethods.grsGetDBRecordset(oinfo.oClientInfo, "tdAttributes.AttributeName,tdAttributes.AttributeDesc", "tdAttributeTargets inner join tdAttributes on tdAttributes.AttributeName = tdAttributeTargets.AttributeName ", "AttributeEntity=1000")
                     Do Until rs2.EOF
@@ -1106,6 +1106,7 @@ Public Class ASPCMSDesign
 
             Catch ex As Exception
                 oinfo.oClientInfo.LogSysEvent("Fehler beim mCacheSiteType" & ex.Message)
+                lSiteTypeID = 0
             End Try
 
             mcolSiteTypeID.Add(lSiteTypeID, "Layout_" & lDesign)
@@ -1386,17 +1387,17 @@ Public Class ASPCMSDesign
             End If
 
             If Not bNoTR Then
-                If InStr(0, sTableTags, "CELLSPACING", False) = 0 Then
+                If InStr(1, sTableTags, "CELLSPACING", False) = 0 Then
                     sTableTags = sTableTags & " CELLSPACING=""0"" "
                 End If
-                If InStr(0, sTableTags, "CELLPADDING", False) = 0 Then
+                If InStr(1, sTableTags, "CELLPADDING", False) = 0 Then
                     sTableTags = sTableTags & " CELLPADDING=""0"" "
                 End If
-                If sLayoutHeight <> "" And InStr(0, sTableTags, " height", False) = 0 Then sTableTags = sTableTags & " height = """ & sLayoutHeight & """ "
-                If sLayoutWidth <> "" And InStr(0, sTableTags, " width", False) = 0 Then sTableTags = sTableTags & " width = """ & sLayoutWidth & """ "
-                If InStr(0, sTableTags, "Class", False) = 0 Then sTableTags = sTableTags & " " & oInfo.wfCacheDesignFormat & " "
-                If InStr(0, sTableTags, "background", False) = 0 Then sTableTags = sTableTags & " " & BackgroundTag & " "
-                If InStr(0, sTableTags, "border", False) = 0 Then sTableTags = sTableTags & " BORDER=0 "
+                If sLayoutHeight <> "" And InStr(1, sTableTags, " height", False) = 0 Then sTableTags = sTableTags & " height = """ & sLayoutHeight & """ "
+                If sLayoutWidth <> "" And InStr(1, sTableTags, " width", False) = 0 Then sTableTags = sTableTags & " width = """ & sLayoutWidth & """ "
+                If InStr(1, sTableTags, "Class", False) = 0 Then sTableTags = sTableTags & " " & oInfo.wfCacheDesignFormat & " "
+                If InStr(1, sTableTags, "background", False) = 0 Then sTableTags = sTableTags & " " & BackgroundTag & " "
+                If InStr(1, sTableTags, "border", False) = 0 Then sTableTags = sTableTags & " BORDER=0 "
                 fsLayout.bAppend("<TABLE " & sTableTags & " >" & vbCrLf)
 
             End If
@@ -1590,7 +1591,7 @@ Public Class ASPCMSDesign
                 sTag = rs(0).sValue
                 If sTag <> "TD" And sTag <> "TR" And sTag <> "TABLE" And sTag <> "FONT" And sTag <> "DIV" Then
                     bReplace = True
-                    lPos = 0
+                    lPos = 1
                     Do While bReplace
                         lPos = InStr(lPos, sHTML, "<" & sTag, True)
                         If lPos > 0 Then
