@@ -52,10 +52,10 @@ Public Class ASPCMSFormat
             lFormatUsedID = lFormatID
         End If
 
-        ' The name is looked up for lFormatID, but the number appended comes from the
-        ' alternative format. Format 5 with no individual name and alternative 42 gives
+        ' The name is looked up for the alternative format, and the number appended comes
+        ' from it as well. Format 5 with alternative 42, which has no individual name, gives
         ' "CMSFormat42".
-        sInternalName = sGetInternalName(oInfo.oClientInfo, lFormatID)
+        sInternalName = sGetInternalName(oInfo.oClientInfo, lFormatUsedID)
         If sInternalName = msInternalName Then
             sInternalName = sInternalName & CStr(lFormatUsedID)
         End If
@@ -134,6 +134,8 @@ Public Class ASPCMSFormat
                     ' Drops the trailing comma.
                     sFormatIDsFinal = StringFunctions.Mid(sFormatIDsFinal, 1, sFormatIDsFinal.Length - 1)
                     sSQL = "FormatID IN (" & sFormatIDsFinal & ")"
+                Else
+                    sSQL = "1=2"
                 End If
 
             Else : sSQL = "1=2"
@@ -189,6 +191,7 @@ Public Class ASPCMSFormat
                 msGetFormatInternal(oInfo, rs.Item("FormatID").lValue)
                 rs.MoveNext()
             End While
+            rs.Close()
 
             Dim sLayoutStyleTags As String = gsGetDBValue(oInfo.oClientInfo, "PropertyMemo", "tdCMSGeneralProperties", " PropertyName='CSSTag'", "", wfEnumDataSources.wfCacheOnly)
 
@@ -468,7 +471,10 @@ Public Class ASPCMSFormat
                 "tdCMSStyles s LEFT JOIN tdCMSFormatStyles fs ON fs.StyleID=s.StyleID AND fs.FormatID=" & DataTypeFunctions.gsCStr(lFormatID), "", "", "", wfEnumDataSources.wfCacheOnly)
 
             ' No styles means no extra rules. Errors also give an empty string.
-            If oStyles.RecordCount = 0 Then Return String.Empty
+            If oStyles.RecordCount = 0 Then
+                oStyles.Close()
+                Return String.Empty
+            End If
 
             While Not oStyles.EOF
                 sSQL.bAppend(oStyles.Fields("StyleTag").sValue & "." & sFormatName & "{")
