@@ -107,7 +107,7 @@ Public Class ASPCMSMenu
                                         ByVal sBusinessTaskFullName As String _
                                         ) As BusinessTasks.CMS.CMSContentTypes.wfICMSContentTypes.ICMSContentTypeClass
 
-        ' Stays Nothing when the task name is empty or the object cannot be created.
+        ' Stays Nothing when the task name is empty or the class is not found.
         Dim oClass As BusinessTasks.CMS.CMSContentTypes.wfICMSContentTypes.ICMSContentTypeClass = Nothing
 
         'Site aus der Collection holen
@@ -126,16 +126,20 @@ Public Class ASPCMSMenu
 
             'Klasse instanziieren
             On Error Resume Next
-            ' With On Error Resume Next active, an error from CreateObject leaves oClass as
-            ' Nothing and execution continues.
+            ' On Error Resume Next covers only the logging branch; an error from CreateObject is
+            ' passed on to the caller.
             If sBusinessTaskFullName = "" Then
                 oInfo.oClientInfo.LogSysEvent("Fehlender BusinessTaskFullName")
             Else
                 ' Only the first dot-separated token of ShowClass is used, e.g. "Menu.Tree" gives
                 ' "Menu".
+                On Error GoTo 0
                 oClass = Sys.Tools.BasicFunctions.CreateObject( _
                     saValues(0), _
                     sBusinessTaskFullName)
+                If oClass Is Nothing Then
+                    oInfo.oClientInfo.LogSysEvent("Fehler bei Erzeugung von Funktionscontainer - BusinessTaskFullName:" & sBusinessTaskFullName & " in der DLL: " & saValues(0))
+                End If
             End If
 
             'Klasse in Collection
