@@ -243,6 +243,21 @@ Public Class CMSTests
     End Sub
 
     <Fact>
+    Public Sub LayoutWhoseAddinIsMissingStillRenders()
+        Dim oCI As ClientInfo = moCore.oClientInfo
+        ' the site type's init add-in is not installed
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteTypeClasses (SiteTypeClassID, ActionClass, BusinessTaskFullName, InitSiteType) VALUES (68, 'dorrador.Fehlt', 'dorrador.Fehlt.Init', -1)", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeClassID, SiteTypeDesc) VALUES (68, 68, 'Ohne Add-in')", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSLayouts (LayoutID, SiteTypeID, LayoutDesc, FormatID, RowLayout, CenterHorizontal) VALUES (68, 68, 'Ohne Add-in', 1, 0, 0)", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSLayoutContent (LayoutID, Row, Col, FormatID, colspan, Rowspan, Content) VALUES (68, 1, 1, 1, 1, 1, '$Content:2$')", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSites (SiteID, MainSiteGroupID, LayoutID, FormatID, Title, UseSSL) VALUES (68, 1, 68, 1, 'Ohne Add-in', 0)", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSContents (ContentID, ContentTypeID, CacheMode, CheckRights, ModeStatusID, ContentHTML) VALUES (68, 2, 0, 0, 0, 'Inhalt ohne Add-in')", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteContents (SiteID, ContentTypeID, ContentID) VALUES (68, 2, 68)", 2)
+        Dim sHtml As String = msPage("SiteID=68")
+        Assert.True(sHtml.Contains("Inhalt ohne Add-in"), sHtml)
+    End Sub
+
+    <Fact>
     Public Sub AdditionalClauseFieldComparesByItsType()
         Dim oCI As ClientInfo = moCore.oClientInfo
         DataParams.glParamExecute(oCI, "INSERT INTO tdCustomers (CustomerID, CustomerNumber, AddressID) VALUES (@p0, @p1, 0), (@p2, @p3, 0)", 2, 927001, "A-Q27-1", 927002, "B-Q27-2")

@@ -788,6 +788,7 @@ Public Class ASPCMSSite
                 oInit = oInfo.oAddinInitClass(sDLL, sFullName)
                 If oInit Is Nothing Then
                     oInfo.oClientInfo.LogSysEvent("Fehler bei Erzeugung von Funktionscontainer - BusinessTaskFullName:" & sFullName & " in der DLL: " & sDLL)
+                    Return False
                 End If
                 'Class initialisieren
                 Return oInit.gbInitSiteType(oInfo, lSiteTypeID)
