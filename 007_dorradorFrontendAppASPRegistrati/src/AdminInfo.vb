@@ -211,7 +211,7 @@ Public Class AdminInfo
     Public Function InitFromRegistry(ByVal sAppInstance As String) As Boolean
         sDBUser = gsDecryptString(SysOptions.sOption("SysUser", sAppInstance))
         sDBPwd = gsDecryptString(SysOptions.sOption("SysPWD", sAppInstance))
-        InitFromRegistry = False
+        InitFromRegistry = True
     End Function
 
     Public Sub LogSysEvent(ByVal sMessage As String)
@@ -472,7 +472,7 @@ Public Class AppInstance
                 moUserDBs = New Databases(Me, wfEnumAdminDatabaseTypes.wfDatabaseTypeUser)
                 ' On a failed connection the empty collection is cached and returned. The list is
                 ' not retried until Clear resets it.
-                If Not Me.oGlobalDB.bConnect() Then
+                If Me.oGlobalDB Is Nothing OrElse Not Me.oGlobalDB.bConnect() Then
                     oUserDBs = moUserDBs
                     Exit Property
                 End If
