@@ -106,7 +106,11 @@ Public Class Database
 				' Example: "wfUser_Shop" gives "wfUserDocuments_Shop" on the same server. Returns
 				' Nothing when that database does not exist.
 				DBName = "wfUserDocuments_" & Replace(sDBName, "wfUser_", "", False)
-				moDocumentsDB = New Database(moAppInstance, wfEnumAdminDatabaseTypes.wfDatabaseTypeDocuments, DBName, sServer)
+				If moAppInstance Is Nothing Then
+					moDocumentsDB = New Database(moAdminInfo, wfEnumAdminDatabaseTypes.wfDatabaseTypeDocuments, DBName, sServer)
+				Else
+					moDocumentsDB = New Database(moAppInstance, wfEnumAdminDatabaseTypes.wfDatabaseTypeDocuments, DBName, sServer)
+				End If
 				If Not moDocumentsDB.bExists Then
 					moDocumentsDB = Nothing
 				End If
