@@ -524,6 +524,7 @@ Public Class DatabaseUser
 
             mlHostingID = lHostingID
             msPackagePrice = ToolFunctions.gsGetPriceCalc(rsData.Fields("PackageID").lValue, mlUserCount1, mlUserCount3, mlUserCount5, mlUserCount10, True)
+            rsData.Close()
 
             ' Benutzerdaten in tsUsers erstellen.
             sFields = "UserName,UserPWD,UserDesc,UserInitials,UserEMail,UserLanguage,UserNewsletter,MasterUser,AspDatabaseName,UserAddrTitle,UserName1,UserName2"
@@ -785,11 +786,14 @@ Public Class DatabaseUser
             If bCrossMarketingActive Then
                 rsUser = grsGetDBRecordset(oClientInfo, "*", "tsUsers", "UserName=" & gsStr2Sql(msUserID), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfApplication)
                 sUserData = "<tsUsers>" & gsRecord2Xml(rsUser) & "</tsUsers>"
-                msUserID = Hosting.sCreateUser(oClientHosting, sUserData)
+                Try
+                    msUserID = Hosting.sCreateUser(oClientHosting, sUserData)
+                Finally
+                    ClientLogin.gbLogoff(oClientHosting)
+                End Try
                 If Left(msUserID, 5) = "ERROR" Then
                     Return msUserID
                 End If
-                ClientLogin.gbLogoff(oClientHosting)
             End If
 
             oParams = New Sys.Tools.DynamicObject
@@ -954,6 +958,7 @@ Public Class DatabaseUser
             If bCrossMarketingActive Then
                 rsUser = grsGetDBRecordset(oClientInfo, "*", "tsUsers", "UserName=" & gsStr2Sql(msUserID), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfApplication)
                 sUserData = "<tsUsers>" & gsRecord2Xml(rsUser) & "</tsUsers>"
+                rsUser.Close()
                 Me.msUserID = Hosting.sCreateUser(oClientSAaspero, sUserData)
                 ClientLogin.gbLogoff(oClientSAaspero)
                 If Left(msUserID, 5) = "ERROR" Then
@@ -1108,6 +1113,7 @@ Public Class DatabaseUser
                 Case "PackageName"
                     Me.msPackageName = oNode.text
                 Case "PackageID"
+                    Me.mlPackageID = DataTypeFunctions.glCInt(oNode.text)
                     Me.msPackageName = ToolFunctions.gsGetPackageName(DataTypeFunctions.glCInt(oNode.text))
                 Case "UserCount"
                     Me.mlUserCount = DataTypeFunctions.glCInt(oNode.text)
@@ -1307,7 +1313,7 @@ Public Class DatabaseUser
                           & "Ausführung der Dienstleistungen mit Ihrer Zustimmung vor Ende der Widerrufsfrist begonnen" & vbCrLf _
                           & "haben oder Sie die Ausführung selbst veranlaßt haben."
 
-        gsTranslate(oClientInfo, sMessageText)
+        sMessageText = gsTranslate(oClientInfo, sMessageText)
 
         If lMailType <> 0 Then
             bHTMLMailFormat = True
@@ -1384,7 +1390,7 @@ Public Class DatabaseUser
                 End If
             End If
         Else
-            sBody = "<TABLE><TR>"
+            sBody = sBody & "<TABLE><TR>"
             sBody = sBody & "<TR><TD>" & gsTranslate(oClientInfo, "Produkt:") & "&nbsp;" & msHtmlEncode(sProdName) & "</TD><TD></TD></TR>"
             sBody = sBody & "<TR><TD>" & gsTranslate(oClientInfo, "UserCount:") & "&nbsp;" & gsCStr(lUserCount) & "</TD><TD></TD></TR>"
             If lUserCount1 > 0 Then
@@ -1613,6 +1619,8 @@ Public Class DatabaseUser
                 Dim lNewNumber As Integer = DataTypeFunctions.glCInt(StringFunctions.Right(sUserID, 1)) + 1
                 Dim sNewUserName As String = StringFunctions.Left(sUserID, StringFunctions.Len(sUserID) - 1) & lNewNumber.ToString
                 sCheckedUserID = msCheckUserID2(oClientInfo, sNewUserName)
+            Else
+                sCheckedUserID = msCheckUserID2(oClientInfo, sUserID & "1")
             End If
         End If
 
@@ -1811,6 +1819,7 @@ Public Class DatabaseUser
 
         Catch ex As Exception
             oCloudClient = Nothing
+            Throw
         End Try
 
         Return oCloudClient
@@ -2022,6 +2031,7 @@ Public Class DatabaseUser
             If rsData.Fields("PackageID").lValue = 10 Then
                 Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tsDatabases", "Edition=" & gsStr2Sql(Me.msEdition), "DatabaseName=" & gsStr2Sql(sDatabaseName))
             End If
+            rsData.Close()
 
             ' Benutzerdaten in tsUsers erstellen.
             sFields = "UserName,UserPWD,UserDesc,UserInitials,UserEMail,UserLanguage,UserNewsletter,MasterUser,AspDatabaseName,UserAddrTitle,UserName1,UserName2"
@@ -2282,11 +2292,14 @@ Public Class DatabaseUser
             If bCrossMarketingActive Then
                 rsUser = grsGetDBRecordset(oClientInfo, "*", "tsUsers", "UserName=" & gsStr2Sql(msUserID), "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfApplication)
                 sUserData = "<tsUsers>" & gsRecord2Xml(rsUser) & "</tsUsers>"
-                msUserID = Hosting.sCreateUser(oClientHosting, sUserData)
+                Try
+                    msUserID = Hosting.sCreateUser(oClientHosting, sUserData)
+                Finally
+                    ClientLogin.gbLogoff(oClientHosting)
+                End Try
                 If Left(msUserID, 5) = "ERROR" Then
                     Return msUserID
                 End If
-                ClientLogin.gbLogoff(oClientHosting)
             End If
 
             oParams = New DynamicObject

@@ -675,7 +675,7 @@ Public Class DemoUser
         "weiteren Hinweisen per E-Mail zugesandt haben. Das Widerrufsrecht erlischt, wenn wir mit der" & vbCrLf() & _
         "Ausführung der Dienstleistungen mit Ihrer Zustimmung vor Ende der Widerrufsfrist begonnen" & vbCrLf() & _
         "haben oder Sie die Ausführung selbst veranlaßt haben."
-        gsTranslate(oClientInfo, sPlainVersion)
+        sPlainVersion = gsTranslate(oClientInfo, sPlainVersion)
         If lMailType <> 0 Then bHTMLMailFormat = True
         If bHTMLMailFormat Then
             sBody = "<!DOCTYPE HTML PUBLIC ""-//IETF//DTD HTML//EN""><html><head><meta http-equiv=""Content-Type"" content=""text/html; charset=iso-8859-1""><title>Anmeldebestätigung</title></head><body>"
@@ -769,7 +769,7 @@ Public Class DemoUser
                 Case Else
                     sProduct = sUserType
             End Select
-            sBody = "<TABLE>" & _
+            sBody = sBody & "<TABLE>" & _
                     "<TR>" & _
                     "<TR>" & _
                     "<TD>" & _
