@@ -48,7 +48,7 @@ Public Class Databases
 	Public Sub Add(ByVal oDatabase As Database, ByVal sName As String)
 		If mcolDatabases Is Nothing Then mcolDatabases = New Collection
 		' The key must be unique within the list.
-		mcolDatabases.Add(oDatabase, sName,  - 1,  - 1)
+		mcolDatabases.Add(oDatabase, sName)
 	End Sub
 	
 	
