@@ -43,6 +43,10 @@ Public Class RegistrationLibraryTests
         Assert.Contains("<MethodName>ChangePackage</MethodName>", oPartner.colReceived("UpdateHosting")(lCount))
         Assert.True(Hosting.bCreateUserData(oCI, oCI, "Admin", sResponse))
         Assert.Contains("<tsUserDatabases>", oPartner.colReceived("TransferUserData").Last())
+        ' one well-formed document
+        Dim oXml As New Xml.XmlDocument
+        oXml.LoadXml(oPartner.colReceived("TransferUserData").Last())
+        Assert.NotNull(oXml.SelectSingleNode("/DlgParams/tsUserEditions"))
     End Sub
 
     <Fact>

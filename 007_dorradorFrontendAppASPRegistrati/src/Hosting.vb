@@ -90,7 +90,7 @@ Public Class Hosting
 
 	Private Shared Function msGetXMLUserName(ByVal sUserName As String, ByVal bHosting As Boolean) As String
 		Dim sXML As String
-		sXML = "<Params><UserData><UserName>" & sUserName & "</UserName></UserData>" & _
+		sXML = "<Params><UserData><UserName>" & System.Security.SecurityElement.Escape(sUserName) & "</UserName></UserData>" & _
 		 "<Options><Hosting>" & bHosting & "</Hosting></Options>" & _
 		 "</Params>"
 		Return sXML
@@ -147,13 +147,13 @@ Public Class Hosting
 		rs.Close()
 		sDB_Init &= "</tsUsers>" & vbCrLf
 
-		sDB_Init &= "<DlgParams>" & vbCrLf & "<tsUserDatabases>" & vbCrLf
+		sDB_Init &= "<tsUserDatabases>" & vbCrLf
 		rs = grsGetDBRecordset(oClientInfo, "*", "tsUserDatabases", "UserID=" & gsStr2Sql(sInitials), "", "", wfEnumDataSources.eBusiness)
 		sDB_Init &= gsRecord2Xml(rs, True)
 		rs.Close()
 		sDB_Init &= "</tsUserDatabases>" & vbCrLf
 
-		sDB_Init &= "<DlgParams>" & vbCrLf & "<tsUserEditions>" & vbCrLf
+		sDB_Init &= "<tsUserEditions>" & vbCrLf
 		rs = grsGetDBRecordset(oClientInfo, "*", "tsUserEditions", "UserName=" & gsStr2Sql(sInitials), "", "", wfEnumDataSources.eBusiness)
 		sDB_Init &= gsRecord2Xml(rs, True)
 		rs.Close()
@@ -161,8 +161,8 @@ Public Class Hosting
 
 		' The tdHosting block is only added when a hosting client is given.
 		If Not oClientHosting Is Nothing Then
-			If gbDBExists(oClientInfo, "HostingID", "tdHosting", "HostingID=" & nHostingID, wfEnumDataSources.eDatabase) Then
-				sDB_Init &= "<DlgParams>" & vbCrLf & "<tdHosting>" & vbCrLf
+			If gbDBExists(oClientHosting, "HostingID", "tdHosting", "HostingID=" & nHostingID, wfEnumDataSources.eDatabase) Then
+				sDB_Init &= "<tdHosting>" & vbCrLf
 				rs = grsGetDBRecordset(oClientHosting, "*", "tdHosting", "HostingID=" & nHostingID, "", "", wfEnumDataSources.eDatabase)
 				sDB_Init &= gsRecord2Xml(rs, True)
 				rs.Close()
