@@ -66,6 +66,21 @@ Public Class RegistrationLibraryTests
     End Sub
 
     <Fact>
+    Public Sub HostingDemoUserWithTakenNameGetsNumber()
+        Dim oCI As ClientInfo = goClient(moCore)
+        For Each sLogin As String In {"hgast", "hgast1"}
+            Dim oUser As New HostingDemoUser
+            oUser.sUserID = "hgast"
+            oUser.sFirstName = "Greta"
+            oUser.sLastName = "Gast"
+            oUser.sEmail = "greta@gast.example"
+            Assert.True(oUser.bCreateUserData(oCI))
+            Assert.Equal(sLogin, oUser.sUserID)
+            Assert.Equal("1", msValue(oCI, 2, "SELECT COUNT(*) FROM tdHostingUsers WHERE UserName=@p0", sLogin))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub LeadIsCreatedAndTransferredToPartner()
         Dim oCI As ClientInfo = goClient(moCore)
         Dim oPartner As PartnerSystem.Server = goPartner(oCI)

@@ -366,6 +366,7 @@ Public Class HostingDemoUser
         Dim sXML As String
         Dim lPartnerID As Integer
 
+        sUserID = msCheckUserID(oClientInfo, sUserID)
         sXML = msGetXml(oClientInfo)
         ' The default of 0 stands for a missing setting, so a real partner ID of 0 cannot be
         ' used.
@@ -376,8 +377,8 @@ Public Class HostingDemoUser
             oClientInfo.LogSysEvent(sResult)
             bCreateUser = False
         Else
-            ' The partner service gets the XML before bSaveHostingUser may change the login
-            ' and initials. The local row is written only if the partner call succeeded.
+            ' The partner service gets the XML before bSaveHostingUser fills in the
+            ' initials. The local row is written only if the partner call succeeded.
             bCreateUser = gbSendPartnerMethod(oClientInfo, lPartnerID, "CreateUser", sXML, 0, 0, sResult)
             If bCreateUser Then bCreateUser = bSaveHostingUser(oClientInfo, sXML)
         End If
@@ -495,6 +496,8 @@ Public Class HostingDemoUser
                 lNumber = glCInt(Right(sUserID, 1)) + 1
                 sCheck = Left(sUserID, Len(sUserID) - 1) & lNumber.ToString
                 sID = msCheckUserID(oClientInfo, sCheck)
+            Else
+                sID = msCheckUserID(oClientInfo, sUserID & "1")
             End If
         End If
         Return sID
@@ -512,7 +515,7 @@ Public Class HostingDemoUser
         ' In LIKE an underscore matches any single character, so a literal underscore in the
         ' name is bracketed. The three trailing underscores match exactly three characters
         ' after the initials.
-        sXInitials = Replace(sInitials, "_", "[_]", True)
+        sXInitials = Replace(sInitials, "_", "[_]")
         rs = grsGetDBRecordset(oClientInfo, "UserInitials", "tdHostingUsers",
                     "UserInitials LIKE " & gsStr2Sql(sXInitials & "___"),
                     "", "UserInitials", wfEnumDataSources.wfDataWFDB)
