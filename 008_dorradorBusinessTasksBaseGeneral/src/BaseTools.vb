@@ -56,7 +56,7 @@ Public Class BaseTools
 			lLen = Len(sID)
 			
 			For lID = 0 To UBound(avIDs) Step 1
-				If (avIDs(lID) <> sID) Then
+				If (avIDs(lID) <> sID) And (avIDs(lID) <> "") Then
 					' Limits the list to 200 characters, counting commas. The loop stops at
 					' the first ID that does not fit, so every older ID after it is dropped
 					' too.
@@ -124,6 +124,7 @@ Public Class BaseTools
 			End If
 		End If
 		
+		rs.Close()
 		lNextID = glGetNextRecordID(oClientInfo, "tsEntitySearchHistory")
 		
 		' The row must exist before gbUpdateMemo, which writes SearchClause by the new
@@ -153,14 +154,19 @@ Public Class BaseTools
 		gsGetSearchDesc = ""
 		
 		rs = grsGetDBRecordset(oClientInfo, "*", "tsEntitySearchHistory", "SearchID=" & CStr(lSearchID))
-		If rs.EOF Then Exit Function
+		If rs.EOF Then
+			rs.Close()
+			Exit Function
+		End If
 		
 		sEntityName = rs("EntityName").sValue
 		
 		oXmlDoc = New XmlDocument
 		If Not oXmlDoc.loadXML(rs("SearchClause").sValue) Then
+			rs.Close()
 			Exit Function
 		End If
+		rs.Close()
 		
 		oNode = oXmlDoc.selectSingleNode("//Auto")
 		If Not oNode Is Nothing Then
@@ -314,6 +320,7 @@ Public Class BaseTools
 		myRs = grsGetDBRecordset(oClientInfo, "DBTableName,DBIndexField,DataSource", "tsEntities", "EntityName=" & gsStr2Sql(sEntity), , , gclngDBUserTempOrSys)
 		If myRs.EOF Then
 			gsGetAutoSearchClause = gsTranslate(oClientInfo, "Fehler beim Auswerten der Suchparameter") & "(3)"
+			myRs.Close()
 			Exit Function
 		End If
 		
@@ -333,6 +340,7 @@ Public Class BaseTools
 		sEntityField = myRs(1).sValue
 		
 		lDataSource = myRs(2).lValue
+		myRs.Close()
 		
 		myRs = grsGetDBRecordset(oClientInfo, "EntityViewIndex,DBTables,DBClause", "tsEntityViews", "EntityName=" & gsStr2Sql(sEntity), , "EntityViewIndex", gclngDBUserTempOrSys)
 		Do While Not myRs.EOF 
@@ -365,18 +373,20 @@ Public Class BaseTools
 			' Views listed in EntityMultiSearch_ are combined with OR without an existence
 			' test.
 			If bMultiSearch Then
-				If InStr(-1, sMultiSearchEntities, ";" & myRs(0).lValue & ";") Then
+				If InStr(1, sMultiSearchEntities, ";" & myRs(0).lValue & ";") Then
 					sOKClause = gsClauseOr(sOKClause, sSearchClause)
 				End If
 			Else
 				If gbDBExists(oClientInfo, sEntityTable & "." & sEntityField, sTestEntityTable, sTestString, lDataSource) Then
 					gsGetAutoSearchClause = "OK;" & sSearchClause
+					myRs.Close()
 					Exit Function
 				End If
 			End If
 			
 			myRs.MoveNext()
 		Loop 
+		myRs.Close()
 		
 		If sOKClause <> "" Then
 			gsGetAutoSearchClause = "OK;" & sOKClause
