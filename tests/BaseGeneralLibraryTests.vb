@@ -106,6 +106,8 @@ Public Class BaseGeneralLibraryTests
         mExec("INSERT INTO tdAddresses (AddressID, AddressNumber, Matchcode, Name1, PostalCode, Email) VALUES (800301, 'A-1', 'MUELLER', 'Müller GmbH', '80331', 'info@mueller.example')")
         mExec("INSERT INTO tdAddresses (AddressID, AddressNumber, Matchcode, Name1, PostalCode, Email) VALUES (800302, 'A-2', 'MUELLER2', 'Müller GmbH', '80331', '')")
         mExec("INSERT INTO tdContacts (ContactID, AddressID, ContactName) VALUES (800303, 800302, 'Herr Müller')")
+        mExec("INSERT INTO tdAttributeValues (EntityID, RecordID, attr_Color) VALUES (1000, 800301, NULL)")
+        mExec("INSERT INTO tdAttributeValues (EntityID, RecordID, attr_Color) VALUES (1000, 800302, 'blau')")
         Dim oDyn As New DynamicObject
         oDyn.Prop("Name1") = "Müller GmbH"
         oDyn.Prop("PostalCode") = "80331"
@@ -116,6 +118,8 @@ Public Class BaseGeneralLibraryTests
         Assert.Equal(800301, CInt(mvValue("SELECT AddressID FROM tdContacts WHERE ContactID=800303")))
         Assert.Equal(0, CInt(mvValue("SELECT COUNT(*) FROM tdAddresses WHERE AddressID=800302")))
         Assert.Equal("A-2", mvValue("SELECT SubAddressNumber FROM tdDoubleAddressCombineJournal WHERE TargetAddressID=800301"))
+        Assert.Equal("blau", mvValue("SELECT attr_Color FROM tdAttributeValues WHERE EntityID=1000 AND RecordID=800301"))
+        Assert.Equal(0, CInt(mvValue("SELECT COUNT(*) FROM tdAttributeValues WHERE EntityID=1000 AND RecordID=800302")))
     End Sub
 
     <Fact>

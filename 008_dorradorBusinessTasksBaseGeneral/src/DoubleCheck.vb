@@ -54,6 +54,7 @@ Public Class DoubleCheck
                 End If
                 oRsKeyFields.MoveNext()
             Loop
+            oRsKeyFields.Close()
 
             If sClause <> "" Then
 				oRsCheck = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, sDBKeyField, sTable, sClause)
@@ -66,9 +67,11 @@ Public Class DoubleCheck
 					End If
 					oRsCheck.MoveNext()
 				Loop
+				oRsCheck.Close()
 			End If
 			oRsFields.MoveNext()
 		Loop
+		oRsFields.Close()
 
         If sIDs <> "" Then
             Return True
@@ -103,11 +106,15 @@ Public Class DoubleCheck
 		' DefaultClause and optional CheckKeyFields.
 		oRs = DataMethods.grsGetDBRecordset(oClientinfo, "*", "tsAddressCombine", "", "", "TableName", PublicEnums.wfEnumDataSources.Views)
 
-        If Not oClientinfo.oDataConn.gbBeginTrans(oClientinfo) Then Return False
+        If Not oClientinfo.oDataConn.gbBeginTrans(oClientinfo) Then
+            oRs.Close()
+            Return False
+        End If
 
 		' Only the target is checked. A missing sub address shows up in the journal as 0, NULL,
 		' NULL.
 		If DataMethods.gbDBExists(oClientinfo, "AddressID", "tdAddresses", "AddressID=" & lTargetAddressID) = False Then
+			oRs.Close()
 			oClientinfo.oDataConn.gbRollbackTrans(oClientinfo)
 			Return False
 		End If
@@ -136,6 +143,7 @@ Public Class DoubleCheck
 				Try
                     DataMethods2.glDBDelete(oClientinfo, oRs.Item("TableName").sValue, sClause)
                 Catch
+                    oRs.Close()
                     oClientinfo.oDataConn.gbRollbackTrans(oClientinfo)
                     Return False
                 End Try
@@ -147,6 +155,7 @@ Public Class DoubleCheck
             Try
                 DataMethods2.glDBUpdate(oClientinfo, oRs.Item("TableName").sValue, sSet, sClause)
             Catch
+                oRs.Close()
                 oClientinfo.oDataConn.gbRollbackTrans(oClientinfo)
                 Return False
             End Try
@@ -159,11 +168,18 @@ Public Class DoubleCheck
 		oRs = DataMethods.grsGetDBRecordset(oClientinfo, "*", "tdAttributeValues", "EntityID=1000 AND RecordID=" & lTargetAddressID)
 		' If the target has no attribute row, the sub's row is moved to the target.
 		If oRs.EOF Then
+			oRs.Close()
 			'Falls noch keine Attribute bestehen
-			DataMethods2.glDBUpdate(oClientinfo, "tdAttributeValues", _
-											"RecordID=" & lTargetAddressID, _
-											"EntityID=1000 AND RecordID=" & lSubAddressID)
+			Try
+				DataMethods2.glDBUpdate(oClientinfo, "tdAttributeValues", _
+												"RecordID=" & lTargetAddressID, _
+												"EntityID=1000 AND RecordID=" & lSubAddressID)
+			Catch
+				oClientinfo.oDataConn.gbRollbackTrans(oClientinfo)
+				Return False
+			End Try
         Else
+            oRs.Close()
             ' Otherwise the attributes are merged: a sub value is copied only where the target's
             ' value is NULL, so the target's values win.
             oRs = DataMethods.grsGetDBRecordset(oClientinfo, "*", "tdAttributeValues", _
@@ -179,10 +195,24 @@ Public Class DoubleCheck
                                    "   AND tdAttributeValues.EntityID=1000 " & _
                                    "   AND tdAttributeValues.RecordID=" & lTargetAddressID & "" & _
                                    "   AND tdAttributeValues." & oField.Name & " IS NULL "
-                        DataMethods2.glDBExecute(oClientinfo, sStmt)
+                        Try
+                            DataMethods2.glDBExecute(oClientinfo, sStmt)
+                        Catch
+                            oRs.Close()
+                            oClientinfo.oDataConn.gbRollbackTrans(oClientinfo)
+                            Return False
+                        End Try
                     End If
                 Next
             End If
+            oRs.Close()
+            ' The sub's attribute row is removed once its values are merged.
+            Try
+                DataMethods2.glDBDelete(oClientinfo, "tdAttributeValues", "EntityID=1000 AND RecordID=" & lSubAddressID)
+            Catch
+                oClientinfo.oDataConn.gbRollbackTrans(oClientinfo)
+                Return False
+            End Try
         End If
         '------------------
 
@@ -212,6 +242,8 @@ Public Class DoubleCheck
 		Else
 			sStmt = sStmt & oRs2.Item(0).lValue & "," & gsStr2Sql(oRs2.Item(1).sValue) & "," & gsStr2Sql(oRs2.Item(2).sValue) & ")"
 		End If
+		oRs.Close()
+		oRs2.Close()
 		Try
 			DataMethods2.glDBExecute(oClientinfo, sStmt)
 		Catch
