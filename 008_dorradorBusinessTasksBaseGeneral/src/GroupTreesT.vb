@@ -89,7 +89,7 @@ Public Class GroupTreesT
 
                 ' A child adds 5 characters, so the parent path plus one level must still fit into
                 ' the column.
-                If lMethod = 3 And Sys.Tools.StringFunctions.Len(sSearchedTree) > (rsTree.Fields(0).Size - 1) Then
+                If lMethod = 3 And Sys.Tools.StringFunctions.Len(sSearchedTree) > (rsTree.Fields(0).Size - 5) Then
                     sErrorMsg = Sys.Main.Dictionary.gsTranslate(oClientInfo, "Maximale Verschachtelungstiefe erreicht!")
                     Exit Function
                 End If
@@ -113,6 +113,7 @@ Public Class GroupTreesT
             sSort = Sys.Data.DataTools.gsClauseAnd(sSort, sAdditionalClause, (sAdditionalClause <> ""))
 
 
+            rs.Close()
             ' Zero padding makes string order equal depth-first order, so a subtree always follows
             ' its parent directly.
             rs = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, sIndexFld & " AS GroupName," & sGroupTree & " AS GroupTree", sTable, _
@@ -241,6 +242,8 @@ Public Class GroupTreesT
             ' Rolls back any partial renumbering before rethrowing.
             oClientInfo.oDataConn.gbRollbackTrans(oClientInfo)
             Throw ee
+        Finally
+            If Not rsTree Is Nothing Then rsTree.Close()
         End Try
 
     End Function
@@ -332,6 +335,8 @@ Public Class GroupTreesT
         Catch ee As Exception
             oClientInfo.LogSysEvent("Error in gbDeleteGroupTree: " & ee.Message)
             Throw ee
+        Finally
+            If Not rs Is Nothing Then rs.Close()
         End Try
 
 
