@@ -22,7 +22,7 @@ Public Class MoveFiles
     End Sub
 
     Public Sub OnBefore(ByVal oClientInfo As dorrador.Sys.Data.ClientInfo, ByVal sPublisher As String, ByVal sEventName As String, ByVal sParams As String, ByRef bCancel As Boolean, ByRef sMsg As String) Implements dorrador.Sys.Main.ISysEvents.OnBefore
-        Dim rsMoveFiles As Recordset
+        Dim rsMoveFiles As Recordset = Nothing
         Dim sHashKey As String = ""
 
         Try
@@ -40,6 +40,8 @@ Public Class MoveFiles
             ' An exception ends the loop, and rows not yet reached stay due for the next call.
             ' sHashKey names the row being processed.
             oClientInfo.LogSysEvent("unbekannter Fehler beim verschieben von Dateien. Schlüssel:" & sHashKey & vbCrLf & ex.Message)
+        Finally
+            If Not rsMoveFiles Is Nothing Then rsMoveFiles.Close()
         End Try
     End Sub
 #End Region
