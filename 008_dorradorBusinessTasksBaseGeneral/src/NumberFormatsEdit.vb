@@ -36,6 +36,7 @@ Public Class NumberFormatsEdit
             glDBUpdate(oClientInfo, "tdBaseNumberFormats", "EntityDesc=" & gsStr2Sql(sDesc), "EntityName=" & gsStr2Sql(rs(0).sValue))
             rs.MoveNext()
         Loop
+        rs.Close()
 
     End Sub
 
