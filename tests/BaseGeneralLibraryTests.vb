@@ -185,6 +185,15 @@ Public Class BaseGeneralLibraryTests
         mExec("INSERT INTO tdProductPlanning (ProductID, VariantID, Quantity, planningtype, DeliveryDate) VALUES (800702, 0, 5, 0, @p0)", Date.Today)
         Assert.Equal(2, ProductCombination.glProductCombinationAvailable(oCI, 800700, "", "*"))
         Assert.Equal(25D, ProductCombination.gcProductCombinationPrice(oCI, 800700, 1))
+        ' A set that needs two of that set, and lists a part with quantity 0.
+        mExec("INSERT INTO tdProducts (ProductID, ProductNumber, ProductType, DivisionDependency, VariantPrices) VALUES (800705, 'P008-SET2', 8, 0, 0)")
+        mExec("INSERT INTO tdProductCombinations (MainProductID, SubProductID, Quantity, VariantID) VALUES (800705, 800700, 2, 0)")
+        mExec("INSERT INTO tdProductCombinations (MainProductID, SubProductID, Quantity, VariantID) VALUES (800705, 800702, 0, 0)")
+        mExec("INSERT INTO tdProductStockInfo (ProductID, DivisionNr, VariantID, Stock) VALUES (800700, 0, 0, 0)")
+        mExec("INSERT INTO tdPriceListProducts (PriceID, PricelistID, ProductID, Quantity, Price, PriceUnit, VariantID) VALUES (800706, 1, 800700, 0, 0, 1, 0)")
+        Assert.Equal(2, ProductCombination.glProductCombinationStock(oCI, 800705))
+        Assert.Equal(1, ProductCombination.glProductCombinationAvailable(oCI, 800705, "", "*"))
+        Assert.Equal(50D, ProductCombination.gcProductCombinationPrice(oCI, 800705, 1))
     End Sub
 
     <Fact>

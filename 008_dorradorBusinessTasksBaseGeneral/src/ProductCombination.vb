@@ -47,12 +47,15 @@ Public Class ProductCombination
 
         If lMainProductID = 0 Then Return 0
         oRs = grsGetDBRecordsetDirect(oClientInfo, csSQL1 & lMainProductID & csSQL2)
+        Do While Not oRs.EOF AndAlso oRs.Fields("Quantity").cValue <= 0
+            oRs.MoveNext()
+        Loop
         If Not oRs.EOF Then
-            ' The first row seeds the minimum. A row whose sub-product is the bundle itself is
+            ' The first row with a positive quantity seeds the minimum. A row whose sub-product is the bundle itself is
             ' read as plain stock, so a direct self-reference does not recurse.
             If oRs.Fields("IsCombination").lValue = -1 And lMainProductID <> oRs.Fields("SubProductID").lValue Then
 
-                lStock = ProductCombination.glProductCombinationStock(oClientInfo, oRs.Fields("SubProductID").lValue, oRs.Fields("VariantID").lValue)
+                lStock = Fix(ProductCombination.glProductCombinationStock(oClientInfo, oRs.Fields("SubProductID").lValue, oRs.Fields("VariantID").lValue) / oRs.Fields("Quantity").cValue)
             Else
                 ' Fix truncates toward zero: stock 7 with 3 per bundle gives 2, and stock -5 with
                 ' 2 per bundle gives -2.
@@ -65,7 +68,7 @@ Public Class ProductCombination
             ' previous row's figure.
             If oRs.Fields("Quantity").cValue > 0 Then
                 If oRs.Fields("IsCombination").lValue = -1 And lMainProductID <> oRs.Fields("SubProductID").lValue Then
-                    lStock2 = ProductCombination.glProductCombinationStock(oClientInfo, oRs.Fields("SubProductID").lValue, oRs.Fields("VariantID").lValue)
+                    lStock2 = Fix(ProductCombination.glProductCombinationStock(oClientInfo, oRs.Fields("SubProductID").lValue, oRs.Fields("VariantID").lValue) / oRs.Fields("Quantity").cValue)
                 Else
                     lStock2 = Fix(oRs.Fields("Stock").cValue / oRs.Fields("Quantity").cValue)
                 End If
@@ -111,13 +114,16 @@ Public Class ProductCombination
 
         If lMainProductID = 0 Then Return 0
         oRs = grsGetDBRecordsetDirect(oClientInfo, csSQL1 & lMainProductID & csSQL2)
+        Do While Not oRs.EOF AndAlso oRs.Fields("Quantity").cValue <= 0
+            oRs.MoveNext()
+        Loop
         If Not oRs.EOF Then
             If oRs.Fields("IsCombination").lValue = -1 And lMainProductID <> oRs.Fields("SubProductID").lValue Then
-                lStock = ProductCombination.glProductCombinationAvailable(oClientInfo, _
+                lStock = CInt(Fix(ProductCombination.glProductCombinationAvailable(oClientInfo, _
                                                                oRs.Fields("SubProductID").lValue, _
                                                                sDaysIn, _
                                                                sDaysOut, _
-                                                               oRs.Fields("VariantID").lValue)
+                                                               oRs.Fields("VariantID").lValue) / oRs.Fields("Quantity").cValue))
             Else
                 cAnzahlVerplant = oRs.Fields("Stock").cValue
                 cAnzahlVerplant -= ProductCombination.mcProductCombinationPlanning(oClientInfo, oRs.Fields("SubProductID").lValue, sDaysIn, sDaysOut, oRs.Fields("VariantID").lValue)
@@ -128,10 +134,10 @@ Public Class ProductCombination
         Do While Not oRs.EOF
             If oRs.Fields("Quantity").cValue > 0 Then
                 If oRs.Fields("IsCombination").lValue = -1 And lMainProductID <> oRs.Fields("SubProductID").lValue Then
-                    lStock2 = ProductCombination.glProductCombinationAvailable(oClientInfo, _
+                    lStock2 = CInt(Fix(ProductCombination.glProductCombinationAvailable(oClientInfo, _
                                                                     oRs.Fields("SubProductID").lValue, _
                                                                     sDaysIn, _
-                                                                    sDaysOut, oRs.Fields("VariantID").lValue)
+                                                                    sDaysOut, oRs.Fields("VariantID").lValue) / oRs.Fields("Quantity").cValue))
                 Else
                     cAnzahlVerplant = oRs.Fields("Stock").cValue
                     cAnzahlVerplant -= ProductCombination.mcProductCombinationPlanning(oClientInfo, oRs.Fields("SubProductID").lValue, sDaysIn, sDaysOut, oRs.Fields("VariantID").lValue)
@@ -242,7 +248,7 @@ Public Class ProductCombination
                 If oRs.Fields("IsCombination").lValue = -1 And lMainProductID <> oRs.Fields("SubProductID").lValue Then
                     cPrice += ProductCombination.gcProductCombinationPrice(oClientInfo, _
                                                                      oRs.Fields("SubProductID").lValue, _
-                                                                     lPriceListID)
+                                                                     lPriceListID) * oRs.Fields("Quantity").cValue
                 Else
                     ' A price unit of 0 would divide by zero, so the row is logged and adds
                     ' nothing.
