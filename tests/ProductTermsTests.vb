@@ -53,7 +53,8 @@ Public Class ProductTermsTests
     Public Sub ProductTermsSavedTwiceKeepOneRowPerTier()
         Dim oCI As ClientInfo = moCore.oClientInfo
         Dim sTerms As String = "<txtPrice_R0>10</txtPrice_R0><txtDiscount_R0>2</txtDiscount_R0><txtXmlDetailValues_R0><DlgParams><txtPriceQuantity_R0>10</txtPriceQuantity_R0>" &
-            "<txtPrice_R0>9</txtPrice_R0><txtDiscountQuantity_R0>10</txtDiscountQuantity_R0><txtDiscount_R0>5</txtDiscount_R0></DlgParams></txtXmlDetailValues_R0></DlgParams>"
+            "<txtPrice_R0>9</txtPrice_R0><txtDiscountQuantity_R0>10</txtDiscountQuantity_R0><txtDiscount_R0>5</txtDiscount_R0><txtPriceQuantity_R1>0</txtPriceQuantity_R1><txtPrice_R1>8</txtPrice_R1>" &
+            "<txtPriceQuantity_R2></txtPriceQuantity_R2><txtPrice_R2></txtPrice_R2><txtDiscountQuantity_R2></txtDiscountQuantity_R2><txtDiscount_R2></txtDiscount_R2></DlgParams></txtXmlDetailValues_R0></DlgParams>"
         Dim fnRow As Func(Of String, Integer, Boolean, String) = Function(sKey, lID, bSaved) "<DlgParams><txt" & sKey & "ID_R0>" & lID & "</txt" & sKey & "ID_R0>" &
             If(bSaved, "<txt" & sKey & "IDOrig_R0>" & lID & "</txt" & sKey & "IDOrig_R0>", "") & sTerms
         For Each bSaved As Boolean In {False, True}

@@ -216,11 +216,11 @@ Public Class ProductCustomersT
                             For lPriceDiscountIndex = 0 To lMAXPRICEDISCOUNTS - 1
                                 ' Tier i pairs txtPriceQuantity_Ri with txtPrice_Ri. Both must
                                 ' exist and be numeric, or the tier is skipped. This branch
-                                ' does not require the quantity to be above zero.
+                                ' also requires the quantity to be above zero.
                                 oNode = oPriceDiscountsNode.selectSingleNode("txtPriceQuantity_R" & lPriceDiscountIndex)
                                 oCustPrNode = oPriceDiscountsNode.selectSingleNode("txtPrice_R" & lPriceDiscountIndex)
                                 If Not oNode Is Nothing And Not oCustPrNode Is Nothing Then
-                                    If IsNumeric(oNode.text) And IsNumeric(oCustPrNode.text) Then
+                                    If IsNumeric(oNode.text) AndAlso IsNumeric(oCustPrNode.text) AndAlso CDbl(oNode.text) > 0 Then
                                         sSQL = "INSERT INTO tdProductCustomerPrices(PriceID,CustomerID,ProductID,Quantity,Price) VALUES( " & _
                                                 glGetNextRecordID(oClientInfo, "tdProductCustomerPrices") & _
                                                 "," & lCustomerID & "," & lProductID & "," & Str(CDbl(oNode.text)) & "," & Str(CDbl(oCustPrNode.text)) & ")"
@@ -345,7 +345,7 @@ Public Class ProductCustomersT
                                     ' Only quantities above zero are inserted here, so a tier
                                     ' can never take the slot of the Quantity 0 base row
                                     ' handled further down.
-                                    If IsNumeric(oNode.text) And IsNumeric(oCustPrNode.text) And CDbl(oNode.text) > 0 Then
+                                    If IsNumeric(oNode.text) AndAlso IsNumeric(oCustPrNode.text) AndAlso CDbl(oNode.text) > 0 Then
                                         sSQL = "INSERT INTO tdProductCustomerPrices(PriceID,CustomerID,ProductID,Quantity,Price) VALUES( " & _
                                                 glGetNextRecordID(oClientInfo, "tdProductCustomerPrices") & _
                                                 "," & lCustomerID & "," & lProductID & "," & Str(CDbl(oNode.text)) & "," & Str(CDbl(oCustPrNode.text)) & ")"
@@ -363,7 +363,7 @@ Public Class ProductCustomersT
                                 oNode = oPriceDiscountsNode.selectSingleNode("txtDiscountQuantity_R" & lPriceDiscountIndex)
                                 oCustPrNode = oPriceDiscountsNode.selectSingleNode("txtDiscount_R" & lPriceDiscountIndex)
                                 If Not oNode Is Nothing And Not oCustPrNode Is Nothing Then
-                                    If IsNumeric(oNode.text) And IsNumeric(oCustPrNode.text) And CDbl(oNode.text) > 0 Then
+                                    If IsNumeric(oNode.text) AndAlso IsNumeric(oCustPrNode.text) AndAlso CDbl(oNode.text) > 0 Then
                                         sSQL = "INSERT INTO tdProductCustomerDiscounts(DiscountID,CustomerID,ProductID,Quantity,Discount) VALUES( " & _
                                                 glGetNextRecordID(oClientInfo, "tdProductCustomerDiscounts") & _
                                                 "," & lCustomerID & "," & lProductID & "," & Str(CDbl(oNode.text)) & "," & Str(CDbl(oCustPrNode.text)) & ")"
@@ -618,7 +618,7 @@ Public Class ProductCustomersT
                                 oNode = oPriceDiscountsNode.selectSingleNode("txtPriceQuantity_R" & lPriceDiscountIndex)
                                 oProductNode = oPriceDiscountsNode.selectSingleNode("txtPrice_R" & lPriceDiscountIndex)
                                 If Not oNode Is Nothing And Not oProductNode Is Nothing Then
-                                    If IsNumeric(oNode.text) And IsNumeric(oProductNode.text) Then
+                                    If IsNumeric(oNode.text) AndAlso IsNumeric(oProductNode.text) AndAlso CDbl(oNode.text) > 0 Then
                                         sSQL = "INSERT INTO tdProductCustomerPrices(PriceID,CustomerID,ProductID,Quantity,Price) VALUES( " & _
                                                 glGetNextRecordID(oClientInfo, "tdProductCustomerPrices") & _
                                                 "," & lCustomerID & "," & lProductID & "," & Str(CDbl(oNode.text)) & "," & Str(CDbl(oProductNode.text)) & ")"
@@ -728,7 +728,7 @@ Public Class ProductCustomersT
                                 If Not oNode Is Nothing And Not oProductNode Is Nothing Then
                                     ' Tiers with quantity zero or below are skipped so they
                                     ' cannot collide with the base row.
-                                    If IsNumeric(oNode.text) And IsNumeric(oProductNode.text) And CDbl(oNode.text) > 0 Then
+                                    If IsNumeric(oNode.text) AndAlso IsNumeric(oProductNode.text) AndAlso CDbl(oNode.text) > 0 Then
                                         sSQL = "INSERT INTO tdProductCustomerPrices(PriceID,CustomerID,ProductID,Quantity,Price) VALUES( " & _
                                                 glGetNextRecordID(oClientInfo, "tdProductCustomerPrices") & _
                                                 "," & lCustomerID & "," & lProductID & "," & Str(CDbl(oNode.text)) & "," & Str(CDbl(oProductNode.text)) & ")"
@@ -744,7 +744,7 @@ Public Class ProductCustomersT
                                 oNode = oPriceDiscountsNode.selectSingleNode("txtDiscountQuantity_R" & lPriceDiscountIndex)
                                 oProductNode = oPriceDiscountsNode.selectSingleNode("txtDiscount_R" & lPriceDiscountIndex)
                                 If Not oNode Is Nothing And Not oProductNode Is Nothing Then
-                                    If IsNumeric(oNode.text) And IsNumeric(oProductNode.text) And CDbl(oNode.text) > 0 Then
+                                    If IsNumeric(oNode.text) AndAlso IsNumeric(oProductNode.text) AndAlso CDbl(oNode.text) > 0 Then
                                         sSQL = "INSERT INTO tdProductCustomerDiscounts(DiscountID,CustomerID,ProductID,Quantity,Discount) VALUES( " & _
                                                 glGetNextRecordID(oClientInfo, "tdProductCustomerDiscounts") & _
                                                 "," & lCustomerID & "," & lProductID & "," & Str(CDbl(oNode.text)) & "," & Str(CDbl(oProductNode.text)) & ")"

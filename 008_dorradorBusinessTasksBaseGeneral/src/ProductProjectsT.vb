@@ -120,7 +120,7 @@ Public Class ProductProjectsT
 									' node, not a discount.
 									oXmlNodeDiscount = oXmlNodePrice.selectSingleNode("txtPrice_R" & lSection)
 									If (Not oXmlNode Is Nothing) And (Not oXmlNodeDiscount Is Nothing) Then
-										If (IsNumeric(oXmlNode.text) = True) And (IsNumeric(oXmlNodeDiscount.text) = True) Then
+										If (IsNumeric(oXmlNode.text) = True) And (IsNumeric(oXmlNodeDiscount.text) = True) AndAlso (CDbl(oXmlNode.text) > 0) Then
 											sSql = "INSERT INTO tdProductProjectPrices(PriceID,ProjectID,ProductID,Quantity,Price) VALUES( " _
 												& glGetNextRecordID(oClientInfo, "tdProductProjectPrices") & "," _
 												& lProjectID & "," _
