@@ -222,7 +222,7 @@ Public Class ProductLists
 					sVal = CStr(DataTypeFunctions.gdtCDate(CStr(vntValue)))
 				End If
 			ElseIf iVart = DataTypeFunctions.wfEnumDataTypes.wfString Then
-				sVal = CStr(vntValue)
+				sVal = XmlFunctions.gsXMLEncode(CStr(vntValue))
 			ElseIf iVart = DataTypeFunctions.wfEnumDataTypes.wfDecimal Then
 				' A value with at most two decimals gets a fixed format, for example 1234.5 gives
 				' "1,234.50". More decimals keep full precision, for example 1.2345 gives
