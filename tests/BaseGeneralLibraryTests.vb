@@ -63,6 +63,11 @@ Public Class BaseGeneralLibraryTests
         Assert.True(ProductProductsT.gbUpdateProductProducts(oCI, 800201, msXml("txtProductIDOrig_R0", "800202", "txtRelationTypeOrig_R0", "1", "txtProductID_R0", "800203", "cboRelationType_R0", "2")))
         Assert.Equal(800203, CInt(mvValue("SELECT SubProductID FROM tdProductProducts WHERE MainProductID=800201 AND RelationType=2")))
         Assert.Equal(1, CInt(mvValue("SELECT COUNT(*) FROM tdProductProducts WHERE MainProductID=800201")))
+        ' Two rows that swap their products keep both relations.
+        Assert.True(ProductProductsT.gbUpdateProductProducts(oCI, 800201, msXml("txtProductID_R0", "800202", "cboRelationType_R0", "2")))
+        Assert.True(ProductProductsT.gbUpdateProductProducts(oCI, 800201, msXml("txtProductIDOrig_R0", "800202", "txtRelationTypeOrig_R0", "2", "txtProductID_R0", "800203", "cboRelationType_R0", "2",
+                                                                                 "txtProductIDOrig_R1", "800203", "txtRelationTypeOrig_R1", "2", "txtProductID_R1", "800202", "cboRelationType_R1", "2")))
+        Assert.Equal(2, CInt(mvValue("SELECT COUNT(*) FROM tdProductProducts WHERE MainProductID=800201")))
     End Sub
 
     <Fact>

@@ -44,14 +44,18 @@ Public Class ProductProductsT
 
 			For lLoop = 0 To lEntries - 1
 				lProductIDOrig = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLSubNodeText(oNode, "txtProductIDOrig_R" & lLoop))
-				lProductID_R = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLSubNodeText(oNode, "txtProductID_R" & lLoop))
-				lRelationType_R = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLSubNodeText(oNode, "cboRelationType_R" & lLoop))
 				lRelationTypeOrig = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLSubNodeText(oNode, "txtRelationTypeOrig_R" & lLoop))
 
 				If Not lProductIDOrig = 0 Then
 					' This removes the relation as it was before editing.
 					DataMethods2.glDBDelete(oClientInfo, "tdProductProducts", "MainProductID=" & lProductID & " AND SubProductID=" & lProductIDOrig & " AND RelationType=" & lRelationTypeOrig)
 				End If
+			Next
+
+			For lLoop = 0 To lEntries - 1
+				lProductID_R = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLSubNodeText(oNode, "txtProductID_R" & lLoop))
+				lRelationType_R = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLSubNodeText(oNode, "cboRelationType_R" & lLoop))
+
 				If Not lProductID_R = 0 Then
 					' The target relation is deleted before the insert, so saving the same row
 					' twice does not duplicate it.
