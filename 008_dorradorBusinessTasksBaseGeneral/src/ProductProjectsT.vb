@@ -208,7 +208,7 @@ Public Class ProductProjectsT
 									If (Not oXmlNode Is Nothing) And (Not oXmlNodeDiscount Is Nothing) Then
 										' The Quantity>0 check keeps a tier from duplicating
 										' the base Quantity=0 row kept above.
-										If (IsNumeric(oXmlNode.text) = True) And (IsNumeric(oXmlNodeDiscount.text) = True) And (CDbl(oXmlNode.text) > 0) Then
+										If (IsNumeric(oXmlNode.text) = True) And (IsNumeric(oXmlNodeDiscount.text) = True) AndAlso (CDbl(oXmlNode.text) > 0) Then
 											sSql = "INSERT INTO tdProductProjectPrices(PriceID,ProjectID,ProductID,Quantity,Price) VALUES( " _
 												& glGetNextRecordID(oClientInfo, "tdProductProjectPrices") & "," _
 												& lProjectID & "," _
@@ -225,7 +225,7 @@ Public Class ProductProjectsT
 									oXmlNode = oXmlNodePrice.selectSingleNode("txtDiscountQuantity_R" & lSection)
 									oXmlNodeDiscount = oXmlNodePrice.selectSingleNode("txtDiscount_R" & lSection)
 									If (Not oXmlNode Is Nothing) And (Not oXmlNodeDiscount Is Nothing) Then
-										If (IsNumeric(oXmlNode.text) = True) And (IsNumeric(oXmlNodeDiscount.text) = True) And (CDbl(oXmlNode.text) > 0) Then
+										If (IsNumeric(oXmlNode.text) = True) And (IsNumeric(oXmlNodeDiscount.text) = True) AndAlso (CDbl(oXmlNode.text) > 0) Then
 											sSql = "INSERT INTO tdProductProjectDiscounts(DiscountID,ProjectID,ProductID,Quantity,Discount) VALUES( " _
 												& glGetNextRecordID(oClientInfo, "tdProductProjectDiscounts") & "," _
 												& lProjectID & "," _
