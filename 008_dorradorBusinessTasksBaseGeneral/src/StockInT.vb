@@ -52,8 +52,13 @@ Public Class StockInT
                 End Try
 
                 ' A row is skipped unless it has both a product and a nonzero quantity.
-                If lProductID <> 0 And cStockIn <> 0 Then _
-                    mbUpdateProductStock(oClientInfo, lProductID, cStockIn, cValuation)
+                If lProductID <> 0 And cStockIn <> 0 Then
+                    If Not mbUpdateProductStock(oClientInfo, lProductID, cStockIn, cValuation) Then
+                        oClientInfo.LogSysEvent("StockInT: product " & lProductID & " not updated")
+                        oClientInfo.oDataConn.gbRollbackTrans(oClientInfo)
+                        Return False
+                    End If
+                End If
 
             Next
 
