@@ -148,10 +148,12 @@ Public Class AppointmentTaskTests
         oTask.oMember.Prop("TaskCycle") = 2
         oTask.oMember.Prop("UserName") = "W25"
         Dim lID As Integer = oTask.glSave(oCI)
-        Assert.True(oTask.gbSetTaskDone(oCI))
         oTask.oMember.Prop("TaskState") = 2
         Assert.Equal(lID, oTask.glSave(oCI, True, True))
         Assert.Equal(0, CInt(mvValue("SELECT TaskDone FROM tsTasks WHERE TaskDesc='Wochenbericht 008' AND TaskDate=@p0", New Date(2026, 5, 18, 9, 0, 0))))
+        Assert.Equal(2, CInt(mvValue("SELECT COUNT(*) FROM tsTasks WHERE TaskDesc='Wochenbericht 008'")))
+        Assert.Equal(lID, oTask.glSave(oCI, True, True))
+        Assert.Equal(2, CInt(mvValue("SELECT COUNT(*) FROM tsTasks WHERE TaskDesc='Wochenbericht 008'")))
         Assert.Equal(1, TaskTools.glNewTasksAvail(oUser))
     End Sub
 

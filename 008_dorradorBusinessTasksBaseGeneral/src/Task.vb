@@ -106,7 +106,7 @@ Public Class Task
         
     End Function
     Public Function gbSetTaskDone(ByVal oClientInfo As ClientInfo) As Boolean
-        glDBUpdate(moClientInfo, "tsTasks", "TaskDone=-1,PercentComplete=100,TaskState=2", "TaskID=" & lTaskID)
+        glDBUpdate(oClientInfo, "tsTasks", "TaskDone=-1,PercentComplete=100,TaskState=2", "TaskID=" & lTaskID)
         Return True
     End Function
     Public Function gbSetTaskDone() As Boolean
@@ -116,8 +116,8 @@ Public Class Task
         Return mbSetNotDone()
     End Function
     Public Function gbSetTaskNotDone(ByVal oClientInfo As ClientInfo) As Boolean
-        glDBUpdate(moClientInfo, "tsTasks", "TaskDone=0,TaskState=0,PercentComplete=0", "TaskID=" & lTaskID)
-        glDBUpdate(moClientInfo, "tsTasks", "TaskDone=0,PercentComplete=0,TaskState=1", "TaskID=" & lTaskID)
+        glDBUpdate(oClientInfo, "tsTasks", "TaskDone=0,TaskState=0,PercentComplete=0", "TaskID=" & lTaskID)
+        glDBUpdate(oClientInfo, "tsTasks", "TaskDone=0,PercentComplete=0,TaskState=0", "TaskID=" & lTaskID)
         Return True
     End Function
 
@@ -170,19 +170,30 @@ Public Class Task
             End If
             oRecordset = grsGetDBRecordset(oClientInfo, "*", "tsTasks", "TaskID=" & lTaskID, "", "", PublicEnums.wfEnumDataSources.wfConstant)
             ' A missing row returns False with the object already cleared.
-            If (oRecordset.EOF) Then Exit Function
-            If (Not gbInit(Me.oMember, oRecordset)) Then Exit Function
+            If (oRecordset.EOF) Then
+                oRecordset.Close()
+                Exit Function
+            End If
+            If (Not gbInit(Me.oMember, oRecordset)) Then
+                oRecordset.Close()
+                Exit Function
+            End If
+            oRecordset.Close()
 
             oRecordset = grsGetDBRecordset(oClientInfo, "*", "tsTaskUsers", "TaskID=" & lTaskID, "", "", PublicEnums.wfEnumDataSources.wfConstant)
             While Not oRecordset.EOF
 
                 oTaskUser = New TaskUser
 
-                If (Not gbInit(oTaskUser.oMember, oRecordset)) Then Exit Function
+                If (Not gbInit(oTaskUser.oMember, oRecordset)) Then
+                    oRecordset.Close()
+                    Exit Function
+                End If
                 ' Users are appended in the order the recordset returns them.
                 Me.TaskUsers.bAdd(oTaskUser, -1)
                 oRecordset.MoveNext()
             End While
+            oRecordset.Close()
 
             If (Not SysEvents.gbRaiseAfterEventObject(oClientInfo, "Task", "Load", lTaskID, Me, sErrorDescription)) Then
                 oClientInfo.oErrors.bAdd(0, sErrorDescription, "", PublicEnums.wfEnumErrorTypes.ErrorInBefore, 0)
@@ -386,6 +397,7 @@ Public Class Task
             sSQL = "SELECT * from tsTaskUsers WHERE TaskID=" & Me.lTaskID & " AND Priority=1 AND CommitState<2"
             oRs = grsGetDBRecordsetDirect(oClientInfo, sSQL)
             If (oRs.EOF) Then
+                oRs.Close()
                 sSQL = "SELECT Count(*) as AlternativCount FROM tsTaskUsers WHERE TaskID=" & Me.lTaskID & " AND Priority=0 AND CommitState=2"
                 oRs = grsGetDBRecordsetDirect(oClientInfo, sSQL)
                 If Not oRs.EOF Then
@@ -399,6 +411,9 @@ Public Class Task
 
                     End If
                 End If
+                oRs.Close()
+            Else
+                oRs.Close()
             End If
 
             Return True
@@ -431,6 +446,7 @@ Public Class Task
                 sSQL = " UPDATE tsTasks  Set TaskState=-1 WHERE TaskID=" & Me.lTaskID
                 glDBExecute(oClientInfo, sSQL)
             End If
+            oRs.Close()
             Return True
         Catch ex As Exception
             oClientInfo.LogSysEvent("Error in Task.bMakeTaskUserDeny: " & ex.Message)
@@ -523,7 +539,7 @@ Public Class Task
             If (lTask = 0) Then Return False
             bTaskDone = gbCBool(glGetDBValue(oClientInfo, "TaskDone", "tsTasks", "TaskID=" & lTask, 0, PublicEnums.wfEnumDataSources.wfConstant))
 
-            If (bTaskDone) Then
+            If (Not bTaskDone) Then
 
                 oClientInfo.oDataConn.gbBeginTrans(oClientInfo)
                 lTaskCycle = glGetDBValue(oClientInfo, "TaskCycle", "tsTasks", "TaskID=" & lTask, 0, PublicEnums.wfEnumDataSources.wfConstant)
@@ -594,7 +610,9 @@ Public Class Task
 
             End If
             Return True
-        Catch
+        Catch ex As Exception
+            oClientInfo.LogSysEvent("Error in Task.mbMakeTaskCycle: " & ex.Message)
+            oClientInfo.oDataConn.gbRollbackTrans(oClientInfo)
         End Try
     End Function
     ''' <summary>
