@@ -215,9 +215,9 @@ Public Class UpdateBaseDataT
         oClientInfo.oDataConn.gbBeginTrans(oClientInfo)
         oXmlNode = oXmlDoc.documentElement
 
-        ' Any statement that raises an error is skipped and the next one runs. A missing node
-        ' makes .text fail, so that field keeps the default set at the top of the loop. The commit
-        ' below still runs after such skipped errors.
+        ' A field read that raises an error is skipped and the next one runs. A missing node
+        ' makes .text fail, so that field keeps the default set at the top of the loop. Database
+        ' errors go to BankDataError, which rolls back and returns False.
         On Error Resume Next
 
         ' Rows are read with the suffixes _R0 to _R9; any further rows are ignored.
@@ -236,6 +236,7 @@ Public Class UpdateBaseDataT
             bDefaultBank = False
             bDebitAdviceAllowed = False
 
+            On Error Resume Next
             ' An empty or non-numeric ID makes CInt fail, leaving 0, so the row is treated as new.
             lBankDataID = CInt(oXmlNode.selectSingleNode("txtBankDataID_R" & CStr(i)).text)
             sBank = oXmlNode.selectSingleNode("txtBank_R" & CStr(i)).text
@@ -248,6 +249,7 @@ Public Class UpdateBaseDataT
             sBankIBAN = oXmlNode.selectSingleNode("txtBankIBAN_R" & CStr(i)).text
             sBankBIC = oXmlNode.selectSingleNode("txtBankBIC_R" & CStr(i)).text
             bDebitAdviceAllowed = CBool(oXmlNode.selectSingleNode("chkDebitAdviceAllowed_R" & CStr(i)).text)
+            On Error GoTo BankDataError
 
             ' The bank name decides whether a row holds data. An existing ID with an empty name
             ' deletes the row, and no ID with an empty name does nothing.
@@ -318,6 +320,11 @@ Public Class UpdateBaseDataT
         On Error GoTo 0
         ' The result is whatever the commit reports.
         gbUpdateCustomerBankData = oClientInfo.oDataConn.gbCommitTrans(oClientInfo)
+        Exit Function
+BankDataError:
+        oClientInfo.LogSysEvent("Error in gbUpdateCustomerBankData: " & Err.Description)
+        oClientInfo.oDataConn.gbRollbackTrans(oClientInfo)
+        gbUpdateCustomerBankData = False
     End Function
 
     Public Shared Function gbUpdateSupplierBankData(ByVal oClientInfo As ClientInfo, _
@@ -361,8 +368,8 @@ Public Class UpdateBaseDataT
         oClientInfo.oDataConn.gbBeginTrans(oClientInfo)
         oXmlNode = oXmlDoc.documentElement
 
-        ' As for customers, errors are skipped and a failed read keeps the default reset at the
-        ' top of the loop. The commit still runs afterwards.
+        ' As for customers, failed reads are skipped and keep the default reset at the top of
+        ' the loop. Database errors go to BankDataError, which rolls back and returns False.
         On Error Resume Next
 
         For i = 0 To 9
@@ -377,6 +384,7 @@ Public Class UpdateBaseDataT
             bBankCollection = False
             bDefaultBank = False
 
+            On Error Resume Next
             ' An empty or non-numeric ID leaves 0, so the row is inserted as new.
             lBankDataID = CInt(oXmlNode.selectSingleNode("txtBankDataID_R" & CStr(i)).text)
             sBank = oXmlNode.selectSingleNode("txtBank_R" & CStr(i)).text
@@ -389,6 +397,7 @@ Public Class UpdateBaseDataT
             sBankIBAN = oXmlNode.selectSingleNode("txtBankIBAN_R" & CStr(i)).text
             sBankBIC = oXmlNode.selectSingleNode("txtBankBIC_R" & CStr(i)).text
 
+            On Error GoTo BankDataError
             ' An empty bank name deletes an existing row or skips a new one.
             bNewBankData = Not (sBank = "")
 
@@ -452,6 +461,11 @@ Public Class UpdateBaseDataT
         Next
         On Error GoTo 0
         gbUpdateSupplierBankData = oClientInfo.oDataConn.gbCommitTrans(oClientInfo)
+        Exit Function
+BankDataError:
+        oClientInfo.LogSysEvent("Error in gbUpdateSupplierBankData: " & Err.Description)
+        oClientInfo.oDataConn.gbRollbackTrans(oClientInfo)
+        gbUpdateSupplierBankData = False
     End Function
 
 End Class
