@@ -16,8 +16,8 @@ Public Class EventPPSAttributes
 #Region "Überschriebene Ereignisprozeduren"
 
     ''' <summary>
-    ''' The rewritten parameter text is returned through sMsg. Any exception is swallowed, and
-    ''' sMsg then keeps whatever it held before.
+    ''' The rewritten parameter text is returned through sMsg. On any exception bError is set
+    ''' and sMsg is left unchanged, so the caller keeps its own text.
     ''' </summary>
     Public Sub OnAfter(ByVal oClientInfo As dorrador.Sys.Data.ClientInfo, ByVal sPublisher As String, ByVal sEventName As String, ByVal sParams As String, ByRef bError As Boolean, ByRef sMsg As String) Implements dorrador.Sys.Main.ISysEvents.OnAfter
         Dim bPPSInUse As Boolean
@@ -57,6 +57,7 @@ Public Class EventPPSAttributes
             sMsg = sParams
 
         Catch ex As Exception
+            bError = True
         End Try
 
     End Sub
