@@ -36,8 +36,8 @@ Public Class PPSOrderCalculationFunctions
      Case PPSEnums.wfEnumPPSOrderPosTypes.wfPPSOrderPosTypeComponent
        If mbSetCalculationMaterialJournal(oclientinfo, oPPSOrderPos, cQuantity) = False Then Return False
      Case PPSEnums.wfEnumPPSOrderPosTypes.wfPPSOrderPosTypeOperation
-       If mbSetCalculationCostJournal(oclientinfo, oPPSOrderPos, cQuantity) = False Then Return True
-       If mbSetCalculationTimeJournal(oclientinfo, oPPSOrderPos, cQuantity) = False Then Return True
+       If mbSetCalculationCostJournal(oclientinfo, oPPSOrderPos, cQuantity) = False Then Return False
+       If mbSetCalculationTimeJournal(oclientinfo, oPPSOrderPos, cQuantity) = False Then Return False
      Case PPSEnums.wfEnumPPSOrderPosTypes.wfPPSOrderPosTypeProduct
        If mbSetCalculationMaterialJournal(oclientinfo, oPPSOrderPos, cQuantity) = False Then Return False
    End Select
@@ -80,11 +80,11 @@ Public Class PPSOrderCalculationFunctions
        If mbSetCalculationMaterialPlan(oclientinfo, oPPSOrderPos) = False Then Return False
      Case PPSEnums.wfEnumPPSOrderPosTypes.wfPPSOrderPosTypeOperation
        For Each oPPSOrderPosCost As PPSOrderPosCost In oPPSOrderPos.oCosts
-         If mbSetCalculationCostPlan(oclientinfo, oPPSOrderPos, oPPSOrderPosCost) = False Then Return True
+         If mbSetCalculationCostPlan(oclientinfo, oPPSOrderPos, oPPSOrderPosCost) = False Then Return False
        Next
 
        For Each oPPSOrderPosTime As PPSOrderPosTime In oPPSOrderPos.oTimes
-         If mbSetCalculationTimePlan(oclientinfo, oPPSOrderPos, oPPSOrderPosTime) = False Then Return True
+         If mbSetCalculationTimePlan(oclientinfo, oPPSOrderPos, oPPSOrderPosTime) = False Then Return False
        Next
      Case PPSEnums.wfEnumPPSOrderPosTypes.wfPPSOrderPosTypeProduct
        If mbSetCalculationMaterialPlan(oclientinfo, oPPSOrderPos) = False Then Return False
@@ -139,7 +139,7 @@ Public Class PPSOrderCalculationFunctions
      End If
 
      ' RecordTypeSubID holds PPSOrderPosCostID, which ties the entry back to its cost line.
-     mbInsertCostInformation(oclientinfo, lRecordTypeID, oPPSOrderPos.oMember.lProp("PPSOrderID"), oPPSOrderPosCost.oMember.lProp("PPSOrderPosID"), 0, oPPSOrderPosCost.oMember.lProp("CostTypeID"), oPPSOrderPosCost.oMember.cProp("CostValue"), cQuantity, oPPSOrderPosCost.oMember.lProp("ResourceID"), oPPSOrderPosCost.oMember.lProp("PPSOrderPosCostID"))
+     If mbInsertCostInformation(oclientinfo, lRecordTypeID, oPPSOrderPos.oMember.lProp("PPSOrderID"), oPPSOrderPosCost.oMember.lProp("PPSOrderPosID"), 0, oPPSOrderPosCost.oMember.lProp("CostTypeID"), oPPSOrderPosCost.oMember.cProp("CostValue"), cQuantity, oPPSOrderPosCost.oMember.lProp("ResourceID"), oPPSOrderPosCost.oMember.lProp("PPSOrderPosCostID")) = False Then Return False
 
      Return True
    Catch ex As Exception
@@ -197,7 +197,7 @@ Public Class PPSOrderCalculationFunctions
 
      ' RecordTypeSubID holds PPSOrderPosTimeID, so the delete above finds exactly these rows on
      ' the next run.
-     mbInsertCostInformation(oclientinfo, lRecordTypeID, oPPSOrderPos.oMember.lProp("PPSOrderID"), oPPSOrderPosTime.oMember.lProp("PPSOrderPosID"), 0, oPPSOrderPosTime.oMember.lProp("CostTypeID"), cBaseTimeValueTransformed, cQuantity, oPPSOrderPosTime.oMember.lProp("ResourceID"), oPPSOrderPosTime.oMember.lProp("PPSOrderPosTimeID"))
+     If mbInsertCostInformation(oclientinfo, lRecordTypeID, oPPSOrderPos.oMember.lProp("PPSOrderID"), oPPSOrderPosTime.oMember.lProp("PPSOrderPosID"), 0, oPPSOrderPosTime.oMember.lProp("CostTypeID"), cBaseTimeValueTransformed, cQuantity, oPPSOrderPosTime.oMember.lProp("ResourceID"), oPPSOrderPosTime.oMember.lProp("PPSOrderPosTimeID")) = False Then Return False
 
      Return True
    Catch ex As Exception
@@ -249,7 +249,7 @@ Public Class PPSOrderCalculationFunctions
          cQuantity = oPPSOrderPos.oMember.cProp("BaseQuantity")
        End If
 
-       mbInsertCostInformation(oclientinfo, lRecordTypeID, oPPSOrderPos.oMember.lProp("PPSOrderID"), oPPSOrderPos.oMember.lProp("PPSOrderPosID"), 0, rs("CostTypeID").lValue, rs("CostValue").cValue, cQuantity, 0, 0)
+       If mbInsertCostInformation(oclientinfo, lRecordTypeID, oPPSOrderPos.oMember.lProp("PPSOrderID"), oPPSOrderPos.oMember.lProp("PPSOrderPosID"), 0, rs("CostTypeID").lValue, rs("CostValue").cValue, cQuantity, 0, 0) = False Then Return False
        rs.MoveNext()
      End While
 
@@ -267,6 +267,7 @@ Public Class PPSOrderCalculationFunctions
 
        'Defaultpreis ermitteln
        cCostValue = mcGetDefaultProductValue(oclientinfo, rs, lProductID, oPPSOrderPos.oMember.cProp("BaseComponentQuantity"))
+       cQuantity = 0
 
        If rs("IsFixedAll").bValue = True Then
          cQuantity = 1
@@ -327,7 +328,7 @@ Public Class PPSOrderCalculationFunctions
      End If
      cCostFactor = rs("CostFactor").cValue
      'unabhängig von Bezugsart
-     mbInsertCostInformation(oclientinfo, lRecordTypeID, rs("PPSOrderID").lValue, rs("PPSOrderPosID").lValue, rs("PPSJournalID").lValue, rs("CostTypeID").lValue, cCostValue, cCostFactor, rs("ResourceID").lValue, rs("PPSOrderPosCostID").lValue)
+     If mbInsertCostInformation(oclientinfo, lRecordTypeID, rs("PPSOrderID").lValue, rs("PPSOrderPosID").lValue, rs("PPSJournalID").lValue, rs("CostTypeID").lValue, cCostValue, cCostFactor, rs("ResourceID").lValue, rs("PPSOrderPosCostID").lValue) = False Then Return False
      rs.MoveNext()
    End While
 
@@ -381,7 +382,7 @@ Public Class PPSOrderCalculationFunctions
      End If
 
      'Basistyp ermitteln (Bezugsart Menge, Zeit, Prozess), Benutzung BaseTimeValue
-     mbInsertCostInformation(oclientinfo, lRecordTypeID, rs("PPSOrderID").lValue, rs("PPSOrderPosID").lValue, rs("PPSJournalID").lValue, rs("CostTypeID").lValue, cCostValue, cTimeFactor, rs("ResourceID").lValue, rs("PPSOrderPosTimeID").lValue)
+     If mbInsertCostInformation(oclientinfo, lRecordTypeID, rs("PPSOrderID").lValue, rs("PPSOrderPosID").lValue, rs("PPSJournalID").lValue, rs("CostTypeID").lValue, cCostValue, cTimeFactor, rs("ResourceID").lValue, rs("PPSOrderPosTimeID").lValue) = False Then Return False
      rs.MoveNext()
    End While
 
@@ -411,7 +412,7 @@ Public Class PPSOrderCalculationFunctions
      rsCostTypesDefaults.MoveFirst()
      While rsCostTypesDefaults.EOF = False
        cQuantityFromStocks = rsStocksNoProd("Quantity").cValue
-       mbInsertCostInformation(oClientInfo, lRecordTypeID, rsStocksNoProd("PPSOrderID").lValue, rsStocksNoProd("PPSOrderPosID").lValue, rsStocksNoProd("PPSJournalID").lValue, rsCostTypesDefaults("CostTypeID").lValue, rsStocksNoProd("Price").cValue, cQuantityFromStocks, 0, 0)
+       If mbInsertCostInformation(oClientInfo, lRecordTypeID, rsStocksNoProd("PPSOrderID").lValue, rsStocksNoProd("PPSOrderPosID").lValue, rsStocksNoProd("PPSJournalID").lValue, rsCostTypesDefaults("CostTypeID").lValue, rsStocksNoProd("Price").cValue, cQuantityFromStocks, 0, 0) = False Then Return False
        rsCostTypesDefaults.MoveNext()
      End While
 
