@@ -439,7 +439,7 @@ Public Class PPSOrderConfirmFunctions
                             cQuantityBaseUnit = cQuantityBaseUnit - cAssignQuantity
                             ProductUnit.gbConvertToTargetUnit(oClientInfo, cAssignQuantity, sUnit, lProductID, cAssignQuantity)
                             lTempPPSConfirmStockID = RecordID.glGetNextRecordID(oClientInfo, "tsTempPPSConfirmStock")
-                            sStmt = "INSERT tsTempPPSConfirmStock(UserInitials,TempPPSConfirmStockID,PPSOrderID,PPSOrderPosID,ProductID,MainVariantID,Quantity,Unit,WarehouseID,ReservationPosID) VALUES($1$,$2$,$3$,$4$,$5$,$6$,$7$,$8$,$9$,$10$)" '####0218
+                            sStmt = "INSERT tsTempPPSConfirmStock(UserInitials,TempPPSConfirmStockID,PPSOrderID,PPSOrderPosID,ProductID,MainVariantID,Quantity,Unit,WarehouseID,ReservationPosID,QuantityRemoved,ShowPPSOrderID) VALUES($1$,$2$,$3$,$4$,$5$,$6$,$7$,$8$,$9$,$10$,$11$,$12$)" '####0218
                             sStmt = Replace(sStmt, "$1$", DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser))
                             sStmt = Replace(sStmt, "$2$", lTempPPSConfirmStockID)
                             sStmt = Replace(sStmt, "$3$", lPPSOrderID)
@@ -451,6 +451,8 @@ Public Class PPSOrderConfirmFunctions
                             sStmt = Replace(sStmt, "$9$", lWarehouseID)
                             ' Each split row is linked to its reservation position.
                             sStmt = Replace(sStmt, "$10$", lReservationPosID)
+                            sStmt = Replace(sStmt, "$11$", Str(cRemoved))
+                            sStmt = Replace(sStmt, "$12$", lShowPPSOrderID)
                             DataMethods2.glDBExecute(oClientInfo, sStmt)
                         End If
                         oRS.MoveNext()
@@ -901,13 +903,14 @@ Public Class PPSOrderConfirmFunctions
                     lTempPPSConfirmTimeID = DataMethods.glGetDBValue(oClientInfo, "TempPPSConfirmTimeID", "tsTempPPSConfirmTimes", "UserInitials=" & DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & " and PPSOrderID=" & lPPSOrderID & " and PPSOrderPosID=" & oPos.oMember.lProp("PPSOrderPosID") & " and PPSOrderPosTimeID=" & oRS.Item("PPSOrderPosTimeID").lValue)
 
                     'als Rückmeldung übernehmen
-                    DataMethods2.glDBUpdate(oClientInfo, "tdPPSPreConfirmTimes", "ConfirmedMode=-1", "PPSOrderPosTimeID=" & oRS.Item("PPSOrderPosTimeID").lValue & " and ResourceID=" & oRS.Item("ResourceID").lValue & " and TimeTypeID=" & oRS.Item("TimeTypeID").lValue & " and ConfirmedMode=0")
+                    DataMethods2.glDBUpdate(oClientInfo, "tdPPSPreConfirmTimes", "ConfirmedMode=-1", "PPSOrderID=" & lPPSOrderID & " and PPSOrderPosID=" & oPos.oMember.lProp("PPSOrderPosID") & " and PPSOrderPosTimeID=" & oRS.Item("PPSOrderPosTimeID").lValue & " and ResourceID=" & oRS.Item("ResourceID").lValue & " and TimeTypeID=" & oRS.Item("TimeTypeID").lValue & " and ConfirmedMode=0")
 
                     cSumBaseTimeValue = oRS.Item("sumBaseTimeValue").cValue
                     cNewTimeValue = PPSOrderScheduleFunctions.gcConvert2TargetTimeValue(oClientInfo, cSumBaseTimeValue, oRS.Item("TimeUnit").sValue)
 
                     If lTempPPSConfirmTimeID = 0 Then
                         lTempPPSConfirmTimeID = glAddNewTimeEntry(oClientInfo, lPPSOrderID, oPos.oMember.lProp("PPSOrderPosID"), oRS.Item("PPSOrderPosTimeID").lValue, oRS.Item("ResourceID").lValue, oRS.Item("TimeTypeID").lValue, cNewTimeValue, oRS.Item("TimeUnit").sValue, cSumBaseTimeValue, 0, "s", 0, 0)
+                        If lTempPPSConfirmTimeID = 0 Then Return False
                     Else
                         ' The pre-confirmed sum replaces the backflushed time; it is not added
                         ' to it.
