@@ -419,7 +419,7 @@ Public Class PPSOrderPos
 
             ' The recalculation runs before the quantity checks, so the checks below see the
             ' recalculated values.
-            If bWithRecalc Then mbReSetQuantities(oclientinfo)
+            If bWithRecalc AndAlso Not mbReSetQuantities(oclientinfo) Then Return False
 
             If oMember.cProp("PosQuantity") = 0 Then
                 oclientinfo.oErrors.bAdd(Sys.Main.Dictionary.gsTranslate(oclientinfo, "Die Position kann nicht gespeichert werden, da die Position keine Menge hat."))
