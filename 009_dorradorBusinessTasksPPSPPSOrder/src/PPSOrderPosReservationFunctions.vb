@@ -73,6 +73,7 @@ Public Class PPSOrderPosReservationFunctions
             ' Reuses the order's existing reservation when it has one, so repeated calls add lines
             ' to the same reservation.
             oReservationPosition.oMember.set_Prop("ReservationID", PPSOrderPosReservationFunctions.glCreateReservation(oclientinfo, oPPSOrder))
+            If oReservationPosition.oMember.get_lProp("ReservationID", 0) = 0 Then Return 0
             oReservationPosition.oMember.set_Prop("ProductID", oPPSOrderPos.oMember.get_lProp("ReferenceKeyID", 0))
             oReservationPosition.oMember.set_Prop("VariantInfo", sVariantInfo)
             oReservationPosition.oMember.set_Prop("Quantity", cQuantityBase)
