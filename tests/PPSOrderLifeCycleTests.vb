@@ -76,6 +76,20 @@ Public Class PPSOrderLifeCycleTests
         Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT State2 FROM tdPPSOrderStates WHERE PPSOrderID=@p0", lPPSOrderID))
     End Sub
 
+    ''' <summary>Two changes of one state in one session are journaled as their sum, for the order and its position.</summary>
+    <Fact>
+    Public Sub JournalsStateChangesOfOneSessionAsSum()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lProductID, lPartID As Integer
+        Dim lPPSOrderID As Integer = PPSOrderFunctions.glCreatePPSOrder(oClientInfo, mlNewBOM(oClientInfo, lProductID, lPartID), 4D, "Stk")
+
+        Assert.True(PPSOrderStateFunctions.gbSetOrderState(oClientInfo, lPPSOrderID, 2, 1D, True), oClientInfo.oErrors.sErrText)
+        Assert.True(PPSOrderStateFunctions.gbSetOrderState(oClientInfo, lPPSOrderID, 2, 4D, True), oClientInfo.oErrors.sErrText)
+
+        Assert.Equal(4D, gcPPSValue(oClientInfo, "SELECT State2 FROM tdPPSJournalOrderStates WHERE PPSOrderID=@p0", lPPSOrderID))
+        Assert.Equal(12D, gcPPSValue(oClientInfo, "SELECT j.State2 FROM tdPPSJournalOrderPosStates j INNER JOIN tdPPSOrderPositions p ON p.PPSOrderPosID = j.PPSOrderPosID WHERE p.PPSOrderID=@p0", lPPSOrderID))
+    End Sub
+
     <Fact>
     Public Sub StartStateActionPlansProductAndParts()
         Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()

@@ -99,8 +99,9 @@ Public Class PPSOrderPosStateFunctions
                    If lPPSOrderID = 0 Then
                        lPPSOrderID = oPPSOrderPos.oMember.lProp("PPSOrderID")
                    End If
-                   ' The divided quantity is capped at the position's current State3.
-                   If cQuantity > oPPSOrderPos.oStates.cProp("State3") Then cQuantity = oPPSOrderPos.oStates.cProp("State3")
+                   ' The divided quantity is capped so that, once scaled, it does not exceed the
+                   ' position's current State3.
+                   If cQuantity * oPPSOrderPos.oMember.cProp("BaseComponentQuantity") > oPPSOrderPos.oStates.cProp("State3") Then cQuantity = oPPSOrderPos.oStates.cProp("State3") / oPPSOrderPos.oMember.cProp("BaseComponentQuantity")
                End If
                ' In the whole-order case the quantity is passed unchanged to every position.
                If mbSetOrderPosStateDirect(oclientinfo, oPPSOrderPositions, 4, cQuantity, True, False, lPPSOrderID, False) = False Then
@@ -644,7 +645,8 @@ Public Class PPSOrderPosStateFunctions
                oclientinfo.oDataConn.gbCommitTrans(oclientinfo)
                Return True
            Catch ex As Exception
-               ' This catch adds no error text, so the caller only sees False.
+               ' This catch adds the error text, so the caller sees the reason for False.
+               oclientinfo.oErrors.bAdd(gsTranslate(oclientinfo, "unbekannter Fehler bei Setzen des Positionsstatus:") & ex.Message)
                oclientinfo.oDataConn.gbRollbackTrans(oclientinfo)
                Return False
            End Try
@@ -903,9 +905,9 @@ Public Class PPSOrderPosStateFunctions
                    If lPPSJournalPosID <> 0 Then
                        ' The journal row stores the change, not the new total. Raising State2
                        ' from 40 to 55 writes 15, and reducing it from 55 back to 40 writes -15.
-                       ' An existing row for this position and journal gets that field set to the
-                       ' delta of this call.
-                       If glDBUpdate(oclientinfo, "tdPPSJournalOrderPosStates", sStateField & "=" & Str(cQuantity - cCurrentQuantity), "PPSJournalPosID=" & lPPSJournalPosID) = 0 Then
+                       ' An existing row for this position and journal gets the delta of this
+                       ' call added to that field.
+                       If glDBUpdate(oclientinfo, "tdPPSJournalOrderPosStates", sStateField & "=COALESCE(" & sStateField & ",0)+" & Str(cQuantity - cCurrentQuantity), "PPSJournalPosID=" & lPPSJournalPosID) = 0 Then
                            oclientinfo.oErrors.bAdd(gsTranslate(oclientinfo, "Fehler bei Aktualisieren des PositionsJournals:") & lPPSOrderPosID)
                            Return False
                        End If
@@ -1093,6 +1095,7 @@ Public Class PPSOrderPosStateFunctions
                                If PPSOrderWorkPlanFunctions.gbReduceWorkplan(oclientinfo, oPPSOrderPos.oMember.lProp("PPSOrderPosID"), lPPSJournalPosID, True) = False Then Return False
                            Else
                                cSignedReduce = orsWorkPlans.Item("State2").cValue - cReduce
+                               Exit Do
                            End If
                            orsWorkPlans.MoveNext()
                        Loop

@@ -547,8 +547,9 @@ Public Class PPSOrderStateFunctions
             bRecordExist = DataMethods.gbDBExists(oclientinfo, "PPSJournalID", "tdPPSJournalOrderStates", "PPSJournalID=" & lJournalID & " AND PPSOrderID=" & lPPSOrderID, PublicEnums.wfEnumDataSources.wfSQL)
             If bRecordExist Then
 
-                ' The journal stores this call's difference. Example: 5 to 8 stores 3.
-                If DataMethods2.glDBUpdate(oclientinfo, "tdPPSJournalOrderStates", sStateField & "=" & DataTypeFunctions.Str(cQuantity - cCurrentQuantity), "PPSJournalID=" & lJournalID & " AND PPSOrderID=" & lPPSOrderID) = 0 Then
+                ' The journal stores this call's difference. Example: 5 to 8 stores 3. An existing
+                ' row gets the difference added; State4 keeps its full value.
+                If DataMethods2.glDBUpdate(oclientinfo, "tdPPSJournalOrderStates", sStateField & "=" & If(sStateField = "State4", "", "isnull(" & sStateField & ",0)+") & DataTypeFunctions.Str(cQuantity - cCurrentQuantity), "PPSJournalID=" & lJournalID & " AND PPSOrderID=" & lPPSOrderID) = 0 Then
                     oclientinfo.oErrors.bAdd(Dictionary.gsTranslate(oclientinfo, "Fehler bei Aktualisieren des Auftragsjournals:") & lPPSOrderID)
                     Return False
                 End If
