@@ -291,12 +291,18 @@ Public Class PPSOrderPreConfirmFunctions
   End Function
 
   ''' <summary>
-  ''' Deletes by PPSOrderPosID alone, so permanent rows of every user and order for that position
-  ''' are removed. lPPSOrderID is not used.
+  ''' Deletes the current user's permanent rows of one order. A position ID of 0 deletes every
+  ''' position of the order.
   ''' </summary>
   Public Shared Function gbDeleteTimes(oclientinfo As Sys.Data.ClientInfo, lPPSOrderID As Integer, lPPSOrderPosID As Integer) As Boolean
+    Dim sWhere As String
+
     Try
-      Sys.Data.DataMethods2.glDBDelete(oclientinfo, "tdPPSPreConfirmTimes", "PPSOrderPosID=" & lPPSOrderPosID)
+      sWhere = "PPSOrderID=" & lPPSOrderID
+      If lPPSOrderPosID <> 0 Then sWhere = sWhere & " and PPSOrderPosID=" & lPPSOrderPosID
+      sWhere = sWhere & " and PreConfirmUser=" & Sys.Data.DataTools.gsStr2Sql(oclientinfo.oClientProperties.sCurrentUser)
+
+      Sys.Data.DataMethods2.glDBDelete(oclientinfo, "tdPPSPreConfirmTimes", sWhere)
       Return True
 
     Catch ex As Exception
