@@ -401,6 +401,8 @@ Public Class PPSOrderPrintFunctions
 
                     For Each oPPSOrderPosTime As PPSOrderPosTime In oPos.oTimes
 
+                        cTimeFactor = 0
+
                         ' A time fixed for the whole position counts once. The factor is 0 if
                         ' a journal time is already booked for this position and time row,
                         ' otherwise 1. Rows without a PPSOrderPosTimeID always get factor 1.
