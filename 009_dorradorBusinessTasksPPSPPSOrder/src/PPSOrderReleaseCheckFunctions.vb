@@ -66,7 +66,7 @@ Public Class PPSOrderReleaseCheckFunctions
                     If rs.Item("QuantitySelected").cValue > rs.Item("QuantitySelectedMin").cValue + cChangeQuantity Then
                         cQuantity = 0
                     Else
-                        cQuantity = rs.Item("QuantitySelectedMin").cValue + cChangeQuantity
+                        cQuantity = rs.Item("QuantitySelectedMin").cValue + cChangeQuantity - rs.Item("QuantitySelected").cValue
                     End If
                 Else
                     sFields = ""
