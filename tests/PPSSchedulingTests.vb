@@ -64,6 +64,11 @@ Public Class PPSSchedulingTests
         Assert.Equal(CDec(lResourceID), gcPPSValue(oClientInfo, "SELECT ResourceID FROM tdPPSOrderWorkplanPositions WHERE PPSOrderPosID=@p0", lPPSOrderPosID))
         Assert.Equal(3600D, gcPPSValue(oClientInfo, "SELECT Duration FROM tdPPSOrderWorkplanPositions WHERE PPSOrderPosID=@p0", lPPSOrderPosID))
         Assert.Equal(1D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdResourceAllocation WHERE ResourceID=@p0", lResourceID))
+
+        ' Scheduled back from its end, the order starts when its work process starts, before that end.
+        Dim dtStartDate As Date
+        Assert.True(PPSOrderScheduleFunctions.gbSetPPSOrderSchedulingValues(oClientInfo, lPPSOrderID, Date.Today.AddDays(10), 1, dtStartDate), oClientInfo.oErrors.sErrText)
+        Assert.True(dtStartDate < Date.Today.AddDays(10), dtStartDate.ToString())
     End Sub
 
     ''' <summary>An order with a part beside its work process is scheduled too.</summary>

@@ -1231,11 +1231,11 @@ Public Class PPSOrderScheduleFunctions
                         End If
 
                 End Select
-                ' Documents and integrated components are exempt from this check. Every other
+                ' Documents and integrated components and products are exempt from this check. Every other
                 ' position starting before today aborts planning.
                 If oPPSOrderPos.oMember.dtProp("StartDate") < Date.Today And _
                     oPPSOrderPos.lComponentPosTypeID <> PPSEnums.wfEnumPPSOrderPosTypes.wfPPSOrderPosTypeDocument And _
-                    Not (oPPSOrderPos.lComponentPosTypeID = PPSEnums.wfEnumPPSOrderPosTypes.wfPPSOrderPosTypeComponent _
+                    Not ((oPPSOrderPos.lComponentPosTypeID = PPSEnums.wfEnumPPSOrderPosTypes.wfPPSOrderPosTypeComponent Or oPPSOrderPos.lComponentPosTypeID = PPSEnums.wfEnumPPSOrderPosTypes.wfPPSOrderPosTypeProduct) _
                     And oPPSOrderPos.lReferenceIsFixed = PPSEnums.wfEnumPPSOrderReferenceIsFixed.wfEnumPPSOrderReferenceIsFixedIntegrated) Then
                     oclientinfo.oErrors.bAdd(gsTranslate(oclientinfo, "Das Startdatum einer Position liegt in der Vergangenheit. Damit wird die Terminierung abgebrochen."))
                     Return False
@@ -1248,10 +1248,10 @@ Public Class PPSOrderScheduleFunctions
                 For Each oPrimaryPPSOrderPos In oPrimaries
                     If mbSetSchedulingValues(oclientinfo, oPPSOrder, oPrimaryPPSOrderPos, lTempPlanningID, dtStartDate, dtEnddate, lPlanningType, lShowPPSOrderID) = False Then Return False
                     'hier bugfix #97
-                    If (oPrimaryPPSOrderPos.lComponentPosTypeID = PPSEnums.wfEnumPPSOrderPosTypes.wfPPSOrderPosTypeComponent And _
+                    If ((oPrimaryPPSOrderPos.lComponentPosTypeID = PPSEnums.wfEnumPPSOrderPosTypes.wfPPSOrderPosTypeComponent Or oPrimaryPPSOrderPos.lComponentPosTypeID = PPSEnums.wfEnumPPSOrderPosTypes.wfPPSOrderPosTypeProduct) And _
                      oPrimaryPPSOrderPos.lReferenceIsFixed = PPSEnums.wfEnumPPSOrderReferenceIsFixed.wfEnumPPSOrderReferenceIsFixedIntegrated) Then
 
-                        ' Integrated components take their dates from their own children once
+                        ' Integrated components and products take their dates from their own children once
                         ' those are scheduled. The duration is the span in seconds. Example:
                         ' children from 01.06. 08:00 to 01.06. 12:00 give 14400.
                         If mbGetScheduledDates(oclientinfo, oPrimaryPPSOrderPos.oPositions, dtIntegratedStartDate, dtIntegratedEndDate) = False Then Return False
@@ -1282,7 +1282,10 @@ Public Class PPSOrderScheduleFunctions
                     oPPSOrder.oMember.Prop("EndDate") = dtCurrentPosEndDate
                 Else
                     'back scheduling 
-                    oPPSOrder.oMember.Prop("StartDate") = dtCurrentPosStartDate
+                    Dim dtOrderStart, dtOrderEnd As Date
+                    If mbGetScheduledDates(oclientinfo, oPrimaries, dtOrderStart, dtOrderEnd) = False Then Return False
+                    If dtOrderStart = Nothing Then dtOrderStart = dtCurrentPosStartDate
+                    oPPSOrder.oMember.Prop("StartDate") = dtOrderStart
                 End If
             End If
 
@@ -1563,7 +1566,7 @@ Public Class PPSOrderScheduleFunctions
         For Each oItem In oPositions
             'startTermin für die Position setzen , da schauen beim TempPlanning 
             If dtEnd < oItem.oMember.dtProp("EndDate") Or dtEnd = Nothing Then dtEnd = oItem.oMember.dtProp("EndDate")
-            If dtStart > oItem.oMember.dtProp("StartDate") Or dtStart = Nothing Then dtStart = oItem.oMember.dtProp("StartDate")
+            If (dtStart > oItem.oMember.dtProp("StartDate") Or dtStart = Nothing) And oItem.oMember.dtProp("StartDate") <> Nothing Then dtStart = oItem.oMember.dtProp("StartDate")
             If mbGetScheduledDates(oClientinfo, oItem.oPositions, dtStart, dtEnd) = False Then Return False
         Next
 
