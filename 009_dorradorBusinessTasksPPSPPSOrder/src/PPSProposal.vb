@@ -209,11 +209,10 @@ Public Class PPSProposal
 
             lProposalID = oMember.lProp("PPSProposalID", 0)
 
-            ' The ID is not checked against 0 here, and the result of this delete is not checked.
-            ' The header row is removed before its children, so a failing child delete returns
-            ' False after the header is already gone. Only the references and orders held in
-            ' memory are deleted.
-            glDBDelete(oclientinfo, "tdPPSProposals", "PPSProposalID=" & lProposalID)
+            ' The ID is not checked against 0 here, and the result of the header delete is not checked.
+            ' The children are removed before the header row, so a failing child delete returns
+            ' False and leaves the header in place. The references and orders held in memory are
+            ' deleted first, then any remaining child rows with this PPSProposalID.
 
             For Each oPPSProposalReference In oReferences
                 If Not oPPSProposalReference.bDelete(oclientinfo) Then
@@ -225,6 +224,9 @@ Public Class PPSProposal
                     Return False
                 End If
             Next oPPSProposalOrder
+            glDBDelete(oclientinfo, "tdPPSProposalReferences", "PPSProposalID=" & lProposalID)
+            glDBDelete(oclientinfo, "tdPPSProposalOrders", "PPSProposalID=" & lProposalID)
+            glDBDelete(oclientinfo, "tdPPSProposals", "PPSProposalID=" & lProposalID)
             Return True
         Catch ex As Exception
             oclientinfo.oErrors.bAdd(gsTranslate(oclientinfo, "Unerwarteter Fehler beim Löschen der Arbeitsplanes:") & ex.Message)
