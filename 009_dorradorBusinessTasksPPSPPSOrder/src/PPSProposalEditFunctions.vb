@@ -26,9 +26,9 @@ Public Class PPSProposalEditFunctions
                 glDBUpdate(oclientinfo, "tsTempPPSProposalEdit", "Quantity=" & Str(cQuantity), "UserInitials=" & gsStr2Sql(oclientinfo.oClientProperties.sCurrentUser) & " and PPSProposalID=" & lPPSProposalID)
             Else
                 sSQL = "INSERT tsTempPPSProposalEdit(UserInitials,PPSProposalID,Quantity) VALUES($1$,$2$,$3$)"
-                sSQL = Replace(sSQL, "$1$", gsStr2Sql(oclientinfo.oClientProperties.sCurrentUser), True)
-                sSQL = Replace(sSQL, "$2$", lPPSProposalID, True)
-                sSQL = Replace(sSQL, "$3$", Str(cQuantity), True)
+                sSQL = Replace(sSQL, "$1$", gsStr2Sql(oclientinfo.oClientProperties.sCurrentUser))
+                sSQL = Replace(sSQL, "$2$", lPPSProposalID)
+                sSQL = Replace(sSQL, "$3$", Str(cQuantity))
                 ' The row count returned is not checked, so this path always returns True.
                 glDBExecute(oclientinfo, sSQL)
             End If
