@@ -159,12 +159,15 @@ Public Class ProcessPPSSetState
 
 		Dim oXML As New XmlDocument
 		Dim oParams As New DynamicObject
+		Dim oNode As XmlNode
 
 		oXML.loadXML(sParams)
 
-		' All three nodes must be present in sParams.
-		oParams.set_Prop("State", oXML.selectSingleNode("//*/State").text)
-		oParams.set_Prop("ChangeAction", oXML.selectSingleNode("//*/ChangeAction").text)
+		' The PPSOrderIDs node must be present in sParams.
+		oNode = oXML.selectSingleNode("//*/State")
+		If Not oNode Is Nothing Then oParams.set_Prop("State", oNode.text)
+		oNode = oXML.selectSingleNode("//*/ChangeAction")
+		If Not oNode Is Nothing Then oParams.set_Prop("ChangeAction", oNode.text)
 		oParams.set_Prop("PPSOrderIDs", oXML.selectSingleNode("//*/PPSOrderIDs").text)
 
 		moGetParams = oParams
