@@ -190,6 +190,7 @@ Public Class MovementList : Implements wfIRptInterface.IRptInterface
             Else
                 lLastMovementPosID = rsTemp("EntityMovementProof").lValue
                 sLastProduct = rsTemp("EntityProducts").sValue
+                sWarehouseList = IIf(IsDBNull(rsTemp("VariantDesc").sValue), "", rsTemp("VariantDesc").sValue)
             End If
 
             ' Both values are written on every row, including rows whose group columns were
@@ -346,7 +347,7 @@ Public Class MovementList : Implements wfIRptInterface.IRptInterface
         sClientClause = Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "StockMovementTypes", "")
         ' The permission clause names the full table, but the report query joins it under the
         ' alias mt.
-        sClientClause = Replace(sClientClause, "tdStockMovementTypes", "mt", True)
+        sClientClause = Replace(sClientClause, "tdStockMovementTypes", "mt")
         sClause = DataTools.gsClauseAnd(sClause, sClientClause)
         Return sClause
     End Function
