@@ -282,7 +282,7 @@ Public Class WarehouseDevices
 
             sClause = msGetClause(oClientInfo, sParams)
 
-            sGroupBy = "p.ProductID,w.WarehouseID" & _
+            sGroupBy = "p.ProductID,w.WarehouseID,sw.WarehouseUnit" & _
                        IIf(bShowVariants, ",PV.VariantID", "")
 
             ' The grouped rows are counted over a derived table, so the count is the number of
