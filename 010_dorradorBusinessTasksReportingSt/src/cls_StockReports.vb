@@ -139,9 +139,9 @@ Public Class StockProductList
             " p.StockUnit "
         ' The HAVING filter is added only when the flag read from chkShowZeroStock is false.
         ' The same rule is used in the page count.
-        If Not bHideZeroStock Then sGroupBy = sGroupBy & " HAVING (SUM(sm.quantity) <> 0) "
+        If Not bHideZeroStock Then sGroupBy = sGroupBy & " HAVING (SUM(sw.WarehouseQuantity) <> 0) "
 
-        sOrderBy = " RptGroupValue"
+        sOrderBy = " RptGroupValue, EntityWarehouses" & IIf(bShowVariants, ", VariantDesc", "")
 
         ' Recordset ergänzen und Weitere Berechnungen durchführen
         rs = grsGetDBRecordsetPage(oClientInfo, lPage, intPageSize, sFields, sFrom, sWhere, sGroupBy, sOrderBy)
@@ -289,7 +289,7 @@ Public Class StockProductList
         ' The group columns are saved before HAVING is added, so the inner SELECT list gets
         ' the plain columns and only the GROUP BY gets the HAVING clause.
         sGroupByExt = sGroupBy
-        If Not bHideZeroStock Then sGroupBy = sGroupBy & " HAVING (SUM(sm.quantity) <> 0) "
+        If Not bHideZeroStock Then sGroupBy = sGroupBy & " HAVING (SUM(sw.WarehouseQuantity) <> 0) "
 
         ' The grouped query is wrapped as a derived table so the count is the number of
         ' grouped rows, the same rows the body pages through. FROM, WHERE and grouping must
