@@ -62,6 +62,16 @@ Public Class TransferAccountingTests
         Assert.NotNull(mvValue("SELECT SettingValue FROM tdTransferAccountingSettings WHERE Setting='LastCustDate' AND DivisionNr=1"))
     End Sub
 
+    ' A customer that fails ahead of one that goes through is reported, not hidden behind "OK".
+    <Fact>
+    Public Sub CustomerTransferReportsAnEarlierFailure()
+        mAddPartner("Customer", 1361, "")
+
+        Dim sResult As String = BaseTransfer.gsTransferCustomers(moCI, "1998,1361")
+
+        Assert.Contains("1998", sResult)
+    End Sub
+
     <Fact>
     Public Sub SupplierListIsTransferredToTheProgram()
         mAddPartner("Supplier", 1211, "TAList")

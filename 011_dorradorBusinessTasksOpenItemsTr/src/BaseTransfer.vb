@@ -74,6 +74,7 @@ Public Class BaseTransfer
                 sMsg = dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Übertragen der Kunden")
                 sMsg = sMsg & dorrador.Sys.Tools.StringFunctions.vbCrLf & _
                         oClientInfo.oErrors.sErrText
+                oAccInterface.gCloseTransfer(oClientInfo, vTrans)
                 Return sMsg
             End If
 
@@ -188,7 +189,7 @@ Public Class BaseTransfer
         oAccInterface.gCloseTransfer(oClientInfo, Nothing)
 
         'Save date:
-        If bSuccess = True Then
+        If bSuccess = True AndAlso sMsg = "" Then
             ' Writes LastCustDate for the current division, the same as the list-driven path.
             Call mSaveDate(oClientInfo, True)
             Return "OK"
@@ -262,6 +263,7 @@ Public Class BaseTransfer
                 sMsg = dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Übertragen der Lieferanten")
                 sMsg = sMsg & dorrador.Sys.Tools.StringFunctions.vbCrLf & _
                         oClientInfo.oErrors.sErrText
+                oAccInterface.gCloseTransfer(oClientInfo, vTrans)
                 Return sMsg
             End If
 
@@ -371,7 +373,7 @@ Public Class BaseTransfer
         oAccInterface.gCloseTransfer(oClientInfo, Nothing)
 
         'Save date:
-        If bSuccess = True Then
+        If bSuccess = True AndAlso sMsg = "" Then
             ' Writes LastSuppDate for the current division.
             Call mSaveDate(oClientInfo, False)
             Return "OK"
@@ -478,6 +480,7 @@ Public Class BaseTransfer
             ' Exit Function leaves the Boolean result at its default, False. The caller then
             ' returns this message as the error.
             sList = dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Kein zu übertragender Kunde in der angegebenen Auswahl vorhanden.")
+            oRs.Close()
             Exit Function
         End If
 
@@ -582,6 +585,7 @@ Public Class BaseTransfer
         If oRs.EOF = True Then
             ' Returns False through Exit Function, with the message in sList.
             sList = dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Kein zu übertragender Lieferant in der angegebenen Auswahl vorhanden.")
+            oRs.Close()
             Exit Function
         End If
 
