@@ -326,12 +326,14 @@ ErrExit:
         'Interface öffnen 
         oInterface = moGetInterface(oClientInfo, lDivisionNr, lTargetApp)
         If oInterface Is Nothing Then
+            rs.Close()
             GoTo ErrExit
         End If
 
         'Übergabe-Startup
         oTransfer = oInterface.goInitTransfer(oClientInfo, lDivisionNr)
         If oTransfer Is Nothing Then
+            rs.Close()
             GoTo ErrExit
         End If
 
@@ -360,6 +362,8 @@ ErrExit:
             If oClientInfo.oErrors.lCount = 0 Then
                 oClientInfo.oErrors.bAdd(0, Sys.Main.Dictionary.gsTranslate(oClientInfo, "Interner Fehler bei Fibu-Übergabe: Datenheader konnte nicht geschrieben werden"), "", wfEnumErrorTypes.wfErrorInternal)
             End If
+            rs.Close()
+            oInterface.gCloseTransfer(oClientInfo, oTransfer)
             GoTo ErrExit
         End If
 
@@ -539,7 +543,7 @@ ErrExit:
         For i = 0 To UBound(sTransfers)
             ' The item undo comes before And bResult, and And does not short-circuit. Every
             ' item is attempted, and any single failure makes the result False.
-            bResult = gbUndoTransferItem(oClientInfo, CInt(sTransfers(i)), oInterface, oTransfer) And bResult
+            bResult = gbUndoTransferItem(oClientInfo, CInt(Val(sTransfers(i))), oInterface, oTransfer) And bResult
         Next i
 
         'Transfer ggf. abschliessen
