@@ -325,7 +325,7 @@ Public Class ReadOpenItemsCust : Implements IServerProcess
 
                 ' Last fallback: a positive Invoiced amount may match a sub-entry with
                 ' BookingSource 0 and a nonzero BookingID under the same head. The update
-                ' below then overwrites its BookingID but leaves BookingSource at 0.
+                ' below keeps its BookingID and leaves BookingSource at 0.
                 If lOpenItemSubID = 0 Then
                     cAmount = gcCCur(gsGetXMLSubNodeText(oSubnode, "Invoiced", ""))
                     If cAmount > 0 Then
@@ -382,10 +382,10 @@ Public Class ReadOpenItemsCust : Implements IServerProcess
                         Exit Function
                     End If
                 Else
-                    ' BookingID is overwritten with the XML value even when that is 0.
-                    sClause = "BookingID=" & glCInt(gsGetXMLSubNodeText(oSubnode, "BookingID", ""))
+                    ' A BookingID of 0 in the XML keeps the entry's own BookingID.
+                    If lBookingID <> 0 Then sClause = "BookingID=" & lBookingID & "," Else sClause = ""
                     sCurrUnitExternal = gsGetXMLSubNodeText(oSubnode, "DocumentNr", "")
-                    sClause = sClause & ",DocumentNr=" & gsStr2Sql(sCurrUnitExternal)
+                    sClause = sClause & "DocumentNr=" & gsStr2Sql(sCurrUnitExternal)
 
                     dtTemp = gdtCDate(gsGetXMLSubNodeText(oSubnode, "DocumentDate", ""))
                     If gbDate(dtTemp) = False Then dtTemp = oClientInfo.oClientProperties.dtBookingDate

@@ -546,10 +546,10 @@ Public Class ReadOpenItemsSupp : Implements IServerProcess
                     ' Update tdOpenItemsCredSub --------------------------
                     '-------------------------------------------------------
 
-                    sSQLUpdate = "BookingID=" & glCInt(gsGetXMLSubNodeText(xnSubItem, "BookingID"))
+                    If lBookingID <> 0 Then sSQLUpdate = "BookingID=" & lBookingID & "," Else sSQLUpdate = ""
 
                     sDocumentNr = gsGetXMLSubNodeText(xnSubItem, "DocumentNr")
-                    sSQLUpdate = sSQLUpdate & ",DocumentNr=" & gsStr2Sql(sDocumentNr)
+                    sSQLUpdate = sSQLUpdate & "DocumentNr=" & gsStr2Sql(sDocumentNr)
 
                     dtDueDate = gdtCDate(gsGetXMLSubNodeText(xnSubItem, "DocumentDate"))
                     If Not gbDate(dtDueDate) Then dtDueDate = oClientInfo.oClientProperties.dtBookingDate
