@@ -341,6 +341,7 @@ Public Class OpenReport
 		' Calculate record count
 		lPageSize = glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeDetails)
 		lRecordCount = oRs.RecordCount
+		oRs.Close()
 		If lRecordCount > 0 Then
 			' Ceiling division, e.g. 101 records at page size 50 give 100 \ 50 + 1 = 3 pages.
 			' No records leaves 0 pages.
