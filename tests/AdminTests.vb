@@ -89,10 +89,10 @@ Public Class AdminTests
         Dim oInstance As AppInstance = moInstance(oAdmin)
         Dim oCI As ClientInfo = moCore.oClientInfo
         Assert.True(ToolFunctions.gbRegDatabase(oInstance, "wfUser_Demo", "Demo", "RG001", 10, 1, 0, 0, 0, 1))
-        Assert.Equal("CRM503,BAS511", CStr(DataParams.gvntGetParamValue(oCI, "SELECT Edition FROM tsDatabases WHERE DatabaseName='wfUser_Demo'", 3, "")))
-        Assert.Equal(1, CInt(DataParams.gvntGetParamValue(oCI, "SELECT COUNT(*) FROM tsUserDatabases WHERE UserID='RG001'", 3, 0)))
+        Assert.Equal("CRM503,BAS511", CStr(DataParams.gvntGetParamValue(oCI, "SELECT Edition FROM tsDatabases WHERE DatabaseName='wfUser_Demo'", PublicEnums.glDataSourceSystem, "")))
+        Assert.Equal(1, CInt(DataParams.gvntGetParamValue(oCI, "SELECT COUNT(*) FROM tsUserDatabases WHERE UserID='RG001'", PublicEnums.glDataSourceSystem, 0)))
         Assert.True(ToolFunctions.gbDeRegDatabaseUser(oInstance, "wfUser_Demo", "RG001"))
-        Assert.Equal(0, CInt(DataParams.gvntGetParamValue(oCI, "SELECT COUNT(*) FROM tsUserDatabases WHERE UserID='RG001'", 3, 0)))
+        Assert.Equal(0, CInt(DataParams.gvntGetParamValue(oCI, "SELECT COUNT(*) FROM tsUserDatabases WHERE UserID='RG001'", PublicEnums.glDataSourceSystem, 0)))
         Assert.False(ToolFunctions.gbRegDatabaseUser(oInstance, "wfGibtEsNicht", "RG001"))
         ' the registered user databases of the instance
         Assert.NotNull(oInstance.oUserDBs("wfUser_Demo"))
@@ -136,7 +136,7 @@ Public Class AdminTests
         Assert.Equal("Neu AG", oDatabase.rsOpenRecordset("SELECT PropertyValue FROM tdGeneralProperties WHERE PropertyName='DatabaseDesc'").Item(0).sValue)
         Assert.Equal("NA001", oDatabase.rsOpenRecordset("SELECT PropertyValue FROM tsSecBaseData WHERE PropertyName='AdminUser'").Item(0).sValue)
         ' a released update of the system database runs in it
-        DataParams.glParamExecute(moCore.oClientInfo, "INSERT INTO tsDBversions (VersionIndex, VersionID, VersionDesc, UpDateCommand, DataSource) VALUES (1, 'V-P006', 'Notizen', @p0, 2)", 3, "CREATE TABLE tdUpdateNotes (ID int)" & vbCrLf & "GO" & vbCrLf)
+        DataParams.glParamExecute(moCore.oClientInfo, "INSERT INTO tsDBversions (VersionIndex, VersionID, VersionDesc, UpDateCommand, DataSource) VALUES (1, 'V-P006', 'Notizen', @p0, 2)", PublicEnums.glDataSourceSystem, "CREATE TABLE tdUpdateNotes (ID int)" & vbCrLf & "GO" & vbCrLf)
         Assert.True(ToolFunctions.gbExecuteUpdates(oDatabase, False, "V-P006"))
         Assert.True(oDatabase.bConnect())
         Assert.Equal(0, oDatabase.rsOpenRecordset("SELECT COUNT(*) FROM tdUpdateNotes").Item(0).lValue)

@@ -27,12 +27,12 @@ Public Class CMSTests
     <Fact>
     Public Sub RenderedPageIsLogged()
         Dim oCI As ClientInfo = moCore.oClientInfo
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSGeneralProperties (CMSID, PropertyName, PropertyValue) VALUES (1, 'Logging', '-1')", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSGeneralProperties (CMSID, PropertyName, PropertyValue) VALUES (1, 'Logging', '-1')", PublicEnums.glDataSourceCustomer)
         Try
             msPage("SiteID=2")
-            Assert.NotEqual(0, CInt(DataParams.gvntGetParamValue(oCI, "SELECT COUNT(*) FROM tdCMSPageLog WHERE SiteID=2 AND Language='D'", 2, 0)))
+            Assert.NotEqual(0, CInt(DataParams.gvntGetParamValue(oCI, "SELECT COUNT(*) FROM tdCMSPageLog WHERE SiteID=2 AND Language='D'", PublicEnums.glDataSourceCustomer, 0)))
         Finally
-            DataParams.glParamExecute(oCI, "DELETE FROM tdCMSGeneralProperties WHERE PropertyName='Logging'", 2)
+            DataParams.glParamExecute(oCI, "DELETE FROM tdCMSGeneralProperties WHERE PropertyName='Logging'", PublicEnums.glDataSourceCustomer)
         End Try
     End Sub
 
@@ -41,11 +41,11 @@ Public Class CMSTests
         Dim oCI As ClientInfo = moCore.oClientInfo
         ' Mode 4 gives the CMS state as XML only where EnableXMLView is on
         Assert.DoesNotContain("<?xml", msPage("SiteID=1&Mode=4"))
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSGeneralProperties (CMSID, PropertyName, PropertyValue) VALUES (1, 'EnableXMLView', '-1')", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSGeneralProperties (CMSID, PropertyName, PropertyValue) VALUES (1, 'EnableXMLView', '-1')", PublicEnums.glDataSourceCustomer)
         Try
             Assert.Contains("<?xml version", msPage("SiteID=1&Mode=4"))
         Finally
-            DataParams.glParamExecute(oCI, "DELETE FROM tdCMSGeneralProperties WHERE PropertyName='EnableXMLView'", 2)
+            DataParams.glParamExecute(oCI, "DELETE FROM tdCMSGeneralProperties WHERE PropertyName='EnableXMLView'", PublicEnums.glDataSourceCustomer)
         End Try
         ' the designer (edit mode) puts the section designer beside a layout for a logged-in client
         Dim oInfo As ASPCMSInfo = moInfo()
@@ -57,7 +57,7 @@ Public Class CMSTests
     <Fact>
     Public Sub MaintenancePageReplacesPortal()
         Dim oCI As ClientInfo = moCore.oClientInfo
-        DataParams.glParamExecute(oCI, "INSERT INTO tdGeneralPropertiesMemo (PropertyName, PropertyMemo) VALUES ('Memo_Maintenance', 'Heute geschlossen')", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdGeneralPropertiesMemo (PropertyName, PropertyMemo) VALUES ('Memo_Maintenance', 'Heute geschlossen')", PublicEnums.glDataSourceCustomer)
         Assert.True(dorrador.Sys.Main.GeneralProperties.gbSetGeneralProperty(oCI, "Maintenance", -1))
         Try
             Dim sHtml As String = msPage("SiteID=1")
@@ -72,8 +72,8 @@ Public Class CMSTests
     <Fact>
     Public Sub PostedCommandRunsAddinAndStateRoundTrips()
         Dim oCI As ClientInfo = moCore.oClientInfo
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteTypeClasses (SiteTypeClassID, ActionClass, BusinessTaskFullName, InitSiteType) VALUES (61, 'dorrador.Tests', 'dorrador.Tests.RecordingCMSAddin', 0)", 2)
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteTypeFields (SiteTypeFieldID, SiteTypeClassID, InternalName) VALUES (61, 61, 'cmdSave')", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteTypeClasses (SiteTypeClassID, ActionClass, BusinessTaskFullName, InitSiteType) VALUES (61, 'dorrador.Tests', 'dorrador.Tests.RecordingCMSAddin', 0)", PublicEnums.glDataSourceCustomer)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteTypeFields (SiteTypeFieldID, SiteTypeClassID, InternalName) VALUES (61, 61, 'cmdSave')", PublicEnums.glDataSourceCustomer)
         Dim oSession As System.Web.SessionState.HttpSessionStateContainer = LoginPageTests.goNewSession()
         SyncLock RecordingCMSAddin.gcolCalls
             RecordingCMSAddin.gcolCalls.Clear()
@@ -110,8 +110,8 @@ Public Class CMSTests
     <Fact>
     Public Sub DirectPageIsServedAndNamedForSearchEngines()
         Dim oCI As ClientInfo = moCore.oClientInfo
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSDirectPage (DatabaseName, PageName, SiteID, SiteGroupID) VALUES (@p0, @p1, @p2, 0)", 3, "wfUser_Demo", "P027Produkte", 2)
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSGeneralProperties (CMSID, PropertyName, PropertyValue) VALUES (1, @p0, @p1)", 2, "UseSearchEngine", "-1")
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSDirectPage (DatabaseName, PageName, SiteID, SiteGroupID) VALUES (@p0, @p1, @p2, 0)", PublicEnums.glDataSourceSystem, "wfUser_Demo", "P027Produkte", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSGeneralProperties (CMSID, PropertyName, PropertyValue) VALUES (1, @p0, @p1)", PublicEnums.glDataSourceCustomer, "UseSearchEngine", "-1")
         Try
             ' the page the robot indexing wrote shows its site
             Assert.Contains("Unsere Produkte", gsRunPage(New dorrador.Web.CMSPage, "/CMS/Portal/P027Produkte.aspx", "", Nothing))
@@ -119,19 +119,19 @@ Public Class CMSTests
             Dim sHtml As String = msPage("SiteID=2")
             Assert.True(sHtml.Contains("<H1>P027Produkte</H1>"), sHtml)
         Finally
-            DataParams.glParamExecute(oCI, "DELETE FROM tdCMSGeneralProperties WHERE PropertyName=@p0", 2, "UseSearchEngine")
-            DataParams.glParamExecute(oCI, "DELETE FROM tdCMSDirectPage WHERE PageName=@p0", 3, "P027Produkte")
+            DataParams.glParamExecute(oCI, "DELETE FROM tdCMSGeneralProperties WHERE PropertyName=@p0", PublicEnums.glDataSourceCustomer, "UseSearchEngine")
+            DataParams.glParamExecute(oCI, "DELETE FROM tdCMSDirectPage WHERE PageName=@p0", PublicEnums.glDataSourceSystem, "P027Produkte")
         End Try
     End Sub
 
     <Fact>
     Public Sub MetaTagsNameTheirAttribute()
         Dim oCI As ClientInfo = moCore.oClientInfo
-        DataParams.glParamExecute(oCI, "INSERT INTO tdcmsMetatags (SiteID, GroupID, tagName, TagValue, TagType) VALUES (@p0, 0, @p1, @p2, @p3)", 2, 1, "description", "P027 Portal", "NAME")
+        DataParams.glParamExecute(oCI, "INSERT INTO tdcmsMetatags (SiteID, GroupID, tagName, TagValue, TagType) VALUES (@p0, 0, @p1, @p2, @p3)", PublicEnums.glDataSourceCustomer, 1, "description", "P027 Portal", "NAME")
         Try
             Assert.Contains("<meta NAME=""description"" CONTENT=""P027 Portal"" >", msPage("SiteID=1"))
         Finally
-            DataParams.glParamExecute(oCI, "DELETE FROM tdcmsMetatags WHERE TagValue=@p0", 2, "P027 Portal")
+            DataParams.glParamExecute(oCI, "DELETE FROM tdcmsMetatags WHERE TagValue=@p0", PublicEnums.glDataSourceCustomer, "P027 Portal")
         End Try
     End Sub
 
@@ -151,8 +151,8 @@ Public Class CMSTests
     <Fact>
     Public Sub RedirectLookupsFollowTheGroupTree()
         Dim oCI As ClientInfo = moCore.oClientInfo
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteGroups (SiteGroupID, SiteGroupTree, Title, UseRedirect, RedirectDB, RedirectDBSiteGroupID, RedirectURL) VALUES (60, '1.60.', 'Umleitung', -1, 'wfUser_Andere', 7, 'http://andere.example/')", 2)
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteGroups (SiteGroupID, SiteGroupTree, Title) VALUES (61, '1.60.61.', 'Unten')", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteGroups (SiteGroupID, SiteGroupTree, Title, UseRedirect, RedirectDB, RedirectDBSiteGroupID, RedirectURL) VALUES (60, '1.60.', 'Umleitung', -1, 'wfUser_Andere', 7, 'http://andere.example/')", PublicEnums.glDataSourceCustomer)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteGroups (SiteGroupID, SiteGroupTree, Title) VALUES (61, '1.60.61.', 'Unten')", PublicEnums.glDataSourceCustomer)
         Dim oInfo As ASPCMSInfo = moInfo()
         Dim lRedirectGroup As Integer
         oInfo.lGroupID = 61
@@ -187,20 +187,20 @@ Public Class CMSTests
         ' links written outside a request take the program's URL from its setting
         SysOptions.gsWebRootSetting = "http://erp.example:8123"
         Try
-            DataParams.glParamExecute(oCI, "INSERT INTO tdCMSGeneralProperties (CMSID, PropertyName, PropertyValue) VALUES (1, 'UrlRewriting_CMSTexts', '-1')", 2)
-            DataParams.glParamExecute(oCI, "INSERT INTO tdCMSGeneralProperties (CMSID, PropertyName, PropertyValue) VALUES (1, 'UrlRewriting_CMSTextSiteID', '1')", 2)
-            DataParams.glParamExecute(oCI, "INSERT INTO tdCMSTexts (TextID, TextDesc, DirectCallName, TextGroup) VALUES (1, 'Impressum', 'impressum', 0)", 2)
+            DataParams.glParamExecute(oCI, "INSERT INTO tdCMSGeneralProperties (CMSID, PropertyName, PropertyValue) VALUES (1, 'UrlRewriting_CMSTexts', '-1')", PublicEnums.glDataSourceCustomer)
+            DataParams.glParamExecute(oCI, "INSERT INTO tdCMSGeneralProperties (CMSID, PropertyName, PropertyValue) VALUES (1, 'UrlRewriting_CMSTextSiteID', '1')", PublicEnums.glDataSourceCustomer)
+            DataParams.glParamExecute(oCI, "INSERT INTO tdCMSTexts (TextID, TextDesc, DirectCallName, TextGroup) VALUES (1, 'Impressum', 'impressum', 0)", PublicEnums.glDataSourceCustomer)
             ' product pages: one stub and one direct-page row per web shop product, named by its match code
-            DataParams.glParamExecute(oCI, "INSERT INTO tdCMSGeneralProperties (CMSID, PropertyName, PropertyValue) VALUES (1, 'UrlRewriting_ProductID', '-1'), (1, 'UrlRewriting_SiteID', '2')", 2)
-            DataParams.glParamExecute(oCI, "INSERT INTO tdProducts (ProductID, Matchcode, Name1) VALUES (906101, 'P006 Rad', 'Rad')", 2)
-            DataParams.glParamExecute(oCI, "INSERT INTO tdWebShopProducts (ProductID, WebDescription) VALUES (906101, 'Rad')", 2)
+            DataParams.glParamExecute(oCI, "INSERT INTO tdCMSGeneralProperties (CMSID, PropertyName, PropertyValue) VALUES (1, 'UrlRewriting_ProductID', '-1'), (1, 'UrlRewriting_SiteID', '2')", PublicEnums.glDataSourceCustomer)
+            DataParams.glParamExecute(oCI, "INSERT INTO tdProducts (ProductID, Matchcode, Name1) VALUES (906101, 'P006 Rad', 'Rad')", PublicEnums.glDataSourceCustomer)
+            DataParams.glParamExecute(oCI, "INSERT INTO tdWebShopProducts (ProductID, WebDescription) VALUES (906101, 'Rad')", PublicEnums.glDataSourceCustomer)
             Assert.True(ASPCMSFunctions.gbCreateRobotIndexing(oCI))
             Dim sFolder As String = IO.Path.Combine(oCI.sAppPath, "CMS", "Portal")
             Assert.Contains("http://erp.example:8123/CMS/Portal/P006Rad.aspx", IO.File.ReadAllText(IO.Path.Combine(sFolder, "Index.html")))
             Assert.True(IO.File.Exists(IO.Path.Combine(sFolder, "P006Rad.aspx")))
-            Assert.Equal(2, CInt(DataParams.gvntGetParamValue(oCI, "SELECT SiteID FROM tdCMSDirectPage WHERE PageName='P006Rad' AND CategoryType='Products'", 3, 0)))
+            Assert.Equal(2, CInt(DataParams.gvntGetParamValue(oCI, "SELECT SiteID FROM tdCMSDirectPage WHERE PageName='P006Rad' AND CategoryType='Products'", PublicEnums.glDataSourceSystem, 0)))
             Assert.True(IO.File.Exists(IO.Path.Combine(oCI.sAppPath, "robots.txt")))
-            Assert.NotEqual(0, CInt(DataParams.gvntGetParamValue(oCI, "SELECT COUNT(*) FROM tdCMSDirectPage WHERE DatabaseName='wfUser_Demo'", 3, 0)))
+            Assert.NotEqual(0, CInt(DataParams.gvntGetParamValue(oCI, "SELECT COUNT(*) FROM tdCMSDirectPage WHERE DatabaseName='wfUser_Demo'", PublicEnums.glDataSourceSystem, 0)))
         Finally
             SysOptions.gsWebRootSetting = Nothing
             CoreFixture.mRemoveRegistryKey(oCI.sAppName)
@@ -210,10 +210,10 @@ Public Class CMSTests
     <Fact>
     Public Sub StatusLinkSwitchesToAlternativeContent()
         Dim oCI As ClientInfo = moCore.oClientInfo
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSites (SiteID, MainSiteGroupID, LayoutID, FormatID, Title, UseSSL) VALUES (63, 1, 1, 1, 'Status', 0)", 2)
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSContents (ContentID, ContentTypeID, CacheMode, CheckRights, ModeStatusID, ContentHTML) VALUES (64, 2, 0, 0, 1, 'Grundinhalt'), (65, 2, 0, 0, 0, 'Statusinhalt')", 2)
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSContentModes (ContentID, StatusValue, StatusContentID) VALUES (64, '1', 65)", 2)
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteContents (SiteID, ContentTypeID, ContentID) VALUES (63, 2, 64)", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSites (SiteID, MainSiteGroupID, LayoutID, FormatID, Title, UseSSL) VALUES (63, 1, 1, 1, 'Status', 0)", PublicEnums.glDataSourceCustomer)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSContents (ContentID, ContentTypeID, CacheMode, CheckRights, ModeStatusID, ContentHTML) VALUES (64, 2, 0, 0, 1, 'Grundinhalt'), (65, 2, 0, 0, 0, 'Statusinhalt')", PublicEnums.glDataSourceCustomer)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSContentModes (ContentID, StatusValue, StatusContentID) VALUES (64, '1', 65)", PublicEnums.glDataSourceCustomer)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteContents (SiteID, ContentTypeID, ContentID) VALUES (63, 2, 64)", PublicEnums.glDataSourceCustomer)
         Assert.Contains("Grundinhalt", msPage("SiteID=63"))
         ' the encrypted status link sets status 1 to 1
         Dim oInfo As ASPCMSInfo = moInfo()
@@ -229,10 +229,10 @@ Public Class CMSTests
     <Fact>
     Public Sub ContentWithRightsNeedsPermissionGroup()
         Dim oCI As ClientInfo = moCore.oClientInfo
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSites (SiteID, MainSiteGroupID, LayoutID, FormatID, Title, UseSSL) VALUES (66, 1, 1, 1, 'Intern', 0)", 2)
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSContents (ContentID, ContentTypeID, CacheMode, CheckRights, ModeStatusID, ContentHTML) VALUES (67, 2, 0, -1, 0, 'Nur intern')", 2)
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteContents (SiteID, ContentTypeID, ContentID) VALUES (66, 2, 67)", 2)
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSPermissions (EntityName, RecordID, PermissionGroup, Rights) VALUES ('CMSContents', 67, 'Partner', 1)", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSites (SiteID, MainSiteGroupID, LayoutID, FormatID, Title, UseSSL) VALUES (66, 1, 1, 1, 'Intern', 0)", PublicEnums.glDataSourceCustomer)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSContents (ContentID, ContentTypeID, CacheMode, CheckRights, ModeStatusID, ContentHTML) VALUES (67, 2, 0, -1, 0, 'Nur intern')", PublicEnums.glDataSourceCustomer)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteContents (SiteID, ContentTypeID, ContentID) VALUES (66, 2, 67)", PublicEnums.glDataSourceCustomer)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSPermissions (EntityName, RecordID, PermissionGroup, Rights) VALUES ('CMSContents', 67, 'Partner', 1)", PublicEnums.glDataSourceCustomer)
         Assert.DoesNotContain("Nur intern", msPage("SiteID=66"))
         Dim oInfo As ASPCMSInfo = moInfo()
         oInfo.oCMSInfos.Prop("AccountPermissionGroups") = "Kunde;Partner"
@@ -246,13 +246,13 @@ Public Class CMSTests
     Public Sub LayoutWhoseAddinIsMissingStillRenders()
         Dim oCI As ClientInfo = moCore.oClientInfo
         ' the site type's init add-in is not installed
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteTypeClasses (SiteTypeClassID, ActionClass, BusinessTaskFullName, InitSiteType) VALUES (68, 'dorrador.Fehlt', 'dorrador.Fehlt.Init', -1)", 2)
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeClassID, SiteTypeDesc) VALUES (68, 68, 'Ohne Add-in')", 2)
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSLayouts (LayoutID, SiteTypeID, LayoutDesc, FormatID, RowLayout, CenterHorizontal) VALUES (68, 68, 'Ohne Add-in', 1, 0, 0)", 2)
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSLayoutContent (LayoutID, Row, Col, FormatID, colspan, Rowspan, Content) VALUES (68, 1, 1, 1, 1, 1, '$Content:2$')", 2)
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSites (SiteID, MainSiteGroupID, LayoutID, FormatID, Title, UseSSL) VALUES (68, 1, 68, 1, 'Ohne Add-in', 0)", 2)
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSContents (ContentID, ContentTypeID, CacheMode, CheckRights, ModeStatusID, ContentHTML) VALUES (68, 2, 0, 0, 0, 'Inhalt ohne Add-in')", 2)
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteContents (SiteID, ContentTypeID, ContentID) VALUES (68, 2, 68)", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteTypeClasses (SiteTypeClassID, ActionClass, BusinessTaskFullName, InitSiteType) VALUES (68, 'dorrador.Fehlt', 'dorrador.Fehlt.Init', -1)", PublicEnums.glDataSourceCustomer)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteTypes (SiteTypeID, SiteTypeClassID, SiteTypeDesc) VALUES (68, 68, 'Ohne Add-in')", PublicEnums.glDataSourceCustomer)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSLayouts (LayoutID, SiteTypeID, LayoutDesc, FormatID, RowLayout, CenterHorizontal) VALUES (68, 68, 'Ohne Add-in', 1, 0, 0)", PublicEnums.glDataSourceCustomer)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSLayoutContent (LayoutID, Row, Col, FormatID, colspan, Rowspan, Content) VALUES (68, 1, 1, 1, 1, 1, '$Content:2$')", PublicEnums.glDataSourceCustomer)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSites (SiteID, MainSiteGroupID, LayoutID, FormatID, Title, UseSSL) VALUES (68, 1, 68, 1, 'Ohne Add-in', 0)", PublicEnums.glDataSourceCustomer)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSContents (ContentID, ContentTypeID, CacheMode, CheckRights, ModeStatusID, ContentHTML) VALUES (68, 2, 0, 0, 0, 'Inhalt ohne Add-in')", PublicEnums.glDataSourceCustomer)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteContents (SiteID, ContentTypeID, ContentID) VALUES (68, 2, 68)", PublicEnums.glDataSourceCustomer)
         Dim sHtml As String = msPage("SiteID=68")
         Assert.True(sHtml.Contains("Inhalt ohne Add-in"), sHtml)
     End Sub
@@ -260,8 +260,8 @@ Public Class CMSTests
     <Fact>
     Public Sub AdditionalClauseFieldComparesByItsType()
         Dim oCI As ClientInfo = moCore.oClientInfo
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCustomers (CustomerID, CustomerNumber, AddressID) VALUES (@p0, @p1, 0), (@p2, @p3, 0)", 2, 927001, "A-Q27-1", 927002, "B-Q27-2")
-        DataParams.glParamExecute(oCI, "INSERT INTO tdUserDataViews (UserDataViewID, DataViewName, UserDataViewDesc, Owner) VALUES (@p0, @p1, @p2, @p3)", 2, 271, "Customers", "Kunden", "*")
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCustomers (CustomerID, CustomerNumber, AddressID) VALUES (@p0, @p1, 0), (@p2, @p3, 0)", PublicEnums.glDataSourceCustomer, 927001, "A-Q27-1", 927002, "B-Q27-2")
+        DataParams.glParamExecute(oCI, "INSERT INTO tdUserDataViews (UserDataViewID, DataViewName, UserDataViewDesc, Owner) VALUES (@p0, @p1, @p2, @p3)", PublicEnums.glDataSourceCustomer, 271, "Customers", "Kunden", "*")
         Dim oDataView As New dorrador.Sys.DataViews.DataView
         Assert.True(oDataView.bInit(oCI, 271))
         oDataView.bAddDataFields(oCI, "Customers.CustomerNumber")
@@ -273,10 +273,10 @@ Public Class CMSTests
     <Fact>
     Public Sub DataViewSearchesAndPagesIntoLayout()
         Dim oCI As ClientInfo = moCore.oClientInfo
-        DataParams.glParamExecute(oCI, "INSERT INTO tdCustomers (CustomerID, CustomerNumber, AddressID) VALUES (906001, 'P006-1', 0), (906002, 'P006-2', 0), (906003, 'Q006-3', 0)", 2)
-        DataParams.glParamExecute(oCI, "INSERT INTO tdUserDataViews (UserDataViewID, DataViewName, UserDataViewDesc, Owner) VALUES (61, 'Customers', 'Kunden', '*')", 2)
-        DataParams.glParamExecute(oCI, "INSERT INTO tdUserDataViewFields (UserDataViewID, FieldName, FieldIndex) VALUES (61, 'Customers.CustomerNumber', 1)", 2)
-        DataParams.glParamExecute(oCI, "INSERT INTO tsUserDataViewClauses (UserDataViewID, UserDataViewClauseID, FieldName, DataViewName, CompareType, FieldType, ClauseType) VALUES (61, 611, 'CustomerNumber', 'Customers', 0, 0, 1)", 2)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCustomers (CustomerID, CustomerNumber, AddressID) VALUES (906001, 'P006-1', 0), (906002, 'P006-2', 0), (906003, 'Q006-3', 0)", PublicEnums.glDataSourceCustomer)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdUserDataViews (UserDataViewID, DataViewName, UserDataViewDesc, Owner) VALUES (61, 'Customers', 'Kunden', '*')", PublicEnums.glDataSourceCustomer)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdUserDataViewFields (UserDataViewID, FieldName, FieldIndex) VALUES (61, 'Customers.CustomerNumber', 1)", PublicEnums.glDataSourceCustomer)
+        DataParams.glParamExecute(oCI, "INSERT INTO tsUserDataViewClauses (UserDataViewID, UserDataViewClauseID, FieldName, DataViewName, CompareType, FieldType, ClauseType) VALUES (61, 611, 'CustomerNumber', 'Customers', 0, 0, 1)", PublicEnums.glDataSourceCustomer)
         Dim oInfo As ASPCMSInfo = moInfo()
         Dim sSearch As String = "<Search><DataView_Customers_CustomerNumber>P006*</DataView_Customers_CustomerNumber></Search>"
         ' page 2 of the hits, one row a page

@@ -85,9 +85,9 @@ Public Class RegistrationLibraryTests
         Dim oCI As ClientInfo = goClient(moCore)
         Dim oPartner As PartnerSystem.Server = goPartner(oCI)
         Dim lAddressID As Integer = RecordID.glGetNextRecordID(oCI, "tdAddresses")
-        DataParams.glParamExecute(oCI, "INSERT INTO tdAddresses (AddressID, Name1) VALUES (@p0, 'Lead GmbH')", 2, lAddressID)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdAddresses (AddressID, Name1) VALUES (@p0, 'Lead GmbH')", PublicEnums.glDataSourceCustomer, lAddressID)
         Dim lHostingID As Integer = RecordID.glGetNextRecordID(oCI, "tdHosting")
-        DataParams.glParamExecute(oCI, "INSERT INTO tdHosting (HostingID, PackageID, UserCount) VALUES (@p0, 2, 3)", 2, lHostingID)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdHosting (HostingID, PackageID, UserCount) VALUES (@p0, 2, 3)", PublicEnums.glDataSourceCustomer, lHostingID)
         Dim lLeadID As Integer = ToolFunctions.lCreateLead(oCI, lHostingID, lAddressID)
         Assert.True(lLeadID > 0)
         Dim lLeads As Integer = oPartner.colReceived("TransferLeads").Count
@@ -103,7 +103,7 @@ Public Class RegistrationLibraryTests
     Public Sub NewPasswordMailChangesPassword()
         Dim oCI As ClientInfo = goClient(moCore)
         Dim sMails As String = gsNewMailFolder()
-        DataParams.glParamExecute(oCI, "INSERT INTO tsUsers (UserName, UserPWD, UserInitials, UserEMail, InActive) VALUES ('vergessen', 'x', 'VG001', 'vg@firma.example', 0)", 3)
+        DataParams.glParamExecute(oCI, "INSERT INTO tsUsers (UserName, UserPWD, UserInitials, UserEMail, InActive) VALUES ('vergessen', 'x', 'VG001', 'vg@firma.example', 0)", PublicEnums.glDataSourceSystem)
         Assert.True(ToolFunctions.gbSendNewPassword(oCI, "vergessen"))
         Dim sMail As String = gasMails(sMails).Single()
         Assert.Contains("vg@firma.example", sMail)
@@ -121,7 +121,7 @@ Public Class RegistrationLibraryTests
         oCI.sAppPath = gsWebFolder()   ' the contracts ship there
         Dim sMails As String = gsNewMailFolder()
         Dim lHostingID As Integer = RecordID.glGetNextRecordID(oCI, "tdHosting")
-        DataParams.glParamExecute(oCI, "INSERT INTO tdHosting (HostingID, Guid, PackageID, UserCount, UserCount3, ContactEmail, ContactAddrTitle, ContactLastName) VALUES (@p0, 'abc123', @p1, 3, 1, 'kunde@firma.example', 'Frau', 'Kunde')", 2, lHostingID, lPackageID)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdHosting (HostingID, Guid, PackageID, UserCount, UserCount3, ContactEmail, ContactAddrTitle, ContactLastName) VALUES (@p0, 'abc123', @p1, 3, 1, 'kunde@firma.example', 'Frau', 'Kunde')", PublicEnums.glDataSourceCustomer, lHostingID, lPackageID)
         Assert.True(ToolFunctions.bCreateConfirmMail(oCI, lHostingID))
         Dim sMail As String = gasMails(sMails).Single()
         Assert.Contains("confirmAbo.aspx?HostingID=abc123", sMail)
@@ -142,7 +142,7 @@ Public Class RegistrationLibraryTests
             Assert.Equal(2, gasMails(sMails).Length)
             Assert.Equal(CStr(lMaxAfter), msValue(oCI, 3, "SELECT MaxUserCount FROM tsDatabases WHERE DatabaseName='wfUser_Demo'"))
         Finally
-            DataParams.glParamExecute(oCI, "UPDATE tsDatabases SET MaxUserCount=10, UserCount3=0 WHERE DatabaseName='wfUser_Demo'", 3)
+            DataParams.glParamExecute(oCI, "UPDATE tsDatabases SET MaxUserCount=10, UserCount3=0 WHERE DatabaseName='wfUser_Demo'", PublicEnums.glDataSourceSystem)
         End Try
     End Sub
 
@@ -165,12 +165,12 @@ Public Class RegistrationLibraryTests
         Assert.NotEqual("", msValue(oCI, 2, "SELECT EmployeeID FROM tdEmployees WHERE UserAccount=@p0", oUser.sUserInitials))
         ' all seats taken (the new user's among them): no further user
         Dim lUsers As Integer = CInt(msValue(oCI, 3, "SELECT COUNT(*) FROM tsUsers WHERE AspDatabaseName='wfUser_Demo' AND (InActive=0 OR InActive IS NULL)"))
-        DataParams.glParamExecute(oCI, "UPDATE tsDatabases SET MaxUserCount=@p0 WHERE DatabaseName='wfUser_Demo'", 3, lUsers)
+        DataParams.glParamExecute(oCI, "UPDATE tsDatabases SET MaxUserCount=@p0 WHERE DatabaseName='wfUser_Demo'", PublicEnums.glDataSourceSystem, lUsers)
         Try
             Assert.False(oUser.bCheckEdition(oCI, "CRM503,BAS511", sMsg))
             Assert.Contains("keine weiteren Benutzer", sMsg)
         Finally
-            DataParams.glParamExecute(oCI, "UPDATE tsDatabases SET MaxUserCount=10 WHERE DatabaseName='wfUser_Demo'", 3)
+            DataParams.glParamExecute(oCI, "UPDATE tsDatabases SET MaxUserCount=10 WHERE DatabaseName='wfUser_Demo'", PublicEnums.glDataSourceSystem)
         End Try
     End Sub
 
@@ -178,16 +178,16 @@ Public Class RegistrationLibraryTests
     Public Sub PackageChangeMailsAndUpgradesDatabase()
         Dim oCI As ClientInfo = goClient(moCore)
         Dim sMails As String = gsNewMailFolder()
-        DataParams.glParamExecute(oCI, "INSERT INTO tdGeneralProperties (PropertyName, PropertyValue, FiscalYear, DivisionNr) VALUES ('ContactEMail', 'chef@demo.example', 0, 0), ('PackageID', '1', 0, 0)", 2)
-        DataParams.glParamExecute(oCI, "UPDATE tsDatabases SET UserCount1=3 WHERE DatabaseName='wfUser_Demo'", 3)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdGeneralProperties (PropertyName, PropertyValue, FiscalYear, DivisionNr) VALUES ('ContactEMail', 'chef@demo.example', 0, 0), ('PackageID', '1', 0, 0)", PublicEnums.glDataSourceCustomer)
+        DataParams.glParamExecute(oCI, "UPDATE tsDatabases SET UserCount1=3 WHERE DatabaseName='wfUser_Demo'", PublicEnums.glDataSourceSystem)
         Try
             Assert.True(ToolFunctions.bChangePackage(oCI, 1, 2))
             Assert.Contains(gasMails(sMails), Function(sMail) sMail.Contains("chef@demo.example"))
             Assert.Equal("2|WWS8191,CRM511,MIS511,BAS511|1", msValue(oCI, 3, "SELECT CAST(PackageID AS nvarchar) + '|' + Edition + '|' + CAST(UserCount3 AS nvarchar) FROM tsDatabases WHERE DatabaseName='wfUser_Demo'"))
             Assert.Equal("2", msValue(oCI, 2, "SELECT PropertyValue FROM tdGeneralProperties WHERE PropertyName='PackageID'"))
         Finally
-            DataParams.glParamExecute(oCI, "UPDATE tsDatabases SET PackageID=1, Edition='CRM503,BAS511', UserCount1=1, UserCount3=0 WHERE DatabaseName='wfUser_Demo'", 3)
-            DataParams.glParamExecute(oCI, "DELETE FROM tdGeneralProperties WHERE PropertyName IN ('ContactEMail', 'PackageID', 'PackageIDNew')", 2)
+            DataParams.glParamExecute(oCI, "UPDATE tsDatabases SET PackageID=1, Edition='CRM503,BAS511', UserCount1=1, UserCount3=0 WHERE DatabaseName='wfUser_Demo'", PublicEnums.glDataSourceSystem)
+            DataParams.glParamExecute(oCI, "DELETE FROM tdGeneralProperties WHERE PropertyName IN ('ContactEMail', 'PackageID', 'PackageIDNew')", PublicEnums.glDataSourceCustomer)
         End Try
     End Sub
 
@@ -196,17 +196,17 @@ Public Class RegistrationLibraryTests
         Dim oCI As ClientInfo = goClient(moCore)
         Dim oPartner As PartnerSystem.Server = goPartner(oCI)
         gsNewMailFolder()
-        DataParams.glParamExecute(oCI, "UPDATE tsSettings SET SettingValue='-1' WHERE Setting='SaaSDemoUserTransferBusinessLink'", 3)
+        DataParams.glParamExecute(oCI, "UPDATE tsSettings SET SettingValue='-1' WHERE Setting='SaaSDemoUserTransferBusinessLink'", PublicEnums.glDataSourceSystem)
         Try
             Dim oUser As New DemoUser
             Assert.True(oUser.gbInitFromXML(oCI, "<DlgParams><UserLogIn>lead7</UserLogIn><UserFirstName>Lea</UserFirstName><UserLastName>Lead</UserLastName><UserCompany>Lead KG</UserCompany><UserCity>Kiel</UserCity><UserEmail>lea@lead.example</UserEmail><UserLanguage>D</UserLanguage></DlgParams>"))
             oUser.oClientInfoHosting = oCI
             Dim lProspects As Integer = oPartner.colReceived("TransferProspects").Count
             Assert.Equal("OK", oUser.gsAddNewDemoUser(oCI, False))
-            Assert.NotEqual("", CStr(DataParams.gvntGetParamValue(oCI, "SELECT ProspectID FROM tdProspects p INNER JOIN tdAddresses a ON a.AddressID=p.AddressID WHERE a.Name1='Lead KG'", 2, "")))
+            Assert.NotEqual("", CStr(DataParams.gvntGetParamValue(oCI, "SELECT ProspectID FROM tdProspects p INNER JOIN tdAddresses a ON a.AddressID=p.AddressID WHERE a.Name1='Lead KG'", PublicEnums.glDataSourceCustomer, "")))
             Assert.Contains("Lead KG", oPartner.colReceived("TransferProspects")(lProspects))
         Finally
-            DataParams.glParamExecute(oCI, "UPDATE tsSettings SET SettingValue='0' WHERE Setting='SaaSDemoUserTransferBusinessLink'", 3)
+            DataParams.glParamExecute(oCI, "UPDATE tsSettings SET SettingValue='0' WHERE Setting='SaaSDemoUserTransferBusinessLink'", PublicEnums.glDataSourceSystem)
         End Try
     End Sub
 

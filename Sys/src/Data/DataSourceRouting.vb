@@ -13,7 +13,7 @@ Namespace Global.dorrador.Sys.Data
         Private ReadOnly moTableNames As New Regex("\b(?:FROM|JOIN|INTO|UPDATE)\s+(?:dbo\.)?(ts[A-Za-z0-9_]*)|,\s*(ts[A-Za-z0-9_]*)\b", RegexOptions.IgnoreCase)
 
         Friend Function glResolve(ByVal oDataConn As DataConn, ByVal oClientInfo As ClientInfo, ByVal sSQL As String, ByVal lDataSource As Integer) As Integer
-            If lDataSource <> 0 OrElse oClientInfo Is Nothing OrElse sSQL Is Nothing Then Return lDataSource
+            If lDataSource <> PublicEnums.wfEnumDataSources.wfDataSourceDefault OrElse oClientInfo Is Nothing OrElse sSQL Is Nothing Then Return lDataSource
             Dim sCustomer As String = DataConn.gsGetDatabaseName(oClientInfo, PublicEnums.glDataSourceCustomer)
             Dim sSystem As String = DataConn.gsSystemDatabase
             Dim bMissing As Boolean = False
