@@ -2,7 +2,7 @@ Imports dorrador.Sys.Data
 Imports dorrador.FrontendApp.Print
 Imports Xunit
 
-''' <summary>Part 001, second half: custom report maintenance, the print designer and the text helpers.</summary>
+''' <summary>Part 001: custom report maintenance, the print designer and the text helpers.</summary>
 <Collection("Core")>
 Public Class PrintDesignTests
     Private ReadOnly moCore As CoreFixture

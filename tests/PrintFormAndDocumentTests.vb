@@ -5,9 +5,9 @@ Imports dorrador.FrontendApp.Print
 Imports dorrador.BusinessTasks.Purchase.Orders
 Imports Xunit
 
-''' <summary>Part 001: the slips found by use (sums, forms without FormID, form export, filed documents, images).</summary>
+''' <summary>Part 001: order sums, forms without FormID, form export, filed documents and images.</summary>
 <Collection("Core")>
-Public Class PrintSlipTests
+Public Class PrintFormAndDocumentTests
     Private ReadOnly moCore As CoreFixture
     Private ReadOnly moData As PrintTests
 
