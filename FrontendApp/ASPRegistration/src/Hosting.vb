@@ -90,7 +90,7 @@ Public Class Hosting
 
 	Private Shared Function msGetXMLUserName(ByVal sUserName As String, ByVal bHosting As Boolean) As String
 		Dim sXML As String
-		sXML = "<Params><UserData><UserName>" & System.Security.SecurityElement.Escape(sUserName) & "</UserName></UserData>" & _
+		sXML = "<Params><UserData><UserName>" & Sys.Xml.XmlFunctions.gsXMLEncode(sUserName) & "</UserName></UserData>" & _
 		 "<Options><Hosting>" & bHosting & "</Hosting></Options>" & _
 		 "</Params>"
 		Return sXML

@@ -88,8 +88,8 @@ Public Class GDPdUExport
 		"<DataSet>" & _
 		"<Version>" & oParam.sExportVersion & "</Version>" & _
 		"<DataSupplier>" & _
-		"<Name>" & System.Security.SecurityElement.Escape(sCompanyName) & "</Name>" & _
-		"<Location>" & System.Security.SecurityElement.Escape(sCompanyAddress) & "</Location>" & _
+		"<Name>" & XmlFunctions.gsXMLEncode(sCompanyName) & "</Name>" & _
+		"<Location>" & XmlFunctions.gsXMLEncode(sCompanyAddress) & "</Location>" & _
 		"<Comment>" & Dictionary.gsTranslate(oClientInfo, "Datenträgerüberlassung nach GDPdU") & "</Comment>" & _
 		"</DataSupplier>" & _
 		"<Media>" & _
@@ -309,8 +309,8 @@ Public Class GDPdUExport
 			oXmlDoc.loadXML( _
 			"<Table>" & _
 			"<URL>" & .sURL & "</URL>" & _
-			"<Name>" & System.Security.SecurityElement.Escape(.sName) & "</Name>" & _
-			"<Description>" & System.Security.SecurityElement.Escape(.sDescription) & "</Description>" & _
+			"<Name>" & XmlFunctions.gsXMLEncode(.sName) & "</Name>" & _
+			"<Description>" & XmlFunctions.gsXMLEncode(.sDescription) & "</Description>" & _
 			"<Validity><Range><From>" & .sValidityFrom & "</From><To>" & .sValidityTo & "</To></Range><Format>DD.MM.YYYY</Format></Validity>" & _
 			"<UTF8/>" & _
 			"<DecimalSymbol>,</DecimalSymbol>" & _
