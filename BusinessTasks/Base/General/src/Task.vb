@@ -117,7 +117,6 @@ Public Class Task
     End Function
     Public Function gbSetTaskNotDone(ByVal oClientInfo As ClientInfo) As Boolean
         glDBUpdate(oClientInfo, "tsTasks", "TaskDone=0,TaskState=0,PercentComplete=0", "TaskID=" & lTaskID)
-        glDBUpdate(oClientInfo, "tsTasks", "TaskDone=0,PercentComplete=0,TaskState=0", "TaskID=" & lTaskID)
         Return True
     End Function
 
