@@ -55,6 +55,18 @@ Public Class CMSTests
     End Sub
 
     <Fact>
+    Public Sub DesignModeLeavesASingleFormUnmarked()
+        Dim oCI As ClientInfo = moCore.oClientInfo
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSites (SiteID, MainSiteGroupID, LayoutID, FormatID, Title, UseSSL) VALUES (69, 1, 1, 1, 'Formular', 0)", PublicEnums.glDataSourceCustomer)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSContents (ContentID, ContentTypeID, CacheMode, CheckRights, ModeStatusID, ContentHTML) VALUES (69, 2, 0, 0, 0, '<FORM Name=""f""><INPUT Type=""HIDDEN"" ID=""FormSiteTypeClass"" VALUE=""1"">Bestellen</FORM>')", PublicEnums.glDataSourceCustomer)
+        DataParams.glParamExecute(oCI, "INSERT INTO tdCMSSiteContents (SiteID, ContentTypeID, ContentID) VALUES (69, 2, 69)", PublicEnums.glDataSourceCustomer)
+        ' mode 6 marks nested forms only; a page with one form is not nested
+        Dim sHtml As String = msPage("SiteID=69&Mode=6")
+        Assert.True(sHtml.Contains("<FORM Name=""f""><INPUT Type=""HIDDEN"" ID=""FormSiteTypeClass"" VALUE=""1"">Bestellen</FORM>"), sHtml)
+        Assert.DoesNotContain("CMSLayout.gif", sHtml)
+    End Sub
+
+    <Fact>
     Public Sub MaintenancePageReplacesPortal()
         Dim oCI As ClientInfo = moCore.oClientInfo
         DataParams.glParamExecute(oCI, "INSERT INTO tdGeneralPropertiesMemo (PropertyName, PropertyMemo) VALUES ('Memo_Maintenance', 'Heute geschlossen')", PublicEnums.glDataSourceCustomer)

@@ -1325,9 +1325,9 @@ Public Class ASPCMSMain
             'FORM Tag checken, ob verschachtelt
             lNextFormStart = StringFunctions.InStr(lFormEnd + 1, sHTML, "<FORM ")
             lFormClose = StringFunctions.InStr(lFormEnd + 1, sHTML, "</FORM")
-            ' A form counts as nested when the next "<FORM " opening is found before this form's
+            ' A form counts as nested when a next "<FORM " opening is found before this form's
             ' "</FORM" closing.
-            If lNextFormStart < lFormClose Then
+            If lNextFormStart > 0 AndAlso lNextFormStart < lFormClose Then
                 oInfo.oClientInfo.LogSysEvent("Verschachtelte Formulare:" & StringFunctions.Mid(sHTML, lNextFormStart, lFormClose - lNextFormStart))
                 ' The layout ID is read from the VALUE attribute of the first FormSiteTypeClass
                 ' hidden input after the inner form's start. The offset + 7 skips the 7 characters
