@@ -1792,6 +1792,7 @@ Public Class DatabaseUser
         Dim sClientLanguage As String = "D"
         Dim sClientID As String = ""
         Dim sAccountsDatabase As String = ""
+        Dim sHostingPassword As String = ""
 
         Try
             Sys.Tools.RegistryFunctions.gbGetRegistryValueString("Options\Hosting", "HostingDB", sAccountsDatabase, True)
@@ -1802,9 +1803,10 @@ Public Class DatabaseUser
         If sAccountsDatabase = "" Then
             sAccountsDatabase = "wfUser_Hosting"
         End If
+        Sys.Tools.RegistryFunctions.gbGetRegistryValueString("Options\Hosting", "HostingPassword", sHostingPassword, True)
 
         Try
-            oCloudClient = Sys.Main.Tools.goLoginUser("WebShop", "<hosting-user-password>", sAccountsDatabase, sAppName, 0, Date.MinValue, 0)
+            oCloudClient = Sys.Main.Tools.goLoginUser("WebShop", sHostingPassword, sAccountsDatabase, sAppName, 0, Date.MinValue, 0)
 
             If sClientLanguage = "" Then
                 sClientLanguage = oCloudClient.oClientProperties.sCurrentLanguage
