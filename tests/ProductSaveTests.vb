@@ -182,6 +182,31 @@ Public Class ProductSaveTests
         Assert.Equal(1, CInt(mvValue("SELECT COUNT(*) FROM tdStockLocks WHERE EntityName='Products' AND RecordID=@p0", lID)))
     End Sub
 
+    ' A page without the main warehouse fields updates the existing stock rows and keeps their warehouse.
+    <Fact>
+    Public Sub ProductValuationWithoutWarehouseFieldsKeepsStoredWarehouse()
+        Dim lID As Integer = mlNewProduct("P004-VALNOWH")
+        mExec("INSERT INTO tdProductStockInfo (ProductID, DivisionNr, VariantID, CalcPurchasePrice, MainWarehouse) VALUES (@p0, 2, 0, 10, 7)", lID)
+        mExec("INSERT INTO tdProductStockInfo (ProductID, DivisionNr, VariantID, CalcPurchasePrice, MainWarehouse) VALUES (@p0, 0, 0, 10, 8)", lID)
+        Dim sPage As String = gsXml("txtXmlMasterPageRecordID7", CStr(lID), "txtCombValuation", "", "cboAllowNegative", "0", "cboStockUnit", "",
+            "cboStockWithDrawalType", "1", "cboStockWithDrawalProcedure", "2", "chkDivisionDependency", "0", "cboLockTypes", "",
+            "cboRevenueBase", "5", "cboReplaceMeanPurchasePrice", "0", "txtCalcPurchasePrice", "20", "txtCalcPurchasePriceDiv", "25",
+            "txtCalcPurchasePrice2", "", "txtCalcPurchasePrice2Div", "")
+        Dim sOrig As String = gsXml("cboAllowNegative", "0", "cboStockUnit", "", "cboStockWithDrawalType", "1", "cboStockWithDrawalProcedure", "2",
+            "chkDivisionDependency", "0", "cboLockTypes", "", "cboRevenueBase", "5", "cboReplaceMeanPurchasePrice", "0", "txtCalcPurchasePrice", "10",
+            "txtCalcPurchasePriceDiv", "10", "txtCalcPurchasePrice2", "", "txtCalcPurchasePrice2Div", "")
+        Dim oUpdate As BaseUpdateInfo = Nothing
+        moCore.oClientInfo.oClientProperties.lDivisionNr = 2
+        Try
+            Assert.True(mbSave(CStr(lID), sPage, sOrig, oUpdate), moCore.oClientInfo.oErrors.sErrText)
+        Finally
+            moCore.oClientInfo.oClientProperties.lDivisionNr = 0
+        End Try
+        Assert.Equal(2, CInt(mvValue("SELECT COUNT(*) FROM tdProductStockInfo WHERE ProductID=@p0", lID)))
+        Assert.Equal(7, CInt(mvValue("SELECT MainWarehouse FROM tdProductStockInfo WHERE ProductID=@p0 AND DivisionNr=2 AND CalcPurchasePrice=20", lID)))
+        Assert.Equal(8, CInt(mvValue("SELECT MainWarehouse FROM tdProductStockInfo WHERE ProductID=@p0 AND DivisionNr=0 AND CalcPurchasePrice=25", lID)))
+    End Sub
+
     <Fact>
     Public Sub EditSavePageSavesNewProductAndShowsReload()
         Dim oSession As Global.System.Web.SessionState.HttpSessionStateContainer = LoginPageTests.goNewSession()

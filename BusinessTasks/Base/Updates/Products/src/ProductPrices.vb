@@ -239,7 +239,10 @@ Public Class ProductValuation
     End If
     sFields = "CalcPurchasePrice=" & Sys.Tools.DataTypeFunctions.Str((dCalcPurchasePrice))
     sFields = sFields & ",CalcPurchasePrice2=" & Sys.Tools.DataTypeFunctions.Str((dCalcPurchasePrice2))
-    sFields = sFields & ",MainWarehouse=" & sMainWarehouse
+    ' Without a warehouse node, MainWarehouse on this division's row keeps its stored value.
+    If Not sMainWarehouse = "" Then
+      sFields = sFields & ",MainWarehouse=" & sMainWarehouse
+    End If
     sWhere = "ProductID=" & lProductID & " AND DivisionNr=" & oClientInfo.oClientProperties.lDivisionNr & " AND VariantID=0"
     ' Update first and insert only when no row matched. This keeps one row per product, division
     ' and variant 0.
