@@ -71,6 +71,49 @@ Public Class PPSSchedulingTests
         Assert.True(dtStartDate < Date.Today.AddDays(10), dtStartDate.ToString())
     End Sub
 
+    ''' <summary>
+    ''' A work process with a second time (10 minutes per piece) gives its position two workplan
+    ''' positions on the one resource plan; deleting the scheduling removes both and the plan.
+    ''' </summary>
+    <Fact>
+    Public Sub DeletesWorkplanOfPositionWithTwoTimes()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lResourceID As Integer
+        Dim lPPSOrderID As Integer = mlNewOrderWithTwoTimes(oClientInfo, lResourceID)
+        Assert.Equal(2D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdPPSOrderWorkplanPositions p INNER JOIN tdPPSOrderWorkplans w ON w.PPSOrderWorkplanID = p.PPSOrderWorkplanID WHERE w.PPSOrderID=@p0", lPPSOrderID))
+        Dim oPPSOrder As New PPSOrder
+        Assert.True(oPPSOrder.bLoad(oClientInfo, lPPSOrderID), oClientInfo.oErrors.sErrText)
+
+        Assert.True(PPSOrderScheduleFunctions.gbDeleteScheduling(oClientInfo, oPPSOrder), oClientInfo.oErrors.sErrText)
+
+        Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdPPSOrderWorkplans WHERE PPSOrderID=@p0", lPPSOrderID))
+        Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdResourceAllocation WHERE ResourceID=@p0", lResourceID))
+    End Sub
+
+    ''' <summary>Reducing such a position (two workplan positions on one plan) frees its plan and keeps both positions as reduced.</summary>
+    <Fact>
+    Public Sub ReducesPositionWithTwoTimes()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lResourceID As Integer
+        Dim lPPSOrderID As Integer = mlNewOrderWithTwoTimes(oClientInfo, lResourceID)
+        Dim lPPSOrderPosID As Integer = CInt(gcPPSValue(oClientInfo, "SELECT PPSOrderPosID FROM tdPPSOrderPositions WHERE PPSOrderID=@p0", lPPSOrderID))
+        Dim lPPSJournalPosID As Integer = CInt(gcPPSValue(oClientInfo, "SELECT MAX(PPSJournalPosID) FROM tdPPSOrderWorkplanPositions WHERE PPSOrderPosID=@p0", lPPSOrderPosID))
+
+        Assert.True(PPSOrderWorkPlanFunctions.gbReduceWorkplan(oClientInfo, lPPSOrderPosID, lPPSJournalPosID, False), oClientInfo.oErrors.sErrText)
+
+        Assert.Equal(2D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdPPSOrderWorkplanPositions WHERE PPSOrderPosID=@p0 AND IsReduced=-1", lPPSOrderPosID))
+        Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdResourceAllocation WHERE ResourceID=@p0", lResourceID))
+    End Sub
+
+    ''' <summary>A scheduled order of a work process with a second time (10 minutes per piece) on the resource lResourceID.</summary>
+    Private Function mlNewOrderWithTwoTimes(ByVal oClientInfo As ClientInfo, ByRef lResourceID As Integer) As Integer
+        Dim lWorkProcessID As Integer = mlNewWorkProcess(oClientInfo, lResourceID)
+        Dim lTimeTypeID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdComponentTimeTypes")
+        mExec(oClientInfo, "INSERT INTO tdComponentTimeTypes (ComponentTimeTypeID, TimeDesc, IsTimePerUnit) VALUES (@p0, 'Entgraten', -1)", lTimeTypeID)
+        mExec(oClientInfo, "INSERT INTO tdWorkProcessTimes (WorkProcessTimeID, WorkProcessID, TimeTypeID, TimeValue, TimeUnit) VALUES (@p0, @p1, @p2, 10, 'min')", RecordID.glGetNextRecordID(oClientInfo, "tdWorkProcessTimes"), lWorkProcessID, lTimeTypeID)
+        Return mlNewScheduledOrder(oClientInfo, glNewBOM(oClientInfo, glNewProduct(oClientInfo, 8)), lWorkProcessID)
+    End Function
+
     ''' <summary>An order with a part beside its work process is scheduled too.</summary>
     <Fact>
     Public Sub SchedulesOrderWithPartAndWorkProcess()

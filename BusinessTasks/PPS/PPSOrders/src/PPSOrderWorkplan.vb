@@ -308,7 +308,7 @@ Public Class PPSOrderWorkPlanFunctions
                     oWorkPlanPos.oMember.Prop("IsReduced") = -1
                     oWorkPlanPos.bUpdate(oClientInfo)
                     lPlanID = oWorkPlanPos.oMember.lProp("PlanningID", 0)
-                    If lPlanID <> 0 Then
+                    If lPlanID <> 0 AndAlso gbDBExists(oClientInfo, "PlanningID", "tdResourcePlannings", "PlanningID=" & lPlanID, wfEnumDataSources.wfServerData) Then
                         If glDeletePlan(oClientInfo, lPlanID) = False Then
                             Return False
                         End If
@@ -637,8 +637,9 @@ Public Class PPSOrderWorkPlanPosition
             Dim lPlanID As Integer
 
             lPlanID = Me.oMember.lProp("PlanningID", 0)
-            ' The resource plan is removed before the row. If that fails, the row stays.
-            If lPlanID <> 0 Then
+            ' The resource plan is removed before the row. If that fails, the row stays. The
+            ' positions of one order position share its plan, so one removed already is skipped.
+            If lPlanID <> 0 AndAlso gbDBExists(oclientinfo, "PlanningID", "tdResourcePlannings", "PlanningID=" & lPlanID, wfEnumDataSources.wfServerData) Then
                 If PPSOrderWorkPlanFunctions.glDeletePlan(oclientinfo, lPlanID) = False Then
                     Return False
                 End If
