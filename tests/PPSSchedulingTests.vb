@@ -127,6 +127,32 @@ Public Class PPSSchedulingTests
         Assert.Equal(1D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdResourceAllocation WHERE ResourceID=@p0", lResourceID))
     End Sub
 
+    ''' <summary>
+    ''' A machine works 08:00-10:00 and 11:00-17:00 and is booked from 11:15. The gap from 09:30
+    ''' holds only 45 working minutes, so 90 minutes of work start after the booking, at 12:00.
+    ''' </summary>
+    <Fact>
+    Public Sub StartBlockCountsOnlyWorkingTimeOfGap()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lResourceID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdResources")
+        Dim lTimeModelID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdTimeModels")
+        For lDay As Integer = 1 To 7
+            mExec(oClientInfo, "INSERT INTO tdTimeModelEntries (TimeModelEntryID, TimeModelID, IsDay, FromTime, ToTime, Available) VALUES (@p0, @p1, @p2, '19000101 08:00', '19000101 10:00', -1)",
+                  RecordID.glGetNextRecordID(oClientInfo, "tdTimeModelEntries"), lTimeModelID, lDay)
+            mExec(oClientInfo, "INSERT INTO tdTimeModelEntries (TimeModelEntryID, TimeModelID, IsDay, FromTime, ToTime, Available) VALUES (@p0, @p1, @p2, '19000101 11:00', '19000101 17:00', -1)",
+                  RecordID.glGetNextRecordID(oClientInfo, "tdTimeModelEntries"), lTimeModelID, lDay)
+        Next
+        Dim dtDay As Date = Date.Today.AddDays(20)
+        mExec(oClientInfo, "INSERT INTO tdResourcePlanningAllocation (PlanningAllocationID, PlanningID, ResourceID, FromTime, ToTime, Allocated) VALUES (@p0, 0, @p1, @p2, @p3, 0)",
+              RecordID.glGetNextRecordID(oClientInfo, "tdResourcePlanningAllocation"), lResourceID, dtDay.AddHours(11.25), dtDay.AddHours(12))
+        PPSOrderFunctions.gbCachePPSProperty(oClientInfo, "UseResourcePlaningAllocation", "-1")
+        Dim oResource As New PPSResource
+        oResource.oMember.Prop("ResourceID") = lResourceID
+        oResource.oMember.Prop("TimeModelID") = lTimeModelID
+
+        Assert.Equal(dtDay.AddHours(12), oResource.gdtGetStartBlockDate(oClientInfo, dtDay.AddHours(9.5), 5400, New dorrador.Sys.Tools.DynamicObject))
+    End Sub
+
     ''' <summary>Each work-process position has its own resource plan: reducing the first one's keeps the second one's machine booked.</summary>
     <Fact>
     Public Sub ReducingOnePositionKeepsOtherBooking()

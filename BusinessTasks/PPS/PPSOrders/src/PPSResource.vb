@@ -711,16 +711,17 @@ Public Class PPSResource
                     dtEndTime = Sys.Tools.DataTypeFunctions.gdtCDate(dtStartDate.Date.AddDays(iScanDay) & " " & rsStartDates.Item("ToTime").dtTimeValue)
                 End If
                 If iDiff = 0 Then
-                    If dtStartDate < dtEndTime And dtEndDate > dtStartTime Then
+                    ' Within one day, a window counts only its overlap with the range.
+                    If dtStartDate <= dtStartTime And dtEndDate >= dtEndTime Then
                         dblReturnValue = dblReturnValue + (dtEndTime - dtStartTime).TotalSeconds
                     End If
-                    If dtStartDate > dtEndTime And dtEndDate > dtStartTime Then
+                    If dtStartDate > dtStartTime And dtStartDate < dtEndTime And dtEndDate >= dtEndTime Then
                         dblReturnValue = dblReturnValue + (dtEndTime - dtStartDate).TotalSeconds
                     End If
-                    If dtStartDate < dtEndTime And dtEndDate < dtStartTime Then
+                    If dtStartDate <= dtStartTime And dtEndDate > dtStartTime And dtEndDate < dtEndTime Then
                         dblReturnValue = dblReturnValue + (dtEndDate - dtStartTime).TotalSeconds
                     End If
-                    If dtStartDate > dtEndTime And dtEndDate < dtStartTime Then
+                    If dtStartDate > dtStartTime And dtEndDate < dtEndTime Then
                         dblReturnValue = dblReturnValue + (dtEndDate - dtStartDate).TotalSeconds
                     End If
                 Else
