@@ -144,10 +144,28 @@ Public Class StockReportTests
         Assert.Contains("Artikelnummer: ST-300; Matchcode: Farbe" & vbLf & "Auf Lager | Charge C1 | ST Hauptlager | 20 | l" & vbLf & "Auf Lager | Charge C2 | ST Hauptlager | 10 | l", sReport)
     End Sub
 
+    ' As in the batch index of all products, the sort order takes the query's columns only.
+    <Theory>
+    <InlineData("WarehouseQuantity", "Auf Lager | Charge C2 | ST Hauptlager | 10 | l" & vbLf & "Auf Lager | Charge C1 | ST Hauptlager | 20 | l")>
+    <InlineData("Menge", "Auf Lager | Charge C1 | ST Hauptlager | 20 | l" & vbLf & "Auf Lager | Charge C2 | ST Hauptlager | 10 | l")>
+    Public Sub StockChargeIndexSortsByKnownColumnsOnly(ByVal sOrder As String, ByVal sRows As String)
+        Assert.Contains("Artikelnummer: ST-300; Matchcode: Farbe" & vbLf & sRows, msReport("StockChargeIndex", "<cboOrder>" & sOrder & "</cboOrder><txtProductNumber>9003</txtProductNumber><txtProductNumberExt>ST-300</txtProductNumberExt>"))
+    End Sub
+
     <Fact>
     Public Sub StockChargeIndexAllGroupsBatchesByProduct()
         Dim sReport As String = msReport("StockChargeIndexAll", msProducts)
         Assert.Contains("ST-300 Farbe" & vbLf & "Charge C1 | ST Hauptlager | 20 | l" & vbLf & "Charge C2 | ST Hauptlager | 10 | l", sReport)
+    End Sub
+
+    ' The sort order takes the query's columns, each with ASC or DESC; a value naming none of them stays
+    ' out of the SQL and the batches keep their default order.
+    <Theory>
+    <InlineData("WarehouseQuantity", "Charge C2 | ST Hauptlager | 10 | l" & vbLf & "Charge C1 | ST Hauptlager | 20 | l")>
+    <InlineData("w.WarehouseDesc, WarehouseQuantity DESC", "Charge C1 | ST Hauptlager | 20 | l" & vbLf & "Charge C2 | ST Hauptlager | 10 | l")>
+    <InlineData("Menge", "Charge C1 | ST Hauptlager | 20 | l" & vbLf & "Charge C2 | ST Hauptlager | 10 | l")>
+    Public Sub StockChargeIndexAllSortsByKnownColumnsOnly(ByVal sOrder As String, ByVal sRows As String)
+        Assert.Contains("ST-300 Farbe" & vbLf & sRows, msReport("StockChargeIndexAll", "<cboOrder>" & sOrder & "</cboOrder>" & msProducts))
     End Sub
 
     <Fact>
