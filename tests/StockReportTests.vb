@@ -123,6 +123,14 @@ Public Class StockReportTests
         Assert.Contains("ST-200 | Messgeraet | &nbsp;SN-003 | Unbenutzt", sReport)
     End Sub
 
+    ' As in the serial number index, the sort order takes the query's columns only.
+    <Theory>
+    <InlineData("SerialNumber DESC", "&nbsp;SN-003 | Unbenutzt |  | " & vbLf & "ST-200 | Messgeraet | &nbsp;SN-002 | Entnommen |  | " & vbLf & "ST-200 | Messgeraet | &nbsp;SN-001 | Auf Lager | ST Hauptlager | ")>
+    <InlineData("Seriennummer", "&nbsp;SN-001 | Auf Lager | ST Hauptlager | " & vbLf & "ST-200 | Messgeraet | &nbsp;SN-002 | Entnommen |  | " & vbLf & "ST-200 | Messgeraet | &nbsp;SN-003 | Unbenutzt |  | ")>
+    Public Sub StockSerialNumberIndexAllSortsByKnownColumnsOnly(ByVal sOrder As String, ByVal sRows As String)
+        Assert.Contains(sRows, msReport("StockSerialNumberIndexAll", "<cboOrder>" & sOrder & "</cboOrder>" & msProducts))
+    End Sub
+
     <Fact>
     Public Sub StockSerialNumberTraceShowsMovementsPerSerial()
         Dim sReport As String = msReport("StockSerialNumberTrace", "<txtProductNumber>9002</txtProductNumber><txtProductNumberExt>ST-200</txtProductNumberExt>")
@@ -173,6 +181,16 @@ Public Class StockReportTests
         Dim sReport As String = msReport("StockSerialNumberIndex", "<txtProductNumber>9002</txtProductNumber><txtProductNumberExt>ST-200</txtProductNumberExt>")
         Assert.Contains("Status | Seriennummer | Lager | Variante", sReport)
         Assert.Contains("Auf Lager | &nbsp;SN-001 | ST Hauptlager", sReport)
+    End Sub
+
+    ' The sort order takes the query's columns, the serial number columns among them; a value naming
+    ' none of them stays out of the SQL and the serial numbers keep their default order.
+    <Theory>
+    <InlineData("SN9001 DESC", "Unbenutzt | &nbsp;SN-003 |  | " & vbLf & "Entnommen | &nbsp;SN-002 |  | " & vbLf & "Auf Lager | &nbsp;SN-001 | ST Hauptlager")>
+    <InlineData("SerialState DESC", "Unbenutzt | &nbsp;SN-003 |  | " & vbLf & "Entnommen | &nbsp;SN-002 |  | " & vbLf & "Auf Lager | &nbsp;SN-001 | ST Hauptlager")>
+    <InlineData("Seriennummer", "Auf Lager | &nbsp;SN-001 | ST Hauptlager | " & vbLf & "Entnommen | &nbsp;SN-002 |  | " & vbLf & "Unbenutzt | &nbsp;SN-003 | ")>
+    Public Sub StockSerialNumberIndexSortsByKnownColumnsOnly(ByVal sOrder As String, ByVal sRows As String)
+        Assert.Contains(sRows, msReport("StockSerialNumberIndex", "<cboOrder>" & sOrder & "</cboOrder><txtProductNumber>9002</txtProductNumber><txtProductNumberExt>ST-200</txtProductNumberExt>"))
     End Sub
 
     <Fact>

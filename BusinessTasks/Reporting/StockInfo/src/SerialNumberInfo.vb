@@ -60,6 +60,11 @@ Public Class StockSerialNumberIndexAll
 		sClause = msGetClause(oClientInfo, sParams)
 
 		sOrder = gsGetXMLText(sParams, "cboOrder", "p.ProductNumber, s.SerialNumber")
+		' cboOrder goes into ORDER BY as text, so it is kept only as a list of this query's columns, each
+		' with an optional ASC or DESC; any other value falls back to the default order.
+		Const sItem As String = "\s*(EntityProducts|ProductNumber|Matchcode|SerialNumber|SerialState|WarehouseDesc|VariantDesc|" &
+			"p\.ProductID|p\.ProductNumber|p\.Matchcode|s\.SerialNumber|w\.WarehouseDesc|pv\.VariantDesc)(\s+(ASC|DESC))?\s*"
+		If Not System.Text.RegularExpressions.Regex.IsMatch(sOrder, "^" & sItem & "(," & sItem & ")*$", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then sOrder = "p.ProductNumber, s.SerialNumber"
 
 		rs = DataMethods.grsGetDBRecordsetPage(oClientInfo,
 						 lPage, CInt(sPageSize), sFields, sTables, sClause, "", sOrder, wfEnumDataSources.wfResolveEntities)

@@ -102,6 +102,7 @@ Public Class StockSerialNumberIndex
         Dim sFrom As String
         Dim sSelect As String
         Dim sSort As String
+        Dim sSortColumns As String = ""
 
         sSelect = "sn.IdentGroup AS HiddenIdentGroup,"
         sSelect &= " sn.ProductID AS RptGroupValue,"
@@ -119,6 +120,7 @@ Public Class StockSerialNumberIndex
         For Each oDimItem As DimensionItem In oDimList
             sSelect &= "'&nbsp;' +  sntbl_" & oDimItem.lDimID &
             ".SerialNumber AS SN" & oDimItem.lDimID & ", "
+            sSortColumns &= "|SN" & oDimItem.lDimID
         Next
         sSelect &= " w.warehouseDesc, "
         sSelect &= " pv.VariantDesc"
@@ -145,6 +147,10 @@ Public Class StockSerialNumberIndex
         sClause = msGetClause(oClientInfo, sParams)
 
         sSort = XmlFunctions.gsGetXMLText(sParams, "cboOrder")
+        ' cboOrder goes into ORDER BY as text, so it is kept only as a list of this query's columns, each
+        ' with an optional ASC or DESC; any other value falls back to the default order.
+        Dim sItem As String = "\s*(HiddenIdentGroup|RptGroupValue|SerialState|(w\.)?WarehouseDesc|(pv\.)?VariantDesc" & sSortColumns & ")(\s+(ASC|DESC))?\s*"
+        If Not System.Text.RegularExpressions.Regex.IsMatch(sSort, "^" & sItem & "(," & sItem & ")*$", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then sSort = ""
         If StringFunctions.Left(sSort, 2) <> "SN" Then _
             sSort &= If(sSort <> "", ", ", "") & "SN" & oDimList(0).lDimID
 
