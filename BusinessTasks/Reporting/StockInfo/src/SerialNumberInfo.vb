@@ -360,9 +360,12 @@ Public Class StockSerialNumberTrace
 
 		sClause = msGetClause(oClientInfo, sParams)
 
+		' cboOrder goes into ORDER BY as text: only letters, digits, underscore, dot, comma and space pass.
+		sOrder = gsGetXMLText(sParams, "cboOrder", "")
+		If sOrder Like "*[!A-Za-z0-9_., ]*" Then sOrder = ""
 		sOrder = " RptGroupValue, " &
-				  IIf(gsGetXMLText(sParams, "cboOrder", "") <> "",
-					  gsGetXMLText(sParams, "cboOrder", ""),
+				  IIf(sOrder <> "",
+					  sOrder,
 					  "EntityMovementProof")
 
 

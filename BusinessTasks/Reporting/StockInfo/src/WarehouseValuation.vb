@@ -170,6 +170,9 @@ Public Class WarehouseValuation
                 sFieldsSQL = sFieldsSQL & " HAVING (SUM(sm.quantity) > 0) "
         End Select
 
+        ' cboOrder goes into ORDER BY as text: only letters, digits, underscore, dot, comma and space pass.
+        Dim sOrder As String = gsGetXMLText(sParams, "cboOrder")
+        If sOrder Like "*[!A-Za-z0-9_., ]*" Then sOrder = ""
         rs = grsGetDBRecordsetPage(oClientInfo, _
                                    lPage, _
                                    lPageSize, _
@@ -177,7 +180,7 @@ Public Class WarehouseValuation
                                    sStockTable, _
                                    sClause, _
                                    sFieldsSQL, _
-                                   " w.WarehouseDesc" & IIf(gsGetXMLText(sParams, "cboOrder") <> "", ", " & gsGetXMLText(sParams, "cboOrder"), ""))
+                                   " w.WarehouseDesc" & IIf(sOrder <> "", ", " & sOrder, ""))
 
         rsPreview = grsCopyRecordset(rs)
         Dim dblQuantityInBaseUnit As Decimal

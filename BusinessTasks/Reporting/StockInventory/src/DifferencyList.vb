@@ -116,7 +116,10 @@ Public Class DifferencyList
            sWhere = msGetClause(oClientInfo, sParams)
 		
 		' Sortierung aufbauen
-           sOrder = " RptGroupValue" & IIf(gsGetXMLText(sParams, "cboOrder", "") <> "", ", " & gsGetXMLText(sParams, "cboOrder", ""), "")
+           ' cboOrder goes into ORDER BY as text: only letters, digits, underscore, dot, comma and space pass.
+           sOrder = gsGetXMLText(sParams, "cboOrder", "")
+           If sOrder Like "*[!A-Za-z0-9_., ]*" Then sOrder = ""
+           sOrder = " RptGroupValue" & IIf(sOrder <> "", ", " & sOrder, "")
            sOrder = sOrder & sAddOrder
 		If Not bVnts Then sOrder = Replace(sOrder, ",tdProductVariants.VariantDesc", "", True)
 		
