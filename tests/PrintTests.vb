@@ -215,6 +215,9 @@ Public Class PrintTests
         For Each sExpected As String In asExpected
             Assert.Contains(sExpected, sHTML)
         Next
+        ' The page and its margins (form 1: left 2, right 1, top 1 cm) each in the one style attribute of their tag.
+        Assert.Matches("<table style='[^']*width:21cm;height:29.7cm'[^>]*>", sHTML)
+        Assert.Matches("<TD style='height:\*;[^']*padding-left:2cm;padding-right:1cm;padding-top:1cm;padding-bottom:0'[^>]*>", sHTML)
     End Sub
 
     ''' <summary>A position text in nested lower-case divs is measured and printed.</summary>
@@ -256,6 +259,8 @@ Public Class PrintTests
         mMakeCustomReports()
         Dim sHTML As String = dorrador.Web.ReportPrintChoicePage.gsRender(moCore.oClientInfo, New NameValueCollection From {{"ReportID", "9401"}, {"DlgParams", msInventoryParams}})
         Assert.Matches("Zählliste(.|\n)*ST-100(.|\n)*Inventurdifferenzen(.|\n)*ST-100", sHTML)
+        ' The margins of form 3 (1 cm each) in the one style attribute of the page cell.
+        Assert.Matches("<TD style='height:\*;[^']*padding-left:1cm;padding-right:1cm;padding-top:1cm;padding-bottom:0'[^>]*>", sHTML)
     End Sub
 
     ''' <summary>Both print pages take the report parameters as XML, past the request validation of the program.</summary>

@@ -160,7 +160,7 @@ Partial Public Class DataFunctions
       sMyHTML.bAppend("<table " & IIf(sPageDisplayParams = ">1", "style='display:none'", "") & IIf(bPreview, " BGColor='gray'", "") & " style='width:" & sWidth & ";1height:" & sHeight & "' CELLSPACING=0 CELLPADDING=0>")
 
       sMyHTML.bAppend("<tr 1style='height:10%'>")
-      sMyHTML.bAppend("<TD style='height:*' align=top " & IIf(bPreview, "BGColor='#cccccc'", "") & " style='{width:100%;padding-left:" & sLeftMargin & ";padding-right:" & sTopMargin & ";padding-top:" & sRightMargin & ";padding-bottom:0}'>")
+      sMyHTML.bAppend("<TD style='height:*;width:100%;padding-left:" & sLeftMargin & ";padding-right:" & sTopMargin & ";padding-top:" & sRightMargin & ";padding-bottom:0' align=top " & IIf(bPreview, "BGColor='#cccccc'", "") & ">")
       sMyHTML.bAppend("<table BACKGROUND=" & sBackground & " style='background-Repeat:no-repeat;' id='tblMain' bgcolor='white' width='100%' height='100%'>")
       'Set ReportParams
       gbSetClientValue(oClientInfo, "ReportParams", oPrint.sReportParamsXML)

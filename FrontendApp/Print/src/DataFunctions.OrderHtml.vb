@@ -328,12 +328,12 @@ Partial Public Class DataFunctions
 
             ' The zoom is applied as a CSS percentage to the whole body.
             sBuff.bAppend("<body LEFTMARGIN='0' TOPMARGIN='0'  oncontextmenu='return false;'  STYLE='zoom:" & lZoom & "%;width:" & sPageWidth & ";height:" & sPageHeight & "'>")
-            sBuff.bAppend("<table " & Sys.Tools.BasicFunctions.IIf(strDir = ">1", "style='display:none'", "") & " BACKGROUND=" & sDocPrintLink & " style='background-Repeat:no-repeat;' " & _
-                          Sys.Tools.BasicFunctions.IIf(bPreview, " BGColor='gray'", "") & " style='width:" & sPageWidth & ";height:" & sPageHeight & "' CELLSPACING=0 CELLPADDING=0>")
+            sBuff.bAppend("<table style='" & Sys.Tools.BasicFunctions.IIf(strDir = ">1", "display:none;", "") & "background-Repeat:no-repeat;width:" & sPageWidth & ";height:" & sPageHeight & "' BACKGROUND=" & sDocPrintLink & _
+                          Sys.Tools.BasicFunctions.IIf(bPreview, " BGColor='gray'", "") & " CELLSPACING=0 CELLPADDING=0>")
 
             'LoadAllPages
             sBuff.bAppend("<tr style='height:10%'>")
-            sBuff.bAppend("<TD style='height:*' align=top " & Sys.Tools.BasicFunctions.IIf(bPreview, "BGColor='#cccccc'", "") & " style='{width:100%;padding-left:" & sMarginLeft & ";padding-right:" & sMarginRight & ";padding-top:" & sMarginTop & ";padding-bottom:0}'>")
+            sBuff.bAppend("<TD style='height:*;width:100%;padding-left:" & sMarginLeft & ";padding-right:" & sMarginRight & ";padding-top:" & sMarginTop & ";padding-bottom:0' align=top " & Sys.Tools.BasicFunctions.IIf(bPreview, "BGColor='#cccccc'", "") & ">")
             sBuff.bAppend("<table id='tblMain' 1bgcolor='white' width='100%' height='100%' CELLSPACING=0 CELLPADDING=0>")
 
             Dim sAllPages As String = ""
