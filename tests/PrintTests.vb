@@ -411,9 +411,12 @@ Public Class PrintTests
         Dim ci As ClientInfo = moCore.oClientInfo
         Assert.Equal("DocumentNr;DocumentDate;DueDate;Invoiced;Balance", dorrador.FrontendApp.Print.ToolFunctions.gsGetMemberDataCodes(ci, 202))
         Assert.Equal("0|Alle;1|Customers;2|CustomerAddresses", msRows(dorrador.FrontendApp.Print.ToolFunctions.grsGetDataSourceGroupNames(ci, "9501"), "GroupID", "GroupDesc"))
+        Assert.Equal("1|Customers;0|Alle;2|CustomerAddresses", msRows(dorrador.FrontendApp.Print.ToolFunctions.grsGetDataSourceGroupNames(ci, "9501", 1), "GroupID", "GroupDesc"))
         Dim sDataViewFields As String = "151|Kundennummer|$Customers_CustomerNumber,0$;152|Name|$CustomerAddresses_Name1,0$;153|Ort|$CustomerAddresses_City,0$"
         Assert.Equal(sDataViewFields, msRows(dorrador.FrontendApp.Print.ToolFunctions.grsGetDataSourceFieldNames(ci, "9501"), "ActionID", "ActionDesc", "ActionText"))
         Assert.Equal(sDataViewFields, msRows(dorrador.FrontendApp.Print.CustomReporting.grsGetDataSourceFieldNames(ci, "9501"), "ActionID", "ActionDesc", "ActionText"))
+        Assert.Equal("151|Kundennummer|$Customers_CustomerNumber,0$", msRows(dorrador.FrontendApp.Print.ToolFunctions.grsGetDataSourceFieldNames(ci, "9501", 1), "ActionID", "ActionDesc", "ActionText"))
+        Assert.Equal("151|Kundennummer|$Customers_CustomerNumber,0$", msRows(dorrador.FrontendApp.Print.CustomReporting.grsGetDataSourceFieldNames(ci, "9501", 1), "ActionID", "ActionDesc", "ActionText"))
         Dim sReportFields As String = msRows(dorrador.FrontendApp.Print.ToolFunctions.grsGetDataSourceFieldNames(ci, "9401", 0, msInventoryParams), "ActionID", "ActionDesc", "ActionText")
         Assert.Contains("153|Artikel|$ProductNumber,0$;154|Kurzbezeichnung|$Matchcode,0$", sReportFields)
         Assert.Contains("997|Berichtskopf|$REPORTCAPTION,0$;998|Auswahl|$REPORTSELECTION,0$", sReportFields)

@@ -527,7 +527,7 @@ Exit_Module:
                     ' A nonzero group ID restricts the list to fields of that table's data view. 0
                     ' lists all fields.
                     If lCurrGroupID <> 0 Then
-                        sDataViewName = CType(oDataView.DataViewTables(lCurrGroupID), DataViewTable).sDataViewName
+                        sDataViewName = CType(oDataView.DataViewTables(lCurrGroupID - 1), DataViewTable).sDataViewName
                     End If
 
                     i = 1

@@ -392,11 +392,11 @@ Partial Public Class ToolFunctions
 
                             rsNew = DataMethods.grsGetDBRecordsetDirect(oClientInfo, "SELECT * FROM tdPrintFormsActions WHERE 0=1")
 
-                            ' A non-zero lCurrGroupID selects one table of the view by index, and
-                            ' only that table's fields are listed. 0 lists the fields of all
-                            ' tables.
+                            ' A non-zero lCurrGroupID selects one table of the view by its 1-based
+                            ' position, and only that table's fields are listed. 0 lists the fields of
+                            ' all tables.
                             If lCurrGroupID <> 0 Then
-                                sCurrDVName = oDataView.DataViewTables(lCurrGroupID).sDataViewName
+                                sCurrDVName = oDataView.DataViewTables(lCurrGroupID - 1).sDataViewName
                             End If
                             Dim i As Integer
                             i = 1

@@ -466,7 +466,7 @@ Partial Public Class ToolFunctions
                     If lCurrGroupID <> 0 Then
                         rs.AddNew()
                         rs.Fields("GroupID").Value = lCurrGroupID
-                        rs.Fields("GroupDesc").Value = CType(oDefinedViews.Item(lCurrGroupID), DataViewTable).sDataViewName
+                        rs.Fields("GroupDesc").Value = CType(oDefinedViews.Item(lCurrGroupID - 1), DataViewTable).sDataViewName
                     End If
 
                     rs.AddNew()
@@ -480,8 +480,8 @@ Partial Public Class ToolFunctions
                                     rs.AddNew()
                                     rs.Fields("GroupID").Value = i
                                     rs.Fields("GroupDesc").Value = oView.sDataViewName
-                                    i = i + 1
                                 End If
+                                i = i + 1
                             Next
 
                         End If
