@@ -326,6 +326,9 @@ Public Class PrintTests
         Dim lHeaders As Integer = Text.RegularExpressions.Regex.Matches(sHTML, "KOPFZEILE").Count
         Assert.True(lHeaders > 2, "header rows: " & lHeaders)
         Assert.Contains("Seite 2 von " & lHeaders, sHTML)
+        ' A form without Params takes the default ones, automatic page breaks included.
+        mExec("UPDATE tdPrintForms SET Params='' WHERE FormID=@p0", lFormID)
+        Assert.Contains("Seite 2 von", dorrador.Web.PrintPage.gsRender(moCore.oClientInfo, New NameValueCollection From {{"Type", "Report"}, {"ID", "9501"}, {"FormID", CStr(lFormID)}}))
     End Sub
     ''' <summary>A print batch with the sales order 9201 (batch type 2) goes to files for the print service.</summary>
     <Fact>

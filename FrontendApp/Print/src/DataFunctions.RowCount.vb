@@ -579,6 +579,7 @@ END_LOOP:
 
 			sParam = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdPrintForms", _
 												sFormIDWhere, , PublicEnums.wfEnumDataSources.wfCUTable)
+			If sParam = "" Then sParam = "AutoPB:-1;DefaultFontHeight:9;PBFactor:1"
 
 			' These two tags are on only for exactly "-1".
 			If ToolFunctions.gsGetTagValue(sParam, "AutoPB") = "-1" Then mbUseAutoPB = True
