@@ -81,6 +81,19 @@ Public Class PrintFormAndDocumentTests
         Assert.Contains("RE-1002", IO.File.ReadAllText(IO.Path.Combine(oClient.sDocPath, oClient.oClientProperties.sCurrentDatabase(True), "Order.htm")))
     End Sub
 
+    ''' <summary>A reminder filed as a PDF file: the file Order.pdf, recorded so.</summary>
+    <Fact>
+    Public Sub ReminderIsFiledAsPdfFileOrderPdf()
+        moData.mMakeReminder()
+        Dim oClient As ClientInfo = moCore.goNewClientInfo()
+        oClient.sDocPath = IO.Path.Combine(moCore.sDataFolder, "reminderdocs")
+        IO.Directory.CreateDirectory(IO.Path.Combine(oClient.sDocPath, oClient.oClientProperties.sCurrentDatabase(True)))
+        Dim lDocID As Integer = ToolFunctions.glCreateOrderDocument(oClient, 9001, 2, ToolFunctions.wfEnumOrderType.Reminder, False, "", "", "", True)
+        Assert.Equal("Order.pdf", DataParams.gvntGetParamValue(moCore.oClientInfo, "SELECT DocumentPath FROM tdDocuments WHERE DocumentID=@p0", 0, "", lDocID))
+        Dim abyData As Byte() = IO.File.ReadAllBytes(IO.Path.Combine(oClient.sDocPath, oClient.oClientProperties.sCurrentDatabase(True), "Order.pdf"))
+        Assert.Equal("%PDF", Global.System.Text.Encoding.ASCII.GetString(abyData, 0, 4))
+    End Sub
+
     ''' <summary>A filed document as the background of a form links to its file.</summary>
     <Fact>
     Public Sub FiledDocumentIsLinkedAsFormBackground()

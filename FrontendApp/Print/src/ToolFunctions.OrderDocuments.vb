@@ -104,7 +104,7 @@ Partial Public Class ToolFunctions
                 End If
 
             ' Reminders set no order number, so sFileName stays empty. File storage then falls
-            ' back to Order.htm.
+            ' back to Order.htm, or Order.pdf as PDF.
             Case "Reminder"
                 lCustomerID = glGetDBValue(oClientInfo, "CustomerID", "tdReminderResults", "ReminderID=" & lOrderID, 0)
                 lAddressID = glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" & lCustomerID, 0)
@@ -325,9 +325,9 @@ Partial Public Class ToolFunctions
             If sFileName <> "" Then
                 sDocPath = sDocPath & "\" & Replace(sFileName, " ", "") & sExt
             Else
-                sDocPath = sDocPath & "\Order.htm"
+                sDocPath = sDocPath & "\Order" & sExt
                 ' The record names the file written.
-                sFileName = "Order" : sExt = ".htm"
+                sFileName = "Order"
             End If
 
             If bAsPDF Then

@@ -55,7 +55,7 @@ Namespace Global.dorrador.Sys.Print.PdfDocument
         End Function
 
         Public Function bSaveToFile(ByVal sPath As String) As Boolean
-            Return mbRender(sPath)
+            Return mbRender(Sys.FileObjects.FileSystem.gsLocalPath(sPath))
         End Function
 
         ''' <summary>Height in cm of sHTML rendered in a box dWidthCm wide.</summary>
