@@ -348,6 +348,19 @@ Public Class PrintTests
         Assert.Equal(0, dorrador.FrontendApp.Print.ToolFunctions.glConvertBatchToServerprint(moCore.oClientInfo, 9601))
     End Sub
 
+    ''' <summary>A job whose Parameter is no well-formed XML is skipped; the batch's other job is still converted and counted.</summary>
+    <Fact>
+    Public Sub BatchSkipsAJobWithMalformedParameter()
+        msMakeServerPrintBatch(9621, 2, "batchmalformed")
+        mExec("INSERT INTO tsPrintBatch (BatchDataID, BatchID, BatchTypeID, Parameter, PrinterPath) VALUES (9622, 9621, 2, @p0, 'PRN-RECHNUNG')", "<Call><Params><OrderType>Sales</OrderType>")
+        Try
+            Assert.Equal(1, dorrador.FrontendApp.Print.ToolFunctions.glConvertBatchToServerprint(moCore.oClientInfo, 9621))
+        Finally
+            mExec("DELETE FROM tdGeneralProperties WHERE PropertyName='ServerPrintPath'")
+        End Try
+        Assert.Equal(0, CInt(DataParams.gvntGetParamValue(moCore.oClientInfo, "SELECT COUNT(*) FROM tsPrintBatch WHERE BatchDataID=9622 AND DatePrinted IS NOT NULL", 0, 0)))
+    End Sub
+
     ''' <summary>Batch lBatchID of type lBatchTypeID with one job printing sales order 9201; ServerPrintPath is the data folder's sFolder.</summary>
     Private Function msMakeServerPrintBatch(ByVal lBatchID As Integer, ByVal lBatchTypeID As Integer, ByVal sFolder As String) As String
         mMakeOrders()

@@ -66,11 +66,17 @@ Partial Public Class ToolFunctions
 
 
         Try
-          oXML.loadXML(rsBatch("Parameter").sValue)
+          ' loadXML reports malformed XML by returning False, not by throwing.
+          If Not oXML.loadXML(rsBatch("Parameter").sValue) Then Throw New Exception(oXML.parseError.reason)
         Catch ex As Exception
           oClientInfo.LogSysEvent("Error converting Batchprint Data to server print file, file was not created ,BatchDataID:" & rsBatch("BatchDataID").lValue)
           bErrorInData = True
         End Try
+        ' A row without readable parameters is skipped, and the next row is converted.
+        If bErrorInData Then
+          rsBatch.MoveNext()
+          Continue Do
+        End If
 
         sOrderType = oXML.selectSingleNode("//OrderType").text
         sFormID = oXML.selectSingleNode("//FormID").text
