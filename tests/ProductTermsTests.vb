@@ -48,6 +48,17 @@ Public Class ProductTermsTests
         Assert.Equal(14, CInt(mvValue("SELECT ProcurementTime FROM tdProductSuppliers WHERE ProductID=800903 AND SupplierID=803 AND Price=5.25")))
     End Sub
 
+    ' A dialog without its product ID, or with a text there, saves nothing and returns False.
+    <Fact>
+    Public Sub ProductSupplierDialogWithoutProductIDSavesNothing()
+        Dim oCI As ClientInfo = moCore.goNewClientInfo()
+        oCI.sAppPath = ProductSaveTests.gsWebPath()
+        Assert.False(ProductSuppliersT.gbUpdateProductSupplier(oCI, "<DlgParams><txtSupplierID>806</txtSupplierID><txtPrice>3</txtPrice></DlgParams>"))
+        Assert.False(ProductSuppliersT.gbUpdateProductSupplier(oCI, "<DlgParams><txtSupplierID>806</txtSupplierID><txtProductID>neu</txtProductID><txtPrice>3</txtPrice></DlgParams>"))
+        Assert.Equal(0, CInt(mvValue("SELECT COUNT(*) FROM tdProductSuppliers WHERE SupplierID=806")))
+        Assert.Equal(0, oCI.oDataConn.lTransLevel)
+    End Sub
+
     ' Saved a second time, a row keeps one price and one discount per tier, for customers, projects and suppliers.
     <Fact>
     Public Sub ProductTermsSavedTwiceKeepOneRowPerTier()

@@ -1219,6 +1219,8 @@ Public Class ProductSuppliersT
 				' A zero product or supplier returns False before the transaction begins.
 				If lProductID = 0 Or lSupplierID = 0 Then Exit Function
 			Catch
+				' So does an ID that is missing or not a number.
+				Exit Function
 			End Try
 
 			' This key limits the update and both scale deletes to this one pair.
