@@ -178,8 +178,8 @@ Public Class PPSOrderConfirmFunctions
             ' throw, which is caught below and reported.
             cComponentQuantity = oMainPos.oMember.cProp("BaseComponentQuantity") / oMainPos.oMember.cProp("ComponentQuantity")
             cNewQuantity = cComponentQuantity * cQuantity
-            ' The top-level change call passes 0 as the parent quantity for the time pass and
-            ' 0 as lShowPPSOrderID.
+            ' The top-level change call passes the main position's ratio as the parent quantity for
+            ' the time pass and 0 as lShowPPSOrderID.
             If mbCreateChangeStockEntries(oclientinfo, lPPSOrderID, oMainPos, oMainPos.oPositions, cNewQuantity, 0) = False Then Return False
             If mbCreateChangeTimeEntries(oclientinfo, lPPSOrderID, oMainPos, oMainPos.oPositions, cNewQuantity, cComponentQuantity, 0) = False Then Return False
 
@@ -959,7 +959,8 @@ Public Class PPSOrderConfirmFunctions
 
     ''' <summary>
     ''' Change variant of the time walk. Only work process positions that already have a done
-    ''' amount get entries. cNewParentQuantity is the parent's new quantity, and 0 at the top.
+    ''' amount get entries. cNewParentQuantity is the parent's new quantity, and the main position's
+    ''' component ratio at the top.
     ''' </summary>
     Private Shared Function mbCreateChangeTimeEntries(ByVal oClientInfo As ClientInfo, ByVal lPPSOrderID As Integer, ByVal oPos As PPSOrderPos, ByVal oPositions As PPSOrderPositions, ByVal cNewQuantity As Decimal, ByVal cNewParentQuantity As Decimal, ByVal lShowPPSOrderID As Integer) As Boolean
         Try
