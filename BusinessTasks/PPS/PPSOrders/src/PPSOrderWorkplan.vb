@@ -308,7 +308,7 @@ Public Class PPSOrderWorkPlanFunctions
                     oWorkPlanPos.oMember.Prop("IsReduced") = -1
                     oWorkPlanPos.bUpdate(oClientInfo)
                     lPlanID = oWorkPlanPos.oMember.lProp("PlanningID", 0)
-                    If lPlanID <> 0 AndAlso gbDBExists(oClientInfo, "PlanningID", "tdResourcePlannings", "PlanningID=" & lPlanID, wfEnumDataSources.wfServerData) Then
+                    If lPlanID <> 0 Then
                         If glDeletePlan(oClientInfo, lPlanID) = False Then
                             Return False
                         End If
@@ -472,6 +472,9 @@ Public Class PPSOrderWorkPlanFunctions
     Public Shared Function glDeletePlan(ByVal oclientinfo As ClientInfo, ByVal lPlanID As Integer) As Boolean
         Dim oPlanning As Planning
 
+        ' The workplan positions of one order position share its plan, so a plan that one of them
+        ' removed already counts as deleted.
+        If Not gbDBExists(oclientinfo, "PlanningID", "tdResourcePlannings", "PlanningID=" & lPlanID, wfEnumDataSources.wfServerData) Then Return True
         oPlanning = New Planning
         ' Fails only when the plan cannot be read. Once it has been read, the method returns True.
         If oPlanning.bInit(oclientinfo, lPlanID, "", 0) = False Then
@@ -637,9 +640,8 @@ Public Class PPSOrderWorkPlanPosition
             Dim lPlanID As Integer
 
             lPlanID = Me.oMember.lProp("PlanningID", 0)
-            ' The resource plan is removed before the row. If that fails, the row stays. The
-            ' positions of one order position share its plan, so one removed already is skipped.
-            If lPlanID <> 0 AndAlso gbDBExists(oclientinfo, "PlanningID", "tdResourcePlannings", "PlanningID=" & lPlanID, wfEnumDataSources.wfServerData) Then
+            ' The resource plan is removed before the row. If that fails, the row stays.
+            If lPlanID <> 0 Then
                 If PPSOrderWorkPlanFunctions.glDeletePlan(oclientinfo, lPlanID) = False Then
                     Return False
                 End If
