@@ -62,9 +62,8 @@ Public Class StockSerialNumberIndexAll
 		sOrder = gsGetXMLText(sParams, "cboOrder", "p.ProductNumber, s.SerialNumber")
 		' cboOrder goes into ORDER BY as text, so it is kept only as a list of this query's columns, each
 		' with an optional ASC or DESC; any other value falls back to the default order.
-		Const sItem As String = "\s*(EntityProducts|ProductNumber|Matchcode|SerialNumber|SerialState|WarehouseDesc|VariantDesc|" &
-			"p\.ProductID|p\.ProductNumber|p\.Matchcode|s\.SerialNumber|w\.WarehouseDesc|pv\.VariantDesc)(\s+(ASC|DESC))?\s*"
-		If Not System.Text.RegularExpressions.Regex.IsMatch(sOrder, "^" & sItem & "(," & sItem & ")*$", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then sOrder = "p.ProductNumber, s.SerialNumber"
+		If Not StockChargeTrace.mbIsOrderByList(sOrder, "EntityProducts|ProductNumber|Matchcode|SerialNumber|SerialState|WarehouseDesc|VariantDesc|" &
+			"p\.ProductID|p\.ProductNumber|p\.Matchcode|s\.SerialNumber|w\.WarehouseDesc|pv\.VariantDesc") Then sOrder = "p.ProductNumber, s.SerialNumber"
 
 		rs = DataMethods.grsGetDBRecordsetPage(oClientInfo,
 						 lPage, CInt(sPageSize), sFields, sTables, sClause, "", sOrder, wfEnumDataSources.wfResolveEntities)
@@ -360,9 +359,9 @@ Public Class StockSerialNumberTrace
 
 		sClause = msGetClause(oClientInfo, sParams)
 
-		' cboOrder goes into ORDER BY as text: only letters, digits, underscore, dot, comma and space pass.
+		' cboOrder goes into ORDER BY as text: only a list of column names (ASC/DESC) passes.
 		sOrder = gsGetXMLText(sParams, "cboOrder", "")
-		If sOrder Like "*[!A-Za-z0-9_., ]*" Then sOrder = ""
+		If Not StockChargeTrace.mbIsOrderByList(sOrder) Then sOrder = ""
 		sOrder = " RptGroupValue, " &
 				  IIf(sOrder <> "",
 					  sOrder,

@@ -114,9 +114,8 @@ Public Class StockChargeIndexAll
         sOrder = gsGetXMLText(sParams, "cboOrder")
         ' cboOrder goes into ORDER BY as text, so it is kept only as a list of this query's columns, each
         ' with an optional ASC or DESC; any other value falls back to the default order.
-        Const sItem As String = "\s*(RptGroupValue|VariantDesc|EntityWarehouses|WarehouseDesc|WarehouseQuantity|WarehouseUnit|HIDDENChargeID|" & _
-            "p\.ProductID|p\.ProductNumber|p\.Matchcode|pv\.VariantDesc|w\.WarehouseID|w\.WarehouseDesc|sw\.WarehouseUnit|c\.ChargeID)(\s+(ASC|DESC))?\s*"
-        If Not System.Text.RegularExpressions.Regex.IsMatch(sOrder, "^" & sItem & "(," & sItem & ")*$", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then sOrder = ""
+        If Not StockChargeTrace.mbIsOrderByList(sOrder, "RptGroupValue|VariantDesc|EntityWarehouses|WarehouseDesc|WarehouseQuantity|WarehouseUnit|HIDDENChargeID|" & _
+            "p\.ProductID|p\.ProductNumber|p\.Matchcode|pv\.VariantDesc|w\.WarehouseID|w\.WarehouseDesc|sw\.WarehouseUnit|c\.ChargeID") Then sOrder = ""
 
         rsTemp = grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, sGroups, sOrder)
         rsBody = grsCopyRecordset(rsTemp)

@@ -149,8 +149,7 @@ Public Class StockSerialNumberIndex
         sSort = XmlFunctions.gsGetXMLText(sParams, "cboOrder")
         ' cboOrder goes into ORDER BY as text, so it is kept only as a list of this query's columns, each
         ' with an optional ASC or DESC; any other value falls back to the default order.
-        Dim sItem As String = "\s*(HiddenIdentGroup|RptGroupValue|SerialState|(w\.)?WarehouseDesc|(pv\.)?VariantDesc" & sSortColumns & ")(\s+(ASC|DESC))?\s*"
-        If Not System.Text.RegularExpressions.Regex.IsMatch(sSort, "^" & sItem & "(," & sItem & ")*$", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then sSort = ""
+        If Not StockChargeTrace.mbIsOrderByList(sSort, "HiddenIdentGroup|RptGroupValue|SerialState|(w\.)?WarehouseDesc|(pv\.)?VariantDesc" & sSortColumns) Then sSort = ""
         If StringFunctions.Left(sSort, 2) <> "SN" Then _
             sSort &= If(sSort <> "", ", ", "") & "SN" & oDimList(0).lDimID
 

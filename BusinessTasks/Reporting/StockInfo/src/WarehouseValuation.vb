@@ -170,9 +170,9 @@ Public Class WarehouseValuation
                 sFieldsSQL = sFieldsSQL & " HAVING (SUM(sm.quantity) > 0) "
         End Select
 
-        ' cboOrder goes into ORDER BY as text: only letters, digits, underscore, dot, comma and space pass.
+        ' cboOrder goes into ORDER BY as text: only a list of column names (ASC/DESC) passes.
         Dim sOrder As String = gsGetXMLText(sParams, "cboOrder")
-        If sOrder Like "*[!A-Za-z0-9_., ]*" Then sOrder = ""
+        If Not StockChargeTrace.mbIsOrderByList(sOrder) Then sOrder = ""
         rs = grsGetDBRecordsetPage(oClientInfo, _
                                    lPage, _
                                    lPageSize, _

@@ -591,12 +591,13 @@ Public Class StockChargeTrace
 
     End Function
 
-    Private Function mbIsOrderByList(ByVal sOrderBy As String) As Boolean
+    Friend Shared Function mbIsOrderByList(ByVal sOrderBy As String, Optional ByVal sColumns As String = "[A-Za-z_][A-Za-z0-9_]*(\.[A-Za-z_][A-Za-z0-9_]*)*") As Boolean
         ' One item is a dotted identifier with optional ASC or DESC and surrounding spaces.
         ' Items are separated by commas and the whole string must match. "MovementDate DESC,
         ' tdWarehouses.WarehouseDesc" passes; anything with semicolons, quotes or brackets
-        ' fails. An empty string fails too and is then dropped.
-        Const sItem As String = "\s*[A-Za-z_][A-Za-z0-9_]*(\.[A-Za-z_][A-Za-z0-9_]*)*(\s+(ASC|DESC))?\s*"
+        ' fails. An empty string fails too and is then dropped. The other stock reports name
+        ' their own columns in sColumns (a regular expression), so only those pass.
+        Dim sItem As String = "\s*(" & sColumns & ")(\s+(ASC|DESC))?\s*"
         Return Regex.IsMatch(sOrderBy, "^" & sItem & "(," & sItem & ")*$", RegexOptions.IgnoreCase)
     End Function
 

@@ -393,7 +393,7 @@ Public Class CountingList
         msGetClause = sClause
     End Function
 
-    Private Function msGetOrderField(ByVal sParams As String) As String
+    Friend Shared Function msGetOrderField(ByVal sParams As String) As String
         Dim sOrder As String
 
         sOrder = gsGetXMLText(sParams, "cboOrder")

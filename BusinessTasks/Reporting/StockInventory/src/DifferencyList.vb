@@ -117,8 +117,7 @@ Public Class DifferencyList
 		
 		' Sortierung aufbauen
            ' cboOrder goes into ORDER BY as text: only letters, digits, underscore, dot, comma and space pass.
-           sOrder = gsGetXMLText(sParams, "cboOrder", "")
-           If sOrder Like "*[!A-Za-z0-9_., ]*" Then sOrder = ""
+           sOrder = CountingList.msGetOrderField(sParams)
            sOrder = " RptGroupValue" & IIf(sOrder <> "", ", " & sOrder, "")
            sOrder = sOrder & sAddOrder
 		If Not bVnts Then sOrder = Replace(sOrder, ",tdProductVariants.VariantDesc", "", True)
