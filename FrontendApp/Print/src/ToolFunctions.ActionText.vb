@@ -319,7 +319,7 @@ Partial Public Class ToolFunctions
             If bCondition Then
                 iPositionStartInner = InStr(1, sTextTrue, "|IF|")
                 If iPositionStartInner > 0 Then
-                    sActionText = gsCheckConditions(oClientInfo, sTextTrue)
+                    sActionText = gsCheckConditions(oClientInfo, Left(sActionText, iPositionStart - 1) & sTextTrue & Mid(sActionText, iPositionEnd + 5))
                 Else
                     ' |END| is 5 characters, so the text after the block starts at
                     ' iPositionEnd + 5.
@@ -333,7 +333,7 @@ Partial Public Class ToolFunctions
             Else
                 iPositionStartInner = InStr(1, sTextFalse, "|IF|")
                 If iPositionStartInner > 0 Then
-                    sActionText = gsCheckConditions(oClientInfo, sTextFalse)
+                    sActionText = gsCheckConditions(oClientInfo, Left(sActionText, iPositionStart - 1) & sTextFalse & Mid(sActionText, iPositionEnd + 5))
                 Else
                     sActionText = Left(sActionText, iPositionStart - 1) & sTextFalse & Mid(sActionText, iPositionEnd + 5)
                     iPositionStartInner = InStr(1, sActionText, "|IF|")
