@@ -218,6 +218,20 @@ Public Class StockReportTests
         Assert.Contains("Lagerort: ST Hauptlager" & vbLf & "ST-100 | Schraube | 10 Stk | Stk | 2.5000 | 25.0000" & vbLf & "ST-200 | Messgeraet | 1 Stk | Stk | 100.0000 | 100.0000" & vbLf & " | Summe |  |  |  | 125.0000", sReport)
         Assert.DoesNotContain("ST Nebenlager", sReport)
         Assert.Contains(" | Gesamtsumme |  |  |  | 135.0000", sReport)
+
+        ' Without zero stock (cboShowZeroStock 1), ST-200's empty line in ST Regal A is left out, though
+        ' ST-200 has stock in another warehouse; the one line left, at one per page, is one page.
+        Dim oSession As HttpSessionStateContainer = goLoggedInSession()
+        ClientValues.gbSetClientValue(CType(LoginPageTests.gvntSessionValue(oSession, "ClientInfo"), ClientInfo), "PageSize" & CInt(Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReport), 1)
+        gInsert(moCore.oClientInfo, "tdStockWarehouses", "StockWarehouseID, StockMainID, WarehouseID, VariantID, WarehouseQuantity, WarehouseUnit", 9091, 9002, 9003, 0, 0, "Stk")
+        Try
+            sReport = msReport("WarehouseValuation", "<chkAllDivisions>-1</chkAllDivisions><cboValuationType>0</cboValuationType><cboShowZeroStock>1</cboShowZeroStock><txtWarehouseFromExt>ST Regal A</txtWarehouseFromExt><txtWarehouseToExt>ST Regal A</txtWarehouseToExt><cboOrder>p.ProductNumber DESC</cboOrder>" & msProducts, oSession)
+            Assert.Contains("ST-100 | Schraube | 4 Stk", sReport)
+            Assert.DoesNotContain("Messgeraet", sReport)
+            Assert.Contains("Seite 1 / 1", sReport)
+        Finally
+            DataParams.glParamExecute(moCore.oClientInfo, "DELETE FROM tdStockWarehouses WHERE StockWarehouseID=9091", glDataSourceCustomer)
+        End Try
     End Sub
 
     <Fact>

@@ -165,9 +165,9 @@ Public Class WarehouseValuation
 
         Select Case iShowZeroStock
             Case wfEnumShowZeroStock.wfShowNoZeroStockLines
-                sFieldsSQL = sFieldsSQL & " HAVING (SUM(sm.quantity) <> 0) "
+                sFieldsSQL = sFieldsSQL & " HAVING (SUM(sw.WarehouseQuantity) <> 0) "
             Case wfEnumShowZeroStock.wfShowOnlyPositiveStock
-                sFieldsSQL = sFieldsSQL & " HAVING (SUM(sm.quantity) > 0) "
+                sFieldsSQL = sFieldsSQL & " HAVING (SUM(sw.WarehouseQuantity) > 0) "
         End Select
 
         ' cboOrder goes into ORDER BY as text: only a list of column names (ASC/DESC) passes.
@@ -330,9 +330,9 @@ Public Class WarehouseValuation
         End If
         Select Case iShowZeroStock
             Case wfEnumShowZeroStock.wfShowNoZeroStockLines
-                sFieldsSQL = sFieldsSQL & " HAVING (SUM(sm.quantity) <> 0) "
+                sFieldsSQL = sFieldsSQL & " HAVING (SUM(sw.WarehouseQuantity) <> 0) "
             Case wfEnumShowZeroStock.wfShowOnlyPositiveStock
-                sFieldsSQL = sFieldsSQL & " HAVING (SUM(sm.quantity) > 0) "
+                sFieldsSQL = sFieldsSQL & " HAVING (SUM(sw.WarehouseQuantity) > 0) "
         End Select
 
         sSourceFields = "SELECT " & sCountFields
