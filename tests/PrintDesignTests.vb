@@ -134,6 +134,7 @@ Public Class PrintDesignTests
     <InlineData("|IF|CH<>CH|THEN|Ausland|END|!", "!")>
     <InlineData("A|IF|1=1|THEN|x|IF|2=2|THEN|y|END|z|END|B", "AxyzB")>
     <InlineData("A|IF|1=2|THEN|x|ELSE|y|IF|2=2|THEN|z|END|w|END|B", "AyzwB")>
+    <InlineData("|IF|1=1|THEN|a|END| |IF|1=2|THEN|b|ELSE|c|END|", "a c")>
     <InlineData("Summe |FORMAT,0.00|1234.5|FORMATEND|", "Summe 1234.50")>
     <InlineData("Summe total |FORMAT,0.00|1234.5", "Summe total |0.00|1234.5")>
     <InlineData("$TRA$Rechnung$TRE$ 12", "Rechnung 12")>

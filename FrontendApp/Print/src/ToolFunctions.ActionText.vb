@@ -233,7 +233,8 @@ Partial Public Class ToolFunctions
         Dim iPositionStartInner As Integer
 
         ' All markers are located by their first occurrence in the text, so the first |THEN|,
-        ' |ELSE| and |END| are taken to belong to the first |IF|.
+        ' |ELSE| and |END| are taken to belong to the first |IF|; an |ELSE| after that |END|
+        ' belongs to a later block.
         iPositionStart = InStr(1, sActionText, "|IF|")
 
         If iPositionStart > 0 Then
@@ -247,7 +248,7 @@ Partial Public Class ToolFunctions
             sCondition = Replace(sCondition, "&gt;", ">", True)
             sCondition = Replace(sCondition, "&lt;", "<", True)
 
-            If iPositionElse > 0 Then
+            If iPositionElse > 0 And iPositionElse < iPositionEnd Then
                 sTextTrue = Mid(sActionText, iPositionThen + 6, (iPositionElse) - (iPositionThen + 6))
                 sTextFalse = Mid(sActionText, iPositionElse + 6, iPositionEnd - (iPositionElse + 6))
             Else
