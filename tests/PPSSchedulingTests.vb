@@ -153,6 +153,30 @@ Public Class PPSSchedulingTests
         Assert.Equal(dtDay.AddHours(12), oResource.gdtGetStartBlockDate(oClientInfo, dtDay.AddHours(9.5), 5400, New dorrador.Sys.Tools.DynamicObject))
     End Sub
 
+    ''' <summary>
+    ''' A machine works 08:00-10:00 and 11:00-17:00, two days before dtDay only 08:00-09:00.
+    ''' Walking back, each day takes its own windows.
+    ''' </summary>
+    <Fact>
+    Public Sub EndDatesWalkBackThroughEachDaysWindows()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lTimeModelID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdTimeModels")
+        For lDay As Integer = 1 To 7
+            mExec(oClientInfo, "INSERT INTO tdTimeModelEntries (TimeModelEntryID, TimeModelID, IsDay, FromTime, ToTime, Available) VALUES (@p0, @p1, @p2, '19000101 08:00', '19000101 10:00', -1)",
+                  RecordID.glGetNextRecordID(oClientInfo, "tdTimeModelEntries"), lTimeModelID, lDay)
+            mExec(oClientInfo, "INSERT INTO tdTimeModelEntries (TimeModelEntryID, TimeModelID, IsDay, FromTime, ToTime, Available) VALUES (@p0, @p1, @p2, '19000101 11:00', '19000101 17:00', -1)",
+                  RecordID.glGetNextRecordID(oClientInfo, "tdTimeModelEntries"), lTimeModelID, lDay)
+        Next
+        Dim dtDay As Date = Date.Today.AddDays(20)
+        mExec(oClientInfo, "INSERT INTO tdTimeModelEntries (TimeModelEntryID, TimeModelID, IsDay, IsDate, FromTime, ToTime, Available) VALUES (@p0, @p1, -1, @p2, '19000101 08:00', '19000101 09:00', -1)",
+              RecordID.glGetNextRecordID(oClientInfo, "tdTimeModelEntries"), lTimeModelID, dtDay.AddDays(-2))
+        Dim oResource As New PPSResource
+        oResource.oMember.Prop("TimeModelID") = lTimeModelID
+
+        ' 3 hours ending at 10:00: 2 hours on the day, the last one 16:00-17:00 the day before.
+        Assert.Equal(dtDay.AddDays(-1).AddHours(16), oResource.gdtGetEndStartDate(oClientInfo, dtDay.AddHours(10), 10800))
+    End Sub
+
     ''' <summary>Each work-process position has its own resource plan: reducing the first one's keeps the second one's machine booked.</summary>
     <Fact>
     Public Sub ReducingOnePositionKeepsOtherBooking()

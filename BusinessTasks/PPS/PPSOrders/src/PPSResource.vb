@@ -565,10 +565,10 @@ Public Class PPSResource
                     ' of 10:00. The window is cut to 10:00, its 7200 seconds cover the need,
                     ' and the result is 08:30.
                     If tsDiff.TotalSeconds < dAmountNeeded Then
-                        dtProductionDate = Sys.Tools.DataTypeFunctions.gdtCDate(dtProductionDate.Date & " " & dtProductionStartDate.TimeOfDay.ToString)
+                        dtProductionDate = dtProductionStartDate
                         dAmountNeeded = dAmountNeeded - (dtProductionEndDate - dtProductionStartDate).TotalSeconds
                     Else
-                        dtProductionDate = Sys.Tools.DataTypeFunctions.gdtCDate(dtProductionDate.Date & " " & dtProductionEndDate.TimeOfDay.ToString)
+                        dtProductionDate = dtProductionEndDate
                         dtProductionDate = dtProductionDate.AddSeconds(-1 * dAmountNeeded)
                         dAmountNeeded = 0
                         Exit Do
@@ -579,7 +579,7 @@ Public Class PPSResource
             ' If the need is not covered, the walk continues from midnight of the same day,
             ' which selects the previous day's windows.
             If dAmountNeeded > 0 Then
-                dtProductionDate = dtProductionDate.AddDays(-1).Date
+                dtProductionDate = dtCheckEndDate.AddSeconds(-1).Date.AddDays(-1 * iDayCount)
             End If
             iDayCount = iDayCount + 1
         Loop
