@@ -175,6 +175,8 @@ Public Class PPSSchedulingTests
 
         ' 3 hours ending at 10:00: 2 hours on the day, the last one 16:00-17:00 the day before.
         Assert.Equal(dtDay.AddDays(-1).AddHours(16), oResource.gdtGetEndStartDate(oClientInfo, dtDay.AddHours(10), 10800))
+        ' 1 hour ending at midnight: 16:00-17:00 the day before.
+        Assert.Equal(dtDay.AddDays(-1).AddHours(16), oResource.gdtGetEndStartDate(oClientInfo, dtDay, 3600))
     End Sub
 
     ''' <summary>Each work-process position has its own resource plan: reducing the first one's keeps the second one's machine booked.</summary>

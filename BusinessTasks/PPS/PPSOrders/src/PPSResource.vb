@@ -549,9 +549,9 @@ Public Class PPSResource
                 dtProductionStartDate = Sys.Tools.DataTypeFunctions.gdtCDate(dtCheckEndDate.AddSeconds(-1).Date.AddDays(-1 * iDayCount) & " " & rsStartDates.Item("FromTime").dtTimeValue)
                 If rsStartDates.Item("ToTime").dtValue = Sys.Tools.DataTypeFunctions.gdtCDate("1.1.1900") Then
                     ' A ToTime of 1.1.1900 makes the window end at midnight after that day.
-                    dtProductionEndDate = Sys.Tools.DataTypeFunctions.gdtCDate(dtCheckEndDate.Date.AddDays(-1 * iDayCount + 1))
+                    dtProductionEndDate = Sys.Tools.DataTypeFunctions.gdtCDate(dtCheckEndDate.AddSeconds(-1).Date.AddDays(-1 * iDayCount + 1))
                 Else
-                    dtProductionEndDate = Sys.Tools.DataTypeFunctions.gdtCDate(dtCheckEndDate.Date.AddDays(-1 * iDayCount) & " " & rsStartDates.Item("ToTime").dtValue.TimeOfDay.ToString)
+                    dtProductionEndDate = Sys.Tools.DataTypeFunctions.gdtCDate(dtCheckEndDate.AddSeconds(-1).Date.AddDays(-1 * iDayCount) & " " & rsStartDates.Item("ToTime").dtValue.TimeOfDay.ToString)
                 End If
                 ' On the first day only, a window is cut at the requested end.
                 If iDayCount = 0 Then
