@@ -130,6 +130,7 @@ Public Class PPSSchedulingTests
     ''' <summary>
     ''' A machine works 08:00-10:00 and 11:00-17:00 and is booked from 11:15. The gap from 09:30
     ''' holds only 45 working minutes, so 90 minutes of work start after the booking, at 12:00.
+    ''' Scheduled back from 13:00, they would overlap the booking, so they end at its start, 11:15.
     ''' </summary>
     <Fact>
     Public Sub StartBlockCountsOnlyWorkingTimeOfGap()
@@ -151,6 +152,7 @@ Public Class PPSSchedulingTests
         oResource.oMember.Prop("TimeModelID") = lTimeModelID
 
         Assert.Equal(dtDay.AddHours(12), oResource.gdtGetStartBlockDate(oClientInfo, dtDay.AddHours(9.5), 5400, New dorrador.Sys.Tools.DynamicObject))
+        Assert.Equal(dtDay.AddHours(11.25), oResource.gdtGetEndBlockDate(oClientInfo, dtDay.AddHours(13), 5400, New dorrador.Sys.Tools.DynamicObject))
     End Sub
 
     ''' <summary>

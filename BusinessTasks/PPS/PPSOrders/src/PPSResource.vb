@@ -442,10 +442,10 @@ Public Class PPSResource
                     rsResourceAbsences = Sys.Data.DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdResourceAbsences", "ResourceID=" & oMember.lProp("ResourceID", 0) & " AND Allocated=-1 AND " & Sys.Data.DataTools.gsDateTime2Sql(dtProductionEndDate) & " > AllocTo  AND " & Sys.Data.DataTools.gsDateTime2Sql(rsSchedulingItems.Item("FromTime").dtValue) & " < AllocFrom ", , "AllocFrom desc")
                     If rsResourceAbsences.EOF Then
                         ' Mirror of the forward fit test: the end minus dAmount must still
-                        ' fall after the allocation start.
-                        If dtProductionEndDate.AddSeconds(-1 * dAmount) > rsSchedulingItems.Item("FromTime").dtValue Then
+                        ' fall after the allocation end.
+                        If dtProductionEndDate.AddSeconds(-1 * dAmount) > rsSchedulingItems.Item("ToTime").dtValue Then
                             'ist ins Fenster
-                            dblAchievedAmount = Me.mdGetAvailableAmount(oclientinfo, rsSchedulingItems.Item("FromTime").dtValue, dtProductionEndDate)
+                            dblAchievedAmount = Me.mdGetAvailableAmount(oclientinfo, rsSchedulingItems.Item("ToTime").dtValue, dtProductionEndDate)
                             If dblAchievedAmount >= dAmount Then
                                 bFound = True
                                 Exit Do
