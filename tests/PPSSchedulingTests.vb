@@ -179,6 +179,8 @@ Public Class PPSSchedulingTests
         Assert.Equal(dtDay.AddDays(-1).AddHours(16), oResource.gdtGetEndStartDate(oClientInfo, dtDay.AddHours(10), 10800))
         ' 1 hour ending at midnight: 16:00-17:00 the day before.
         Assert.Equal(dtDay.AddDays(-1).AddHours(16), oResource.gdtGetEndStartDate(oClientInfo, dtDay, 3600))
+        ' The last working moment before 06:00 is 17:00 the day before.
+        Assert.Equal(dtDay.AddDays(-1).AddHours(17), oResource.gdtGetLastAvailable(oClientInfo, dtDay.AddHours(6)))
     End Sub
 
     ''' <summary>Each work-process position has its own resource plan: reducing the first one's keeps the second one's machine booked.</summary>

@@ -652,7 +652,7 @@ Public Class PPSResource
                 rsStartDates.MovePrevious()
             Loop
             If Not bFound Then
-                dtProductionEndDate = dtProductionEndDate.AddDays(-1).Date
+                dtProductionEndDate = dtProductionEndDate.AddSeconds(-1).Date
             End If
         Loop
         Return dtProductionEndDate
