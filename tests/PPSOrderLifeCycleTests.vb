@@ -101,6 +101,25 @@ Public Class PPSOrderLifeCycleTests
         Assert.Equal(12D, gcPPSValue(oClientInfo, "SELECT SUM(Quantity) FROM tdProductPlanning WHERE MainPosID=@p0 AND ProductID=@p1", lPPSOrderID, lPartID))
     End Sub
 
+    ''' <summary>The not-confirmed planning of the order changes by the state action's factor times the state's difference.</summary>
+    <Fact>
+    Public Sub NotConfirmedPlanningFollowsStateDifference()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lProductID, lPartID As Integer
+        PPSOrderFunctions.gbCachePPSProperty(oClientInfo, "UsePlanningNotConfirmed", "-1")
+        DataParams.glParamExecute(oClientInfo, "UPDATE tdPPSStateActions SET ChangePlanningNotConfirmedOrder=CASE StateID WHEN 1 THEN 1 ELSE -1 END WHERE StateID IN (1, 2)", PublicEnums.glDataSourceCustomer)
+        Try
+            Dim lPPSOrderID As Integer = PPSOrderFunctions.glCreatePPSOrder(oClientInfo, mlNewBOM(oClientInfo, lProductID, lPartID), 4D, "Stk")
+            Assert.True(PPSOrderStateFunctions.gbSetOrderState(oClientInfo, lPPSOrderID, 2, 1D, True), oClientInfo.oErrors.sErrText)
+            Assert.True(PPSOrderStateFunctions.gbSetOrderState(oClientInfo, lPPSOrderID, 2, 3D, True), oClientInfo.oErrors.sErrText)
+
+            ' Created 4 (-4), then 1 and 2 more of state 2 taken off: -1.
+            Assert.Equal(-1D, gcPPSValue(oClientInfo, "SELECT SUM(Quantity) FROM tdProductPlanning WHERE MainPosID=@p0 AND ProductID=@p1 AND IsConfirmed=0", lPPSOrderID, lProductID))
+        Finally
+            DataParams.glParamExecute(oClientInfo, "UPDATE tdPPSStateActions SET ChangePlanningNotConfirmedOrder=0 WHERE StateID IN (1, 2)", PublicEnums.glDataSourceCustomer)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub CreatesPrintEntries()
         Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()

@@ -615,8 +615,8 @@ Public Class PPSOrderStateFunctions
                     If Not PPSOrderProductPlannungFunctions.gbOrderSetState1DeliveryDate(oClientinfo, oPPSOrder) Then
                         Return False
                     End If
-                    ' The amount is factor × new − old. Example: factor 1, 5 to 8 gives 3.
-                    If Not PPSOrderProductPlannungFunctions.gbOrderChangeProductPlanning(oClientinfo, oPPSOrder, (rs.Item("ChangePlanningNotConfirmedOrder").lValue * cQuantity) - cCurrentQuantity, False) Then
+                    ' Factor × difference. Example: factor -1, 5 to 8 gives -3.
+                    If Not PPSOrderProductPlannungFunctions.gbOrderChangeProductPlanning(oClientinfo, oPPSOrder, rs.Item("ChangePlanningNotConfirmedOrder").lValue * (cQuantity - cCurrentQuantity), False) Then
                         Return False
                     End If
                     oPPSOrder.oMember.set_Prop("DeliveryDate", dtTemp)
