@@ -116,6 +116,18 @@ Public Class PPSOrderFunctionTests
         Assert.Equal(0D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdProductPlanning WHERE MainPosID IN (@p0, @p1)", lPPSOrderID, lSubOrderID))
     End Sub
 
+    ''' <summary>A sub-order whose delete a subscriber refuses keeps the whole order: the delete fails.</summary>
+    <Fact>
+    Public Sub RefusedSubOrderDeleteKeepsOrder()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lComponentPosID, lPartID As Integer
+        Dim lPPSOrderID As Integer = mlNewOrderWithSubOrder(oClientInfo, lComponentPosID, lPartID)
+
+        Assert.False(mbWithSubOrderRefusal(oClientInfo, "DeletePPSOrder", Function() PPSOrderFunctions.gbDeletePPSOrder(oClientInfo, lPPSOrderID)))
+
+        Assert.Equal(1D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdPPSOrders WHERE PPSOrderID=@p0", lPPSOrderID))
+    End Sub
+
     <Fact>
     Public Sub ClosesOrderAndResetsLock()
         Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
@@ -176,6 +188,16 @@ Public Class PPSOrderFunctionTests
         Assert.Contains(">6 Stk<", sHTML)
     End Sub
 
+    ''' <summary>Runs oAction while PPSSubOrderRefusal is registered for the PPS event sEventName.</summary>
+    Private Function mbWithSubOrderRefusal(Of T)(ByVal oClientInfo As ClientInfo, ByVal sEventName As String, ByVal oAction As Func(Of T)) As T
+        DataParams.glParamExecute(oClientInfo, "INSERT INTO tsSysEvents (EventID, Publisher, EventName, AssemblyName, ClassName, SortOrder, Active, EventKind) VALUES (90901, 'PPS', @p0, 'dorrador.Tests', 'dorrador.Tests.PPSSubOrderRefusal', 1, -1, 1)", PublicEnums.glDataSourceSystem, sEventName)
+        Try
+            Return oAction()
+        Finally
+            DataParams.glParamExecute(oClientInfo, "DELETE FROM tsSysEvents WHERE EventID=90901", PublicEnums.glDataSourceSystem)
+        End Try
+    End Function
+
     Private Function mlsValues(ByVal oClientInfo As ClientInfo, ByVal sSql As String, ByVal ParamArray avValues() As Object) As List(Of String)
         Dim colValues As New List(Of String)
         Dim rs As Recordset = DataParams.grsGetParamRecordset(oClientInfo, sSql, PublicEnums.glDataSourceCustomer, avValues)
@@ -186,4 +208,21 @@ Public Class PPSOrderFunctionTests
         Return colValues
     End Function
 
+End Class
+
+''' <summary>A subscriber of the production-order events that refuses sub-orders: deleting one on its own, copying one.</summary>
+Public Class PPSSubOrderRefusal
+    Implements dorrador.Sys.Main.ISysEvents2
+
+    Public Sub OnBefore(ByVal oClientInfo As ClientInfo, ByVal sPublisher As String, ByVal sEventName As String, ByVal sParams As String, ByVal oParam As Object, ByRef bCancel As Boolean, ByRef sMsg As String) Implements dorrador.Sys.Main.ISysEvents2.OnBefore
+        Dim oDyn As dorrador.Sys.Tools.DynamicObject = CType(oParam, dorrador.Sys.Tools.DynamicObject)
+        bCancel = Not oDyn.bProp("WithSubOrders", True) OrElse oDyn.lProp("MainPPSOrderID") <> 0
+        If bCancel Then sMsg = "Unterauftrag abgelehnt"
+    End Sub
+
+    Public Sub OnAfter(ByVal oClientInfo As ClientInfo, ByVal sPublisher As String, ByVal sEventName As String, ByVal sParams As String, ByVal oParam As Object, ByRef bError As Boolean, ByRef sMsg As String) Implements dorrador.Sys.Main.ISysEvents2.OnAfter
+    End Sub
+
+    Public Sub OnInfo(ByVal oClientInfo As ClientInfo, ByVal sPublisher As String, ByVal sEventName As String, ByVal sParams As String, ByVal oParam As Object, ByRef sMsg As String) Implements dorrador.Sys.Main.ISysEvents2.OnInfo
+    End Sub
 End Class

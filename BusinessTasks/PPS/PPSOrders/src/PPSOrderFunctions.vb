@@ -1831,7 +1831,10 @@ Public Class PPSOrderFunctions
                     ' colAllOrders already holds every descendant, deepest first. Each one is
                     ' therefore deleted with bWithSubOrders False, so no order is collected or
                     ' deleted a second time.
-                    gbDeletePPSOrder(oclientinfo, glCInt(sIDAsString), False)
+                    If Not gbDeletePPSOrder(oclientinfo, glCInt(sIDAsString), False) Then
+                        oclientinfo.oDataConn.gbRollbackTrans(oclientinfo)
+                        Return False
+                    End If
                 Next
             End If
 
