@@ -25,6 +25,17 @@ Public Class PPSOrderFunctionTests
         Return PPSOrderFunctions.glCreatePPSOrder(oClientInfo, lComponentID, 2D, "Stk")
     End Function
 
+    ''' <summary>A bill of materials of 3 parts with, nested below the parts, 4 sub-assemblies (each made of 2 parts). Returns the ComponentID.</summary>
+    Private Function mlNewNestedSubAssemblyBOM(ByVal oClientInfo As ClientInfo) As Integer
+        Dim lPartID As Integer = glNewProduct(oClientInfo, 1)
+        Dim lSubID As Integer = glNewProduct(oClientInfo, 8)
+        glNewBOM(oClientInfo, lSubID, lPartID, 2D)
+        Dim lComponentID As Integer = glNewBOM(oClientInfo, glNewProduct(oClientInfo, 8), lPartID, 3D)
+        DataParams.glParamExecute(oClientInfo, "UPDATE tdComponentPos SET ParentID=(SELECT MIN(ComponentPosID) FROM tdComponentPos WHERE ComponentID=@p0) WHERE ComponentPosID=@p1", PublicEnums.glDataSourceCustomer,
+                                  lComponentID, glNewSubAssemblyPos(oClientInfo, lComponentID, lSubID, 4D))
+        Return lComponentID
+    End Function
+
     <Fact>
     Public Sub OrderGetsSubOrderForFixedSubAssembly()
         Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
@@ -87,6 +98,15 @@ Public Class PPSOrderFunctionTests
         Assert.True(lSpecialID > 0, oClientInfo.oErrors.sErrText)
         Assert.Equal(-1D, gcPPSValue(oClientInfo, "SELECT IsChangedSubOrder FROM tdPPSOrders WHERE PPSOrderID=@p0", lSpecialID))
         Assert.Equal(8D, gcPPSValue(oClientInfo, "SELECT BaseQuantity FROM tdPPSOrders WHERE PPSOrderID=@p0", lSpecialID))
+    End Sub
+
+    ''' <summary>A nested sub-assembly whose sub-order a subscriber refuses fails the order, as it does at the top level.</summary>
+    <Fact>
+    Public Sub RefusedNestedSubOrderFailsOrder()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lComponentID As Integer = mlNewNestedSubAssemblyBOM(oClientInfo)
+
+        Assert.Equal(0, mbWithSubOrderRefusal(oClientInfo, "CreatePPSOrder", Function() PPSOrderFunctions.glCreatePPSOrder(oClientInfo, lComponentID, 2D, "Stk")))
     End Sub
 
     <Fact>
@@ -210,7 +230,7 @@ Public Class PPSOrderFunctionTests
 
 End Class
 
-''' <summary>A subscriber of the production-order events that refuses sub-orders: deleting one on its own, copying one.</summary>
+''' <summary>A subscriber of the production-order events that refuses sub-orders: creating one, deleting one on its own.</summary>
 Public Class PPSSubOrderRefusal
     Implements dorrador.Sys.Main.ISysEvents2
 

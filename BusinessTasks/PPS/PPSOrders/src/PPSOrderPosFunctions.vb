@@ -1086,6 +1086,7 @@ Public Class PPSOrderPosFunctions
                                                       oPos.oMember.cProp("BaseComponentQuantity", 0), oPos.oPositions, _
                                                       oPos.oMember, lLastOrderPosIndex, bSetNoStartState, oMainPPSOrder) Then
             Else
+              Return False
             End If
           End If
 
