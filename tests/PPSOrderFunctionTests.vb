@@ -109,6 +109,16 @@ Public Class PPSOrderFunctionTests
         Assert.Equal(0, mbWithSubOrderRefusal(oClientInfo, "CreatePPSOrder", Function() PPSOrderFunctions.glCreatePPSOrder(oClientInfo, lComponentID, 2D, "Stk")))
     End Sub
 
+    ''' <summary>Copying an order whose nested sub-order a subscriber refuses to copy fails the copy.</summary>
+    <Fact>
+    Public Sub RefusedNestedSubOrderCopyFailsCopy()
+        Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
+        Dim lPPSOrderID As Integer = PPSOrderFunctions.glCreatePPSOrder(oClientInfo, mlNewNestedSubAssemblyBOM(oClientInfo), 2D, "Stk")
+        Assert.Equal(1D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdPPSOrders WHERE ParentPPSOrderID=@p0", lPPSOrderID))
+
+        Assert.Equal(0, mbWithSubOrderRefusal(oClientInfo, "CreatePPSOrderFromPPSOrder", Function() PPSOrderFunctions.glCreatePPSOrderFromPPSOrder(oClientInfo, lPPSOrderID, 5D, "Stk", 0, Nothing, False)))
+    End Sub
+
     <Fact>
     Public Sub ChangesOrderQuantity()
         Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
@@ -230,7 +240,7 @@ Public Class PPSOrderFunctionTests
 
 End Class
 
-''' <summary>A subscriber of the production-order events that refuses sub-orders: creating one, deleting one on its own.</summary>
+''' <summary>A subscriber of the production-order events that refuses sub-orders: creating or copying one, deleting one on its own.</summary>
 Public Class PPSSubOrderRefusal
     Implements dorrador.Sys.Main.ISysEvents2
 

@@ -1264,6 +1264,7 @@ Public Class PPSOrderPosFunctions
                                                     oPos.oMember.cProp("BaseComponentQuantity", 0), oPos.oPositions, _
                                                     oPos.oMember, lLastOrderPosIndex, bSetNoStartState) Then
           Else
+            Return False
           End If
         End If
       Next
