@@ -303,7 +303,9 @@ Public Class PPSOrderWorkPlanFunctions
                 ' A complete reduction deletes the position, and with it its resource plan.
                 ' Otherwise the position row is kept and only its resource plan is deleted.
                 If bReduceComplete = True Then
-                    oWorkPlanPos.bDelete(oClientInfo)
+                    If oWorkPlanPos.bDelete(oClientInfo) = False Then
+                        Return False
+                    End If
                 Else
                     oWorkPlanPos.oMember.Prop("IsReduced") = -1
                     oWorkPlanPos.bUpdate(oClientInfo)
