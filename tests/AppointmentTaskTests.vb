@@ -173,6 +173,13 @@ Public Class AppointmentTaskTests
         Assert.Equal(1, oLoaded.AppointmentResources.lCount)
         Assert.Equal(0, CInt(mvValue("SELECT COUNT(*) FROM tsTasks WHERE TaskType=3 AND UserName='RM' AND TaskCommand LIKE @p0", "plannings;" & lPlanID & ";%")))
         Assert.Equal(1, CInt(mvValue("SELECT COUNT(*) FROM tdResourcePlanningAllocation WHERE PlanningID=@p0", lPlanID)))
+        ' taken out of the list and saved, a resource is not loaded again
+        oLoaded.AppointmentResources.bClear()
+        oLoaded.glAddAppointmentResource(oCI, "KB")
+        Assert.Equal(lID, oLoaded.glSave(oCI))
+        oLoaded.gbLoad(oCI, lID)
+        Assert.Equal(1, oLoaded.AppointmentResources.lCount)
+        Assert.Equal("KB", oLoaded.AppointmentResources(0).sUserInitials)
     End Sub
 
 End Class

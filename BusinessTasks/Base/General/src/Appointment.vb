@@ -809,6 +809,7 @@ Function_Exit:
                         If Not bDeletResource Then
 
                             glDBDelete(oClientInfo, "tsTasks", "TaskType=3  AND TaskCommand = 'plannings;" & lPlanID & ";" & oAppointmentRecordset("PlanningAllocationID").lValue & "'")
+                            oPlanner.bDelResource(oClientInfo, oAppointmentRecordset("PlanningAllocationID").lValue)
 
                         End If
 
