@@ -395,11 +395,10 @@ Public Class AppointmentTools
                             lCount += 1
                             If oApp.oMember.lProp("SeriesMonthCount") >= 1 Then
                                 dt = dt.Date.AddMonths(oApp.oMember.lProp("SeriesMonthCount"))
-                                ' DateSerial carries an overflowing day into the next month,
-                                ' so day 31 in a 30-day month gives the 1st of the following
-                                ' month rather than the 30th. If SeriesMonthCount is below 1,
-                                ' dt never moves and only the lCount cap ends the loop.
-                                dt = DateSerial(dt.Year, dt.Month, oApp.oMember.lProp("SeriesMonthDayCount"))
+                                ' A day past the month's end gives its last day, so day 31
+                                ' in a 30-day month gives the 30th. If SeriesMonthCount is
+                                ' below 1, dt never moves and only the lCount cap ends the loop.
+                                dt = DateSerial(dt.Year, dt.Month, Math.Min(oApp.oMember.lProp("SeriesMonthDayCount"), Date.DaysInMonth(dt.Year, dt.Month)))
                             End If
                             If lSeriesCount = lMaxCount And lSeriesCount > 0 Then
                                 Exit Do
