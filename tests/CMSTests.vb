@@ -236,6 +236,9 @@ Public Class CMSTests
         Dim sHtml As String = msPage("SiteID=63&Status=" & sStatus)
         Assert.True(sHtml.Contains("Statusinhalt"), sHtml)
         Assert.DoesNotContain("Grundinhalt", sHtml)
+        ' a plain status field posted after a date difference takes the posted value
+        sHtml = msPage("SiteID=63", "CMSSetStatus_2_DateDiff_2026-01-01=2026-01-11&CMSSetStatus_1=1")
+        Assert.True(sHtml.Contains("Statusinhalt"), sHtml)
     End Sub
 
     <Fact>

@@ -652,7 +652,9 @@ Public Class ASPCMSMain
                     Catch ex As Exception
                         bEnable = False
                     End Try
-                    ' A missing third or fourth key part is not an error.
+                    ' A missing third or fourth key part is not an error; it stays empty.
+                    sType = ""
+                    lID = ""
                     Try
                         sType = sStringParts(2)
                         lID = sStringParts(3)
