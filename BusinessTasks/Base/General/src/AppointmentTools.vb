@@ -19,13 +19,6 @@ Public Class AppointmentTools
 
 
     ''' <summary>
-    ''' This is the default horizon in days. It is also the cap on loop iterations and on days
-    ''' past TaskDate. Each series starts from 730; the daily branch lowers it to 180 or 365 for
-    ''' that series.
-    ''' </summary>
-    Private Shared lMaxDays As Integer = 730
-
-    ''' <summary>
     ''' Extends every open-ended series whose last element is near dtDate. It always returns
     ''' True.
     ''' </summary>
@@ -223,7 +216,9 @@ Public Class AppointmentTools
         Dim bNextDate As Boolean
 
 
-        lMaxDays = 730
+        ' The horizon in days, also the cap on loop iterations and on days past TaskDate. Each
+        ' series starts from 730; the daily branch lowers it to 180 or 365 for that series.
+        Dim lMaxDays As Integer = 730
         lTaskID = oApp.lAppointmentID
         lMaxCount = oApp.oMember.lProp("TaskCycleCount")
         lSeriesCount = 0
