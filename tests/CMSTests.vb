@@ -286,6 +286,11 @@ Public Class CMSTests
     End Sub
 
     <Fact>
+    Public Sub TextAsRealHtmlIsEscapedWithLineBreaks()
+        Assert.Equal("a &lt;b&gt;<BR>c", ASPCMSFunctions.gsConvert2RealHTML("a <b>" & vbCrLf & "c"))
+    End Sub
+
+    <Fact>
     Public Sub DataViewSearchesAndPagesIntoLayout()
         Dim oCI As ClientInfo = moCore.oClientInfo
         DataParams.glParamExecute(oCI, "INSERT INTO tdCustomers (CustomerID, CustomerNumber, AddressID) VALUES (906001, 'P006-1', 0), (906002, 'P006-2', 0), (906003, 'Q006-3', 0)", PublicEnums.glDataSourceCustomer)

@@ -642,12 +642,12 @@ Public Class ASPCMSFunctions
 
     Public Shared Function gsConvert2RealHTML(ByVal sText As String) As String
         Dim sHTML As String
-        sHTML = StringFunctions.Replace(sText, vbCrLf, "<BR>", True)
-        sHTML = StringFunctions.Replace(sHTML, "&", "&amp;", True)
+        sHTML = StringFunctions.Replace(sText, "&", "&amp;", True)
         sHTML = StringFunctions.Replace(sHTML, "<", "&lt;", True)
         sHTML = StringFunctions.Replace(sHTML, ">", "&gt;", True)
         sHTML = StringFunctions.Replace(sHTML, "'", "&apos;", True)
         sHTML = StringFunctions.Replace(sHTML, """", "&quot;", True)
+        sHTML = StringFunctions.Replace(sHTML, vbCrLf, "<BR>", True)
         Return sHTML
     End Function
 
