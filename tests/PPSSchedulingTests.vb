@@ -127,6 +127,18 @@ Public Class PPSSchedulingTests
         Assert.Equal(1D, gcPPSValue(oClientInfo, "SELECT COUNT(*) FROM tdResourceAllocation WHERE ResourceID=@p0", lResourceID))
     End Sub
 
+    ''' <summary>A time model working 08:00-10:00 and 11:00-17:00 every day. Returns its ID.</summary>
+    Private Function mlNewTimeModel(ByVal oClientInfo As ClientInfo) As Integer
+        Dim lTimeModelID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdTimeModels")
+        For lDay As Integer = 1 To 7
+            mExec(oClientInfo, "INSERT INTO tdTimeModelEntries (TimeModelEntryID, TimeModelID, IsDay, FromTime, ToTime, Available) VALUES (@p0, @p1, @p2, '19000101 08:00', '19000101 10:00', -1)",
+                  RecordID.glGetNextRecordID(oClientInfo, "tdTimeModelEntries"), lTimeModelID, lDay)
+            mExec(oClientInfo, "INSERT INTO tdTimeModelEntries (TimeModelEntryID, TimeModelID, IsDay, FromTime, ToTime, Available) VALUES (@p0, @p1, @p2, '19000101 11:00', '19000101 17:00', -1)",
+                  RecordID.glGetNextRecordID(oClientInfo, "tdTimeModelEntries"), lTimeModelID, lDay)
+        Next
+        Return lTimeModelID
+    End Function
+
     ''' <summary>
     ''' A machine works 08:00-10:00 and 11:00-17:00 and is booked from 11:15. The gap from 09:30
     ''' holds only 45 working minutes, so 90 minutes of work start after the booking, at 12:00.
@@ -136,13 +148,7 @@ Public Class PPSSchedulingTests
     Public Sub StartBlockCountsOnlyWorkingTimeOfGap()
         Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
         Dim lResourceID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdResources")
-        Dim lTimeModelID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdTimeModels")
-        For lDay As Integer = 1 To 7
-            mExec(oClientInfo, "INSERT INTO tdTimeModelEntries (TimeModelEntryID, TimeModelID, IsDay, FromTime, ToTime, Available) VALUES (@p0, @p1, @p2, '19000101 08:00', '19000101 10:00', -1)",
-                  RecordID.glGetNextRecordID(oClientInfo, "tdTimeModelEntries"), lTimeModelID, lDay)
-            mExec(oClientInfo, "INSERT INTO tdTimeModelEntries (TimeModelEntryID, TimeModelID, IsDay, FromTime, ToTime, Available) VALUES (@p0, @p1, @p2, '19000101 11:00', '19000101 17:00', -1)",
-                  RecordID.glGetNextRecordID(oClientInfo, "tdTimeModelEntries"), lTimeModelID, lDay)
-        Next
+        Dim lTimeModelID As Integer = mlNewTimeModel(oClientInfo)
         Dim dtDay As Date = Date.Today.AddDays(20)
         mExec(oClientInfo, "INSERT INTO tdResourcePlanningAllocation (PlanningAllocationID, PlanningID, ResourceID, FromTime, ToTime, Allocated) VALUES (@p0, 0, @p1, @p2, @p3, 0)",
               RecordID.glGetNextRecordID(oClientInfo, "tdResourcePlanningAllocation"), lResourceID, dtDay.AddHours(11.25), dtDay.AddHours(12))
@@ -162,13 +168,7 @@ Public Class PPSSchedulingTests
     <Fact>
     Public Sub EndDatesWalkBackThroughEachDaysWindows()
         Dim oClientInfo As ClientInfo = moCore.goNewClientInfo()
-        Dim lTimeModelID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdTimeModels")
-        For lDay As Integer = 1 To 7
-            mExec(oClientInfo, "INSERT INTO tdTimeModelEntries (TimeModelEntryID, TimeModelID, IsDay, FromTime, ToTime, Available) VALUES (@p0, @p1, @p2, '19000101 08:00', '19000101 10:00', -1)",
-                  RecordID.glGetNextRecordID(oClientInfo, "tdTimeModelEntries"), lTimeModelID, lDay)
-            mExec(oClientInfo, "INSERT INTO tdTimeModelEntries (TimeModelEntryID, TimeModelID, IsDay, FromTime, ToTime, Available) VALUES (@p0, @p1, @p2, '19000101 11:00', '19000101 17:00', -1)",
-                  RecordID.glGetNextRecordID(oClientInfo, "tdTimeModelEntries"), lTimeModelID, lDay)
-        Next
+        Dim lTimeModelID As Integer = mlNewTimeModel(oClientInfo)
         Dim dtDay As Date = Date.Today.AddDays(20)
         mExec(oClientInfo, "INSERT INTO tdTimeModelEntries (TimeModelEntryID, TimeModelID, IsDay, IsDate, FromTime, ToTime, Available) VALUES (@p0, @p1, -1, @p2, '19000101 08:00', '19000101 09:00', -1)",
               RecordID.glGetNextRecordID(oClientInfo, "tdTimeModelEntries"), lTimeModelID, dtDay.AddDays(-2))
