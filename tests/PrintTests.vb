@@ -329,6 +329,10 @@ Public Class PrintTests
         ' A form without Params takes the default ones, automatic page breaks included.
         mExec("UPDATE tdPrintForms SET Params='' WHERE FormID=@p0", lFormID)
         Assert.Contains("Seite 2 von", dorrador.Web.PrintPage.gsRender(moCore.oClientInfo, New NameValueCollection From {{"Type", "Report"}, {"ID", "9501"}, {"FormID", CStr(lFormID)}}))
+        ' The form taken from the report (no FormID given) shows its first page only, as its display says.
+        mExec("UPDATE tdPrintForms SET PageDisplayParams='1' WHERE FormID=@p0", lFormID)
+        mExec("UPDATE tdCustomReports SET FormID=@p0 WHERE ReportID=9501", lFormID)
+        Assert.DoesNotContain("Seite 2 von", dorrador.Web.PrintPage.gsRender(moCore.oClientInfo, New NameValueCollection From {{"Type", "Report"}, {"ID", "9501"}}))
     End Sub
     ''' <summary>A print batch with the sales order 9201 (batch type 2) goes to files for the print service.</summary>
     <Fact>

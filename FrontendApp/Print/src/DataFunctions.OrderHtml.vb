@@ -159,9 +159,6 @@ Partial Public Class DataFunctions
                 sPreview = "True"
             End If
 
-            ' strDir is read for lFormID as passed, not for the form resolved below.
-            Dim strDir As String = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "PageDisplayParams", "tdPrintForms", "FormID=" & lFormID, "", 2)
-
             sBuff.bAppend("<html>")
 
             Select Case sCurrType
@@ -195,6 +192,9 @@ Partial Public Class DataFunctions
             If sFORMID = "" Or sFORMID = "0" Then
                 sFORMID = "1"
             End If
+
+            ' strDir is read for the form resolved above.
+            Dim strDir As String = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "PageDisplayParams", "tdPrintForms", "FormID=" & sFORMID, "", 2)
 
             sPageUnits = "cm"
             ' PageSize is ';'-separated with width at index 1 and height at index 2. Fewer fields
