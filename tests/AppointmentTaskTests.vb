@@ -101,6 +101,8 @@ Public Class AppointmentTaskTests
             rs.MoveNext()
         Loop
         Assert.Equal(sDays, String.Join(";", colDates.ConvertAll(Function(s) s.Substring(5))))
+        Assert.True(AppointmentTools.gbDeleteSerialElements(oCI, lID))
+        Assert.Equal(1, CInt(mvValue("SELECT COUNT(*) FROM tsTasks WHERE TaskSeriesID=@p0", lSeriesID)))
     End Sub
 
     <Fact>

@@ -180,6 +180,7 @@ Public Class AppointmentTools
             rec.MoveNext()
         Loop
         rec.Close()
+        Return True
 
     End Function
 
