@@ -177,7 +177,9 @@ Public Class AppointmentTaskTests
         Assert.Equal(0, CInt(mvValue("SELECT COUNT(*) FROM tsTasks WHERE TaskType=3 AND UserName='RM' AND TaskCommand LIKE @p0", "plannings;" & lPlanID & ";%")))
         Assert.Equal(1, CInt(mvValue("SELECT COUNT(*) FROM tdResourcePlanningAllocation WHERE PlanningID=@p0", lPlanID)))
         ' taken out of the list and saved, a resource is not loaded again
+        Dim oLeft As AppointmentResource = oLoaded.AppointmentResources(0)
         oLoaded.AppointmentResources.bClear()
+        Assert.False(oLoaded.AppointmentResources.bExists(oLeft))
         oLoaded.glAddAppointmentResource(oCI, "KB")
         Assert.Equal(lID, oLoaded.glSave(oCI))
         oLoaded.gbLoad(oCI, lID)

@@ -294,7 +294,7 @@ Public Class AppointmentResources
     ''' <returns>True=vorhanden</returns>
     Public Function bExists(ByVal oAppointmentResource As AppointmentResource) As Boolean
         Try
-            For Each oU As AppointmentResource In mcolPositions
+            For Each oU As AppointmentResource In Me
                 ' Duplicates are judged by resource ID alone, so the same person under another
                 ' allocation counts as present.
                 If oU.lResourceID = oAppointmentResource.lResourceID Then
