@@ -78,6 +78,7 @@ Public Class AppointmentTaskTests
     ' Daily, weekly, monthly and yearly series: the first appointment and its further elements.
     <Theory>
     <InlineData(1, "SeriesDayMode=0;SeriesDayCount=2", "2026-04-10", "04-02;04-04;04-06;04-08;04-10")>
+    <InlineData(1, "SeriesDayMode=1;SeriesDayCount=0", "2026-04-08", "04-02;04-03;04-06;04-07;04-08")>
     <InlineData(2, "SeriesWeekCount=1;Monday=-1;Thursday=-1", "2026-04-16", "04-02;04-06;04-09;04-13;04-16")>
     <InlineData(4, "SeriesMonthMode=1;SeriesMonthCount=1;SeriesMonthDayCount=2;TaskCycleCount=3", "2026-12-02", "04-02;05-02;06-02;07-02")>
     <InlineData(4, "SeriesMonthMode=1;SeriesMonthCount=1;SeriesMonthDayCount=31", "2026-09-30", "04-02;05-31;06-30;07-31;08-31;09-30")>

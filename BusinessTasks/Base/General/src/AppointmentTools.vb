@@ -289,9 +289,9 @@ Public Class AppointmentTools
                     Case 1 'weekdays
 
                         Dim dtTime As DateTime = oApp.oMember.dtProp("TaskDate")
-                        ' This also steps by SeriesDayCount. At 0, dt stays on the same day
-                        ' and only the lCount cap ends the loop.
-                        Dim dt As DateTime = oApp.oMember.dtProp("TaskDate").Date.AddDays(oApp.oMember.lProp("SeriesDayCount"))
+                        ' This also steps by SeriesDayCount. At 0, it steps one day, as for
+                        ' every weekday.
+                        Dim dt As DateTime = oApp.oMember.dtProp("TaskDate").Date.AddDays(Math.Max(1, oApp.oMember.lProp("SeriesDayCount")))
                         Do Until dt.Date > oApp.oMember.dtProp("SeriesEndDate").Date.AddHours(23).AddMinutes(59).AddSeconds(59) Or lCount = lMaxDays
                             dtNew = mdtAddTimeToDate(dt, dtTime)
                             ' DayOfWeek values 1 to 5 are Monday to Friday. Saturday (6) and
@@ -303,7 +303,7 @@ Public Class AppointmentTools
                                 End If
                             End If
                             lCount += 1
-                            dt = dt.Date.AddDays(oApp.oMember.lProp("SeriesDayCount"))
+                            dt = dt.Date.AddDays(Math.Max(1, oApp.oMember.lProp("SeriesDayCount")))
                             If lSeriesCount = lMaxCount And lSeriesCount > 0 Then
                                 Exit Do
                             End If
