@@ -106,6 +106,16 @@ Public Class AppointmentTaskTests
         Assert.Equal(1, CInt(mvValue("SELECT COUNT(*) FROM tsTasks WHERE TaskSeriesID=@p0", lSeriesID)))
     End Sub
 
+    ' A weekday series: the next start after a Friday is the Monday.
+    <Fact>
+    Public Sub WeekdaySeriesGoesOnAfterTheWeekend()
+        Dim oApp As Appointment = moNewAppointment("Werktage 008", "2026-04-03 09:00:00", "2026-04-03 10:00:00")
+        oApp.oMember.Prop("TaskCycle") = 1
+        oApp.oMember.Prop("SeriesDayMode") = 1
+        Dim lID As Integer = oApp.glSave(moCore.oClientInfo)
+        Assert.Equal(New Date(2026, 4, 6, 9, 0, 0), AppointmentTools.gdtGetNextSerialStartDate(moCore.oClientInfo, lID))
+    End Sub
+
     <Fact>
     Public Sub TaskSavedWithUsersRequestedLoadedDoneAndDeleted()
         Dim oCI As ClientInfo = moCore.oClientInfo

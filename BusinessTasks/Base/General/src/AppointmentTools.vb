@@ -592,13 +592,12 @@ Public Class AppointmentTools
                         End If
 
                     Case 1 'weekdays
-                        ' Only the very next day is tried. A Saturday or Sunday gives Nothing
-                        ' rather than the following Monday.
+                        ' The next day, or the following Monday for a Saturday or Sunday.
                         dtNewStartDate = mdtAddTimeToDate(oApp.oMember.dtProp("TaskDate").Date.AddDays(1), oApp.oMember.dtProp("TaskDate"))
                         If dtNewStartDate.DayOfWeek >= 1 And dtNewStartDate.DayOfWeek <= 5 Then
                             'ok
                         Else
-                            dtNewStartDate = Nothing
+                            dtNewStartDate = dtNewStartDate.AddDays(If(dtNewStartDate.DayOfWeek = DayOfWeek.Saturday, 2, 1))
                         End If
 
                 End Select
