@@ -69,6 +69,15 @@ Public Class PPSSchedulingTests
         Dim dtStartDate As Date
         Assert.True(PPSOrderScheduleFunctions.gbSetPPSOrderSchedulingValues(oClientInfo, lPPSOrderID, Date.Today.AddDays(10), 1, dtStartDate), oClientInfo.oErrors.sErrText)
         Assert.True(dtStartDate < Date.Today.AddDays(10), dtStartDate.ToString())
+
+        ' Scheduled again to end ten days later and submitted, the order gets a second workplan; the first keeps its dates.
+        Dim sFirstEnd As String = CStr(gvPPSValue(oClientInfo, "SELECT EndDate FROM tdPPSOrderWorkplans WHERE PPSOrderID=@p0", lPPSOrderID))
+        Assert.True(PPSOrderScheduleFunctions.gbSetPPSOrderSchedulingValues(oClientInfo, lPPSOrderID, Date.Today.AddDays(20), 1, dtStartDate), oClientInfo.oErrors.sErrText)
+        Dim oPPSOrder As New PPSOrder
+        Assert.True(oPPSOrder.bLoad(oClientInfo, lPPSOrderID), oClientInfo.oErrors.sErrText)
+        Assert.True(PPSOrderScheduleFunctions.gbSubmitScheduling(oClientInfo, oPPSOrder), oClientInfo.oErrors.sErrText)
+        Assert.Equal(2D, gcPPSValue(oClientInfo, "SELECT COUNT(DISTINCT EndDate) FROM tdPPSOrderWorkplans WHERE PPSOrderID=@p0", lPPSOrderID))
+        Assert.Equal(sFirstEnd, CStr(gvPPSValue(oClientInfo, "SELECT EndDate FROM tdPPSOrderWorkplans WHERE PPSOrderID=@p0 ORDER BY PPSOrderWorkplanID", lPPSOrderID)))
     End Sub
 
     ''' <summary>

@@ -147,8 +147,8 @@ Public Class PPSOrderWorkPlan
             Dim dtMin, dtMax As Date
             Dim rs As Recordset
             Dim sSelect, sUpdate As String
-            ' The same filter is used to read the schedule and to write the dates, so every
-            ' workplan row of this order gets the same start and end, not only this one.
+            ' The schedule is read for the whole order, and the dates are written to this
+            ' workplan only. Older workplans of the order keep theirs.
             sSelect = "PPSOrderID=" & Me.oMember.lProp("PPSOrderID", 0)
 
             ' Min and max cover all schedule rows of the order, with no filter on the user. The
@@ -172,7 +172,7 @@ Public Class PPSOrderWorkPlan
 
             sUpdate = "StartDate=" & gsDateTime2Sql(dtMin) & ",EndDate=" & gsDateTime2Sql(dtMax)
 
-            glDBUpdate(oClientInfo, "tdPPSOrderWorkplans", sUpdate, sSelect)
+            glDBUpdate(oClientInfo, "tdPPSOrderWorkplans", sUpdate, "PPSOrderWorkplanID=" & Me.oMember.lProp("PPSOrderWorkplanID", 0))
             Return True
 
         Catch ex As Exception
