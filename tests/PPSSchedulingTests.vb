@@ -168,6 +168,9 @@ Public Class PPSSchedulingTests
 
         Assert.Equal(dtDay.AddHours(12), oResource.gdtGetStartBlockDate(oClientInfo, dtDay.AddHours(9.5), 5400, New dorrador.Sys.Tools.DynamicObject))
         Assert.Equal(dtDay.AddHours(11.25), oResource.gdtGetEndBlockDate(oClientInfo, dtDay.AddHours(13), 5400, New dorrador.Sys.Tools.DynamicObject))
+        ' 3 hours from 16:00 the next day run on until 10:00 the day after, so an absence there at 09:00-09:30 moves them to its end.
+        mExec(oClientInfo, "INSERT INTO tdResourceAbsences (ResourceID, AllocFrom, AllocTo, Allocated) VALUES (@p0, @p1, @p2, -1)", lResourceID, dtDay.AddDays(2).AddHours(9), dtDay.AddDays(2).AddHours(9.5))
+        Assert.Equal(dtDay.AddDays(2).AddHours(9.5), oResource.gdtGetStartBlockDate(oClientInfo, dtDay.AddDays(1).AddHours(16), 10800, New dorrador.Sys.Tools.DynamicObject))
     End Sub
 
     ''' <summary>

@@ -204,7 +204,7 @@ Public Class PPSResource
             bFound = False
             Do While Not bFound
 
-                rsResourceAbsences = Sys.Data.DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdResourceAbsences", "ResourceID=" & oMember.lProp("ResourceID", 0) & " AND Allocated=-1 AND " & Sys.Data.DataTools.gsDateTime2Sql(dtProductionStartDate) & " < AllocTo  AND " & Sys.Data.DataTools.gsDateTime2Sql(dtProductionStartDate.AddSeconds(dAmount)) & " > AllocFrom ", , "AllocFrom")
+                rsResourceAbsences = Sys.Data.DataMethods.grsGetDBRecordset(oclientinfo, "*", "tdResourceAbsences", "ResourceID=" & oMember.lProp("ResourceID", 0) & " AND Allocated=-1 AND " & Sys.Data.DataTools.gsDateTime2Sql(dtProductionStartDate) & " < AllocTo  AND " & Sys.Data.DataTools.gsDateTime2Sql(gdtGetStartEndDate(oclientinfo, dtProductionStartDate, dAmount)) & " > AllocFrom ", , "AllocFrom")
                 If rsResourceAbsences.EOF Then
                     bFound = True
                     Return dtProductionStartDate
