@@ -71,12 +71,14 @@ Public Class PPSSchedulingTests
         Assert.True(dtStartDate < Date.Today.AddDays(10), dtStartDate.ToString())
 
         ' Scheduled again to end ten days later and submitted, the order gets a second workplan; the first keeps its dates.
+        ' The second takes its dates from this user's schedule, not from another user's scheduling of the order (ending in 40 days).
         Dim sFirstEnd As String = CStr(gvPPSValue(oClientInfo, "SELECT EndDate FROM tdPPSOrderWorkplans WHERE PPSOrderID=@p0", lPPSOrderID))
         Assert.True(PPSOrderScheduleFunctions.gbSetPPSOrderSchedulingValues(oClientInfo, lPPSOrderID, Date.Today.AddDays(20), 1, dtStartDate), oClientInfo.oErrors.sErrText)
+        mExec(oClientInfo, "INSERT INTO tsTempPPSScheduling (UserInitials, PPSOrderID, PPSOrderPosID, StartDate, EndDate, Duration) VALUES ('XY', @p0, @p1, @p2, @p2, 3600)", lPPSOrderID, lPPSOrderPosID, Date.Today.AddDays(40))
         Dim oPPSOrder As New PPSOrder
         Assert.True(oPPSOrder.bLoad(oClientInfo, lPPSOrderID), oClientInfo.oErrors.sErrText)
         Assert.True(PPSOrderScheduleFunctions.gbSubmitScheduling(oClientInfo, oPPSOrder), oClientInfo.oErrors.sErrText)
-        Assert.Equal(2D, gcPPSValue(oClientInfo, "SELECT COUNT(DISTINCT EndDate) FROM tdPPSOrderWorkplans WHERE PPSOrderID=@p0", lPPSOrderID))
+        Assert.Equal(2D, gcPPSValue(oClientInfo, "SELECT COUNT(DISTINCT EndDate) FROM tdPPSOrderWorkplans WHERE PPSOrderID=@p0 AND EndDate < @p1", lPPSOrderID, Date.Today.AddDays(30)))
         Assert.Equal(sFirstEnd, CStr(gvPPSValue(oClientInfo, "SELECT EndDate FROM tdPPSOrderWorkplans WHERE PPSOrderID=@p0 ORDER BY PPSOrderWorkplanID", lPPSOrderID)))
     End Sub
 

@@ -147,12 +147,12 @@ Public Class PPSOrderWorkPlan
             Dim dtMin, dtMax As Date
             Dim rs As Recordset
             Dim sSelect, sUpdate As String
-            ' The schedule is read for the whole order, and the dates are written to this
-            ' workplan only. Older workplans of the order keep theirs.
-            sSelect = "PPSOrderID=" & Me.oMember.lProp("PPSOrderID", 0)
+            ' The schedule is read from this user's rows of the order, and the dates are
+            ' written to this workplan only. Older workplans of the order keep theirs.
+            sSelect = "UserInitials=" & gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & " and PPSOrderID=" & Me.oMember.lProp("PPSOrderID", 0)
 
-            ' Min and max cover all schedule rows of the order, with no filter on the user. The
-            ' user filter in mbCreateWorkplanPositions is not applied here.
+            ' Min and max cover the current user's schedule rows of the order, as
+            ' mbCreateWorkplanPositions reads them for the positions.
             rs = grsGetDBRecordset(oClientInfo, "min(Startdate) as Startdate", "tsTempPPSScheduling", sSelect, "", "", wfEnumDataSources.wfServerData)
 
             ' With no result row the date stays Nothing, which is written as Date.MinValue.
